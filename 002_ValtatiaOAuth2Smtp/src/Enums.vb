@@ -1,0 +1,16 @@
+''' <summary>
+''' An unset field defaults to NoAuth, since members count from zero.
+''' </summary>
+Public Enum SmtpAuthMethod
+    NoAuth
+    Plain
+    MSOAuth2
+    MSGraphAPI
+    GoogleOAuth2
+End Enum
+
+Public Enum EncryptionMethod
+    None
+    StartTLS
+    SSL
+End Enum

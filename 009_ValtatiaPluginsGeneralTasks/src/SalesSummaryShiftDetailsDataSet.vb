@@ -1,0 +1,6 @@
+Partial Class SalesSummaryShiftDetailsDataSet
+    Partial Class SalesShiftPaymentsDataTable
+
+    End Class
+
+End Class
