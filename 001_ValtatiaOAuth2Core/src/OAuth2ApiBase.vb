@@ -328,6 +328,21 @@ Public MustInherit Class OAuth2ApiBase
         Return New AuthenticationHeaderValue("Basic", Convert.ToBase64String(Encoding.UTF8.GetBytes(user & ":" & password)))
     End Function
 
+    ''' <summary>
+    ''' Form fields of a token request with the client ID, and the secret when there is one, in
+    ''' the body: TokenArgs("grant_type", "refresh_token", ...).
+    ''' </summary>
+    Protected Function TokenArgs(ParamArray namesAndValues As String()) As Dictionary(Of String, String)
+        Dim args As New Dictionary(Of String, String) From {{"client_id", ClientID}}
+        If ClientSecret IsNot Nothing Then
+            args.Add("client_secret", ClientSecret)
+        End If
+        For i = 0 To namesAndValues.Length - 2 Step 2
+            args.Add(namesAndValues(i), namesAndValues(i + 1))
+        Next
+        Return args
+    End Function
+
     Protected Shared Function BuildUri(uri As Uri, parameters As Param()) As Uri
         Dim builder As New UriBuilder(uri)
         Dim items As New List(Of String)

@@ -7,8 +7,8 @@ Imports System.Threading.Tasks.Task
 Public Class OAuth2Myob
     Inherits OAuth2ApiBase
 
-    Private Shared ReadOnly AuthorizeUri As Uri = New Uri("https://secure.myob.com/oauth2/account/authorize")
-    Private Shared ReadOnly TokenUri As Uri = New Uri("https://secure.myob.com/oauth2/v1/authorize")
+    Public Shared AuthorizeUri As Uri = New Uri("https://secure.myob.com/oauth2/account/authorize")
+    Public Shared TokenUri As Uri = New Uri("https://secure.myob.com/oauth2/v1/authorize")
 
     ''' <summary>
     ''' Builds the browser link that starts sign-in. The state value comes back on the redirect, so

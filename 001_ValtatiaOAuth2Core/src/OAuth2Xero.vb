@@ -7,9 +7,9 @@ Imports System.Threading.Tasks.Task
 Public Class OAuth2Xero
     Inherits OAuth2ApiBase
 
-    Private Shared ReadOnly AuthorizeUri As Uri = New Uri("https://login.xero.com/identity/connect/authorize")
-    Private Shared ReadOnly TokenUri As Uri = New Uri("https://identity.xero.com/connect/token")
-    Private Shared ReadOnly RevokeUri As Uri = New Uri("https://identity.xero.com/connect/revocation")
+    Public Shared AuthorizeUri As Uri = New Uri("https://login.xero.com/identity/connect/authorize")
+    Public Shared TokenUri As Uri = New Uri("https://identity.xero.com/connect/token")
+    Public Shared RevokeUri As Uri = New Uri("https://identity.xero.com/connect/revocation")
 
 
     ''' <summary>

@@ -7,6 +7,10 @@ Public Enum SmtpAuthMethod
     MSOAuth2
     MSGraphAPI
     GoogleOAuth2
+    ' The names the SMTPEmailMethod setting and EmailProcessor use.
+    none = NoAuth
+    oauth2_microsoft = MSOAuth2
+    oauth2_google = GoogleOAuth2
 End Enum
 
 Public Enum EncryptionMethod

@@ -73,14 +73,18 @@ Public NotInheritable Class CsvParser
 
     ''' <summary>
     ''' Returns one name per property in the same order, so index i of both lists refers to the same
-    ''' property. An XmlElementAttribute with an empty ElementName falls back to the property name.
+    ''' property: the CsvColumnNameAttribute name that CsvGenerator writes, else the
+    ''' XmlElementAttribute name. An XmlElementAttribute with an empty ElementName falls back to the
+    ''' property name.
     ''' </summary>
     Private Shared Function GetModelColumnNames(Of T As Class)(lstProperties As List(Of PropertyInfo)) As List(Of String)
         Dim lstNames As New List(Of String)
         Dim oElementAttr As XmlElementAttribute
         For Each pi As PropertyInfo In lstProperties
             oElementAttr = pi.GetCustomAttribute(Of XmlElementAttribute)()
-            If Not oElementAttr Is Nothing AndAlso Not String.IsNullOrEmpty(oElementAttr.ElementName) Then
+            If pi.GetCustomAttribute(Of CsvColumnNameAttribute)() IsNot Nothing Then
+                lstNames.Add(pi.GetCustomAttribute(Of CsvColumnNameAttribute)().Name)
+            ElseIf Not oElementAttr Is Nothing AndAlso Not String.IsNullOrEmpty(oElementAttr.ElementName) Then
                 lstNames.Add(oElementAttr.ElementName)
             Else
                 lstNames.Add(pi.Name)

@@ -578,7 +578,7 @@ Public Class FreshoDownloadOrders
             .OrderLocationID = orderLocation?.OrdersLocationID,
             .IsPickup = False,
             .ExternalOrderID = order.OrderNumber,
-            .UseSpecifiedPrice = taskData.OrderLinePriceSource <> OrderLinePriceSource.SMS
+            .UseSpecifiedPrice = taskData.OrderLinePriceSource <> OrderLinePriceSource.SmsPrice
         }
 
         ' Handle O. overrides
@@ -659,7 +659,7 @@ Public Class FreshoDownloadOrders
 
                 Dim priceExTax As Decimal?
                 Select Case taskData.OrderLinePriceSource
-                    Case OrderLinePriceSource.SMS
+                    Case OrderLinePriceSource.SmsPrice
                         priceExTax = Nothing
                     Case OrderLinePriceSource.FreshoPrice
                         If orderLine.UnitPrice.HasValue Then

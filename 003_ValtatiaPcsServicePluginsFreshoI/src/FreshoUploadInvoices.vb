@@ -294,7 +294,7 @@ Public Class FreshoUploadInvoices
         Public Function GetProductUnitOfOrderMapping(pUnitOfOrderMapping As ProductUnitOfOrderMapping) As String
             Dim uom As String
             Select Case pUnitOfOrderMapping
-                Case ProductUnitOfOrderMapping.PcsProductUOM
+                Case ProductUnitOfOrderMapping.SMSProductAccountingCode
                     uom = SMSProduct.ProductAccountingCode
                 Case ProductUnitOfOrderMapping.SMSProductTypeOrder
                     uom = SMSProduct.ProductTypeOrder

@@ -161,7 +161,7 @@ Public Class FreshoUploadSystemData
         ' This is created before any Enable switch is checked, so it is built even when all
         ' four uploads are disabled. The same instance and settings serve every upload in the
         ' run.
-        Dim businessLogic = Await BusinessLogic.GetBusinessLogicAsync(_database, _logger, taskData)
+        Dim businessLogic = Await Global.Valtatia.PcsServicePlugins.FreshoIntegration.BusinessLogic.GetBusinessLogicAsync(_database, _logger, taskData)
 
         ' Task real functionality in here
         If taskData.EnableProductUpload Then

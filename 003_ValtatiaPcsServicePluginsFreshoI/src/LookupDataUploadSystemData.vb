@@ -161,7 +161,7 @@ Friend Class LookupDataUploadSystemData
     Private Shared Function ValidateCompanyDetails(cCompany As DbSmsCompany, tdTaskData As TaskDataUploadSystemData) As Boolean
         ' Any address source other than physical or postal always passes, as does a company
         ' whose address for the selected source is not blank.
-        If tdTaskData.CompanyAddressSource = CompanyAddressSource.PhysicalAddress AndAlso String.IsNullOrWhiteSpace(cCompany.CompanyAddress) Then
+        If tdTaskData.CompanyAddressSource = CompanyAddressSource.CompanyAddress AndAlso String.IsNullOrWhiteSpace(cCompany.CompanyAddress) Then
             Return False
         ElseIf tdTaskData.CompanyAddressSource = CompanyAddressSource.PostalAddress AndAlso String.IsNullOrWhiteSpace(cCompany.CompanyPostalAddress) Then
             Return False

@@ -6,6 +6,14 @@ Partial Public Class DbPcsLot
 
 #Region " Constructors "
 
+    Public Sub New()
+    End Sub
+
+    ''' <summary>Reads the current row by column name, as the ordinals find it.</summary>
+    Protected Sub New(ByVal drReader As SqlDataReader)
+        Me.New(drReader, New Ordinals(drReader))
+    End Sub
+
     ''' <summary>
     ''' Copies the reader's current row into the backing fields, so the caller must already have
     ''' called Read and got True. An ordinal of -1 means the column is not in the result set.

@@ -120,6 +120,20 @@ Partial Public Class DbPcsLot
     End Sub
 
     ''' <summary>
+    ''' Fills an insert command's parameters: the fields of SetParamsUpdate in its order, without the lot ID.
+    ''' </summary>
+    Protected Sub SetParamsInsert(ByVal scCommand As SqlClient.SqlCommand)
+        Dim scUpdate As New SqlClient.SqlCommand
+        For n As Integer = 0 To scCommand.Parameters.Count
+            scUpdate.Parameters.Add(New SqlClient.SqlParameter With {.ParameterName = "@p" & n})
+        Next
+        SetParamsUpdate(scUpdate)
+        For n As Integer = 0 To scCommand.Parameters.Count - 1
+            scCommand.Parameters(n).Value = scUpdate.Parameters(n + 1).Value
+        Next
+    End Sub
+
+    ''' <summary>
     ''' A delete needs only the lot ID, at index 0, so the other fields are not read.
     ''' </summary>
     Protected Sub SetParamsDelete(ByVal scCommand As SqlClient.SqlCommand)

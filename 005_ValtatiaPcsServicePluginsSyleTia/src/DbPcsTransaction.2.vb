@@ -17,6 +17,9 @@ Partial Public Class DbPcsTransaction
 #End Region
 
 #Region " Constructors "
+    Public Sub New()
+    End Sub
+
     ''' <summary>
     ''' Reads a row by fixed position, so the query's select list must return these 39 columns
     ''' in exactly this order, 0 to 38. A moved column shifts every later field. A type mismatch

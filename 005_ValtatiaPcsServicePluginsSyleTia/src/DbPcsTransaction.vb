@@ -5,12 +5,6 @@ Partial Public Class DbPcsTransaction
 
 #Region " Properties "
 
-    ''' <summary>
-    ''' This class holds one transaction row, with one property per column in EscapedSelectFields.
-    ''' Each setter raises this event with its own name as a literal string. Listeners match on that
-    ''' string, so renaming a property means renaming the literal as well.
-    ''' </summary>
-    Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
 
 #End Region
 

@@ -345,8 +345,8 @@ Public Class MelriniaCartonImportReport
             Me.MelriniaBarcode = carton?.Carton?.Barcode
             Me.MelriniaSerialNumber = carton?.Carton?.SerialNumber
             Me.PCSProductCode = carton?.Product?.fldProductCode
-            ' Converted to text; Nothing when the product or its barcode is missing.
-            Me.PCSProductEANBarcode = carton?.Product?.fldProductEANBarcode?.ToString
+            ' Converted to text; Nothing when the product is missing.
+            Me.PCSProductEANBarcode = carton?.Product?.fldProductEANBarcode.ToString
             Me.PCSProductGeneralStatement = carton?.Product?.fldProductGeneralStatement
             Me.PCSProductDescription = carton?.Product?.fldProductDescription
             Me.PCSProductActive = carton?.Product?.fldProductActive

@@ -514,7 +514,7 @@ Public Class MelriniaSaleImport
             Dim eSmsEmployee As DbSmsEmployee = Await DbSmsEmployee.LoadByCodeAsync(intEmployeeCode, smsConn, Nothing)
             If eSmsEmployee Is Nothing Then Throw New ApplicationException($"Employee code {intEmployeeCode} was not found in the SMS database")
             strPalletLocation = GetParamString(parameters, "CompanyCode")
-            Dim cSmsCompany As DbSmsCompany = Await DbSmsCompany.LoadByCodeAsync(strPalletLocation, smsConn, Nothing)
+            Dim cSmsCompany As DbSmsCompany = Await DbSmsCompany.LoadByCompanyCodeAsync(strPalletLocation, smsConn, Nothing)
             If cSmsCompany Is Nothing Then Throw New ApplicationException($"Company code ""{strPalletLocation}"" was not found in the SMS database")
             intEmployeeCode = GetParamInt(parameters, "SalesRepCode")
             Dim eSmsSalesRep As DbSmsEmployee = Await DbSmsEmployee.LoadByCodeAsync(intEmployeeCode, smsConn, Nothing)

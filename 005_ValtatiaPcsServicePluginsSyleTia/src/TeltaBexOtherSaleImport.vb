@@ -566,7 +566,7 @@ Public Class TeltaBexOtherSaleImport
             End If
 
             Dim strCompanyCode = modGlobals.GetParamString(params, "CompanyCode")
-            Dim sscSmsCompany As DbSmsCompany = Await DbSmsCompany.LoadByCodeAsync(strCompanyCode, smsConn, Nothing)
+            Dim sscSmsCompany As DbSmsCompany = Await DbSmsCompany.LoadByCompanyCodeAsync(strCompanyCode, smsConn, Nothing)
             If sscSmsCompany Is Nothing Then
                 Throw New ApplicationException($"Company code ""{strCompanyCode}"" was not found in the SMS database")
             End If

@@ -264,7 +264,7 @@ Public Class TeltaBexSaleImport
             End If
 
             Dim strCompanyCode = GetParamString(dicParameters, "CompanyCode")
-            Dim cSmsCompany = Await DbSmsCompany.LoadByCodeAsync(strCompanyCode, scSmsConnection, Nothing)
+            Dim cSmsCompany = Await DbSmsCompany.LoadByCompanyCodeAsync(strCompanyCode, scSmsConnection, Nothing)
             If cSmsCompany Is Nothing Then
                 Throw New ApplicationException($"Company code ""{strCompanyCode}"" was not found in the SMS database")
             End If
@@ -519,11 +519,8 @@ Public Class TeltaBexSaleImport
                 strSmsConnectionString = .SmsConnectionString
             End With
 
-            Dim scPcsConnection As New SqlClient.SqlConnection(strPcsConnectionString)
-
-            ' Both connections are disposed on exit, even though scPcsConnection is declared
-            ' outside the Using.
-            Using scPcsConnection, scSmsConnection As New SqlClient.SqlConnection(strSmsConnectionString)
+            ' Both connections are disposed on exit.
+            Using scPcsConnection As New SqlClient.SqlConnection(strPcsConnectionString), scSmsConnection As New SqlClient.SqlConnection(strSmsConnectionString)
 
                 Await scPcsConnection.OpenAsync
                 Await scSmsConnection.OpenAsync
@@ -802,7 +799,7 @@ Public Class TeltaBexSaleImport
 
         ' Overrides are applied after all defaults are set, so "O." parameters always win over the
         ' values above.
-        ApplyOverrides("O.", soOrder, taskData.Params)
+        ModelHandling.ApplyOverrides("O.", soOrder, taskData.Params)
 
         For Each aol In dicOrderItems.Values
 
@@ -820,7 +817,7 @@ Public Class TeltaBexSaleImport
 
             ' Applied per item, after the computed quantities and notes, so "OI." parameters can
             ' replace them.
-            ApplyOverrides("OI.", soiOrderItem, taskData.Params)
+            ModelHandling.ApplyOverrides("OI.", soiOrderItem, taskData.Params)
             soOrder.OrderItems.Add(soiOrderItem)
 
             newTransactions.AddRange(aol.Transactions.Select(Function(x) x.Transaction))

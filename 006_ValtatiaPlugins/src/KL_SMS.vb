@@ -4,15 +4,15 @@ Imports Valtatia.Plugins.SMSWinForm
 ''' <summary>
 '''This file contains tasks which implement the IScheduledTask interface.
 ''' </summary>
-<PlantControlSystem.Service.DataContracts.ScheduledTask("SMS Broadcast")> _
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask("SMS Broadcast")> _
 Public Class clsSMSBroadcastTask
-    Implements PlantControlSystem.Service.DataContracts.IScheduledTask
+    Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask
 
     ''' <summary>
     ''' The trigger timestamp is never used. Any exception from the helper is logged with its
     ''' message only and not rethrown, so the scheduler sees the run end normally.
     ''' </summary>
-    Public Sub RunTask(strPcsConnectionString As String, strSmsConnectionString As String, dTriggerTimestamp As Date, dicParameters As System.Collections.Generic.Dictionary(Of String, String)) Implements PlantControlSystem.Service.DataContracts.IScheduledTask.RunTask
+    Public Sub RunTask(strPcsConnectionString As String, strSmsConnectionString As String, dTriggerTimestamp As Date, dicParameters As System.Collections.Generic.Dictionary(Of String, String)) Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask.RunTask
         Log.LogDebug("clsSMSBroadcast - RunTask")
         Try
             Dim oBroadcast = New clsSMSBroadcastHelpers(strPcsConnectionString, strSmsConnectionString, dicParameters)
@@ -23,11 +23,11 @@ Public Class clsSMSBroadcastTask
         Log.LogDebug("clsSMSBroadcast - EndTask")
     End Sub
 End Class
-<PlantControlSystem.Service.DataContracts.ScheduledTask("SMS Create Standing Order")> _
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask("SMS Create Standing Order")> _
 Public Class clsSMSCreateStandingOrderTask
-    Implements PlantControlSystem.Service.DataContracts.IScheduledTask
+    Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask
 
-    Public Sub RunTask(strPcsConnectionString As String, strSmsConnectionString As String, dTriggerTimestamp As Date, dicParameters As System.Collections.Generic.Dictionary(Of String, String)) Implements PlantControlSystem.Service.DataContracts.IScheduledTask.RunTask
+    Public Sub RunTask(strPcsConnectionString As String, strSmsConnectionString As String, dTriggerTimestamp As Date, dicParameters As System.Collections.Generic.Dictionary(Of String, String)) Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask.RunTask
         Log.LogDebug("clsSMSCreateStandingOrder - RunTask")
         Try
             Dim oGeneralTasks = New clsSMSGeneralTasks(strPcsConnectionString, strSmsConnectionString, dicParameters)
@@ -40,11 +40,11 @@ Public Class clsSMSCreateStandingOrderTask
     End Sub
 End Class
 
-<PlantControlSystem.Service.DataContracts.ScheduledTask("SMS Email Invoice")> _
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask("SMS Email Invoice")> _
 Public Class clsSMSEmailInvoiceTask
-    Implements PlantControlSystem.Service.DataContracts.IScheduledTask
+    Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask
 
-    Public Sub RunTask(strPcsConnectionString As String, strSmsConnectionString As String, dTriggerTimestamp As Date, dicParameters As System.Collections.Generic.Dictionary(Of String, String)) Implements PlantControlSystem.Service.DataContracts.IScheduledTask.RunTask
+    Public Sub RunTask(strPcsConnectionString As String, strSmsConnectionString As String, dTriggerTimestamp As Date, dicParameters As System.Collections.Generic.Dictionary(Of String, String)) Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask.RunTask
         Log.LogDebug("clsSMSEmailInvoiceTask - RunTask")
         Try
             Dim oGeneralTasks = New clsSMSGeneralTasks(strPcsConnectionString, strSmsConnectionString, dicParameters)
@@ -60,13 +60,13 @@ End Class
 ''' parses the keys that are present. Defaults and range checks are applied afterwards in
 ''' RunTaskAsync.
 ''' </summary>
-<PlantControlSystem.Service.DataContracts.ScheduledTask2("SMS Auto Company Template Creation", Nothing, False)> _
-<PlantControlSystem.Service.DataContracts.ScheduledTask2Param("Task Parameters", "TemplateName", GetType(String), True, "The name of this template. Default value is 'Auto Template Last Recent Orders'")> _
-<PlantControlSystem.Service.DataContracts.ScheduledTask2Param("Task Parameters", "FromLastXOrders", GetType(Integer), True, "The number of recent completed (inactive) orders. Default value is '10'")>
-<PlantControlSystem.Service.DataContracts.ScheduledTask2Param("Task Parameters", "DefaultOrderedQty", GetType(Integer), True, "The default line's ordered quantity. Default value is '0'." & vbCrLf & "Set it to '-1' to use value from the last order.")>
-<PlantControlSystem.Service.DataContracts.ScheduledTask2Param("Task Parameters", "ExcludePLUCodes", GetType(String), True, "A comma-separated list of PLU codes to exclude from the template. Default value is empty." & vbCrLf & "i.e. 'FUEL,DELIVERY' to exclude Fuel Levy and Delivery items")>
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask2("SMS Auto Company Template Creation", Nothing, False)> _
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask2Param("Task Parameters", "TemplateName", GetType(String), True, "The name of this template. Default value is 'Auto Template Last Recent Orders'")> _
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask2Param("Task Parameters", "FromLastXOrders", GetType(Integer), True, "The number of recent completed (inactive) orders. Default value is '10'")>
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask2Param("Task Parameters", "DefaultOrderedQty", GetType(Integer), True, "The default line's ordered quantity. Default value is '0'." & vbCrLf & "Set it to '-1' to use value from the last order.")>
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask2Param("Task Parameters", "ExcludePLUCodes", GetType(String), True, "A comma-separated list of PLU codes to exclude from the template. Default value is empty." & vbCrLf & "i.e. 'FUEL,DELIVERY' to exclude Fuel Levy and Delivery items")>
 Public Class clsSMSAutoCompanyTemplateCreationTask
-    Implements PlantControlSystem.Service.DataContracts.IScheduledTask2
+    Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask2
     ''' <summary>
     ''' Keys are matched ignoring case, and unknown keys are skipped. An absent key leaves its
     ''' property at Nothing or 0. If two keys differ only in case, the one enumerated last wins.
@@ -95,10 +95,10 @@ Public Class clsSMSAutoCompanyTemplateCreationTask
     ''' TaskParams is built outside the Try, so a Nothing dictionary throws to the caller
     ''' instead of being logged.
     ''' </summary>
-    Public Function RunTaskAsync(dTriggerTimestamp As Date, dicParameters As Dictionary(Of String, String), pspServiceProvider As PlantControlSystem.Service.DataContracts.IPluginServiceProvider) As Task Implements PlantControlSystem.Service.DataContracts.IScheduledTask2.RunTaskAsync
+    Public Function RunTaskAsync(dTriggerTimestamp As Date, dicParameters As Dictionary(Of String, String), pspServiceProvider As Global.PlantControlSystem.Service.DataContracts.IPluginServiceProvider) As Task Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask2.RunTaskAsync
         Log.LogDebug("clsSMSAutoCompanyTemplateCreationTask - RunTask")
 
-        Dim oDBService = pspServiceProvider.GetService(Of PlantControlSystem.Service.DataContracts.IPluginDatabaseService)()
+        Dim oDBService = pspServiceProvider.GetService(Of Global.PlantControlSystem.Service.DataContracts.IPluginDatabaseService)()
         Dim oTaskParams = New TaskParams(dicParameters)
         Try
             Dim oGeneralTasks = New clsSMSGeneralTasks(oDBService.PcsConnectionString, oDBService.SmsConnectionString, dicParameters)
@@ -137,14 +137,14 @@ Public Class clsSMSAutoCompanyTemplateCreationTask
     End Function
 
 End Class
-<PlantControlSystem.Service.DataContracts.ScheduledTask2("SMS EDI File Importing", Nothing, False)> _
-<PlantControlSystem.Service.DataContracts.ScheduledTask2Param("Task Parameters", "EDIName", GetType(String), True, "The name of the EDI to import. i.e. CROWNJSON, IHG, NAV, TENCIA, PARDOO, BUYFORCEGROUP, FRESHLINEEMAILSMS or REGENCY etc")>
-<PlantControlSystem.Service.DataContracts.ScheduledTask2Param("Task Parameters", "SubRootFolder", GetType(String), False, "The sub-root monitoring folder (optional). Use this to separate import orders' folder path for each interface.")>
-<PlantControlSystem.Service.DataContracts.ScheduledTask2Param("Task Parameters", "DefaultCompanyCode", GetType(String), False, "The default company code for the EDI import (optional). It will be used when no specific company code is provided in the importing file.")>
-<PlantControlSystem.Service.DataContracts.ScheduledTask2Param("Task Parameters", "DefaultOrderTypeID", GetType(String), False, "The default order type id for the EDI import (optional)." & vbCrLf & "1.Tax Invoice - 2.Order Confirmation - 3.Proforma Invoice - 4.Quote")>
-<PlantControlSystem.Service.DataContracts.ScheduledTask2Param("Task Parameters", "DefaultUseCompanyID", GetType(Boolean), False, "If True, it will use Company Code as Company ID to detect SMS Company.")>
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask2("SMS EDI File Importing", Nothing, False)> _
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask2Param("Task Parameters", "EDIName", GetType(String), True, "The name of the EDI to import. i.e. CROWNJSON, IHG, NAV, TENCIA, PARDOO, BUYFORCEGROUP, FRESHLINEEMAILSMS or REGENCY etc")>
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask2Param("Task Parameters", "SubRootFolder", GetType(String), False, "The sub-root monitoring folder (optional). Use this to separate import orders' folder path for each interface.")>
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask2Param("Task Parameters", "DefaultCompanyCode", GetType(String), False, "The default company code for the EDI import (optional). It will be used when no specific company code is provided in the importing file.")>
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask2Param("Task Parameters", "DefaultOrderTypeID", GetType(String), False, "The default order type id for the EDI import (optional)." & vbCrLf & "1.Tax Invoice - 2.Order Confirmation - 3.Proforma Invoice - 4.Quote")>
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask2Param("Task Parameters", "DefaultUseCompanyID", GetType(Boolean), False, "If True, it will use Company Code as Company ID to detect SMS Company.")>
 Public Class clsSMSEDIFileImportingTask
-    Implements PlantControlSystem.Service.DataContracts.IScheduledTask2
+    Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask2
     ''' <summary>
     ''' The ReadOnly properties are set through their backing fields in the constructor, so
     ''' values cannot change after construction. DefaultCompanyCode and DefaultOrderTypeID start
@@ -183,9 +183,9 @@ Public Class clsSMSEDIFileImportingTask
     ''' exception thrown outside the Try, such as a Nothing dictionary in TaskParams, faults the
     ''' returned task instead of being thrown directly.
     ''' </summary>
-    Public Async Function RunTaskAsync(dTriggerTimestamp As Date, dicParameters As Dictionary(Of String, String), pspServiceProvider As PlantControlSystem.Service.DataContracts.IPluginServiceProvider) As Task Implements PlantControlSystem.Service.DataContracts.IScheduledTask2.RunTaskAsync
+    Public Async Function RunTaskAsync(dTriggerTimestamp As Date, dicParameters As Dictionary(Of String, String), pspServiceProvider As Global.PlantControlSystem.Service.DataContracts.IPluginServiceProvider) As Task Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask2.RunTaskAsync
         Log.LogDebug("clsSMSEDIFileImportingTask - RunTask")
-        Dim oDBService = pspServiceProvider.GetService(Of PlantControlSystem.Service.DataContracts.IPluginDatabaseService)()
+        Dim oDBService = pspServiceProvider.GetService(Of Global.PlantControlSystem.Service.DataContracts.IPluginDatabaseService)()
         Dim oTaskParams = New TaskParams(dicParameters)
         Try
             ' EDIName is passed on unchecked and is Nothing if the key is absent.
@@ -199,11 +199,11 @@ Public Class clsSMSEDIFileImportingTask
         Log.LogDebug("clsSMSEDIFileImportingTask - EndTask")
     End Function
 End Class
-<PlantControlSystem.Service.DataContracts.ScheduledTask("SMS EDI File Exporting")> _
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask("SMS EDI File Exporting")> _
 Public Class clsSMSEDIFileExportingTask
-    Implements PlantControlSystem.Service.DataContracts.IScheduledTask
+    Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask
 
-    Public Sub RunTask(strPcsConnectionString As String, strSmsConnectionString As String, dTriggerTimestamp As Date, dicParameters As System.Collections.Generic.Dictionary(Of String, String)) Implements PlantControlSystem.Service.DataContracts.IScheduledTask.RunTask
+    Public Sub RunTask(strPcsConnectionString As String, strSmsConnectionString As String, dTriggerTimestamp As Date, dicParameters As System.Collections.Generic.Dictionary(Of String, String)) Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask.RunTask
         Log.LogDebug("clsSMSEDIFileExportingTask - RunTask")
         Try
 
@@ -216,11 +216,11 @@ Public Class clsSMSEDIFileExportingTask
         Log.LogDebug("clsSMSEDIFileExportingTask - EndTask")
     End Sub
 End Class
-<PlantControlSystem.Service.DataContracts.ScheduledTask("SMS EDI B2B")> _
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask("SMS EDI B2B")> _
 Public Class clsEDIB2BTask
-    Implements PlantControlSystem.Service.DataContracts.IScheduledTask
+    Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask
 
-    Public Sub RunTask(strPcsConnectionString As String, strSmsConnectionString As String, dTriggerTimestamp As Date, dicParameters As System.Collections.Generic.Dictionary(Of String, String)) Implements PlantControlSystem.Service.DataContracts.IScheduledTask.RunTask
+    Public Sub RunTask(strPcsConnectionString As String, strSmsConnectionString As String, dTriggerTimestamp As Date, dicParameters As System.Collections.Generic.Dictionary(Of String, String)) Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask.RunTask
         ' Start and end are logged at Info level here, while the other tasks use Debug.
         Log.LogInfo("clsEDIB2BTask - RunTask")
         Try
@@ -274,11 +274,11 @@ Public Class clsEDIB2BTask
         Log.LogInfo("clsEDIB2BTask - EndTask")
     End Sub
 End Class
-<PlantControlSystem.Service.DataContracts.ScheduledTask("SMS ArrowTencia Import Data")> _
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask("SMS ArrowTencia Import Data")> _
 Public Class clsSMSArrowTenciaTasks
-    Implements PlantControlSystem.Service.DataContracts.IScheduledTask
+    Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask
 
-    Public Sub RunTask(strPcsConnectionString As String, strSmsConnectionString As String, dTriggerTimestamp As Date, dicParameters As System.Collections.Generic.Dictionary(Of String, String)) Implements PlantControlSystem.Service.DataContracts.IScheduledTask.RunTask
+    Public Sub RunTask(strPcsConnectionString As String, strSmsConnectionString As String, dTriggerTimestamp As Date, dicParameters As System.Collections.Generic.Dictionary(Of String, String)) Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask.RunTask
         Log.LogDebug("clsSMSArrowTenciaTasks_ImportData - RunTask")
         Try
             Dim oArrowTenciaHelper = New clsArrowTenciaHelpers(strPcsConnectionString, strSmsConnectionString, dicParameters)
@@ -289,11 +289,11 @@ Public Class clsSMSArrowTenciaTasks
         Log.LogDebug("clsSMSArrowTenciaTasks_ImportData - EndTask")
     End Sub
 End Class
-<PlantControlSystem.Service.DataContracts.ScheduledTask("SMS ArrowTencia Export Data")> _
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask("SMS ArrowTencia Export Data")> _
 Public Class clsSMSArrowTenciaExportingTasks
-    Implements PlantControlSystem.Service.DataContracts.IScheduledTask
+    Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask
 
-    Public Sub RunTask(strPcsConnectionString As String, strSmsConnectionString As String, dTriggerTimestamp As Date, dicParameters As System.Collections.Generic.Dictionary(Of String, String)) Implements PlantControlSystem.Service.DataContracts.IScheduledTask.RunTask
+    Public Sub RunTask(strPcsConnectionString As String, strSmsConnectionString As String, dTriggerTimestamp As Date, dicParameters As System.Collections.Generic.Dictionary(Of String, String)) Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask.RunTask
         Log.LogDebug("clsSMSArrowTenciaExportingTasks_ExportData - RunTask")
         Try
             Dim oArrowTenciaHelper = New clsArrowTenciaHelpers(strPcsConnectionString, strSmsConnectionString, dicParameters)
@@ -304,16 +304,16 @@ Public Class clsSMSArrowTenciaExportingTasks
         Log.LogDebug("clsSMSArrowTenciaExportingTasks_ExportData - EndTask")
     End Sub
 End Class
-<PlantControlSystem.Service.DataContracts.ScheduledTask("SMS ALH Coupa Import")>
+<Global.PlantControlSystem.Service.DataContracts.ScheduledTask("SMS ALH Coupa Import")>
 Public Class clsSMSALHCoupa
-    Implements PlantControlSystem.Service.DataContracts.IScheduledTask
+    Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask
 
-    Public Sub RunTask(strPcsConnectionString As String, strSmsConnectionString As String, dTriggerTimestamp As Date, dicParameters As Dictionary(Of String, String)) Implements PlantControlSystem.Service.DataContracts.IScheduledTask.RunTask
+    Public Sub RunTask(strPcsConnectionString As String, strSmsConnectionString As String, dTriggerTimestamp As Date, dicParameters As Dictionary(Of String, String)) Implements Global.PlantControlSystem.Service.DataContracts.IScheduledTask.RunTask
         Log.LogDebug("clsSMSALHCoupa_Import - RunTask")
         Try
             ' Only the SMS connection string is used. The PCS connection string and the task
             ' parameters are not passed.
-            clsCoupa.CoupaALHImport(strSmsConnectionString)
+            clsCoupa.CoupaRALVEVOImport(strSmsConnectionString)
         Catch ex As Exception
             Log.LogError("clsSMSALHCoupa_Import Error: " + ex.Message)
         End Try

@@ -5,7 +5,7 @@ Partial Public Class clsBag
 
 #Region "DB Access Methods"
     'DB Methods - table: Bag
-    Friend Overloads Shared Sub Update(ByVal scConnection As SqlConnection, _
+    Friend Shared Sub Update(ByVal scConnection As SqlConnection, _
                            ByVal stTransaction As SqlTransaction, _
                            ByVal drRow As clsDrBag)
         ' Writes every column from drRow back to the row with the same BagGuid, including
@@ -58,7 +58,7 @@ Partial Public Class clsBag
     ''' Updates only the columns named by aspParams on the row with the given BagGuid and leaves
     ''' every other column unchanged.
     ''' </summary>
-    Friend Overloads Shared Sub Update(ByVal scConnection As SqlConnection, _
+    Friend Shared Sub Update(ByVal scConnection As SqlConnection, _
                            ByVal stTransaction As SqlTransaction, _
                            ByVal guidBagGuid As Guid, _
                            ByVal ParamArray aspParams() As SqlParameter)
@@ -100,7 +100,7 @@ Partial Public Class clsBag
     ''' <summary>
     ''' Returns one arbitrary row from Bag, or Nothing when the table is empty.
     ''' </summary>
-    Friend Overloads Shared Function GetDataRow(ByVal scConnection As SqlConnection) As clsDrBag
+    Friend Shared Function GetDataRow(ByVal scConnection As SqlConnection) As clsDrBag
         Dim drResult As clsDrBag = Nothing
 
         Try
@@ -132,7 +132,7 @@ Partial Public Class clsBag
     ''' <summary>
     ''' Returns the first row matching all given column = value filters, or Nothing when none match.
     ''' </summary>
-    Friend Overloads Shared Function GetDataRow(ByVal scConnection As SqlConnection, _
+    Friend Shared Function GetDataRow(ByVal scConnection As SqlConnection, _
                                      ByVal ParamArray aspParams() As SqlParameter) As clsDrBag
         Dim drResult As clsDrBag = Nothing
 
@@ -187,7 +187,7 @@ Partial Public Class clsBag
     ''' Works like the filtered GetDataRow but treats string values as LIKE patterns. Only the first
     ''' matching row comes back.
     ''' </summary>
-    Friend Overloads Shared Function GetDataRowLike(ByVal scConnection As SqlConnection, _
+    Friend Shared Function GetDataRowLike(ByVal scConnection As SqlConnection, _
                                      ByVal ParamArray aspParams() As SqlParameter) As clsDrBag
         Dim drResult As clsDrBag = Nothing
 
@@ -241,7 +241,7 @@ Partial Public Class clsBag
     ''' <summary>
     ''' Returns the row for the given BagGuid, or Nothing when no row has that key.
     ''' </summary>
-    Friend Overloads Shared Function GetDataRow(ByVal scConnection As SqlConnection, _
+    Friend Shared Function GetDataRow(ByVal scConnection As SqlConnection, _
                                      ByVal guidBagGuid As Guid) As clsDrBag
         Dim drResult As clsDrBag = Nothing
 
@@ -273,7 +273,7 @@ Partial Public Class clsBag
     ''' Returns every Bag row. The caller owns the returned table and disposes it, since it leaves
     ''' this method undisposed.
     ''' </summary>
-    Friend Overloads Shared Function GetDataTable(ByVal scConnection As SqlConnection) As clsDtBag
+    Friend Shared Function GetDataTable(ByVal scConnection As SqlConnection) As clsDtBag
         Try
             Using cmd As SqlCommand = SqlCommandFactory.Create("SELECT [BagGuid], [BagID], [SampleGuid], [ProductCode], [BagWeight], [LocationID], [LoadingDetailID], [TruckID], [OrderDetailID], [StatusID], [BagNote], [TrailerID], [IsManuallyCreated], [BagFC] FROM [Bag]", scConnection, Nothing)
                 Using da As New SqlDataAdapter(cmd)
@@ -294,7 +294,7 @@ Partial Public Class clsBag
     ''' <summary>
     ''' Returns all rows sorted by the caller's ORDER BY text.
     ''' </summary>
-    Friend Overloads Shared Function GetDataTableSort(ByVal strOrderBy As String, ByVal scConnection As SqlConnection) As clsDtBag
+    Friend Shared Function GetDataTableSort(ByVal strOrderBy As String, ByVal scConnection As SqlConnection) As clsDtBag
         Try
             ' strOrderBy is inserted into the SQL text as written, not as a parameter. It must be
             ' a valid ORDER BY list, and an empty string makes the statement fail.
@@ -316,7 +316,7 @@ Partial Public Class clsBag
     ''' <summary>
     ''' Returns all rows matching every column = value filter, or all rows when no filter is given.
     ''' </summary>
-    Friend Overloads Shared Function GetDataTable(ByVal scConnection As SqlConnection, _
+    Friend Shared Function GetDataTable(ByVal scConnection As SqlConnection, _
                                      ByVal ParamArray aspParams() As SqlParameter) As clsDtBag
         Try
             Dim strSQL As String
@@ -355,7 +355,7 @@ Partial Public Class clsBag
     ''' <summary>
     ''' Returns rows matching all equality filters, sorted by strOrderBy.
     ''' </summary>
-    Friend Overloads Shared Function GetDataTableSort(ByVal strOrderBy As String, ByVal scConnection As SqlConnection, _
+    Friend Shared Function GetDataTableSort(ByVal strOrderBy As String, ByVal scConnection As SqlConnection, _
                                      ByVal ParamArray aspParams() As SqlParameter) As clsDtBag
         Try
             Dim strSQL As String
@@ -399,7 +399,7 @@ Partial Public Class clsBag
     ''' Returns every row matching the filters. String values are LIKE patterns and everything else
     ''' is an exact match.
     ''' </summary>
-    Friend Overloads Shared Function GetDataTableLike(ByVal scConnection As SqlConnection, _
+    Friend Shared Function GetDataTableLike(ByVal scConnection As SqlConnection, _
                                      ByVal ParamArray aspParams() As SqlParameter) As clsDtBag
         Try
             Dim strSQL As String
@@ -444,7 +444,7 @@ Partial Public Class clsBag
     ''' <summary>
     ''' Returns rows matching the LIKE and equality filters, sorted by strOrderBy.
     ''' </summary>
-    Friend Overloads Shared Function GetDataTableLikeSort(ByVal strOrderBy As String, ByVal scConnection As SqlConnection, _
+    Friend Shared Function GetDataTableLikeSort(ByVal strOrderBy As String, ByVal scConnection As SqlConnection, _
                                      ByVal ParamArray aspParams() As SqlParameter) As clsDtBag
         Try
             Dim strSQL As String
@@ -489,7 +489,7 @@ Partial Public Class clsBag
     ''' <summary>
     ''' Returns a table holding the row with that BagGuid, or an empty table when none matches.
     ''' </summary>
-    Friend Overloads Shared Function GetDataTable(ByVal scConnection As SqlConnection, _
+    Friend Shared Function GetDataTable(ByVal scConnection As SqlConnection, _
                                      ByVal guidBagGuid As Guid) As clsDtBag
         Try
             Using cmd As SqlCommand = SqlCommandFactory.Create("SELECT [BagGuid], [BagID], [SampleGuid], [ProductCode], [BagWeight], [LocationID], [LoadingDetailID], [TruckID], [OrderDetailID], [StatusID], [BagNote], [TrailerID], [IsManuallyCreated], [BagFC] FROM [Bag] WHERE [BagGuid] = @BagGuid", scConnection, Nothing)
@@ -511,7 +511,7 @@ Partial Public Class clsBag
     ''' <summary>
     ''' Filters by key, so there is at most the one row for that BagGuid whenever BagGuid is unique.
     ''' </summary>
-    Friend Overloads Shared Function GetDataTableSort(ByVal strOrderBy As String, ByVal scConnection As SqlConnection, _
+    Friend Shared Function GetDataTableSort(ByVal strOrderBy As String, ByVal scConnection As SqlConnection, _
                                      ByVal guidBagGuid As Guid) As clsDtBag
         Try
             Using cmd As SqlCommand = SqlCommandFactory.Create("SELECT [BagGuid], [BagID], [SampleGuid], [ProductCode], [BagWeight], [LocationID], [LoadingDetailID], [TruckID], [OrderDetailID], [StatusID], [BagNote], [TrailerID], [IsManuallyCreated], [BagFC] FROM [Bag] WHERE [BagGuid] = @BagGuid ORDER BY " & strOrderBy, scConnection, Nothing)
@@ -534,7 +534,7 @@ Partial Public Class clsBag
     ''' <summary>
     ''' Returns an untyped DataSet whose single table is named "Bag".
     ''' </summary>
-    Friend Overloads Shared Function GetDataSet(ByVal scConnection As SqlConnection) As DataSet
+    Friend Shared Function GetDataSet(ByVal scConnection As SqlConnection) As DataSet
         Try
             Using cmd As SqlCommand = SqlCommandFactory.Create("SELECT [BagGuid], [BagID], [SampleGuid], [ProductCode], [BagWeight], [LocationID], [LoadingDetailID], [TruckID], [OrderDetailID], [StatusID], [BagNote], [TrailerID], [IsManuallyCreated], [BagFC] FROM [Bag]", scConnection, Nothing)
                 Using da As New SqlDataAdapter(cmd)
@@ -553,7 +553,7 @@ Partial Public Class clsBag
     ''' <summary>
     ''' Same as GetDataSet but sorted by strOrderBy, which goes into the SQL verbatim.
     ''' </summary>
-    Friend Overloads Shared Function GetDataSetSort(ByVal strOrderBy As String, ByVal scConnection As SqlConnection) As DataSet
+    Friend Shared Function GetDataSetSort(ByVal strOrderBy As String, ByVal scConnection As SqlConnection) As DataSet
         Try
             Using cmd As SqlCommand = SqlCommandFactory.Create("SELECT [BagGuid], [BagID], [SampleGuid], [ProductCode], [BagWeight], [LocationID], [LoadingDetailID], [TruckID], [OrderDetailID], [StatusID], [BagNote], [TrailerID], [IsManuallyCreated], [BagFC] FROM [Bag] ORDER BY " & strOrderBy, scConnection, Nothing)
                 Using da As New SqlDataAdapter(cmd)

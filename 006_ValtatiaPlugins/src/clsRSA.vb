@@ -59,7 +59,7 @@ Public Class clsRSA
         Dim objKeyTypeValue As Asn1DerReader.DerValue = objKeyTypeReader.ReadNextValue()
         ' Get OID
         objKeyTypeReader.ReadNextValue()
-        Dim strOID As String = Asn1DerReader.GetOidFromDerValue(objKeyTypeValue.RawValue)
+        Dim strOID As String = Asn1DerReader.GetOidFromDerValue(objKeyTypeValue.RawValue).Value
         ' Get bit string containing exact key
         Dim objKeyReader As New Asn1DerReader(objBitStringValue.RawValue)
         objKeyReader.SkipByte()

@@ -88,10 +88,10 @@ Public Class CXmlProcessor
         ' Date.Parse follows the current culture, and a missing orderDate throws before the
         ' order is built.
         Dim dtOrderDate = Date.Parse(xeOrderHeader.Attribute("orderDate").Value)
-        ' The despatch date is read from the domain attribute of the first To credential that
-        ' has a requestedDeliveryDate attribute. If there is none, it falls back to the order
-        ' date plus one day. A value there that CDate cannot convert throws.
-        Dim dDespatchDate = CDate(If(xdDocument.XPathSelectElements("//Header/To/Credential[@requestedDeliveryDate]").FirstOrDefault()?.Attribute("domain")?.Value,
+        ' The despatch date is the requestedDeliveryDate attribute of the first To credential that
+        ' has one. If there is none, it falls back to the order date plus one day. A value there
+        ' that CDate cannot convert throws.
+        Dim dDespatchDate = CDate(If(xdDocument.XPathSelectElements("//Header/To/Credential[@requestedDeliveryDate]").FirstOrDefault()?.Attribute("requestedDeliveryDate")?.Value,
                                      dtOrderDate.AddDays(1)))
         ' The raw document is kept with the order and marked not uploaded. The payload ID
         ' stored here later becomes the invoice's OrderReference.
@@ -342,7 +342,7 @@ Public Class CXmlProcessor
 
         Return New XDocument(New XDeclaration("1.0", "UTF-8", "yes"),
                              {New XElement("cXML",
-                                           {New XAttribute("xml:lang", "en-US"),
+                                           {New XAttribute(XName.Get("lang", "http://www.w3.org/XML/1998/namespace"), "en-US"),
                                             New XAttribute("payloadID",
                                                            String.Format("{0}@{1}", strPayloadID, strPayloadDomain)),
                                             New XAttribute("timestamp", dTimestamp.ToString("O")),

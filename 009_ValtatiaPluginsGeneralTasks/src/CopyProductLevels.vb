@@ -67,6 +67,7 @@ Public Class CopyProductLevels
         Dim strSql As String
         Dim objReadValue As Object
         Using sqlConn = New SqlConnection(psServices.DatabaseService.PcsConnectionString)
+            sqlConn.Open()
             'Set Null Sold to 0
             Database.ExecuteNonQuery(sqlConn, "UPDATE PalletDetails SET fldPalletCartonSold = 0 WHERE fldPalletCartonSold IS NULL")
             ' A NULL state would make the CBool below fail, so it is set to 0 first.

@@ -15,8 +15,7 @@ Public Class ExportAccountingFile
         ' Create new PluginServices object from the service provider
         Dim psServices As New PluginServices(pspServiceProvider)
         Log.LogDebug("Using date/time: " & dTriggerTimestamp.ToString("yyyy/MM/dd HH:mm:ss"))
-        ' This goes through the PCS helper and compares against the full trigger time, not
-        ' midnight. The export below reads through the SMS helpers.
+        ' This compares against the full trigger time, not midnight.
         UpdateOrdersToInactive(psServices, dTriggerTimestamp)
         ' Export daily invoices (from 5 days ago to tomorrow, to account for differences in time with web server)
         Dim strSQL As String
@@ -63,7 +62,7 @@ Public Class ExportAccountingFile
         Return Task.CompletedTask
     End Function
     Private Sub UpdateOrdersToInactive(psServices As PluginServices, dtDate As Date)
-        Database.ExecuteNonQueryPCS(psServices, "UPDATE Orders SET OrderInactive = 1 WHERE ORderCheckoutDate < @Date", {New SqlParameter("@Date", SqlDbType.DateTime2) With {.Value = dtDate}})
+        Database.ExecuteNonQuerySMS(psServices, "UPDATE Orders SET OrderInactive = 1 WHERE ORderCheckoutDate < @Date", {New SqlParameter("@Date", SqlDbType.DateTime2) With {.Value = dtDate}})
     End Sub
     Public Sub ExportTableToCSV(path As String, table As DataTable)
         ' The existing file is overwritten. Encoding.Default is the system ANSI code page.

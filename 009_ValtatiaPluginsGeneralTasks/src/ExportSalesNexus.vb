@@ -2,6 +2,8 @@ Imports System.Data.SqlClient
 Imports PlantControlSystem.Service.DataContracts
 
 <ScheduledTask2Attribute("ExportSalesNexus")>
+<ScheduledTask2Param("Task Parameters", "ExportPath", GetType(String), True, "The folder that the Nexus CSV export file is written to.")>
+<ScheduledTask2Param("Task Parameters", "DebitorCode", GetType(String), True, "The debitor code written at the start of every exported line.")>
 Public Class ExportSalesNexus
     Implements PlantControlSystem.Service.DataContracts.IScheduledTask2
 

@@ -2,6 +2,7 @@ Imports System.Data.SqlClient
 Imports PlantControlSystem.Service.DataContracts
 
 <ScheduledTask2("Process E-Mail Queue", "Reads any e-mails in the PCS database's e-mail spool and sends them out using the e-mail settings from PCS.", False)> _
+<ScheduledTask2Param("Task Parameters", "MaxTries", GetType(Integer), False, "How many times a mail is tried before it is left unsent. Defaults to 3.")> _
 Public Class ProcessEmailQueue
     Implements IScheduledTask2
 

@@ -7,6 +7,7 @@ Imports PlantControlSystem.Service.DataContracts
 ''' Copies price exceptions from the local SMS database to a remote SMS database.
 ''' </summary>
 <ScheduledTask2("SyncProductExceptions", "Copies price exceptions from the local SMS database to a remote SMS database.", False)>
+<ScheduledTask2Param("Task Parameters", "RemoteConnectionString", GetType(String), True, "The connection string of the remote SMS database.")>
 Public Class SyncProductExceptions
     Implements IScheduledTask2
 

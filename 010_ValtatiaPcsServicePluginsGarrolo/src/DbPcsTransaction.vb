@@ -549,7 +549,6 @@ Partial Public Class DbPcsTransaction
 #End Region
 
 #Region " Class Events "
-    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
 #End Region
 #Region " Class Methods "

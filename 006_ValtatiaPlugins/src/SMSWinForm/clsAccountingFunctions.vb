@@ -189,7 +189,7 @@ Public Class clsAccountingFunctions
 
 
     Friend Shared Function CalculateOrderLineAmountExGT(ByVal sqlConn As SqlConnection, ByVal strProductCode As String, ByVal decItemUnitPrice As Decimal,
-                                                        ByVal decOrderItemWeight As Decimal, ByVal decOrderItemQuantity As Decimal, intOrderItemPieces,
+                                                        ByVal decOrderItemWeight As Decimal, ByVal decOrderItemQuantity As Decimal, intOrderItemPieces As Object,
                                                         strOrderType As String, blnIsWeightBased As Boolean?, blnIsTaxble As Boolean?,
                                                         intDefaultAccountingAccuracyDigits As Integer, ByRef decLineTaxAmount As Decimal?,
                                                         Optional intLineTotalDecimalPlaces As Integer = 2, Optional intUnitPriceDecimalPlaces As Integer = 0) As Decimal

@@ -556,9 +556,58 @@ Namespace SMSWinForm
 
         End Sub
 
+        ''' <summary>
+        ''' Writes each unexported, completed order of the last seven days (the same window and
+        ''' filter as the MYOBEXO export) to "INV&lt;OrderID&gt;.csv" in the export folder, one line per
+        ''' detail in the column order that NAV order files use: company code, order number, checkout
+        ''' date, delivery date, invoice number, item code, unit price, line total, description and
+        ''' quantity (the weight for weight-based items). The order is then marked exported.
+        ''' </summary>
         Private Sub ExportNAVInvoiceCSV()
-
-
+            Try
+                If Not LoadConfiguration() Then Exit Sub
+                Using conSMS As New SqlConnection(m_strConnectionString_SMS)
+                    conSMS.Open()
+                    Dim dtblOrders As New DataTable("Orders")
+                    Using cmdGetOrders As SqlCommand = SqlCommandFactory.Create("SELECT Orders.OrderID, Orders.OrderNo, Orders.OrderCheckoutDate, Orders.OrderAccountID, Company.CompanyCode FROM Orders " &
+                            "INNER JOIN Company ON Orders.CompanyID = Company.CompanyID WHERE (OrderCheckoutDate BETWEEN @DateStart AND @DateEnd) AND (OrderExported = 0) AND (OrderInactive = 1) " &
+                            "AND (Company.ExcludeExport = 0 OR Company.ExcludeExport IS NULL)", conSMS, Nothing)
+                        cmdGetOrders.Parameters.AddWithValue("@DateStart", Now.AddDays(-7).Date.AddSeconds(-1))
+                        cmdGetOrders.Parameters.AddWithValue("@DateEnd", Now.Date.AddDays(1).AddSeconds(-1))
+                        Using sdtAdapter As New SqlDataAdapter(cmdGetOrders)
+                            sdtAdapter.Fill(dtblOrders)
+                        End Using
+                    End Using
+                    For Each drwOrder As DataRow In dtblOrders.Rows
+                        Dim lngOrderID As Long = drwOrder("OrderID")
+                        Try
+                            Dim dtblDetails As New DataTable("OrdersDetails")
+                            Using cmdGetDetails As SqlCommand = SqlCommandFactory.Create("SELECT Product.ProductPLUCode, Product.ProductDescription, OrdersDetails.ItemUnitPrice, OrdersDetails.OrderItemWeight, " &
+                                    "OrdersDetails.OrderItemWeightBased, OrdersDetails.OrderItemQuantity FROM OrdersDetails INNER JOIN Product ON OrdersDetails.ProductID = Product.ProductID WHERE (OrdersDetails.OrderID = @OrderID)", conSMS, Nothing)
+                                cmdGetDetails.Parameters.AddWithValue("@OrderID", lngOrderID)
+                                Using sdtAdapter As New SqlDataAdapter(cmdGetDetails)
+                                    sdtAdapter.Fill(dtblDetails)
+                                End Using
+                            End Using
+                            Dim strINVNO As String = If(drwOrder.IsNull("OrderAccountID"), "INV" & lngOrderID.ToString(), drwOrder("OrderAccountID").ToString())
+                            Dim strCheckout As String = CDate(drwOrder("OrderCheckoutDate")).ToString("dd/MM/yyyy")
+                            Dim lstLines As New List(Of String)
+                            For Each drwDetail As DataRow In dtblDetails.Rows
+                                Dim decQuantity As Decimal = clsGeneralMethods.ParseDecimal(If(clsGeneralMethods.ParseBoolean(drwDetail("OrderItemWeightBased") & "", False), drwDetail("OrderItemWeight"), drwDetail("OrderItemQuantity")), -1, 0D)
+                                Dim decUnitPrice As Decimal = clsGeneralMethods.ParseDecimal(drwDetail("ItemUnitPrice"), -1, 0D)
+                                lstLines.Add(String.Join(",", {drwOrder("CompanyCode") & "", drwOrder("OrderNo") & "", strCheckout, strCheckout, strINVNO, drwDetail("ProductPLUCode") & "",
+                                    decUnitPrice.ToString("0.00"), Math.Round(decUnitPrice * decQuantity, 2).ToString("0.00"), """" & (drwDetail("ProductDescription") & "").Replace("""", "'") & """", decQuantity.ToString()}))
+                            Next
+                            System.IO.File.WriteAllLines(System.IO.Path.Combine(m_strExportFolder, "INV" & lngOrderID.ToString() & ".csv"), lstLines)
+                            clsSMSOrders.Update(conSMS, lngOrderID, New SqlParameter("@OrderExported", True), New SqlParameter("@OrderExportedDate", Now))
+                        Catch ex As Exception
+                            Log.LogError(LOG_TAG, String.Format("Export SMS OrderID {0} to NAV failed. Error: {1}", lngOrderID, ex))
+                        End Try
+                    Next
+                End Using
+            Catch ex As Exception
+                Log.LogError(LOG_TAG, String.Format("Error exporting SMS orders to NAV: {0}", ex))
+            End Try
         End Sub
 
         'Truncates a string value to the column length of the target table field; other values are returned unchanged.

@@ -630,7 +630,7 @@ Public Class clsEDIFileImportingHelper
             For Each fileName As String In Directory.GetFiles(m_strMonitoringFolder, "*.xml", SearchOption.TopDirectoryOnly)
                 Dim f1 As New FileInfo(fileName)
                 Try
-                    Dim EDIOrderTemplate = clsEDIParser.ParseElvilixEmailSMSXMl(fileName)
+                    Dim EDIOrderTemplate = clsEDIParser.ParseFreshlineEmailSMSXMl(fileName)
 
                     If EDIOrderTemplate IsNot Nothing Then
 

@@ -593,6 +593,58 @@ Public Class clsEDIParser
         Return objOrder
     End Function
 
+    ''' <summary>
+    ''' Reads a purchase order PDF. Header lines are "Label: value" (Order No, Customer Code, Vendor No,
+    ''' Vendor Name, Order Date, Delivery Date, Delivery Instructions, Notes). The lines follow the row
+    ''' that starts with "Code": item code, description, quantity and unit, space-separated; a customer
+    ''' code may follow the unit.
+    ''' </summary>
+    Public Shared Function ParseEDIRegency_PDF(ByVal strFilePath As String) As Valtatia.Plugins.SMSWinForm.Models.EDIOrderTemplate
+        Dim objOrder As New Valtatia.Plugins.SMSWinForm.Models.EDIOrderTemplate
+        Dim lstLines As New List(Of String)
+        Using pdfDocument As New Syncfusion.Pdf.Parsing.PdfLoadedDocument(strFilePath)
+            For Each pdfPage In pdfDocument.Pages
+                lstLines.AddRange(pdfPage.ExtractText().Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries))
+            Next
+        End Using
+        Dim blnInLines As Boolean = False
+        For Each strLine As String In lstLines.Select(Function(x) x.Trim())
+            Dim intColon As Integer = strLine.IndexOf(":"c)
+            Dim strLabel As String = If(intColon > 0, strLine.Substring(0, intColon).Trim().ToUpper(), "")
+            Dim strValue As String = If(intColon > 0, strLine.Substring(intColon + 1).Trim(), "")
+            Select Case strLabel
+                Case "ORDER NO" : objOrder.OrderNumber = strValue
+                Case "CUSTOMER CODE" : objOrder.CompanyCode = strValue
+                Case "VENDOR NO" : objOrder.VendorNo = strValue
+                Case "VENDOR NAME" : objOrder.VendorName = strValue
+                Case "ORDER DATE" : objOrder.OrderDate = clsGeneralMethods.ParseDateTime(strValue, "")
+                Case "DELIVERY DATE" : objOrder.DeliveryDate = clsGeneralMethods.ParseDateTime(strValue, "")
+                Case "DELIVERY INSTRUCTIONS" : objOrder.DeliveryInstructions = strValue
+                Case "NOTES" : objOrder.OrderNotes = strValue
+                Case Else
+                    Dim astrWords() As String = strLine.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+                    If astrWords.Length > 0 AndAlso astrWords(0).ToUpper() = "CODE" Then
+                        blnInLines = True
+                    ElseIf blnInLines AndAlso astrWords.Length >= 4 Then
+                        ' The quantity is the last number before the unit.
+                        Dim intQty As Integer = Array.FindLastIndex(astrWords, Function(w) IsNumeric(w))
+                        If intQty >= 2 AndAlso intQty < astrWords.Length - 1 Then
+                            Dim orderDetail As New Valtatia.Plugins.SMSWinForm.Models.EDIOrderDetailTemplate
+                            orderDetail.LineNo = objOrder.OrderDetails.Count + 1
+                            orderDetail.ItemCode = astrWords(0)
+                            orderDetail.ItemDescription = String.Join(" ", astrWords, 1, intQty - 1)
+                            orderDetail.Quantity = clsGeneralMethods.ParseDecimal(astrWords(intQty), -1, 0D)
+                            orderDetail.UOM = astrWords(intQty + 1)
+                            If intQty + 2 < astrWords.Length Then orderDetail.CustomerCodeCode = astrWords(intQty + 2)
+                            objOrder.OrderDetails.Add(orderDetail)
+                        End If
+                    End If
+            End Select
+        Next
+        If objOrder.OrderDetails.Count = 0 Then Throw New Exception("Unable to extract data. There is no record or invalid data!")
+        Return objOrder
+    End Function
+
     Public Shared Function ParseEDIWildGrocers_CSV(ByVal strFilePath As String) As Valtatia.Plugins.SMSWinForm.Models.EDIOrderTemplate
         Dim objOrder As Valtatia.Plugins.SMSWinForm.Models.EDIOrderTemplate
         Dim arrItems As New List(Of String)

@@ -99,6 +99,7 @@ Public Class clsSMSBroadcastHelpers
                         ' One gateway object with these credentials is reused for every contact.
                         Dim objSMSBroadcast As New Valtatia.Plugins.SMSWinForm.clsSMSBroadcast
 
+                        objSMSBroadcast.APIURL = Valtatia.Plugins.SMSWinForm.clsSMSConfig.GetValue(conn_sms, "SMSBroadcastAPIURL", "")
                         objSMSBroadcast.Username = username
                         objSMSBroadcast.Password = password
                         objSMSBroadcast.From = from

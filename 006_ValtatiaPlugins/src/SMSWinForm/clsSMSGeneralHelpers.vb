@@ -127,7 +127,7 @@ Namespace SMSWinForm
                                         ' counted.
                                         If intRowCountItems > 0 Then
 
-                                            Dim lngOrderID As Long = clsSMSOrders.Insert(smsConn, intOrderImportSaleRepID, Now, strOrderTemplateOrderInstructions, False, Nothing, datRequireByDate, False, strOrderTemplateOrderNo, Nothing, intCompanyID, strOrderTemplateOrderNote,
+                                            Dim lngOrderID As Long = clsSMSOrders.InsertOrder(smsConn, intOrderImportSaleRepID, Now, strOrderTemplateOrderInstructions, False, Nothing, datRequireByDate, False, strOrderTemplateOrderNo, Nothing, intCompanyID, strOrderTemplateOrderNote,
                                                                                          False, False, False, 0, 0, "", Nothing, Now, False, Nothing, False, "", "", Nothing, intSaleRepID, iFreightCompanyID, 0, False, Nothing, Nothing, Nothing, 0, Nothing, strInvoiceEmailStatus, 0, Nothing)
 
                                             ' Marks the order as created from a template.
@@ -169,7 +169,7 @@ Namespace SMSWinForm
                                                         End If
                                                     End If
 
-                                                    clsSMSOrdersDetails.Insert(smsConn, lngOrderID, intProductId, strItemType, decPrice, decQty,
+                                                    clsSMSOrdersDetails.InsertOrderDetail(smsConn, lngOrderID, intProductId, strItemType, decPrice, decQty,
                                                                                0, False, "", blnProductSoldByWeight, False, strNotes, 0, intOrder, "", "", False, Nothing, blnProductMarkProduction)
 
                                                 End If
@@ -296,7 +296,7 @@ Namespace SMSWinForm
                                     System.Threading.Thread.Sleep(1000)
 
                                     'Email invoice
-                                    clsGeneralMethods.SendEmail(strSMTPServer, strSMTPPort, blnSMTPEnableSSL, strSMTPUser, strSMTPPassword, strSMTPEmailFrom, strEmailAddress, strAttachmentFileName, strEmailBody, strEmailMethod, blnEmailBodyIncludeHTMLTags, strInvoicePDFFilePath, strEmailCCAddress, strEmailBCCAddress, strChilkatCode, strEnableStartTLS)
+                                    clsGeneralMethods.SendEmail(strSMTPServer, strSMTPPort, blnSMTPEnableSSL, strSMTPUser, strSMTPPassword, strSMTPEmailFrom, strEmailAddress, strAttachmentFileName, strEmailBody, strEmailMethod, blnEmailBodyIncludeHTMLTags, New List(Of String) From {strInvoicePDFFilePath}, strEmailCCAddress, strEmailBCCAddress, strChilkatCode, strEnableStartTLS)
 
                                     'Update Orders table
                                     clsSMSOrders.Update(smsConn, lngOrderID, New SqlClient.SqlParameter("@OrderEmailed", True), New SqlClient.SqlParameter("@OrderEmailedDate", Now))

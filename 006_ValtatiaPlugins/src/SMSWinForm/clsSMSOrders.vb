@@ -723,30 +723,30 @@ Public Class clsSMSOrders
            ByVal intOrderHookCount As Nullable(Of Integer), _
            ByVal intOrderCartonCount As Nullable(Of Integer), _
            ByVal strOrderAccountID As String, _
-           ByVal blnOrderSlip As Nullable(Of Boolean), _
-           ByVal dtOrderLockDateTime As Nullable(Of Date), _
-           ByVal blnOrderLocked As Nullable(Of Boolean), _
-           ByVal intOrdersLocationID As Nullable(Of Integer), _
-           ByVal blnOrderPrinted As Nullable(Of Boolean), _
-           ByVal strCreditInvoiceNum As String, _
-           ByVal strCreditNote As String, _
-           ByVal intCreditReasonID As Nullable(Of Integer), _
-           ByVal intSalesRepID As Nullable(Of Integer), _
-           ByVal intFreightCompanyID As Nullable(Of Integer), _
-           ByVal decOrderDiscount As Nullable(Of Decimal), _
-           ByVal blnOrderUploaded As Nullable(Of Boolean), _
-           ByVal dtOrderUpdatePackedDate As Nullable(Of Date), _
-           ByVal decOrderItemsOrdered As Nullable(Of Decimal), _
-           ByVal decOrderItemsPicked As Nullable(Of Decimal), _
-           ByVal decOrderTotal As Nullable(Of Decimal), _
-           ByVal dtOrderExportedDate As Nullable(Of Date), _
-           ByVal strOrderSource As String, _
-           ByVal decOrderTotalInc As Nullable(Of Decimal), _
-           ByVal decOrderCreditID As Nullable(Of Decimal),
-           ByVal strOrderBuyerCode As String,
-           ByVal strOrderSupplierCode As String,
-           ByVal strOrderShipToDCCode As String,
-           ByVal strOrderVersionNo As String) As Integer
+           Optional ByVal blnOrderSlip As Nullable(Of Boolean) = Nothing, _
+           Optional ByVal dtOrderLockDateTime As Nullable(Of Date) = Nothing, _
+           Optional ByVal blnOrderLocked As Nullable(Of Boolean) = Nothing, _
+           Optional ByVal intOrdersLocationID As Nullable(Of Integer) = Nothing, _
+           Optional ByVal blnOrderPrinted As Nullable(Of Boolean) = Nothing, _
+           Optional ByVal strCreditInvoiceNum As String = Nothing, _
+           Optional ByVal strCreditNote As String = Nothing, _
+           Optional ByVal intCreditReasonID As Nullable(Of Integer) = Nothing, _
+           Optional ByVal intSalesRepID As Nullable(Of Integer) = Nothing, _
+           Optional ByVal intFreightCompanyID As Nullable(Of Integer) = Nothing, _
+           Optional ByVal decOrderDiscount As Nullable(Of Decimal) = Nothing, _
+           Optional ByVal blnOrderUploaded As Nullable(Of Boolean) = Nothing, _
+           Optional ByVal dtOrderUpdatePackedDate As Nullable(Of Date) = Nothing, _
+           Optional ByVal decOrderItemsOrdered As Nullable(Of Decimal) = Nothing, _
+           Optional ByVal decOrderItemsPicked As Nullable(Of Decimal) = Nothing, _
+           Optional ByVal decOrderTotal As Nullable(Of Decimal) = Nothing, _
+           Optional ByVal dtOrderExportedDate As Nullable(Of Date) = Nothing, _
+           Optional ByVal strOrderSource As String = Nothing, _
+           Optional ByVal decOrderTotalInc As Nullable(Of Decimal) = Nothing, _
+           Optional ByVal decOrderCreditID As Nullable(Of Decimal) = Nothing,
+           Optional ByVal strOrderBuyerCode As String = Nothing,
+           Optional ByVal strOrderSupplierCode As String = Nothing,
+           Optional ByVal strOrderShipToDCCode As String = Nothing,
+           Optional ByVal strOrderVersionNo As String = Nothing) As Integer
         Try
             Using scInsert As SqlCommand = SqlCommandFactory.Create("INSERT INTO [Orders] " & _
                 "([EmployeeID], [OrderedDate], [OrderInstructions], [OrderPackaged], [OrderPickup], " & _

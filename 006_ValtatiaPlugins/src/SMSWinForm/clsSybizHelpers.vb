@@ -596,7 +596,7 @@ LABEL_UNKNOWN_ERROR:
 
                     Next
 
-                    Dim blnRes As Boolean = oClsOrderImporting.ImportOrder(objOrder, "", False, 1)
+                    oClsOrderImporting.ImportOrder(objOrder, "", False, 1)
 
                 Catch ex As Exception
                     ' A failed order is logged and added to m_strErrorMsg with its order number,

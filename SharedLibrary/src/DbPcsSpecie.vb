@@ -1,0 +1,16 @@
+Imports System.Data.SqlClient
+
+''' <summary>
+''' One row of the PCS [Specie] table.
+''' </summary>
+Public Class DbPcsSpecie
+    Inherits DbRecordBase
+
+    Public Property fldSpecieCode As Short
+    Public Property fldSpecieDescription As String
+
+    Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbPcsSpecie))
+        Return LoadListAsync(Of DbPcsSpecie)("SELECT * FROM [DbPcsSpecieABLE]", scConnection, stTransaction)
+    End Function
+
+End Class

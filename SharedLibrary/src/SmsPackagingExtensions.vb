@@ -1,0 +1,16 @@
+Imports System.Runtime.CompilerServices
+
+''' <summary>
+''' Helpers for SMS product packaging records.
+''' </summary>
+Public Module SmsPackagingExtensions
+
+    ''' <summary>
+    ''' The packaging's description, or its ID when it has no description.
+    ''' </summary>
+    <Extension>
+    Public Function DisplayName(smsPackaging As DbSmsProductPackaging) As String
+        Return If(String.IsNullOrWhiteSpace(smsPackaging.ProductPackagingDescription), smsPackaging.ProductPackagingID.ToString(), smsPackaging.ProductPackagingDescription)
+    End Function
+
+End Module

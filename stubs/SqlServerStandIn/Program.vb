@@ -1,0 +1,93 @@
+' Stands in for Microsoft SQL Server: listens on 127.0.0.1 and answers the TDS protocol that
+' System.Data.SqlClient speaks, handing each batch on to a local PostgreSQL (see start.sh).
+Imports System.Configuration
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+
+Public Module Program
+
+    Public ReadOnly Settings As Specialized.NameValueCollection = ConfigurationManager.AppSettings
+
+    Public Sub Main()
+        Dim tlListener As New TcpListener(IPAddress.Loopback, CInt(Settings("Port")))
+        tlListener.Start()
+        Console.WriteLine("SQL Server stand-in listening on 127.0.0.1:" & Settings("Port"))
+        Do
+            Dim tcClient As TcpClient = tlListener.AcceptTcpClient()
+            Dim thSession As New Thread(Sub() RunSession(tcClient)) With {.IsBackground = True}
+            thSession.Start()
+        Loop
+    End Sub
+
+    Private Sub RunSession(tcClient As TcpClient)
+        Try
+            Using tcClient
+                tcClient.NoDelay = True
+                Using tsSession As New TdsSession(tcClient.GetStream())
+                    tsSession.Run()
+                End Using
+            End Using
+        Catch ex As Exception
+            Console.WriteLine("Session ended: " & ex.Message)
+        End Try
+    End Sub
+
+    Private ReadOnly objCreateLock As New Object
+
+    ''' <summary>Opens the PostgreSQL database of the given name, creating it (with the operators that T-SQL's forms need and the schema script under schema/) on first use.</summary>
+    Public Function OpenDatabase(strName As String) As NpgsqlConnection
+        Dim strBase As String = Settings("PostgreSql")
+        SyncLock objCreateLock
+            Using ncAdmin As New NpgsqlConnection(strBase & ";Database=postgres")
+                ncAdmin.Open()
+                Using ncCheck As New NpgsqlCommand("SELECT count(*) FROM pg_database WHERE datname = @name", ncAdmin)
+                    ncCheck.Parameters.AddWithValue("name", strName)
+                    If CLng(ncCheck.ExecuteScalar()) = 0 Then
+                        Using ncCreate As New NpgsqlCommand("CREATE DATABASE """ & strName.Replace("""", """""") & """", ncAdmin)
+                            ncCreate.ExecuteNonQuery()
+                        End Using
+                        Using ncNew As New NpgsqlConnection(strBase & ";Database=" & strName)
+                            ncNew.Open()
+                            PrepareDatabase(ncNew, strName)
+                        End Using
+                    End If
+                End Using
+            End Using
+            Dim strScript As String = SchemaScript(strName)
+            If strScript IsNot Nothing Then TSqlRewriter.LearnNames(File.ReadAllText(strScript))
+        End SyncLock
+        Dim ncConnection As New NpgsqlConnection(strBase & ";Database=" & strName)
+        ncConnection.Open()
+        Return ncConnection
+    End Function
+
+    Private Function SchemaScript(strName As String) As String
+        Dim strPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "schema", strName & ".sql")
+        Return If(File.Exists(strPath), strPath, Nothing)
+    End Function
+
+    Private Sub PrepareDatabase(ncConnection As NpgsqlConnection, strName As String)
+        ' T-SQL compares bit columns with 1 and 0 and joins strings with +.
+        Dim strSetup As String = "UPDATE pg_cast SET castcontext = 'i' WHERE castsource = 'int4'::regtype AND casttarget = 'bool'::regtype;" &
+            "CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);" &
+            "CREATE FUNCTION getdate() RETURNS timestamp LANGUAGE sql AS 'SELECT localtimestamp(3)';" &
+            "CREATE FUNCTION getutcdate() RETURNS timestamp LANGUAGE sql AS 'SELECT (now() AT TIME ZONE ''utc'')::timestamp(3)';" &
+            "CREATE FUNCTION newid() RETURNS uuid LANGUAGE sql AS 'SELECT gen_random_uuid()';" &
+            "CREATE FUNCTION len(text) RETURNS int LANGUAGE sql AS 'SELECT length(rtrim($1))';" &
+            "CREATE FUNCTION charindex(text, text) RETURNS int LANGUAGE sql AS 'SELECT strpos($2, $1)';" &
+            "CREATE FUNCTION scope_identity() RETURNS numeric LANGUAGE plpgsql AS 'BEGIN RETURN lastval(); EXCEPTION WHEN OTHERS THEN RETURN NULL; END';"
+        Using ncSetup As New NpgsqlCommand(strSetup, ncConnection)
+            ncSetup.ExecuteNonQuery()
+        End Using
+        Dim strScript As String = SchemaScript(strName)
+        If strScript IsNot Nothing Then
+            For Each strStatement As String In TSqlRewriter.Rewrite(File.ReadAllText(strScript)).Select(Function(s) s.Sql)
+                Using ncStatement As New NpgsqlCommand(strStatement, ncConnection)
+                    ncStatement.ExecuteNonQuery()
+                End Using
+            Next
+        End If
+    End Sub
+
+End Module
