@@ -8,6 +8,7 @@ dotnet build Valtatia.slnx -nologo -v q -clp:ErrorsOnly || exit 1
 RUNNER=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 mkdir -p TestResults
 passed=0; failed=0; rc=0
+bash stubs/SqlServerStandIn/start.sh || exit 1
 for dll in tests/*/bin/Debug/*.Tests.dll; do
   name=$(basename "$dll" .dll)
   mono "$RUNNER" "$dll" -noshadow -parallel none -xml "TestResults/$name.xml" || rc=1

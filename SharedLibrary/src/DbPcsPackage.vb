@@ -10,7 +10,7 @@ Public Class DbPcsPackage
     Public Property fldPackageDescription As String
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbPcsPackage))
-        Return LoadListAsync(Of DbPcsPackage)("SELECT * FROM [DbPcsPackageABLE]", scConnection, stTransaction)
+        Return LoadListAsync(Of DbPcsPackage)("SELECT * FROM [Package]", scConnection, stTransaction)
     End Function
 
 End Class

@@ -54,7 +54,7 @@ Public Class DbPcsProduct
     Public Property ProductExternalSyncID As String
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbPcsProduct))
-        Return LoadListAsync(Of DbPcsProduct)("SELECT * FROM [DbPcsProductABLE]", scConnection, stTransaction)
+        Return LoadListAsync(Of DbPcsProduct)("SELECT * FROM [Product]", scConnection, stTransaction)
     End Function
 
     Public Shared Function LoadAll(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As List(Of DbPcsProduct)

@@ -10,7 +10,7 @@ Public Class DbPcsProductLocation
     Public Property fldProductLocationDescription As String
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbPcsProductLocation))
-        Return LoadListAsync(Of DbPcsProductLocation)("SELECT * FROM [DbPcsProductLocationABLE]", scConnection, stTransaction)
+        Return LoadListAsync(Of DbPcsProductLocation)("SELECT * FROM [ProductLocation]", scConnection, stTransaction)
     End Function
 
 End Class

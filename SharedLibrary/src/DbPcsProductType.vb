@@ -10,7 +10,7 @@ Public Class DbPcsProductType
     Public Property fldProductTypeDescription As String
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbPcsProductType))
-        Return LoadListAsync(Of DbPcsProductType)("SELECT * FROM [DbPcsProductTypeABLE]", scConnection, stTransaction)
+        Return LoadListAsync(Of DbPcsProductType)("SELECT * FROM [ProductType]", scConnection, stTransaction)
     End Function
 
 End Class

@@ -10,7 +10,7 @@ Public Class DbPcsSpecie
     Public Property fldSpecieDescription As String
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbPcsSpecie))
-        Return LoadListAsync(Of DbPcsSpecie)("SELECT * FROM [DbPcsSpecieABLE]", scConnection, stTransaction)
+        Return LoadListAsync(Of DbPcsSpecie)("SELECT * FROM [Specie]", scConnection, stTransaction)
     End Function
 
 End Class

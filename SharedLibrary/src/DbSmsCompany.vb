@@ -98,23 +98,23 @@ Public Class DbSmsCompany
     End Property
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsCompany))
-        Return LoadListAsync(Of DbSmsCompany)("SELECT * FROM [DbSmsCompanyABLE]", scConnection, stTransaction)
+        Return LoadListAsync(Of DbSmsCompany)("SELECT * FROM [Company]", scConnection, stTransaction)
     End Function
 
     Public Shared Function LoadByIDAsync(intCompanyID As Integer, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of DbSmsCompany)
-        Return LoadOneAsync(Of DbSmsCompany)("SELECT * FROM [DbSmsCompanyABLE] WHERE [CompanyID] = @CompanyID", scConnection, stTransaction, CreateParam("@CompanyID", intCompanyID))
+        Return LoadOneAsync(Of DbSmsCompany)("SELECT * FROM [Company] WHERE [CompanyID] = @CompanyID", scConnection, stTransaction, CreateParam("@CompanyID", intCompanyID))
     End Function
 
     Public Shared Function LoadByCompanyCodeAsync(strCompanyCode As String, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of DbSmsCompany)
-        Return LoadOneAsync(Of DbSmsCompany)("SELECT * FROM [DbSmsCompanyABLE] WHERE [CompanyCode] = @Code", scConnection, stTransaction, CreateParam("@Code", strCompanyCode))
+        Return LoadOneAsync(Of DbSmsCompany)("SELECT * FROM [Company] WHERE [CompanyCode] = @Code", scConnection, stTransaction, CreateParam("@Code", strCompanyCode))
     End Function
 
     Public Shared Function LoadByCompanyNameAsync(strCompanyName As String, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of DbSmsCompany)
-        Return LoadOneAsync(Of DbSmsCompany)("SELECT * FROM [DbSmsCompanyABLE] WHERE [CompanyName] = @Name", scConnection, stTransaction, CreateParam("@Name", strCompanyName))
+        Return LoadOneAsync(Of DbSmsCompany)("SELECT * FROM [Company] WHERE [CompanyName] = @Name", scConnection, stTransaction, CreateParam("@Name", strCompanyName))
     End Function
 
     Public Sub Save(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing)
-        SaveRecord("DbSmsCompanyABLE", "CompanyID", True, scConnection, stTransaction)
+        SaveRecord("Company", "CompanyID", True, scConnection, stTransaction)
     End Sub
 
     Public Shared Function LoadAllActive(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As List(Of DbSmsCompany)

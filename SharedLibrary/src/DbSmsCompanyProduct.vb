@@ -12,7 +12,7 @@ Public Class DbSmsCompanyProduct
     Public Property CompanyProductActive As Boolean
 
     Public Shared Function LoadAllActiveAsync(blnActive As Boolean, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsCompanyProduct))
-        Return LoadListAsync(Of DbSmsCompanyProduct)("SELECT * FROM [DbSmsCompanyProductABLE] WHERE [CompanyProductActive] = @Active", scConnection, stTransaction, CreateParam("@Active", blnActive))
+        Return LoadListAsync(Of DbSmsCompanyProduct)("SELECT * FROM [CompanyProduct] WHERE [CompanyProductActive] = @Active", scConnection, stTransaction, CreateParam("@Active", blnActive))
     End Function
 
 End Class

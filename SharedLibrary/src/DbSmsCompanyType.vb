@@ -10,7 +10,7 @@ Public Class DbSmsCompanyType
     Public Property CompanyTypeDesc As String
 
     Public Shared Function LoadByCompanyTypeDescAsync(strCompanyTypeDesc As String, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of DbSmsCompanyType)
-        Return LoadOneAsync(Of DbSmsCompanyType)("SELECT * FROM [DbSmsCompanyTypeABLE] WHERE [CompanyTypeDesc] = @Desc", scConnection, stTransaction, CreateParam("@Desc", strCompanyTypeDesc))
+        Return LoadOneAsync(Of DbSmsCompanyType)("SELECT * FROM [CompanyType] WHERE [CompanyTypeDesc] = @Desc", scConnection, stTransaction, CreateParam("@Desc", strCompanyTypeDesc))
     End Function
 
 End Class

@@ -10,7 +10,7 @@ Public Class DbSmsCountry
     Public Property CountryName As String
 
     Public Shared Function LoadByNameAsync(strCountryName As String, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of DbSmsCountry)
-        Return LoadOneAsync(Of DbSmsCountry)("SELECT * FROM [DbSmsCountryABLE] WHERE [CountryName] = @Name", scConnection, stTransaction, CreateParam("@Name", strCountryName))
+        Return LoadOneAsync(Of DbSmsCountry)("SELECT * FROM [Country] WHERE [CountryName] = @Name", scConnection, stTransaction, CreateParam("@Name", strCountryName))
     End Function
 
 End Class

@@ -11,7 +11,7 @@ Public Class DbSmsEmployee
     Public Property EmployeeName As String
 
     Public Shared Function LoadByCodeAsync(intEmployeeCode As Integer, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of DbSmsEmployee)
-        Return LoadOneAsync(Of DbSmsEmployee)("SELECT * FROM [DbSmsEmployeeABLE] WHERE [EmployeeCode] = @Code", scConnection, stTransaction, CreateParam("@Code", intEmployeeCode))
+        Return LoadOneAsync(Of DbSmsEmployee)("SELECT * FROM [Employee] WHERE [EmployeeCode] = @Code", scConnection, stTransaction, CreateParam("@Code", intEmployeeCode))
     End Function
 
 End Class

@@ -33,13 +33,13 @@ Public Class DbSmsOrder
     ''' (a limit of Nothing is no limit), oldest first.
     ''' </summary>
     Public Shared Function LoadAllReadyToInvoiceAsync(strOrderSource As String, intMinOrderID As Integer?, dMinOrderedDate As Date?, dMinCheckoutDate As Date?, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsOrder))
-        Return LoadListAsync(Of DbSmsOrder)("SELECT * FROM [DbSmsOrderABLE] WHERE [OrderSource] = @Source AND [OrderCheckoutDate] IS NOT NULL AND ([OrderUploaded] IS NULL OR [OrderUploaded] = 0)" &
+        Return LoadListAsync(Of DbSmsOrder)("SELECT * FROM [Orders] WHERE [OrderSource] = @Source AND [OrderCheckoutDate] IS NOT NULL AND ([OrderUploaded] IS NULL OR [OrderUploaded] = 0)" &
                                     " AND (@MinOrderID IS NULL OR [OrderID] >= @MinOrderID) AND (@MinOrderedDate IS NULL OR [OrderedDate] >= @MinOrderedDate) AND (@MinCheckoutDate IS NULL OR [OrderCheckoutDate] >= @MinCheckoutDate) ORDER BY [OrderID]",
                                     scConnection, stTransaction, CreateParam("@Source", strOrderSource), CreateParam("@MinOrderID", intMinOrderID), CreateParam("@MinOrderedDate", dMinOrderedDate), CreateParam("@MinCheckoutDate", dMinCheckoutDate))
     End Function
 
     Public Function SaveAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task
-        Return SaveRecordAsync("DbSmsOrderABLE", "OrderID", True, scConnection, stTransaction)
+        Return SaveRecordAsync("Orders", "OrderID", True, scConnection, stTransaction)
     End Function
 
     Public Shared Function LoadByOrderCreatedSourceAsync(strOrderCreationSource As String, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsOrder))

@@ -29,11 +29,11 @@ Public Class DbSmsOrderDelivery
     Public Const FieldLength_OrderDeliveryEmail As Integer = 100
 
     Public Shared Function LoadByOrderIDAsync(intOrderID As Integer, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of DbSmsOrderDelivery)
-        Return LoadOneAsync(Of DbSmsOrderDelivery)("SELECT * FROM [DbSmsOrderDeliveryABLE] WHERE [OrderID] = @OrderID", scConnection, stTransaction, CreateParam("@OrderID", intOrderID))
+        Return LoadOneAsync(Of DbSmsOrderDelivery)("SELECT * FROM [OrdersDelivery] WHERE [OrderID] = @OrderID", scConnection, stTransaction, CreateParam("@OrderID", intOrderID))
     End Function
 
     Public Function SaveAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task
-        Return SaveRecordAsync("DbSmsOrderDeliveryABLE", "OrderDeliveryID", True, scConnection, stTransaction)
+        Return SaveRecordAsync("OrdersDelivery", "OrderDeliveryID", True, scConnection, stTransaction)
     End Function
 
 End Class

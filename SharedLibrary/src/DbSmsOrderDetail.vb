@@ -21,11 +21,11 @@ Public Class DbSmsOrderDetail
     Public Property OrdersDetailMetaData As String
 
     Public Shared Function LoadByOrderIDAsync(intOrderID As Integer, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsOrderDetail))
-        Return LoadListAsync(Of DbSmsOrderDetail)("SELECT * FROM [DbSmsOrderDetailABLE] WHERE [OrderID] = @OrderID ORDER BY [OrdersDetailID]", scConnection, stTransaction, CreateParam("@OrderID", intOrderID))
+        Return LoadListAsync(Of DbSmsOrderDetail)("SELECT * FROM [OrdersDetails] WHERE [OrderID] = @OrderID ORDER BY [OrdersDetailID]", scConnection, stTransaction, CreateParam("@OrderID", intOrderID))
     End Function
 
     Public Function SaveAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task
-        Return SaveRecordAsync("DbSmsOrderDetailABLE", "OrdersDetailID", True, scConnection, stTransaction)
+        Return SaveRecordAsync("OrdersDetails", "OrdersDetailID", True, scConnection, stTransaction)
     End Function
 
 End Class

@@ -12,7 +12,7 @@ Public Class DbSmsOrderTemplate
     Public Property OrderTemplateActive As Boolean
 
     Public Shared Function LoadAllActiveAsync(blnActive As Boolean, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsOrderTemplate))
-        Return LoadListAsync(Of DbSmsOrderTemplate)("SELECT * FROM [DbSmsOrderTemplateABLE] WHERE [OrderTemplateActive] = @Active", scConnection, stTransaction, CreateParam("@Active", blnActive))
+        Return LoadListAsync(Of DbSmsOrderTemplate)("SELECT * FROM [OrderTemplate] WHERE [OrderTemplateActive] = @Active", scConnection, stTransaction, CreateParam("@Active", blnActive))
     End Function
 
 End Class

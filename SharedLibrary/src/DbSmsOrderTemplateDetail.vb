@@ -12,7 +12,7 @@ Public Class DbSmsOrderTemplateDetail
     Public Property OrderTemplateDetailPrice As Decimal?
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsOrderTemplateDetail))
-        Return LoadListAsync(Of DbSmsOrderTemplateDetail)("SELECT * FROM [DbSmsOrderTemplateDetailABLE]", scConnection, stTransaction)
+        Return LoadListAsync(Of DbSmsOrderTemplateDetail)("SELECT * FROM [OrderTemplateDetail]", scConnection, stTransaction)
     End Function
 
 End Class

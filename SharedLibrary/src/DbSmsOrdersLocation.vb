@@ -11,7 +11,7 @@ Public Class DbSmsOrdersLocation
     Public Property OrdersLocationActive As Boolean
 
     Public Shared Function LoadAllActiveAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsOrdersLocation))
-        Return LoadListAsync(Of DbSmsOrdersLocation)("SELECT * FROM [DbSmsOrdersLocationABLE] WHERE [OrdersLocationActive] = 1", scConnection, stTransaction)
+        Return LoadListAsync(Of DbSmsOrdersLocation)("SELECT * FROM [OrdersLocation] WHERE [OrdersLocationActive] = 1", scConnection, stTransaction)
     End Function
 
     Public Shared Function LoadByDescriptionActiveAsync(strDescription As String, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of DbSmsOrdersLocation)

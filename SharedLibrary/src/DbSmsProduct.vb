@@ -51,7 +51,7 @@ Public Class DbSmsProduct
     Public Property IntegrationSystemProductID As String
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsProduct))
-        Return LoadListAsync(Of DbSmsProduct)("SELECT * FROM [DbSmsProductABLE]", scConnection, stTransaction)
+        Return LoadListAsync(Of DbSmsProduct)("SELECT * FROM [Product]", scConnection, stTransaction)
     End Function
 
     Public Shared Function LoadAllActiveAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsProduct))

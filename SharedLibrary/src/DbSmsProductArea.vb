@@ -10,7 +10,7 @@ Public Class DbSmsProductArea
     Public Property ProductAreaDescription As String
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsProductArea))
-        Return LoadListAsync(Of DbSmsProductArea)("SELECT * FROM [DbSmsProductAreaABLE]", scConnection, stTransaction)
+        Return LoadListAsync(Of DbSmsProductArea)("SELECT * FROM [ProductArea]", scConnection, stTransaction)
     End Function
 
 End Class

@@ -10,7 +10,7 @@ Public Class DbSmsProductCategory
     Public Property ProductCategoryDescription As String
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsProductCategory))
-        Return LoadListAsync(Of DbSmsProductCategory)("SELECT * FROM [DbSmsProductCategoryABLE]", scConnection, stTransaction)
+        Return LoadListAsync(Of DbSmsProductCategory)("SELECT * FROM [ProductCategory]", scConnection, stTransaction)
     End Function
 
 End Class

@@ -10,7 +10,7 @@ Public Class DbSmsProductGroup
     Public Property ProductGroupDescription As String
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsProductGroup))
-        Return LoadListAsync(Of DbSmsProductGroup)("SELECT * FROM [DbSmsProductGroupABLE]", scConnection, stTransaction)
+        Return LoadListAsync(Of DbSmsProductGroup)("SELECT * FROM [ProductGroup]", scConnection, stTransaction)
     End Function
 
 End Class

@@ -10,7 +10,7 @@ Public Class DbSmsProductLocation
     Public Property ProductLocationDescription As String
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsProductLocation))
-        Return LoadListAsync(Of DbSmsProductLocation)("SELECT * FROM [DbSmsProductLocationABLE]", scConnection, stTransaction)
+        Return LoadListAsync(Of DbSmsProductLocation)("SELECT * FROM [ProductLocation]", scConnection, stTransaction)
     End Function
 
 End Class

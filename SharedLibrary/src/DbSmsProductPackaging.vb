@@ -10,7 +10,7 @@ Public Class DbSmsProductPackaging
     Public Property ProductPackagingDescription As String
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsProductPackaging))
-        Return LoadListAsync(Of DbSmsProductPackaging)("SELECT * FROM [DbSmsProductPackagingABLE]", scConnection, stTransaction)
+        Return LoadListAsync(Of DbSmsProductPackaging)("SELECT * FROM [ProductPackaging]", scConnection, stTransaction)
     End Function
 
 End Class

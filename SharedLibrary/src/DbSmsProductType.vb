@@ -10,7 +10,7 @@ Public Class DbSmsProductType
     Public Property ProductTypeDescription As String
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsProductType))
-        Return LoadListAsync(Of DbSmsProductType)("SELECT * FROM [DbSmsProductTypeABLE]", scConnection, stTransaction)
+        Return LoadListAsync(Of DbSmsProductType)("SELECT * FROM [ProductType]", scConnection, stTransaction)
     End Function
 
 End Class

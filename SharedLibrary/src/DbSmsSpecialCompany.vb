@@ -11,7 +11,7 @@ Public Class DbSmsSpecialCompany
     Public Property CompanyID As Integer
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsSpecialCompany))
-        Return LoadListAsync(Of DbSmsSpecialCompany)("SELECT * FROM [DbSmsSpecialCompanyABLE]", scConnection, stTransaction)
+        Return LoadListAsync(Of DbSmsSpecialCompany)("SELECT * FROM [SpecialCompany]", scConnection, stTransaction)
     End Function
 
 End Class

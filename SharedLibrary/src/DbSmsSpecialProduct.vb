@@ -12,7 +12,7 @@ Public Class DbSmsSpecialProduct
     Public Property SpecialPrice As Decimal
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsSpecialProduct))
-        Return LoadListAsync(Of DbSmsSpecialProduct)("SELECT * FROM [DbSmsSpecialProductABLE]", scConnection, stTransaction)
+        Return LoadListAsync(Of DbSmsSpecialProduct)("SELECT * FROM [SpecialProduct]", scConnection, stTransaction)
     End Function
 
 End Class

@@ -10,7 +10,7 @@ Public Class DbSmsSpecies
     Public Property SpecieDescription As String
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsSpecies))
-        Return LoadListAsync(Of DbSmsSpecies)("SELECT * FROM [DbSmsSpeciesABLE]", scConnection, stTransaction)
+        Return LoadListAsync(Of DbSmsSpecies)("SELECT * FROM [Species]", scConnection, stTransaction)
     End Function
 
 End Class

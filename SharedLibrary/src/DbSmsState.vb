@@ -10,7 +10,7 @@ Public Class DbSmsState
     Public Property StateName As String
 
     Public Shared Function LoadByStateNameAsync(strStateName As String, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of DbSmsState)
-        Return LoadOneAsync(Of DbSmsState)("SELECT * FROM [DbSmsStateABLE] WHERE [StateName] = @Name", scConnection, stTransaction, CreateParam("@Name", strStateName))
+        Return LoadOneAsync(Of DbSmsState)("SELECT * FROM [State] WHERE [StateName] = @Name", scConnection, stTransaction, CreateParam("@Name", strStateName))
     End Function
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsState))

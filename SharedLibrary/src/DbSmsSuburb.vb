@@ -11,7 +11,7 @@ Public Class DbSmsSuburb
     Public Property SuburbPostcode As String
 
     Public Shared Function LoadBySuburbPostcodeAsync(strSuburbName As String, strSuburbPostcode As String, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of DbSmsSuburb)
-        Return LoadOneAsync(Of DbSmsSuburb)("SELECT * FROM [DbSmsSuburbABLE] WHERE [SuburbName] = @Name AND [SuburbPostcode] = @Postcode", scConnection, stTransaction, CreateParam("@Name", strSuburbName), CreateParam("@Postcode", strSuburbPostcode))
+        Return LoadOneAsync(Of DbSmsSuburb)("SELECT * FROM [Suburb] WHERE [SuburbName] = @Name AND [SuburbPostcode] = @Postcode", scConnection, stTransaction, CreateParam("@Name", strSuburbName), CreateParam("@Postcode", strSuburbPostcode))
     End Function
 
     Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsSuburb))

@@ -13,7 +13,7 @@ Public Class DbSmsUnitOfMeasure
     Public Property UnitOfMeasureActive As Boolean
 
     Public Shared Function LoadAllActiveAsync(blnActive As Boolean, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsUnitOfMeasure))
-        Return LoadListAsync(Of DbSmsUnitOfMeasure)("SELECT * FROM [DbSmsUnitOfMeasureABLE] WHERE [UnitOfMeasureActive] = @Active", scConnection, stTransaction, CreateParam("@Active", blnActive))
+        Return LoadListAsync(Of DbSmsUnitOfMeasure)("SELECT * FROM [UnitOfMeasure] WHERE [UnitOfMeasureActive] = @Active", scConnection, stTransaction, CreateParam("@Active", blnActive))
     End Function
 
 End Class

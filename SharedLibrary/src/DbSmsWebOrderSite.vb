@@ -11,7 +11,7 @@ Public Class DbSmsWebOrderSite
     Public Property WebOrderSiteType As String
 
     Public Shared Function LoadByNameTypeAsync(strName As String, strType As String, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of DbSmsWebOrderSite)
-        Return LoadOneAsync(Of DbSmsWebOrderSite)("SELECT * FROM [DbSmsWebOrderSiteABLE] WHERE [WebOrderSiteName] = @Name AND [WebOrderSiteType] = @Type", scConnection, stTransaction, CreateParam("@Name", strName), CreateParam("@Type", strType))
+        Return LoadOneAsync(Of DbSmsWebOrderSite)("SELECT * FROM [WebOrderSites] WHERE [WebOrderSiteName] = @Name AND [WebOrderSiteType] = @Type", scConnection, stTransaction, CreateParam("@Name", strName), CreateParam("@Type", strType))
     End Function
 
 End Class

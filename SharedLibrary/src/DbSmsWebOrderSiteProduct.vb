@@ -11,7 +11,7 @@ Public Class DbSmsWebOrderSiteProduct
     Public Property ProductID As Integer
 
     Public Shared Function LoadByWebOrderSiteIDAsync(gWebOrderSiteID As Guid, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsWebOrderSiteProduct))
-        Return LoadListAsync(Of DbSmsWebOrderSiteProduct)("SELECT * FROM [DbSmsWebOrderSiteProductABLE] WHERE [WebOrderSiteID] = @SiteID", scConnection, stTransaction, CreateParam("@SiteID", gWebOrderSiteID))
+        Return LoadListAsync(Of DbSmsWebOrderSiteProduct)("SELECT * FROM [WebOrderSiteProducts] WHERE [WebOrderSiteID] = @SiteID", scConnection, stTransaction, CreateParam("@SiteID", gWebOrderSiteID))
     End Function
 
 End Class

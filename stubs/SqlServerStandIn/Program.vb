@@ -34,8 +34,9 @@ Public Module Program
     End Sub
 
     Private ReadOnly objCreateLock As New Object
+    Private ReadOnly hsSchemaApplied As New HashSet(Of String)
 
-    ''' <summary>Opens the PostgreSQL database of the given name, creating it (with the operators that T-SQL's forms need and the schema script under schema/) on first use.</summary>
+    ''' <summary>Opens the PostgreSQL database of the given name, creating it (with the casts, operator and functions that T-SQL's forms need) on first use.</summary>
     Public Function OpenDatabase(strName As String) As NpgsqlConnection
         Dim strBase As String = Settings("PostgreSql")
         SyncLock objCreateLock
@@ -49,26 +50,20 @@ Public Module Program
                         End Using
                         Using ncNew As New NpgsqlConnection(strBase & ";Database=" & strName)
                             ncNew.Open()
-                            PrepareDatabase(ncNew, strName)
+                            PrepareDatabase(ncNew)
                         End Using
                     End If
                 End Using
             End Using
-            Dim strScript As String = SchemaScript(strName)
-            If strScript IsNot Nothing Then TSqlRewriter.LearnNames(File.ReadAllText(strScript))
+            Dim ncConnection As New NpgsqlConnection(strBase & ";Database=" & strName)
+            ncConnection.Open()
+            If hsSchemaApplied.Add(strName) Then ApplySchema(ncConnection, strName)
+            Return ncConnection
         End SyncLock
-        Dim ncConnection As New NpgsqlConnection(strBase & ";Database=" & strName)
-        ncConnection.Open()
-        Return ncConnection
     End Function
 
-    Private Function SchemaScript(strName As String) As String
-        Dim strPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "schema", strName & ".sql")
-        Return If(File.Exists(strPath), strPath, Nothing)
-    End Function
-
-    Private Sub PrepareDatabase(ncConnection As NpgsqlConnection, strName As String)
-        ' T-SQL compares bit columns with 1 and 0 and joins strings with +.
+    Private Sub PrepareDatabase(ncConnection As NpgsqlConnection)
+        ' T-SQL compares bit columns with 1 and 0, joins strings with + and calls these functions.
         Dim strSetup As String = "UPDATE pg_cast SET castcontext = 'i' WHERE castsource = 'int4'::regtype AND casttarget = 'bool'::regtype;" &
             "CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);" &
             "CREATE FUNCTION getdate() RETURNS timestamp LANGUAGE sql AS 'SELECT localtimestamp(3)';" &
@@ -80,14 +75,20 @@ Public Module Program
         Using ncSetup As New NpgsqlCommand(strSetup, ncConnection)
             ncSetup.ExecuteNonQuery()
         End Using
-        Dim strScript As String = SchemaScript(strName)
-        If strScript IsNot Nothing Then
-            For Each strStatement As String In TSqlRewriter.Rewrite(File.ReadAllText(strScript)).Select(Function(s) s.Sql)
-                Using ncStatement As New NpgsqlCommand(strStatement, ncConnection)
+    End Sub
+
+    ''' <summary>Runs schema/NAME.sql once a start; tables and columns that already exist are passed over, so a script that grew adds what is new.</summary>
+    Private Sub ApplySchema(ncConnection As NpgsqlConnection, strName As String)
+        Dim strScript As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "schema", strName & ".sql")
+        If Not File.Exists(strScript) Then Return
+        For Each stStatement As TSqlRewriter.Statement In TSqlRewriter.Rewrite(File.ReadAllText(strScript))
+            Try
+                Using ncStatement As New NpgsqlCommand(stStatement.Sql, ncConnection)
                     ncStatement.ExecuteNonQuery()
                 End Using
-            Next
-        End If
+            Catch ex As PostgresException When {"42P07", "42701", "42710"}.Contains(ex.SqlState)
+            End Try
+        Next
     End Sub
 
 End Module

@@ -31,18 +31,13 @@ Public Class TSqlRewriter
         "current_date current_time current_timestamp current_user default desc distinct do else end except false fetch for foreign from grant group " &
         "having in initially intersect into lateral leading limit localtime localtimestamp not null offset on only or order placing primary " &
         "references returning select session_user some symmetric table then to trailing true union unique user using variadic when where window with").Split(" "c))
-    Private Shared ReadOnly hsStarters As New HashSet(Of String)("SELECT INSERT UPDATE DELETE MERGE DECLARE SET CREATE DROP ALTER TRUNCATE EXEC EXECUTE PRINT WITH IF BEGIN COMMIT ROLLBACK".Split(" "c))
+    Private Shared ReadOnly hsStarters As New HashSet(Of String)("SELECT INSERT UPDATE DELETE MERGE DECLARE SET CREATE DROP ALTER TRUNCATE EXEC EXECUTE PRINT WITH BEGIN COMMIT ROLLBACK".Split(" "c))
     Private Shared ReadOnly hsHints As New HashSet(Of String)("NOLOCK HOLDLOCK ROWLOCK UPDLOCK READPAST TABLOCK TABLOCKX PAGLOCK READUNCOMMITTED READCOMMITTED SERIALIZABLE XLOCK NOWAIT".Split(" "c))
 
     Public Shared Function OriginalName(strName As String) As String
         Dim strOriginal As String = Nothing
         Return If(dicNames.TryGetValue(strName.ToLowerInvariant(), strOriginal), strOriginal, strName)
     End Function
-
-    ''' <summary>Remembers the spelling of every name in a script (a schema script read at start).</summary>
-    Public Shared Sub LearnNames(strSql As String)
-        Tokenize(strSql)
-    End Sub
 
     Private Shared Function PgName(strName As String) As String
         dicNames(strName.ToLowerInvariant()) = strName
@@ -238,10 +233,17 @@ Public Class TSqlRewriter
             Dim tkNext As Tok = If(intPos + 1 < lstTokens.Count, lstTokens(intPos + 1), New Tok("", "p"c))
             If tkToken.Kind = "v"c AndAlso hsTableVariables.Contains(tkToken.Up) Then
                 lstTokens(intPos) = New Tok(PgName(tkToken.Text), "i"c)
+            ElseIf tkToken.Up = "COLLATE" AndAlso tkNext.Kind = "w"c Then
+                lstTokens.RemoveRange(intPos, 2) : Continue While
             ElseIf tkToken.Up = "DBO" AndAlso tkNext.Text = "." Then
                 lstTokens.RemoveRange(intPos, 2) : Continue While
             ElseIf tkToken.Up = "@@IDENTITY" Then
                 lstTokens(intPos) = New Tok("scope_identity()", "w"c)
+            ElseIf tkToken.Up = "COUNT" AndAlso tkNext.Text = "(" AndAlso Not (intPos > 0 AndAlso lstTokens(intPos - 1).Text = "CAST(") Then
+                ' T-SQL's COUNT is an int, PostgreSQL's a bigint.
+                lstTokens.Insert(FindClose(lstTokens, intPos + 1) + 1, New Tok("AS int)", "t"c))
+                lstTokens.Insert(intPos, New Tok("CAST(", "t"c))
+                intPos += 1
             ElseIf tkToken.Up = "ISNULL" AndAlso tkToken.Kind = "w"c Then
                 lstTokens(intPos) = New Tok("COALESCE", "w"c)
             ElseIf tkToken.Up = "WITH" AndAlso tkNext.Text = "(" AndAlso intPos + 2 < lstTokens.Count AndAlso hsHints.Contains(lstTokens(intPos + 2).Up) Then
@@ -323,6 +325,9 @@ Public Class TSqlRewriter
                     If t(2).Text.StartsWith("""#") Then t.Insert(1, New Tok("TEMP", "w"c))
                     MapColumnDefinitions(t, t.FindIndex(Function(k) k.Text = "("))
                 End If
+            Case "ALTER"
+                Dim intAdd As Integer = FindTop(t, 0, "ADD")
+                If intAdd + 2 < t.Count Then MapTypeAt(t, intAdd + 2)
             Case "MERGE"
                 lstResult.Add(RewriteMerge(t))
                 Return

@@ -13,6 +13,7 @@ Public Class TdsSession
     Private ntTransaction As NpgsqlTransaction
     Private lngTransactionID As Long
     Private strBulkTable As String
+    Private blnBrowse As Boolean
     Private msOut As New MemoryStream()
     Private bwOut As New BinaryWriter(msOut, Encoding.Unicode)
 
@@ -194,7 +195,7 @@ Public Class TdsSession
             Dim ttType As TdsType = TdsType.ReadTypeInfo(br)
             Dim objValue As Object = ttType.ReadValue(br)
             lstValues.Add(objValue)
-            If strName <> "" Then lstParameters.Add(New NpgsqlParameter(strName.TrimStart("@"c), ttType.PgType()) With {.Value = objValue})
+            lstParameters.Add(New NpgsqlParameter(strName.TrimStart("@"c), ttType.PgType()) With {.Value = objValue})
         End While
         If strProcedure = "#10" OrElse strProcedure.EndsWith("sp_executesql", StringComparison.OrdinalIgnoreCase) Then
             ExecuteBatch(CStr(lstValues(0)), lstParameters.Skip(2).ToList(), True)
@@ -229,6 +230,10 @@ Public Class TdsSession
         Dim mtBulk As Match = Regex.Match(strSql, "^select @@trancount; SET FMTONLY ON select \* from (.+?) SET FMTONLY OFF", RegexOptions.Singleline)
         Dim mtInsertBulk As Match = Regex.Match(strSql, "^insert bulk (.+?) \(", RegexOptions.Singleline)
         If ntTransaction IsNot Nothing Then ntTransaction.Save("tds_batch")
+        Dim strRunning As String = strSql
+        Console.WriteLine("BATCH: " & strSql)
+        Dim mtBrowse As Match = Regex.Match(strSql, "SET\s+NO_BROWSETABLE\s+(ON|OFF)", RegexOptions.IgnoreCase)
+        If mtBrowse.Success Then blnBrowse = mtBrowse.Groups(1).Value.ToUpperInvariant() = "ON"
         Try
             If mtBulk.Success Then
                 BulkMetadata(mtBulk.Groups(1).Value)
@@ -236,6 +241,7 @@ Public Class TdsSession
                 strBulkTable = mtInsertBulk.Groups(1).Value
             Else
                 For Each stStatement As TSqlRewriter.Statement In TSqlRewriter.Rewrite(strSql)
+                    strRunning = stStatement.Sql
                     Using ncCommand As New NpgsqlCommand(stStatement.Sql, ncDatabase, ntTransaction)
                         For Each npParameter As NpgsqlParameter In lstParameters
                             ncCommand.Parameters.Add(npParameter.Clone())
@@ -246,7 +252,7 @@ Public Class TdsSession
                                 While nrReader.Read() : lngCount += 1 : End While
                                 WriteDone(&H11, 0, lngCount, bytDone)
                             ElseIf nrReader.FieldCount > 0 Then
-                                Dim lngRows As Long = WriteResult(nrReader)
+                                Dim lngRows As Long = WriteResult(nrReader, True, blnBrowse)
                                 WriteDone(&H11, &HC1, lngRows, bytDone)
                             Else
                                 nrReader.Close()
@@ -260,7 +266,7 @@ Public Class TdsSession
             EndBatch(blnProcedure, 0)
         Catch ex As Exception
             If ntTransaction IsNot Nothing Then ntTransaction.Rollback("tds_batch")
-            Console.WriteLine("Error: " & ex.Message & " in: " & strSql)
+            Console.WriteLine("Error: " & ex.Message & vbLf & "  in: " & strSql & vbLf & "  as: " & strRunning)
             Dim peError As PostgresException = TryCast(ex, PostgresException)
             Dim intNumber As Integer = 50000
             If peError IsNot Nothing Then
@@ -288,7 +294,7 @@ Public Class TdsSession
     End Sub
 
     ''' <summary>Writes the column metadata and every row of the current result; returns the row count.</summary>
-    Private Function WriteResult(nrReader As NpgsqlDataReader, Optional blnWithRows As Boolean = True) As Long
+    Private Function WriteResult(nrReader As NpgsqlDataReader, Optional blnWithRows As Boolean = True, Optional blnBrowse As Boolean = False) As Long
         Dim lstRows As New List(Of Object())
         While blnWithRows AndAlso nrReader.Read()
             Dim aobjRow(nrReader.FieldCount - 1) As Object
@@ -300,14 +306,29 @@ Public Class TdsSession
             lstRows.Add(aobjRow)
         End While
         Dim attTypes(nrReader.FieldCount - 1) As TdsType
+        ' Browse mode (SqlCommandBuilder) also wants each column's table, key and identity.
+        Dim lstSchema = If(blnBrowse, nrReader.GetColumnSchema(), Nothing)
         bwOut.Write(CByte(&H81)) : bwOut.Write(CUShort(nrReader.FieldCount))
         For intColumn As Integer = 0 To nrReader.FieldCount - 1
             Dim intIndex As Integer = intColumn
             attTypes(intColumn) = TdsType.FromColumn(nrReader.GetFieldType(intColumn), nrReader.GetDataTypeName(intColumn), lstRows.Select(Function(r) r(intIndex)))
-            bwOut.Write(0) : bwOut.Write(CUShort(&H9))
+            bwOut.Write(0) : bwOut.Write(CUShort(If(blnBrowse AndAlso (lstSchema(intColumn).IsIdentity OrElse lstSchema(intColumn).IsAutoIncrement), &H19, &H9)))
             attTypes(intColumn).WriteTypeInfo(bwOut)
             WriteBVarChar(TSqlRewriter.OriginalName(nrReader.GetName(intColumn)))
         Next
+        If blnBrowse Then
+            Dim lstTables As List(Of String) = lstSchema.Where(Function(c) c.BaseTableName IsNot Nothing).Select(Function(c) TSqlRewriter.OriginalName(c.BaseTableName)).Distinct().ToList()
+            Dim abTables As Byte() = lstTables.SelectMany(Function(n) New Byte() {1, CByte(n.Length And &HFF), CByte(n.Length >> 8)}.Concat(Encoding.Unicode.GetBytes(n))).ToArray()
+            bwOut.Write(CByte(&HA4)) : bwOut.Write(CUShort(abTables.Length)) : bwOut.Write(abTables)
+            Using msInfo As New MemoryStream()
+                For Each dcColumn In lstSchema
+                    Dim intTable As Integer = If(dcColumn.BaseTableName Is Nothing, 0, lstTables.IndexOf(TSqlRewriter.OriginalName(dcColumn.BaseTableName)) + 1)
+                    msInfo.WriteByte(CByte(dcColumn.ColumnOrdinal.Value + 1)) : msInfo.WriteByte(CByte(intTable))
+                    msInfo.WriteByte(CByte(If(intTable = 0, 4, 0) Or If(dcColumn.IsKey.GetValueOrDefault(), 8, 0)))
+                Next
+                bwOut.Write(CByte(&HA5)) : bwOut.Write(CUShort(msInfo.Length)) : bwOut.Write(msInfo.ToArray())
+            End Using
+        End If
         For Each aobjRow As Object() In lstRows
             bwOut.Write(CByte(&HD1))
             For intColumn As Integer = 0 To aobjRow.Length - 1

@@ -224,7 +224,7 @@ Public Class TdsType
             Case &H29 : Return NpgsqlDbType.Time
             Case &H24 : Return NpgsqlDbType.Uuid
             Case &HA5, &HAD, &H22 : Return NpgsqlDbType.Bytea
-            Case Else : Return NpgsqlDbType.Text
+            Case Else : Return NpgsqlDbType.Unknown
         End Select
     End Function
 

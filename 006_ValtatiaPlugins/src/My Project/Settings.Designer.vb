@@ -1,6 +1,6 @@
 Namespace My
     ''' <summary>
-    ''' The project's settings: the SMTP server that clsGeneralMethods.SendDev uses in a debug build.
+    ''' The project's settings: the development SMTP server that clsGeneralMethods.SendDev sends through.
     ''' </summary>
     Friend NotInheritable Class MySettings
         Inherits Global.System.Configuration.ApplicationSettingsBase

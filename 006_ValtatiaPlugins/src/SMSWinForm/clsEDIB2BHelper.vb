@@ -37,7 +37,7 @@ Namespace SMSWinForm
         ServicePointManager.CertificatePolicy = New clsMyCertPolicy()
         ServicePointManager.SecurityProtocol = ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls12
 
-        Dim requestUri As String = "https://203.0.113.12/fmi/odata/v4/Reports/Script.CostcoOrderReminder"
+        Dim requestUri As String = clsSMSConfig.GetValue(m_strConnectionString_SMS, "CostcoOrderReminderURL")
         Dim userName As String = "odata"
         Dim password As String = "PASSWORD_PLACEHOLDER"
 
