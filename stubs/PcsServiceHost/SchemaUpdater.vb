@@ -14,7 +14,7 @@ Public Module SchemaUpdater
             For Each xTable In XElement.Parse(strSchemaXml).Elements("Table")
                 Dim strTable As String = xTable.@Name
                 Dim lstExisting As New List(Of String)
-                Using scCommand As New SqlCommand("SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = @TableName", scConnection)
+                Using scCommand As New SqlCommand("SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.COLUMNS WHERE LOWER(TABLE_NAME) = LOWER(@TableName)", scConnection)
                     scCommand.Parameters.AddWithValue("@TableName", strTable)
                     Using drReader = scCommand.ExecuteReader()
                         While drReader.Read()
@@ -29,7 +29,8 @@ Public Module SchemaUpdater
                     strSql = String.Format("CREATE TABLE [{0}] ({1})", strTable, String.Join(", ", lstMissing.Select(AddressOf ColumnSql)))
                     lstCreated.Add(strTable)
                 Else
-                    strSql = String.Join(vbCrLf, lstMissing.Select(Function(c) String.Format("ALTER TABLE [{0}] ADD {1}", strTable, ColumnSql(c))))
+                    ' A column added to a table that has rows can only be a plain nullable one.
+                    strSql = String.Join(vbCrLf, lstMissing.Select(Function(c) String.Format("ALTER TABLE [{0}] ADD [{1}] {2} NULL", strTable, c.@Name, c.@Type)))
                     lstCreated.AddRange(lstMissing.Select(Function(c) strTable & "." & c.@Name))
                 End If
                 Using scCommand As New SqlCommand(strSql, scConnection)

@@ -36,7 +36,7 @@ Public Module Program
     Private ReadOnly objCreateLock As New Object
     Private ReadOnly hsSchemaApplied As New HashSet(Of String)
 
-    ''' <summary>Opens the PostgreSQL database of the given name, creating it (with the casts, operator and functions that T-SQL's forms need) on first use.</summary>
+    ''' <summary>Opens the PostgreSQL database of the given name, creating it on first use; once a start, adds the cast, operator and functions that T-SQL's forms need and runs schema/NAME.sql.</summary>
     Public Function OpenDatabase(strName As String) As NpgsqlConnection
         Dim strBase As String = Settings("PostgreSql")
         SyncLock objCreateLock
@@ -48,45 +48,37 @@ Public Module Program
                         Using ncCreate As New NpgsqlCommand("CREATE DATABASE """ & strName.Replace("""", """""") & """", ncAdmin)
                             ncCreate.ExecuteNonQuery()
                         End Using
-                        Using ncNew As New NpgsqlConnection(strBase & ";Database=" & strName)
-                            ncNew.Open()
-                            PrepareDatabase(ncNew)
-                        End Using
                     End If
                 End Using
             End Using
             Dim ncConnection As New NpgsqlConnection(strBase & ";Database=" & strName)
             ncConnection.Open()
-            If hsSchemaApplied.Add(strName) Then ApplySchema(ncConnection, strName)
+            If hsSchemaApplied.Add(strName) Then
+                ' T-SQL compares bit columns with 1 and 0, joins strings with + and calls these functions.
+                RunIgnoringExisting(ncConnection, {"UPDATE pg_cast SET castcontext = 'i' WHERE castsource = 'int4'::regtype AND casttarget = 'bool'::regtype",
+                    "CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat)",
+                    "CREATE FUNCTION getdate() RETURNS timestamp LANGUAGE sql AS 'SELECT localtimestamp(3)'",
+                    "CREATE FUNCTION getutcdate() RETURNS timestamp LANGUAGE sql AS 'SELECT (now() AT TIME ZONE ''utc'')::timestamp(3)'",
+                    "CREATE FUNCTION newid() RETURNS uuid LANGUAGE sql AS 'SELECT gen_random_uuid()'",
+                    "CREATE FUNCTION len(text) RETURNS int LANGUAGE sql AS 'SELECT length(rtrim($1))'",
+                    "CREATE FUNCTION charindex(text, text) RETURNS int LANGUAGE sql AS 'SELECT strpos($2, $1)'",
+                    "CREATE FUNCTION format(timestamp, text) RETURNS text LANGUAGE sql AS 'SELECT to_char($1, replace(replace(replace(replace(replace($2, ''yyyy'', ''YYYY''), ''dd'', ''DD''), ''HH'', ''HH24''), ''mm'', ''MI''), ''ss'', ''SS''))'",
+                    "CREATE FUNCTION scope_identity() RETURNS numeric LANGUAGE plpgsql AS 'BEGIN RETURN lastval(); EXCEPTION WHEN OTHERS THEN RETURN NULL; END'"})
+                Dim strScript As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "schema", strName & ".sql")
+                If File.Exists(strScript) Then RunIgnoringExisting(ncConnection, TSqlRewriter.Rewrite(File.ReadAllText(strScript)).Select(Function(st) st.Sql))
+            End If
             Return ncConnection
         End SyncLock
     End Function
 
-    Private Sub PrepareDatabase(ncConnection As NpgsqlConnection)
-        ' T-SQL compares bit columns with 1 and 0, joins strings with + and calls these functions.
-        Dim strSetup As String = "UPDATE pg_cast SET castcontext = 'i' WHERE castsource = 'int4'::regtype AND casttarget = 'bool'::regtype;" &
-            "CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);" &
-            "CREATE FUNCTION getdate() RETURNS timestamp LANGUAGE sql AS 'SELECT localtimestamp(3)';" &
-            "CREATE FUNCTION getutcdate() RETURNS timestamp LANGUAGE sql AS 'SELECT (now() AT TIME ZONE ''utc'')::timestamp(3)';" &
-            "CREATE FUNCTION newid() RETURNS uuid LANGUAGE sql AS 'SELECT gen_random_uuid()';" &
-            "CREATE FUNCTION len(text) RETURNS int LANGUAGE sql AS 'SELECT length(rtrim($1))';" &
-            "CREATE FUNCTION charindex(text, text) RETURNS int LANGUAGE sql AS 'SELECT strpos($2, $1)';" &
-            "CREATE FUNCTION scope_identity() RETURNS numeric LANGUAGE plpgsql AS 'BEGIN RETURN lastval(); EXCEPTION WHEN OTHERS THEN RETURN NULL; END';"
-        Using ncSetup As New NpgsqlCommand(strSetup, ncConnection)
-            ncSetup.ExecuteNonQuery()
-        End Using
-    End Sub
-
-    ''' <summary>Runs schema/NAME.sql once a start; tables and columns that already exist are passed over, so a script that grew adds what is new.</summary>
-    Private Sub ApplySchema(ncConnection As NpgsqlConnection, strName As String)
-        Dim strScript As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "schema", strName & ".sql")
-        If Not File.Exists(strScript) Then Return
-        For Each stStatement As TSqlRewriter.Statement In TSqlRewriter.Rewrite(File.ReadAllText(strScript))
+    ''' <summary>Runs each statement; what already exists (a table, column, function or operator) is passed over, so a schema script that grew adds only what is new.</summary>
+    Private Sub RunIgnoringExisting(ncConnection As NpgsqlConnection, lstStatements As IEnumerable(Of String))
+        For Each strStatement As String In lstStatements
             Try
-                Using ncStatement As New NpgsqlCommand(stStatement.Sql, ncConnection)
+                Using ncStatement As New NpgsqlCommand(strStatement, ncConnection)
                     ncStatement.ExecuteNonQuery()
                 End Using
-            Catch ex As PostgresException When {"42P07", "42701", "42710"}.Contains(ex.SqlState)
+            Catch ex As PostgresException When {"42P07", "42701", "42710", "42723"}.Contains(ex.SqlState)
             End Try
         Next
     End Sub

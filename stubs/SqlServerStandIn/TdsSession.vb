@@ -2,7 +2,6 @@
 ' encryption, login7, SQL batches, RPC sp_executesql, transaction manager requests and bulk load),
 ' each batch run on the PostgreSQL database of the same name.
 Imports System.Text.RegularExpressions
-Imports NpgsqlTypes
 
 Public Class TdsSession
     Implements IDisposable
@@ -30,7 +29,7 @@ Public Class TdsSession
             Dim br As New BinaryReader(New MemoryStream(abMessage), Encoding.Unicode)
             Select Case bytType
                 Case 18 : PreLogin()
-                Case 16 : Login(br, abMessage)
+                Case 16 : Login(abMessage)
                 Case 1
                     SkipAllHeaders(br)
                     ExecuteBatch(Encoding.Unicode.GetString(br.ReadBytes(abMessage.Length - CInt(br.BaseStream.Position))), New List(Of NpgsqlParameter), False)
@@ -129,7 +128,7 @@ Public Class TdsSession
         Return Encoding.Unicode.GetString(abMessage, intOffset, intLength * 2)
     End Function
 
-    Private Sub Login(br As BinaryReader, abMessage As Byte())
+    Private Sub Login(abMessage As Byte())
         intPacketSize = Math.Max(512, Math.Min(32767, BitConverter.ToInt32(abMessage, 8)))
         Dim strUser As String = LoginField(abMessage, 1)
         Dim intOffset As Integer = BitConverter.ToUInt16(abMessage, 44)
@@ -153,7 +152,7 @@ Public Class TdsSession
             Return
         End Try
         WriteStringEnvChange(1, strDatabase)
-        WriteEnvChange(7, Collation(), {})
+        WriteEnvChange(7, TdsType.Collation, {})
         WriteStringEnvChange(4, intPacketSize.ToString())
         Dim abProgram As Byte() = Encoding.Unicode.GetBytes("Microsoft SQL Server")
         bwOut.Write(CByte(&HAD)) : bwOut.Write(CUShort(1 + 4 + 1 + abProgram.Length + 4))
@@ -162,10 +161,6 @@ Public Class TdsSession
         bwOut.Write(New Byte() {13, 0, 16, 0})
         WriteDone(0, 0, 0)
     End Sub
-
-    Private Shared Function Collation() As Byte()
-        Return TdsType.Collation
-    End Function
 
     Private Sub WriteStringEnvChange(bytKind As Byte, strValue As String)
         Dim abValue As Byte() = Encoding.Unicode.GetBytes(strValue)
@@ -231,9 +226,9 @@ Public Class TdsSession
         Dim mtInsertBulk As Match = Regex.Match(strSql, "^insert bulk (.+?) \(", RegexOptions.Singleline)
         If ntTransaction IsNot Nothing Then ntTransaction.Save("tds_batch")
         Dim strRunning As String = strSql
-        Console.WriteLine("BATCH: " & strSql)
-        Dim mtBrowse As Match = Regex.Match(strSql, "SET\s+NO_BROWSETABLE\s+(ON|OFF)", RegexOptions.IgnoreCase)
-        If mtBrowse.Success Then blnBrowse = mtBrowse.Groups(1).Value.ToUpperInvariant() = "ON"
+        ' SqlCommandBuilder's batch turns browse mode on for its SELECT and off again at its end.
+        Dim mcBrowse As MatchCollection = Regex.Matches(strSql, "SET\s+NO_BROWSETABLE\s+(ON|OFF)", RegexOptions.IgnoreCase)
+        If mcBrowse.Count > 0 Then blnBrowse = mcBrowse.Cast(Of Match).Any(Function(m) m.Groups(1).Value.ToUpperInvariant() = "ON")
         Try
             If mtBulk.Success Then
                 BulkMetadata(mtBulk.Groups(1).Value)
@@ -246,7 +241,7 @@ Public Class TdsSession
                         For Each npParameter As NpgsqlParameter In lstParameters
                             ncCommand.Parameters.Add(npParameter.Clone())
                         Next
-                        Using nrReader As NpgsqlDataReader = ncCommand.ExecuteReader()
+                        Using nrReader As NpgsqlDataReader = ncCommand.ExecuteReader(If(blnBrowse, CommandBehavior.KeyInfo, CommandBehavior.Default))
                             If stStatement.CountOnly Then
                                 Dim lngCount As Long = 0
                                 While nrReader.Read() : lngCount += 1 : End While
@@ -263,6 +258,7 @@ Public Class TdsSession
                 Next
             End If
             If ntTransaction IsNot Nothing Then ntTransaction.Release("tds_batch")
+            If mcBrowse.Count > 0 Then blnBrowse = mcBrowse(mcBrowse.Count - 1).Groups(1).Value.ToUpperInvariant() = "ON"
             EndBatch(blnProcedure, 0)
         Catch ex As Exception
             If ntTransaction IsNot Nothing Then ntTransaction.Rollback("tds_batch")
@@ -299,9 +295,7 @@ Public Class TdsSession
         While blnWithRows AndAlso nrReader.Read()
             Dim aobjRow(nrReader.FieldCount - 1) As Object
             For intColumn As Integer = 0 To nrReader.FieldCount - 1
-                aobjRow(intColumn) = If(nrReader.IsDBNull(intColumn), DBNull.Value, nrReader.GetProviderSpecificValue(intColumn))
-                If TypeOf aobjRow(intColumn) Is NpgsqlDate Then aobjRow(intColumn) = CType(DirectCast(aobjRow(intColumn), NpgsqlDate), DateTime)
-                If TypeOf aobjRow(intColumn) Is NpgsqlDateTime Then aobjRow(intColumn) = DirectCast(aobjRow(intColumn), NpgsqlDateTime).ToDateTime()
+                aobjRow(intColumn) = nrReader.GetValue(intColumn)
             Next
             lstRows.Add(aobjRow)
         End While

@@ -15,7 +15,7 @@ Public Class TdsType
 
     ''' <summary>Describes a column of a PostgreSQL result as the SQL Server type it stands for.</summary>
     Public Shared Function FromColumn(tType As Type, strPgType As String, lstValues As IEnumerable(Of Object)) As TdsType
-        Dim strName As String = strPgType.ToLowerInvariant()
+        Dim strName As String = strPgType.ToLowerInvariant().Replace(", ", ",")
         Select Case tType
             Case GetType(Integer) : Return New TdsType With {.Tds = &H26, .Size = 4}
             Case GetType(Long) : Return New TdsType With {.Tds = &H26, .Size = 8}

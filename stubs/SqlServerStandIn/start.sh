@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Starts the SQL Server stand-in: a private PostgreSQL 15 on 127.0.0.1:54330 (data in $STANDIN_DATA,
 # run as the postgres user when started by root), then the stand-in itself on 127.0.0.1:14330.
-# Does nothing when both already run.
+# Does nothing when both already run. Its log is $STANDIN_DATA/standin.log, its process id in standin.pid.
 set -eu
 cd "$(dirname "$0")"
 DATA=${STANDIN_DATA:-/tmp/sqlserverstandin}
@@ -20,6 +20,7 @@ fi
 if (exec 3<>/dev/tcp/127.0.0.1/14330) 2>/dev/null; then exit 0; fi
 dotnet build SqlServerStandIn.vbproj -nologo -v q -clp:ErrorsOnly >/dev/null
 MONO_IOMAP=all setsid nohup mono bin/Debug/SqlServerStandIn.exe >"$DATA/standin.log" 2>&1 < /dev/null &
+echo $! >"$DATA/standin.pid"
 for _ in $(seq 1 100); do
   if (exec 3<>/dev/tcp/127.0.0.1/14330) 2>/dev/null; then exit 0; fi
   sleep 0.2
