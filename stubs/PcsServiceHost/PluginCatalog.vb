@@ -34,7 +34,9 @@ Public Class PluginCatalog
     End Sub
 
     Public Function FindTask(strName As String) As PluginTask
-        Return Tasks.FirstOrDefault(Function(t) String.Equals(t.Name, strName, StringComparison.OrdinalIgnoreCase))
+        ' Where an older IScheduledTask and a newer IScheduledTask2 share a name, the newer form runs.
+        Return Tasks.Where(Function(t) String.Equals(t.Name, strName, StringComparison.OrdinalIgnoreCase)).
+            OrderByDescending(Function(t) GetType(IScheduledTask2).IsAssignableFrom(t.TaskType)).FirstOrDefault()
     End Function
 
     Private Shared Function LoadTypes(asmPlugin As Assembly) As IEnumerable(Of Type)

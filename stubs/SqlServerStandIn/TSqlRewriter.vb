@@ -350,6 +350,7 @@ Public Class TSqlRewriter
             If intInto < t.Count - 1 AndAlso t(intInto + 1).Text.StartsWith("""#") Then t.Insert(intInto + 1, New Tok("TEMP", "w"c))
         End If
         If t(0).Up = "DELETE" AndAlso t.Count > 2 AndAlso t(1).Up <> "FROM" AndAlso t(2).Up = "FROM" Then t = RewriteJoined(t, 2, "DELETE FROM {0} AS ""__u"" USING")
+        If t(0).Up = "DELETE" AndAlso t.Count > 1 AndAlso t(1).Up <> "FROM" Then t.Insert(1, New Tok("FROM", "w"c))
         If t(0).Up = "UPDATE" Then t = RewriteUpdate(t)
         ' OUTPUT [INTO @t] becomes RETURNING, and an INSERT into the table variable around it.
         Dim intOutput As Integer = FindTop(t, 0, "OUTPUT")

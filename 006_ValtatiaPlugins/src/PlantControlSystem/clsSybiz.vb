@@ -1054,10 +1054,10 @@ Public Class clsSybiz
                             ' come from the source row.
                             clsSMSProduct.Insert(sqlconnection, strProductPLUCode, intProductTypeID, vcProductDescription, intProductPackagingID, decProductPrice, decPriceLvl1, decPriceLvl2, decPriceLvl3, decPriceLvl4, decPriceLvl5, decPriceLvl6, decPriceLvl7,
                                                 decPriceLvl8, decPriceLvl9, decPriceLvl10, decPriceLvl11, decPriceLvl12, decPriceLvl13, decPriceLvl14, decPriceLvl15, decPriceLvl16, decPriceLvl17,
-                                                decPriceLvl18, decPriceLvl19, decPriceLvl20, bdeProductInactive, bdeProductWeightBased, vcProductEANBarcode, cphCyhperType, lngCompanyTypeID, vcProductAccountingCode, intProductLocationID, intProductTax, decProductWeight _
-                                               , intProductTypeOrder, Nothing, intProductAreaID, intProductGroupID, decProductCost, vcProductCustomText2, vcProductCustomText1, vcProductCustomerCode, bitProductOrderWarn, vcProductBrandName, intUnitOfMeasureID, decProductCurrentQTY _
+                                                decPriceLvl18, decPriceLvl19, decPriceLvl20, bdeProductInactive, bdeProductWeightBased, lngCompanyTypeID, vcProductEANBarcode, cphCyhperType, vcProductAccountingCode, intProductLocationID, intProductTax, decProductWeight, vcProductUnit _
+                                               , intProductTypeOrder, intProductAreaID, intProductGroupID, decProductCost, vcProductCustomText2, vcProductCustomText1, vcProductCustomerCode, bitProductOrderWarn, vcProductBrandName, intUnitOfMeasureID, decProductCurrentQTY _
                                                     , decProductCurrentWeight, decPriceLvl21, decPriceLvl22, decPriceLvl23, decPriceLvl24, decPriceLvl25, decPriceLvl26, decPriceLvl27, decPriceLvl28, decPriceLvl29, decPriceLvl30, vcProductCustomText3, vcProductCustomText4, vcProductCustomText5 _
-               , intPackSizeID, vcProductReplacementCode1, vcProductReplacementCode2, bitProductExcludeOrderSearch, dtProductLastSyncBL, dtProductLastSyncBN, dtProductLastSyncFS, decProductMinPrice, vcProductGLCode, Nothing, Nothing, Nothing)
+               , intPackSizeID, vcProductReplacementCode1, vcProductReplacementCode2, bitProductIsSynch, dtProductLastSyncBL, dtProductLastSyncBN, dtProductLastSyncFS, decProductMinPrice, vcProductGLCode, guidProductCategoryID, decProductFeightCost, bitProductExcludeOrderSearch)
                         End If
                     End If
 

@@ -49,10 +49,10 @@ Public Class clsSMSProduct
         Return GetPrice(cnn, Nothing, intProductID)
     End Function
 
-    ''' <summary>The price of level 1 to 30 (column ProductPrice1 to ProductPrice30); 0 when missing.</summary>
+    ''' <summary>The price of level 1 to 30 (column PriceLvl1 to PriceLvl30); 0 when missing.</summary>
     Friend Shared Function GetPriceLevel(ByVal cnn As SqlConnection, ByVal stTransaction As SqlTransaction, ByVal strPLUCode As String, ByVal intPriceLevel As Integer) As Decimal
         If intPriceLevel < 1 OrElse intPriceLevel > 30 Then Return 0
-        Return clsGeneralMethods.ParseDecimal(GetValue(cnn, stTransaction, "SELECT ProductPrice" & intPriceLevel & " FROM Product WHERE ProductPLUCode = @ProductPLUCode", "@ProductPLUCode", strPLUCode), -1, 0D)
+        Return clsGeneralMethods.ParseDecimal(GetValue(cnn, stTransaction, "SELECT PriceLvl" & intPriceLevel & " FROM Product WHERE ProductPLUCode = @ProductPLUCode", "@ProductPLUCode", strPLUCode), -1, 0D)
     End Function
 
     Friend Shared Function GetCost(ByVal cnn As SqlConnection, ByVal stTransaction As SqlTransaction, ByVal intProductID As Integer) As Decimal
@@ -154,38 +154,62 @@ Public Class clsSMSProduct
                                   ByVal strProductCustomText3 As String, ByVal strProductCustomText4 As String, ByVal strProductCustomText5 As String,
                                   ByVal intPackSizeID As Integer?, ByVal strProductReplacementCode1 As String, ByVal strProductReplacementCode2 As String, ByVal blnProductExcludeOrderSearch As Boolean?,
                                   ByVal dtProductLastSyncBL As Date?, ByVal dtProductLastSyncBN As Date?, ByVal dtProductLastSyncFS As Date?, ByVal decProductMinPrice As Decimal?, ByVal strProductGLCode As String,
-                                  ByVal guidGSTSettingID As Guid?, ByVal intPackSizeQTY As Integer?, ByVal blnIsTradeItem As Boolean?) As Integer
-        Dim lstValues As New List(Of KeyValuePair(Of String, Object)) From {
-            New KeyValuePair(Of String, Object)("ProductPLUCode", strProductPLUCode), New KeyValuePair(Of String, Object)("ProductTypeID", intProductTypeID),
-            New KeyValuePair(Of String, Object)("ProductDescription", strProductDescription), New KeyValuePair(Of String, Object)("ProductPackagingID", intProductPackagingID),
-            New KeyValuePair(Of String, Object)("ProductPrice", decProductPrice), New KeyValuePair(Of String, Object)("ProductInactive", blnProductInactive),
-            New KeyValuePair(Of String, Object)("ProductWeightBased", blnProductWeightBased), New KeyValuePair(Of String, Object)("ProductEANBarcode", lngProductEANBarcode),
-            New KeyValuePair(Of String, Object)("ProductCypherType", strProductCypherType), New KeyValuePair(Of String, Object)("CompanyTypeID", intCompanyTypeID),
-            New KeyValuePair(Of String, Object)("ProductAccountingCode", strProductAccountingCode), New KeyValuePair(Of String, Object)("ProductLocationID", intProductLocationID),
-            New KeyValuePair(Of String, Object)("ProductTax", blnProductTax), New KeyValuePair(Of String, Object)("ProductWeight", decProductWeight),
-            New KeyValuePair(Of String, Object)("ProductTypeOrder", strProductTypeOrder), New KeyValuePair(Of String, Object)("SpecieCode", shtSpecieCode),
-            New KeyValuePair(Of String, Object)("ProductAreaID", intProductAreaID), New KeyValuePair(Of String, Object)("ProductGroupID", intProductGroupID),
-            New KeyValuePair(Of String, Object)("ProductCost", decProductCost), New KeyValuePair(Of String, Object)("ProductCustomText1", strProductCustomText1),
-            New KeyValuePair(Of String, Object)("ProductCustomText2", strProductCustomText2), New KeyValuePair(Of String, Object)("ProductCustomText3", strProductCustomText3),
-            New KeyValuePair(Of String, Object)("ProductCustomText4", strProductCustomText4), New KeyValuePair(Of String, Object)("ProductCustomText5", strProductCustomText5),
-            New KeyValuePair(Of String, Object)("ProductCustomerCode", strProductCustomerCode), New KeyValuePair(Of String, Object)("ProductOrderWarn", blnProductOrderWarn),
-            New KeyValuePair(Of String, Object)("ProductBrandName", strProductBrandName), New KeyValuePair(Of String, Object)("UnitOfMeasureID", intUnitOfMeasureID),
-            New KeyValuePair(Of String, Object)("ProductCurrentQTY", decProductCurrentQTY), New KeyValuePair(Of String, Object)("ProductCurrentWeight", decProductCurrentWeight),
-            New KeyValuePair(Of String, Object)("PackSizeID", intPackSizeID), New KeyValuePair(Of String, Object)("ProductReplacementCode1", strProductReplacementCode1),
-            New KeyValuePair(Of String, Object)("ProductReplacementCode2", strProductReplacementCode2), New KeyValuePair(Of String, Object)("ProductExcludeOrderSearch", blnProductExcludeOrderSearch),
-            New KeyValuePair(Of String, Object)("ProductLastSyncBL", dtProductLastSyncBL), New KeyValuePair(Of String, Object)("ProductLastSyncBN", dtProductLastSyncBN),
-            New KeyValuePair(Of String, Object)("ProductLastSyncFS", dtProductLastSyncFS), New KeyValuePair(Of String, Object)("ProductMinPrice", decProductMinPrice),
-            New KeyValuePair(Of String, Object)("ProductGLCode", strProductGLCode), New KeyValuePair(Of String, Object)("GSTSettingID", guidGSTSettingID),
-            New KeyValuePair(Of String, Object)("PackSizeQTY", intPackSizeQTY), New KeyValuePair(Of String, Object)("IsTradeItem", blnIsTradeItem)}
-        Dim adecPrices() As Decimal? = {decPrice1, decPrice2, decPrice3, decPrice4, decPrice5, decPrice6, decPrice7, decPrice8, decPrice9, decPrice10, decPrice11, decPrice12, decPrice13, decPrice14, decPrice15,
-                                        decPrice16, decPrice17, decPrice18, decPrice19, decPrice20, decPrice21, decPrice22, decPrice23, decPrice24, decPrice25, decPrice26, decPrice27, decPrice28, decPrice29, decPrice30}
+                                  ByVal guidGSTSettingID As Guid?, ByVal intPackSizeQTY As Decimal?, ByVal blnIsTradeItem As Boolean?) As Integer
+        Return InsertRow(cnn, New Dictionary(Of String, Object) From {
+            {"ProductPLUCode", strProductPLUCode}, {"ProductTypeID", intProductTypeID}, {"ProductDescription", strProductDescription}, {"ProductPackagingID", intProductPackagingID},
+            {"ProductPrice", decProductPrice}, {"ProductInactive", blnProductInactive}, {"ProductWeightBased", blnProductWeightBased}, {"ProductEANBarcode", lngProductEANBarcode},
+            {"CyhperType", strProductCypherType}, {"CompanyTypeID", intCompanyTypeID}, {"ProductAccountingCode", strProductAccountingCode}, {"ProductLocationID", intProductLocationID},
+            {"ProductTax", blnProductTax}, {"ProductWeight", decProductWeight}, {"ProductTypeOrder", strProductTypeOrder}, {"SpecieCode", shtSpecieCode},
+            {"ProductAreaID", intProductAreaID}, {"ProductGroupID", intProductGroupID}, {"ProductCost", decProductCost}, {"ProductCustomText1", strProductCustomText1},
+            {"ProductCustomText2", strProductCustomText2}, {"ProductCustomText3", strProductCustomText3}, {"ProductCustomText4", strProductCustomText4}, {"ProductCustomText5", strProductCustomText5},
+            {"ProductCustomerCode", strProductCustomerCode}, {"ProductOrderWarn", blnProductOrderWarn}, {"ProductBrandName", strProductBrandName}, {"UnitOfMeasureID", intUnitOfMeasureID},
+            {"ProductCurrentQTY", decProductCurrentQTY}, {"ProductCurrentWeight", decProductCurrentWeight}, {"PackSizeID", intPackSizeID}, {"ProductReplacementCode1", strProductReplacementCode1},
+            {"ProductReplacementCode2", strProductReplacementCode2}, {"ProductExcludeOrderSearch", blnProductExcludeOrderSearch}, {"ProductLastSyncBL", dtProductLastSyncBL},
+            {"ProductLastSyncBN", dtProductLastSyncBN}, {"ProductLastSyncFS", dtProductLastSyncFS}, {"ProductMinPrice", decProductMinPrice}, {"ProductGLCode", strProductGLCode},
+            {"GSTSettingID", guidGSTSettingID}, {"PackSizeQTY", intPackSizeQTY}, {"IsTradeItem", blnIsTradeItem}},
+            {decPrice1, decPrice2, decPrice3, decPrice4, decPrice5, decPrice6, decPrice7, decPrice8, decPrice9, decPrice10, decPrice11, decPrice12, decPrice13, decPrice14, decPrice15,
+             decPrice16, decPrice17, decPrice18, decPrice19, decPrice20, decPrice21, decPrice22, decPrice23, decPrice24, decPrice25, decPrice26, decPrice27, decPrice28, decPrice29, decPrice30})
+    End Function
+
+    ''' <summary>The form the Sybiz product import calls: each value goes to the Product column its name gives, with the unit, synch flag, category and freight cost.</summary>
+    Friend Shared Function Insert(ByVal cnn As SqlConnection, ByVal strProductPLUCode As String, ByVal intProductTypeID As Integer, ByVal vcProductDescription As String, ByVal intProductPackagingID As Integer, ByVal decProductPrice As Decimal,
+                                  ByVal decPriceLvl1 As Decimal, ByVal decPriceLvl2 As Decimal, ByVal decPriceLvl3 As Decimal, ByVal decPriceLvl4 As Decimal, ByVal decPriceLvl5 As Decimal, ByVal decPriceLvl6 As Decimal, ByVal decPriceLvl7 As Decimal,
+                                  ByVal decPriceLvl8 As Decimal, ByVal decPriceLvl9 As Decimal, ByVal decPriceLvl10 As Decimal, ByVal decPriceLvl11 As Decimal, ByVal decPriceLvl12 As Decimal, ByVal decPriceLvl13 As Decimal, ByVal decPriceLvl14 As Decimal,
+                                  ByVal decPriceLvl15 As Decimal, ByVal decPriceLvl16 As Decimal, ByVal decPriceLvl17 As Decimal, ByVal decPriceLvl18 As Decimal, ByVal decPriceLvl19 As Decimal, ByVal decPriceLvl20 As Decimal,
+                                  ByVal bdeProductInactive As Boolean, ByVal bdeProductWeightBased As Boolean, ByVal lngCompanyTypeID As Long, ByVal vcProductEANBarcode As String, ByVal cphCyhperType As Short, ByVal vcProductAccountingCode As String,
+                                  ByVal intProductLocationID As Integer, ByVal intProductTax As Boolean, ByVal decProductWeight As Decimal, ByVal vcProductUnit As String, ByVal intProductTypeOrder As Short, ByVal intProductAreaID As Integer,
+                                  ByVal intProductGroupID As Integer, ByVal decProductCost As Decimal, ByVal vcProductCustomText2 As String, ByVal vcProductCustomText1 As String, ByVal vcProductCustomerCode As String, ByVal bitProductOrderWarn As Boolean,
+                                  ByVal vcProductBrandName As String, ByVal intUnitOfMeasureID As Integer, ByVal decProductCurrentQTY As Decimal, ByVal decProductCurrentWeight As Decimal,
+                                  ByVal decPriceLvl21 As Decimal, ByVal decPriceLvl22 As Decimal, ByVal decPriceLvl23 As Decimal, ByVal decPriceLvl24 As Decimal, ByVal decPriceLvl25 As Decimal,
+                                  ByVal decPriceLvl26 As Decimal, ByVal decPriceLvl27 As Decimal, ByVal decPriceLvl28 As Decimal, ByVal decPriceLvl29 As Decimal, ByVal decPriceLvl30 As Decimal,
+                                  ByVal vcProductCustomText3 As String, ByVal vcProductCustomText4 As String, ByVal vcProductCustomText5 As String, ByVal intPackSizeID As Integer, ByVal vcProductReplacementCode1 As String,
+                                  ByVal vcProductReplacementCode2 As String, ByVal bitProductIsSynch As Boolean, ByVal dtProductLastSyncBL As Date, ByVal dtProductLastSyncBN As Date, ByVal dtProductLastSyncFS As Date,
+                                  ByVal decProductMinPrice As Decimal, ByVal vcProductGLCode As String, ByVal guidProductCategoryID As Guid, ByVal decProductFeightCost As Decimal, ByVal bitProductExcludeOrderSearch As Boolean) As Integer
+        Return InsertRow(cnn, New Dictionary(Of String, Object) From {
+            {"ProductPLUCode", strProductPLUCode}, {"ProductTypeID", intProductTypeID}, {"ProductDescription", vcProductDescription}, {"ProductPackagingID", intProductPackagingID},
+            {"ProductPrice", decProductPrice}, {"ProductInactive", bdeProductInactive}, {"ProductWeightBased", bdeProductWeightBased}, {"CompanyTypeID", lngCompanyTypeID},
+            {"ProductEANBarcode", vcProductEANBarcode}, {"CyhperType", cphCyhperType}, {"ProductAccountingCode", vcProductAccountingCode}, {"ProductLocationID", intProductLocationID},
+            {"ProductTax", intProductTax}, {"ProductWeight", decProductWeight}, {"ProductUnit", vcProductUnit}, {"ProductTypeOrder", intProductTypeOrder},
+            {"ProductAreaID", intProductAreaID}, {"ProductGroupID", intProductGroupID}, {"ProductCost", decProductCost}, {"ProductCustomText1", vcProductCustomText1},
+            {"ProductCustomText2", vcProductCustomText2}, {"ProductCustomText3", vcProductCustomText3}, {"ProductCustomText4", vcProductCustomText4}, {"ProductCustomText5", vcProductCustomText5},
+            {"ProductCustomerCode", vcProductCustomerCode}, {"ProductOrderWarn", bitProductOrderWarn}, {"ProductBrandName", vcProductBrandName}, {"UnitOfMeasureID", intUnitOfMeasureID},
+            {"ProductCurrentQTY", decProductCurrentQTY}, {"ProductCurrentWeight", decProductCurrentWeight}, {"PackSizeID", intPackSizeID}, {"ProductReplacementCode1", vcProductReplacementCode1},
+            {"ProductReplacementCode2", vcProductReplacementCode2}, {"ProductIsSynch", bitProductIsSynch}, {"ProductLastSyncBL", dtProductLastSyncBL}, {"ProductLastSyncBN", dtProductLastSyncBN},
+            {"ProductLastSyncFS", dtProductLastSyncFS}, {"ProductMinPrice", decProductMinPrice}, {"ProductGLCode", vcProductGLCode}, {"ProductCategoryID", guidProductCategoryID},
+            {"ProductFeightCost", decProductFeightCost}, {"ProductExcludeOrderSearch", bitProductExcludeOrderSearch}},
+            {decPriceLvl1, decPriceLvl2, decPriceLvl3, decPriceLvl4, decPriceLvl5, decPriceLvl6, decPriceLvl7, decPriceLvl8, decPriceLvl9, decPriceLvl10, decPriceLvl11, decPriceLvl12, decPriceLvl13, decPriceLvl14, decPriceLvl15,
+             decPriceLvl16, decPriceLvl17, decPriceLvl18, decPriceLvl19, decPriceLvl20, decPriceLvl21, decPriceLvl22, decPriceLvl23, decPriceLvl24, decPriceLvl25, decPriceLvl26, decPriceLvl27, decPriceLvl28, decPriceLvl29, decPriceLvl30})
+    End Function
+
+    ''' <summary>Inserts one Product row from the column values and the 30 price levels (PriceLvl1 to PriceLvl30).</summary>
+    Private Shared Function InsertRow(ByVal cnn As SqlConnection, ByVal dicValues As Dictionary(Of String, Object), ByVal aobjPriceLevels As IList) As Integer
         For intLevel As Integer = 1 To 30
-            lstValues.Add(New KeyValuePair(Of String, Object)("ProductPrice" & intLevel, adecPrices(intLevel - 1)))
+            dicValues.Add("PriceLvl" & intLevel, aobjPriceLevels(intLevel - 1))
         Next
         Try
-            Using cmd As SqlCommand = SqlCommandFactory.Create("INSERT INTO [Product] (" & String.Join(", ", lstValues.Select(Function(kv) "[" & kv.Key & "]")) & ") VALUES (" &
-                                                               String.Join(", ", lstValues.Select(Function(kv) "@" & kv.Key)) & "); SELECT CAST(SCOPE_IDENTITY() AS int)", cnn, Nothing)
-                For Each kv In lstValues
+            Using cmd As SqlCommand = SqlCommandFactory.Create("INSERT INTO [Product] (" & String.Join(", ", dicValues.Keys.Select(Function(k) "[" & k & "]")) & ") VALUES (" &
+                                                               String.Join(", ", dicValues.Keys.Select(Function(k) "@" & k)) & "); SELECT CAST(SCOPE_IDENTITY() AS int)", cnn, Nothing)
+                For Each kv In dicValues
                     cmd.Parameters.AddWithValue("@" & kv.Key, If(kv.Value, DBNull.Value))
                 Next
                 Return CInt(cmd.ExecuteScalar())
