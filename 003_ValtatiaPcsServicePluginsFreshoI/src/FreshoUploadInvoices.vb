@@ -525,7 +525,7 @@ Public Class FreshoUploadInvoices
                 quantity = line.OrderItemQuantity.Value
             End If
 
-            Dim subTotal As Decimal = quantity
+            Dim subTotal As Decimal = quantity * line.ItemUnitPrice
             ' The line's tax flag takes precedence over the product's. The product flag is only
             ' read when the line flag is Nothing. A true flag applies TaxMult, and false gives
             ' zero tax.

@@ -6,7 +6,7 @@ Partial Public Class DbPcsLot
 
 
 	''' <summary>
-	''' The new flag starts True for every instance, and no member here changes it.
+	''' The new flag starts True for a new lot; a lot read from the database starts False.
 	''' </summary>
 	Dim m_blnIsNew As Boolean = True
 

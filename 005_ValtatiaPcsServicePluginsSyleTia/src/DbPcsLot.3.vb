@@ -25,6 +25,7 @@ Partial Public Class DbPcsLot
         ' to the field's type throws InvalidCastException. This applies here and to the date,
         ' lot number, pen, NLIS mode, species, grade, head count, tail tag, trim, note,
         ' default price, MSA number and lot-processed columns.
+        m_blnIsNew = False
         If (oOrdinals.FieldfldLotID > -1) Then m_lngfldLotID = drReader.Item(oOrdinals.FieldfldLotID)
         If (oOrdinals.FieldfldDate > -1) Then m_dfldDate = drReader.Item(oOrdinals.FieldfldDate)
         If (oOrdinals.FieldfldLotNumber > -1) Then m_intfldLotNumber = drReader.Item(oOrdinals.FieldfldLotNumber)

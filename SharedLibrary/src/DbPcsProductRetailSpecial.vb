@@ -18,9 +18,12 @@ Public Class DbPcsProductRetailSpecial
     ''' and/or one company, or for all of them where the argument is Nothing.
     ''' </summary>
     Public Shared Function LoadAllRelevantAsync(strProductCode As String, lngCompanyID As Long?, dDate As Date, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbPcsProductRetailSpecial))
-        Return LoadListAsync(Of DbPcsProductRetailSpecial)("SELECT * FROM [ProductRetailSpecial] WHERE (@ProductCode IS NULL OR [fldProductCode] = @ProductCode) AND (@CompanyID IS NULL OR [fldProductRetailSpecialCompanyID] = @CompanyID)" &
-                                    " AND ([fldProductRetailSpecialStartDate] IS NULL OR [fldProductRetailSpecialStartDate] <= @Date) AND ([fldProductRetailSpecialEndDate] IS NULL OR [fldProductRetailSpecialEndDate] >= @Date)",
-                                    scConnection, stTransaction, CreateParam("@ProductCode", strProductCode), CreateParam("@CompanyID", lngCompanyID), CreateParam("@Date", dDate))
+        Dim lstParams As New List(Of SqlParameter) From {CreateParam("@Date", dDate)}
+        Dim strSql As String = "SELECT * FROM [ProductRetailSpecial] WHERE ([fldProductRetailSpecialStartDate] IS NULL OR [fldProductRetailSpecialStartDate] <= @Date)" &
+            " AND ([fldProductRetailSpecialEndDate] IS NULL OR [fldProductRetailSpecialEndDate] >= @Date)" &
+            OptionalFilter("[fldProductCode] = @ProductCode", "@ProductCode", strProductCode, lstParams) &
+            OptionalFilter("[fldProductRetailSpecialCompanyID] = @CompanyID", "@CompanyID", lngCompanyID, lstParams)
+        Return LoadListAsync(Of DbPcsProductRetailSpecial)(strSql, scConnection, stTransaction, lstParams.ToArray())
     End Function
 
 End Class

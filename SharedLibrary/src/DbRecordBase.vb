@@ -86,6 +86,16 @@ Public MustInherit Class DbRecordBase
     End Function
 
     ''' <summary>
+    ''' " AND (strCondition)" with its parameter added to lstParams when objValue is given, else an
+    ''' empty text: a filter that a value of Nothing leaves out.
+    ''' </summary>
+    Protected Shared Function OptionalFilter(strCondition As String, strParam As String, objValue As Object, lstParams As List(Of SqlParameter)) As String
+        If objValue Is Nothing Then Return String.Empty
+        lstParams.Add(CreateParam(strParam, objValue))
+        Return $" AND ({strCondition})"
+    End Function
+
+    ''' <summary>
     ''' Inserts a new record (reading back an identity key) or updates an existing one by its key.
     ''' </summary>
     Private Function CreateSave(strTable As String, strKey As String, blnIdentity As Boolean, scConnection As SqlConnection, stTransaction As SqlTransaction) As SqlCommand

@@ -33,9 +33,12 @@ Public Class DbSmsOrder
     ''' (a limit of Nothing is no limit), oldest first.
     ''' </summary>
     Public Shared Function LoadAllReadyToInvoiceAsync(strOrderSource As String, intMinOrderID As Integer?, dMinOrderedDate As Date?, dMinCheckoutDate As Date?, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsOrder))
-        Return LoadListAsync(Of DbSmsOrder)("SELECT * FROM [Orders] WHERE [OrderSource] = @Source AND [OrderCheckoutDate] IS NOT NULL AND ([OrderUploaded] IS NULL OR [OrderUploaded] = 0)" &
-                                    " AND (@MinOrderID IS NULL OR [OrderID] >= @MinOrderID) AND (@MinOrderedDate IS NULL OR [OrderedDate] >= @MinOrderedDate) AND (@MinCheckoutDate IS NULL OR [OrderCheckoutDate] >= @MinCheckoutDate) ORDER BY [OrderID]",
-                                    scConnection, stTransaction, CreateParam("@Source", strOrderSource), CreateParam("@MinOrderID", intMinOrderID), CreateParam("@MinOrderedDate", dMinOrderedDate), CreateParam("@MinCheckoutDate", dMinCheckoutDate))
+        Dim lstParams As New List(Of SqlParameter) From {CreateParam("@Source", strOrderSource)}
+        Dim strSql As String = "SELECT * FROM [Orders] WHERE [OrderSource] = @Source AND [OrderCheckoutDate] IS NOT NULL AND ([OrderUploaded] IS NULL OR [OrderUploaded] = 0)" &
+            OptionalFilter("[OrderID] >= @MinOrderID", "@MinOrderID", intMinOrderID, lstParams) &
+            OptionalFilter("[OrderedDate] >= @MinOrderedDate", "@MinOrderedDate", dMinOrderedDate, lstParams) &
+            OptionalFilter("[OrderCheckoutDate] >= @MinCheckoutDate", "@MinCheckoutDate", dMinCheckoutDate, lstParams) & " ORDER BY [OrderID]"
+        Return LoadListAsync(Of DbSmsOrder)(strSql, scConnection, stTransaction, lstParams.ToArray())
     End Function
 
     Public Function SaveAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task

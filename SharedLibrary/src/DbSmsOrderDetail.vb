@@ -6,7 +6,7 @@ Imports System.Data.SqlClient
 Public Class DbSmsOrderDetail
     Inherits DbRecordBase
 
-    Public Property OrdersDetailID As Integer
+    Public Property OrderDetailsID As Integer
     Public Property OrderID As Integer
     Public Property ProductID As Integer
     Public Property OrdersDetailItemType As String
@@ -21,11 +21,11 @@ Public Class DbSmsOrderDetail
     Public Property OrdersDetailMetaData As String
 
     Public Shared Function LoadByOrderIDAsync(intOrderID As Integer, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsOrderDetail))
-        Return LoadListAsync(Of DbSmsOrderDetail)("SELECT * FROM [OrdersDetails] WHERE [OrderID] = @OrderID ORDER BY [OrdersDetailID]", scConnection, stTransaction, CreateParam("@OrderID", intOrderID))
+        Return LoadListAsync(Of DbSmsOrderDetail)("SELECT * FROM [OrdersDetails] WHERE [OrderID] = @OrderID ORDER BY [OrderDetailsID]", scConnection, stTransaction, CreateParam("@OrderID", intOrderID))
     End Function
 
     Public Function SaveAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task
-        Return SaveRecordAsync("OrdersDetails", "OrdersDetailID", True, scConnection, stTransaction)
+        Return SaveRecordAsync("OrdersDetails", "OrderDetailsID", True, scConnection, stTransaction)
     End Function
 
 End Class

@@ -18,9 +18,12 @@ Public Class DbSmsProductException
     ''' product and/or one company, or for all of them where the argument is Nothing.
     ''' </summary>
     Public Shared Function LoadAllRelevantAsync(intProductID As Integer?, intCompanyID As Integer?, dDate As Date, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsProductException))
-        Return LoadListAsync(Of DbSmsProductException)("SELECT * FROM [ProductException] WHERE (@ProductID IS NULL OR [ProductID] = @ProductID) AND (@CompanyID IS NULL OR [CompanyID] = @CompanyID)" &
-                                    " AND ([ProductExceptionStartDate] IS NULL OR [ProductExceptionStartDate] <= @Date) AND ([ProductExceptionEndDate] IS NULL OR [ProductExceptionEndDate] >= @Date)",
-                                    scConnection, stTransaction, CreateParam("@ProductID", intProductID), CreateParam("@CompanyID", intCompanyID), CreateParam("@Date", dDate))
+        Dim lstParams As New List(Of SqlParameter) From {CreateParam("@Date", dDate)}
+        Dim strSql As String = "SELECT * FROM [ProductException] WHERE ([ProductExceptionStartDate] IS NULL OR [ProductExceptionStartDate] <= @Date)" &
+            " AND ([ProductExceptionEndDate] IS NULL OR [ProductExceptionEndDate] >= @Date)" &
+            OptionalFilter("[ProductID] = @ProductID", "@ProductID", intProductID, lstParams) &
+            OptionalFilter("[CompanyID] = @CompanyID", "@CompanyID", intCompanyID, lstParams)
+        Return LoadListAsync(Of DbSmsProductException)(strSql, scConnection, stTransaction, lstParams.ToArray())
     End Function
 
 End Class

@@ -25,8 +25,6 @@ Public Class GarrolorUploadTests
     <Fact>
     Public Sub UploadsOrdersWithItemsAndMarksThemSynchronised()
         Dim strKey As String = Guid.NewGuid().ToString("N").Substring(0, 8)
-        PcsServiceHost.SchemaUpdater.Apply(SMS, "<Database><Table Name=""FreightCompany""><Column Name=""FreightCompanyID"" Type=""int"" Identity=""true"" PrimaryKey=""true"" />" &
-            "<Column Name=""FreightCompanyDescription"" Type=""nvarchar(50)"" Nullable=""true"" /></Table><Table Name=""Orders""><Column Name=""FreightCompanyID"" Type=""int"" Nullable=""true"" /></Table></Database>")
         Dim intFreight = Exec(SMS, "INSERT INTO FreightCompany (FreightCompanyDescription) VALUES (@p0); SELECT CAST(SCOPE_IDENTITY() AS int)", "G" & strKey)
         Dim intID As Integer = New Random().Next(100000, 999999)
         Exec(SMS, "INSERT INTO State (StateID, StateName) VALUES (@p0, 'VIC')", intID)
