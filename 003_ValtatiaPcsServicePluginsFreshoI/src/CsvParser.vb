@@ -18,8 +18,8 @@ Public Class CsvColumnNameAttribute
         End Get
     End Property
     ''' <summary>
-    ''' Only CsvGenerator reads this name; CsvParser matches headers against XmlElementAttribute
-    ''' names and property names instead.
+    ''' CsvGenerator writes this name as the column header, and CsvParser matches headers against it
+    ''' before XmlElementAttribute names and property names.
     ''' </summary>
     Public Sub New(name As String)
         MyBase.New()

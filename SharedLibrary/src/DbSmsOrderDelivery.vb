@@ -6,7 +6,7 @@ Imports System.Data.SqlClient
 Public Class DbSmsOrderDelivery
     Inherits DbRecordBase
 
-    Public Property OrderDeliveryID As Integer
+    Public Property OrderDeliveryID As Guid
     Public Property OrderID As Integer
     Public Property OrderDeliveryOnlineOrderID As String
     Public Property OrderDeliveryEmail As String
@@ -33,7 +33,7 @@ Public Class DbSmsOrderDelivery
     End Function
 
     Public Function SaveAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task
-        Return SaveRecordAsync("OrdersDelivery", "OrderDeliveryID", True, scConnection, stTransaction)
+        Return SaveRecordAsync("OrdersDelivery", "OrderDeliveryID", False, scConnection, stTransaction)
     End Function
 
 End Class

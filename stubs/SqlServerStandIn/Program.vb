@@ -61,6 +61,7 @@ Public Module Program
                     "CREATE FUNCTION getutcdate() RETURNS timestamp LANGUAGE sql AS 'SELECT (now() AT TIME ZONE ''utc'')::timestamp(3)'",
                     "CREATE FUNCTION newid() RETURNS uuid LANGUAGE sql AS 'SELECT gen_random_uuid()'",
                     "CREATE FUNCTION len(text) RETURNS int LANGUAGE sql AS 'SELECT length(rtrim($1))'",
+                    "CREATE FUNCTION len(numeric) RETURNS int LANGUAGE sql AS 'SELECT length($1::text)'",
                     "CREATE FUNCTION charindex(text, text) RETURNS int LANGUAGE sql AS 'SELECT strpos($2, $1)'",
                     "CREATE FUNCTION format(timestamp, text) RETURNS text LANGUAGE sql AS 'SELECT to_char($1, replace(replace(replace(replace(replace($2, ''yyyy'', ''YYYY''), ''dd'', ''DD''), ''HH'', ''HH24''), ''mm'', ''MI''), ''ss'', ''SS''))'",
                     "CREATE FUNCTION scope_identity() RETURNS numeric LANGUAGE plpgsql AS 'BEGIN RETURN lastval(); EXCEPTION WHEN OTHERS THEN RETURN NULL; END'"})

@@ -232,6 +232,10 @@ Public Class TSqlRewriter
         For intIndex As Integer = 0 To lstTokens.Count - 3
             If lstTokens(intIndex).Up = "DECLARE" AndAlso lstTokens(intIndex + 1).Kind = "v"c AndAlso lstTokens(intIndex + 2).Up = "TABLE" Then hsTableVariables.Add(lstTokens(intIndex + 1).Up)
         Next
+        ' The dbo. prefix goes first, so that no rewrite below keeps it inside the text it builds (CONVERT).
+        For intIndex As Integer = lstTokens.Count - 2 To 0 Step -1
+            If lstTokens(intIndex).Up = "DBO" AndAlso lstTokens(intIndex + 1).Text = "." Then lstTokens.RemoveRange(intIndex, 2)
+        Next
         Dim intPos As Integer = 0
         While intPos < lstTokens.Count
             Dim tkToken As Tok = lstTokens(intPos)
@@ -240,8 +244,9 @@ Public Class TSqlRewriter
                 lstTokens(intPos) = New Tok(PgName(tkToken.Text), "i"c)
             ElseIf tkToken.Up = "COLLATE" AndAlso tkNext.Kind = "w"c Then
                 lstTokens.RemoveRange(intPos, 2) : Continue While
-            ElseIf tkToken.Up = "DBO" AndAlso tkNext.Text = "." Then
-                lstTokens.RemoveRange(intPos, 2) : Continue While
+            ElseIf tkToken.Up = "AS" AndAlso tkNext.Kind = "s"c Then
+                ' A column alias written as a string: AS 'TotalQTY'.
+                lstTokens(intPos + 1) = New Tok(PgName(tkNext.Text.Trim("'"c)), "i"c)
             ElseIf tkToken.Up = "@@IDENTITY" Then
                 lstTokens(intPos) = New Tok("scope_identity()", "w"c)
             ElseIf tkToken.Up = "COUNT" AndAlso tkNext.Text = "(" AndAlso Not (intPos > 0 AndAlso lstTokens(intPos - 1).Text = "CAST(") Then
