@@ -102,7 +102,7 @@ Friend MustInherit Class BusinessLogic
 
     Private Shared Function GetSmsPrice(smsProduct As DbSmsProduct, intSmsPriceLevel As Integer) As Decimal?
         If intSmsPriceLevel = 0 Then Return smsProduct.ProductPrice
-        Return CType(GetType(DbSmsProduct).GetProperty($"ProductPrice{intSmsPriceLevel}")?.GetValue(smsProduct), Decimal?)
+        Return CType(GetType(DbSmsProduct).GetProperty($"PriceLvl{intSmsPriceLevel}")?.GetValue(smsProduct), Decimal?)
     End Function
 
     Private Function PassesFilter(lstFilter As List(Of String), strValue As String) As Boolean
@@ -112,7 +112,7 @@ Friend MustInherit Class BusinessLogic
     Private Function PassesFilters(smsProduct As DbSmsProduct) As Boolean
         Dim pfFilters = _taskData.ProductFilters
         Return PassesFilter(pfFilters.ProductSpeciesFilter, _lookups.SmsSpeciesLookup(smsProduct.SpecieCode.GetValueOrDefault).FirstOrDefault()?.SpecieDescription) AndAlso
-            PassesFilter(pfFilters.ProductTypeFilter, _lookups.SmsProductTypeLookup(smsProduct.ProductTypeID.GetValueOrDefault).FirstOrDefault()?.ProductTypeDescription) AndAlso
+            PassesFilter(pfFilters.ProductTypeFilter, _lookups.SmsProductTypeLookup(smsProduct.ProductTypeID.GetValueOrDefault).FirstOrDefault()?.ProductType) AndAlso
             PassesFilter(pfFilters.ProductLocationFilter, _lookups.SmsProductLocationLookup(smsProduct.ProductLocationID.GetValueOrDefault).FirstOrDefault()?.ProductLocationDescription) AndAlso
             PassesFilter(pfFilters.ProductCategoryFilter, _lookups.SmsProductCategoryLookup(smsProduct.ProductCategoryID.GetValueOrDefault).FirstOrDefault()?.ProductCategoryDescription) AndAlso
             PassesFilter(pfFilters.ProductGroupFilter, _lookups.SmsProductGroupLookup(smsProduct.ProductGroupID.GetValueOrDefault).FirstOrDefault()?.ProductGroupDescription) AndAlso
@@ -125,20 +125,20 @@ Friend MustInherit Class BusinessLogic
     Protected Function GetProductField(pufMapping As ProductUploadFieldSourceMapping, smsProduct As DbSmsProduct, pcsProduct As DbPcsProduct) As String
         Select Case pufMapping
             Case ProductUploadFieldSourceMapping.None : Return Nothing
-            Case ProductUploadFieldSourceMapping.PCSWeightBasedKgEa : Return If(pcsProduct Is Nothing, Nothing, If(pcsProduct.fldProductWeightBased, "KG", "EA"))
+            Case ProductUploadFieldSourceMapping.PCSWeightBasedKgEa : Return If(pcsProduct Is Nothing, Nothing, If(pcsProduct.fldProductWeightBase, "KG", "EA"))
             Case ProductUploadFieldSourceMapping.SMSWeightBasedKgEa : Return If(smsProduct.ProductWeightBased, "KG", "EA")
-            Case ProductUploadFieldSourceMapping.PCSWeightBasedKiloEach : Return If(pcsProduct Is Nothing, Nothing, If(pcsProduct.fldProductWeightBased, "KILO", "EACH"))
+            Case ProductUploadFieldSourceMapping.PCSWeightBasedKiloEach : Return If(pcsProduct Is Nothing, Nothing, If(pcsProduct.fldProductWeightBase, "KILO", "EACH"))
             Case ProductUploadFieldSourceMapping.SMSWeightBasedKiloEach : Return If(smsProduct.ProductWeightBased, "KILO", "EACH")
-            Case ProductUploadFieldSourceMapping.PCSProductOrderType : Return pcsProduct?.fldProductOrderType
+            Case ProductUploadFieldSourceMapping.PCSProductOrderType : Return _lookups.PcsProductAdditionalLookup(pcsProduct?.fldProductCode).FirstOrDefault()?.ProductOrderType
             Case ProductUploadFieldSourceMapping.SMSProductTypeOrder : Return smsProduct.ProductTypeOrder
-            Case ProductUploadFieldSourceMapping.PCSGradeDescription : Return _lookups.PcsGradeLookup(pcsProduct?.fldGradeCode).FirstOrDefault()?.fldGradeDescription
-            Case ProductUploadFieldSourceMapping.SMSCypherType : Return smsProduct.ProductCypherType
+            Case ProductUploadFieldSourceMapping.PCSGradeDescription : Return _lookups.PcsGradeLookup(pcsProduct?.fldProductGrade).FirstOrDefault()?.fldGradeDescription
+            Case ProductUploadFieldSourceMapping.SMSCypherType : Return smsProduct.CyhperType
             Case ProductUploadFieldSourceMapping.PCSSpeciesCodeDescription : Return _lookups.PcsSpeciesLookup(If(pcsProduct?.fldSpecieCode, 0S)).FirstOrDefault()?.fldSpecieDescription
             Case ProductUploadFieldSourceMapping.SMSSpeciesCodeDescription : Return _lookups.SmsSpeciesLookup(smsProduct.SpecieCode.GetValueOrDefault).FirstOrDefault()?.SpecieDescription
-            Case ProductUploadFieldSourceMapping.PCSProductPackage : Return _lookups.PcsPackageLookup(pcsProduct?.fldPackageCode).FirstOrDefault()?.DisplayName()
+            Case ProductUploadFieldSourceMapping.PCSProductPackage : Return _lookups.PcsPackageLookup(pcsProduct?.fldProductPackage).FirstOrDefault()?.DisplayName()
             Case ProductUploadFieldSourceMapping.SMSProductPackaging : Return _lookups.SmsProductPackagingLookup(smsProduct.ProductPackagingID.GetValueOrDefault).FirstOrDefault()?.DisplayName()
             Case ProductUploadFieldSourceMapping.PCSProductType : Return _lookups.PcsProductTypeLookup(If(pcsProduct?.fldProductTypeID, 0)).FirstOrDefault()?.fldProductTypeDescription
-            Case ProductUploadFieldSourceMapping.SMSProductType : Return _lookups.SmsProductTypeLookup(smsProduct.ProductTypeID.GetValueOrDefault).FirstOrDefault()?.ProductTypeDescription
+            Case ProductUploadFieldSourceMapping.SMSProductType : Return _lookups.SmsProductTypeLookup(smsProduct.ProductTypeID.GetValueOrDefault).FirstOrDefault()?.ProductType
             Case ProductUploadFieldSourceMapping.PCSProductLocation : Return _lookups.PcsProductLocationLookup(If(pcsProduct?.fldProductLocationID, 0L)).FirstOrDefault()?.fldProductLocationDescription
             Case ProductUploadFieldSourceMapping.SMSProductLocation : Return _lookups.SmsProductLocationLookup(smsProduct.ProductLocationID.GetValueOrDefault).FirstOrDefault()?.ProductLocationDescription
             Case ProductUploadFieldSourceMapping.PCSProductGeneralStatement : Return pcsProduct?.fldProductGeneralStatement
@@ -225,8 +225,8 @@ Friend MustInherit Class BusinessLogic
     ''' </summary>
     Private Function GetTemplatePrice(intProductID As Integer, intCompanyID As Integer?) As Decimal?
         Dim lstTemplateIDs = _lookups.SmsOrderTemplatelist.Where(Function(t) Object.Equals(t.CompanyID, intCompanyID)).Select(Function(t) t.OrderTemplateID).ToList()
-        Return _lookups.SmsOrderTemplateDetailList.Where(Function(d) d.ProductID = intProductID AndAlso d.OrderTemplateDetailPrice.HasValue AndAlso lstTemplateIDs.Contains(d.OrderTemplateID)).
-            Select(Function(d) d.OrderTemplateDetailPrice).Min()
+        Return _lookups.SmsOrderTemplateDetailList.Where(Function(d) d.ProductID = intProductID AndAlso d.OrderTemplatePrice.HasValue AndAlso lstTemplateIDs.Contains(d.OrderTemplateID)).
+            Select(Function(d) d.OrderTemplatePrice).Min()
     End Function
 
     ''' <summary>
@@ -283,7 +283,7 @@ Friend MustInherit Class BusinessLogic
                 .QuantityType = lpProduct.QuantityType,
                 .ProductGroup = CleanText(GetProductField(_taskData.FreshoProductGroupMapping, smsProduct, pcsProduct), _taskData.CategoryForceTitleCase),
                 .TaxApplicable = smsProduct.ProductTax.GetValueOrDefault(),
-                .CostPrice = smsProduct.ProductCostPrice,
+                .CostPrice = smsProduct.ProductCost,
                 .VisibilityGroup = CleanText(strVisibilityGroup, _taskData.CategoryForceTitleCase),
                 .MarketplaceCategory = CleanText(GetProductField(_taskData.FreshoMarketplaceCategoryMapping, smsProduct, pcsProduct), _taskData.CategoryForceTitleCase),
                 .ExtraProductDetails = CleanText(tsDetails.ResolveTags(lpProduct), False)
@@ -382,7 +382,7 @@ Friend MustInherit Class BusinessLogic
         If _taskData.EnableCompanyTemplatePrice Then decPrice = GetTemplatePrice(intProductID, smsCompany.CompanyID) * decMultiplier
         If _taskData.EnableCompanyPriceExceptionPrice Then
             Dim peException = _lookups.SmsProductExceptionLookup((intProductID, smsCompany.CompanyID)).FirstOrDefault()
-            If peException IsNot Nothing Then decPrice = peException.ProductExceptionPrice * decMultiplier
+            If peException IsNot Nothing Then decPrice = peException.ExceptionPrice * decMultiplier
         End If
         Dim intLevel As Integer? = _lookups.FreshoCompanyPriceLevelsLookup(smsCompany.CompanyID).FirstOrDefault().PriceLevel
         Dim decLevelPrice As Decimal? = If(intLevel.HasValue, lpProduct(intLevel.Value), Nothing)
@@ -429,10 +429,10 @@ Friend MustInherit Class BusinessLogic
         Dim lstResult As New List(Of RecentProduct)
         Using smsConn As New SqlConnection(_database.SmsConnectionString)
             Await smsConn.OpenAsync()
-            Using scCommand As New SqlCommand("SELECT o.[CompanyID], d.[ProductID], d.[OrdersDetailItemType], MAX(o.[OrderedDate]) AS [LastDate]" &
+            Using scCommand As New SqlCommand("SELECT o.[CompanyID], d.[ProductID], d.[OrderItemType], MAX(o.[OrderedDate]) AS [LastDate]" &
                                               " FROM [Orders] o INNER JOIN [OrdersDetails] d ON d.[OrderID] = o.[OrderID]" &
                                               " WHERE o.[CompanyID] IS NOT NULL AND o.[OrderedDate] >= @FromDate" &
-                                              " GROUP BY o.[CompanyID], d.[ProductID], d.[OrdersDetailItemType]", smsConn)
+                                              " GROUP BY o.[CompanyID], d.[ProductID], d.[OrderItemType]", smsConn)
                 scCommand.Parameters.AddWithValue("@FromDate", Date.Today.AddMonths(-_taskData.OrderHistoryMonths))
                 Using drReader = Await scCommand.ExecuteReaderAsync()
                     While Await drReader.ReadAsync()

@@ -1,16 +1,116 @@
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' One row of the SMS [ProductArea] table.
+''' One SMS ProductArea row.
 ''' </summary>
 Public Class DbSmsProductArea
-    Inherits DbRecordBase
 
-    Public Property ProductAreaID As Integer
-    Public Property ProductAreaDescription As String
+#Region " Constants "
 
-    Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsProductArea))
-        Return LoadListAsync(Of DbSmsProductArea)("SELECT * FROM [ProductArea]", scConnection, stTransaction)
-    End Function
+	Public Const SQLTIMEOUT As Integer = 30000
+
+#End Region
+
+#Region " Class Member Declarations "
+
+	Public Shared ReadOnly EscapedSelectFields As String() = {"[ProductAreaID]", "[ProductAreaDescription]"}
+	Private m_intProductAreaID As Integer
+	Private m_strProductAreaDescription As String
+
+#End Region
+
+#Region " Class Properties "
+
+	Public Property ProductAreaID As Integer
+		Get
+			Return m_intProductAreaID
+		End Get
+		Set(value As Integer)
+			m_intProductAreaID = value
+		End Set
+	End Property
+	Public Property ProductAreaDescription As String
+		Get
+			Return m_strProductAreaDescription
+		End Get
+		Set(value As String)
+			m_strProductAreaDescription = value
+		End Set
+	End Property
+
+#End Region
+
+#Region " Class Methods "
+
+	Public Sub New()
+	End Sub
+
+	''' <summary>
+	''' Reads the columns that Ordinals found in the reader; a column it did not find (-1) keeps its default.
+	''' </summary>
+	Public Sub New(drReader As SqlDataReader, oOrdinals As Ordinals)
+		If oOrdinals.FieldProductAreaID > -1 Then m_intProductAreaID = If(drReader.IsDBNull(oOrdinals.FieldProductAreaID), Nothing, CInt(drReader(oOrdinals.FieldProductAreaID)))
+		If oOrdinals.FieldProductAreaDescription > -1 Then m_strProductAreaDescription = If(drReader.IsDBNull(oOrdinals.FieldProductAreaDescription), Nothing, CStr(drReader(oOrdinals.FieldProductAreaDescription)))
+	End Sub
+
+	Public NotInheritable Class Ordinals
+		Public FieldProductAreaID As Integer
+		Public FieldProductAreaDescription As Integer
+		Public Sub New(drReader As SqlDataReader, Optional strFieldPrefix As String = Nothing)
+			Dim lstFields As New List(Of String)
+			For intIndex As Integer = 0 To drReader.FieldCount - 1
+				lstFields.Add(drReader.GetName(intIndex).ToLower())
+			Next
+			FieldProductAreaID = lstFields.IndexOf(If(strFieldPrefix, String.Empty) & "productareaid")
+			FieldProductAreaDescription = lstFields.IndexOf(If(strFieldPrefix, String.Empty) & "productareadescription")
+		End Sub
+	End Class
+
+#End Region
+
+#Region " Static Loader Functions "
+
+	Public Shared Async Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsProductArea))
+		Using scCommand As SqlCommand = CreateSelect(Nothing, Nothing, Nothing, scConnection, stTransaction)
+			Return Await LoadFromCommandListAsync(scCommand)
+		End Using
+	End Function
+
+#End Region
+
+#Region " SQL Commands "
+
+	Protected Shared Async Function LoadFromCommandListAsync(scCommand As SqlCommand) As Task(Of List(Of DbSmsProductArea))
+		Dim lstRecords As New List(Of DbSmsProductArea)
+		Using drReader As SqlDataReader = Await scCommand.ExecuteReaderAsync()
+			Dim oOrdinals As New Ordinals(drReader)
+			Do While Await drReader.ReadAsync()
+				lstRecords.Add(New DbSmsProductArea(drReader, oOrdinals))
+			Loop
+		End Using
+		Return lstRecords
+	End Function
+
+	Protected Shared Function CreateParam(strName As String, sdtType As SqlDbType, objValue As Object) As SqlParameter
+		Return New SqlParameter(strName, sdtType) With {.Value = objValue}
+	End Function
+
+	''' <summary>
+	''' Each where clause is parenthesised and joined with AND; values go in aspParams.
+	''' </summary>
+	Protected Shared Function CreateSelect(astrWhere As String(), aspParams As SqlParameter(), astrSort As String(), scConnection As SqlConnection, stTransaction As SqlTransaction) As SqlCommand
+		Dim strSQL As String = "SELECT " & String.Join(", ", EscapedSelectFields) & vbCrLf & "FROM [ProductArea]"
+		If astrWhere IsNot Nothing AndAlso astrWhere.Length > 0 Then
+			strSQL &= vbCrLf & "WHERE (" & String.Join(")" & vbCrLf & "AND (", astrWhere) & ")"
+		End If
+		If astrSort IsNot Nothing AndAlso astrSort.Length > 0 Then
+			strSQL &= vbCrLf & "ORDER BY " & String.Join(", ", astrSort)
+		End If
+		Dim scCommand As New SqlCommand(strSQL, scConnection, stTransaction) With {.CommandTimeout = SQLTIMEOUT}
+		If aspParams IsNot Nothing AndAlso aspParams.Length > 0 Then scCommand.Parameters.AddRange(aspParams)
+		Return scCommand
+	End Function
+
+#End Region
 
 End Class

@@ -1,16 +1,116 @@
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' One row of the SMS [ProductCategory] table.
+''' One SMS ProductCategory row.
 ''' </summary>
 Public Class DbSmsProductCategory
-    Inherits DbRecordBase
 
-    Public Property ProductCategoryID As Guid
-    Public Property ProductCategoryDescription As String
+#Region " Constants "
 
-    Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsProductCategory))
-        Return LoadListAsync(Of DbSmsProductCategory)("SELECT * FROM [ProductCategory]", scConnection, stTransaction)
-    End Function
+	Public Const SQLTIMEOUT As Integer = 30000
+
+#End Region
+
+#Region " Class Member Declarations "
+
+	Public Shared ReadOnly EscapedSelectFields As String() = {"[ProductCategoryID]", "[ProductCategoryDescription]"}
+	Private m_gProductCategoryID As Guid
+	Private m_strProductCategoryDescription As String
+
+#End Region
+
+#Region " Class Properties "
+
+	Public Property ProductCategoryID As Guid
+		Get
+			Return m_gProductCategoryID
+		End Get
+		Set(value As Guid)
+			m_gProductCategoryID = value
+		End Set
+	End Property
+	Public Property ProductCategoryDescription As String
+		Get
+			Return m_strProductCategoryDescription
+		End Get
+		Set(value As String)
+			m_strProductCategoryDescription = value
+		End Set
+	End Property
+
+#End Region
+
+#Region " Class Methods "
+
+	Public Sub New()
+	End Sub
+
+	''' <summary>
+	''' Reads the columns that Ordinals found in the reader; a column it did not find (-1) keeps its default.
+	''' </summary>
+	Public Sub New(drReader As SqlDataReader, oOrdinals As Ordinals)
+		If oOrdinals.FieldProductCategoryID > -1 Then m_gProductCategoryID = If(drReader.IsDBNull(oOrdinals.FieldProductCategoryID), Nothing, DirectCast(drReader(oOrdinals.FieldProductCategoryID), Guid))
+		If oOrdinals.FieldProductCategoryDescription > -1 Then m_strProductCategoryDescription = If(drReader.IsDBNull(oOrdinals.FieldProductCategoryDescription), Nothing, CStr(drReader(oOrdinals.FieldProductCategoryDescription)))
+	End Sub
+
+	Public NotInheritable Class Ordinals
+		Public FieldProductCategoryID As Integer
+		Public FieldProductCategoryDescription As Integer
+		Public Sub New(drReader As SqlDataReader, Optional strFieldPrefix As String = Nothing)
+			Dim lstFields As New List(Of String)
+			For intIndex As Integer = 0 To drReader.FieldCount - 1
+				lstFields.Add(drReader.GetName(intIndex).ToLower())
+			Next
+			FieldProductCategoryID = lstFields.IndexOf(If(strFieldPrefix, String.Empty) & "productcategoryid")
+			FieldProductCategoryDescription = lstFields.IndexOf(If(strFieldPrefix, String.Empty) & "productcategorydescription")
+		End Sub
+	End Class
+
+#End Region
+
+#Region " Static Loader Functions "
+
+	Public Shared Async Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsProductCategory))
+		Using scCommand As SqlCommand = CreateSelect(Nothing, Nothing, Nothing, scConnection, stTransaction)
+			Return Await LoadFromCommandListAsync(scCommand)
+		End Using
+	End Function
+
+#End Region
+
+#Region " SQL Commands "
+
+	Protected Shared Async Function LoadFromCommandListAsync(scCommand As SqlCommand) As Task(Of List(Of DbSmsProductCategory))
+		Dim lstRecords As New List(Of DbSmsProductCategory)
+		Using drReader As SqlDataReader = Await scCommand.ExecuteReaderAsync()
+			Dim oOrdinals As New Ordinals(drReader)
+			Do While Await drReader.ReadAsync()
+				lstRecords.Add(New DbSmsProductCategory(drReader, oOrdinals))
+			Loop
+		End Using
+		Return lstRecords
+	End Function
+
+	Protected Shared Function CreateParam(strName As String, sdtType As SqlDbType, objValue As Object) As SqlParameter
+		Return New SqlParameter(strName, sdtType) With {.Value = objValue}
+	End Function
+
+	''' <summary>
+	''' Each where clause is parenthesised and joined with AND; values go in aspParams.
+	''' </summary>
+	Protected Shared Function CreateSelect(astrWhere As String(), aspParams As SqlParameter(), astrSort As String(), scConnection As SqlConnection, stTransaction As SqlTransaction) As SqlCommand
+		Dim strSQL As String = "SELECT " & String.Join(", ", EscapedSelectFields) & vbCrLf & "FROM [ProductCategory]"
+		If astrWhere IsNot Nothing AndAlso astrWhere.Length > 0 Then
+			strSQL &= vbCrLf & "WHERE (" & String.Join(")" & vbCrLf & "AND (", astrWhere) & ")"
+		End If
+		If astrSort IsNot Nothing AndAlso astrSort.Length > 0 Then
+			strSQL &= vbCrLf & "ORDER BY " & String.Join(", ", astrSort)
+		End If
+		Dim scCommand As New SqlCommand(strSQL, scConnection, stTransaction) With {.CommandTimeout = SQLTIMEOUT}
+		If aspParams IsNot Nothing AndAlso aspParams.Length > 0 Then scCommand.Parameters.AddRange(aspParams)
+		Return scCommand
+	End Function
+
+#End Region
 
 End Class

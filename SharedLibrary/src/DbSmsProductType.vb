@@ -1,16 +1,116 @@
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' One row of the SMS [ProductType] table.
+''' One SMS ProductType row.
 ''' </summary>
 Public Class DbSmsProductType
-    Inherits DbRecordBase
 
-    Public Property ProductTypeID As Integer
-    Public Property ProductTypeDescription As String
+#Region " Constants "
 
-    Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsProductType))
-        Return LoadListAsync(Of DbSmsProductType)("SELECT * FROM [ProductType]", scConnection, stTransaction)
-    End Function
+	Public Const SQLTIMEOUT As Integer = 30000
+
+#End Region
+
+#Region " Class Member Declarations "
+
+	Public Shared ReadOnly EscapedSelectFields As String() = {"[ProductTypeID]", "[ProductType]"}
+	Private m_intProductTypeID As Integer
+	Private m_strProductType As String
+
+#End Region
+
+#Region " Class Properties "
+
+	Public Property ProductTypeID As Integer
+		Get
+			Return m_intProductTypeID
+		End Get
+		Set(value As Integer)
+			m_intProductTypeID = value
+		End Set
+	End Property
+	Public Property ProductType As String
+		Get
+			Return m_strProductType
+		End Get
+		Set(value As String)
+			m_strProductType = value
+		End Set
+	End Property
+
+#End Region
+
+#Region " Class Methods "
+
+	Public Sub New()
+	End Sub
+
+	''' <summary>
+	''' Reads the columns that Ordinals found in the reader; a column it did not find (-1) keeps its default.
+	''' </summary>
+	Public Sub New(drReader As SqlDataReader, oOrdinals As Ordinals)
+		If oOrdinals.FieldProductTypeID > -1 Then m_intProductTypeID = If(drReader.IsDBNull(oOrdinals.FieldProductTypeID), Nothing, CInt(drReader(oOrdinals.FieldProductTypeID)))
+		If oOrdinals.FieldProductType > -1 Then m_strProductType = If(drReader.IsDBNull(oOrdinals.FieldProductType), Nothing, CStr(drReader(oOrdinals.FieldProductType)))
+	End Sub
+
+	Public NotInheritable Class Ordinals
+		Public FieldProductTypeID As Integer
+		Public FieldProductType As Integer
+		Public Sub New(drReader As SqlDataReader, Optional strFieldPrefix As String = Nothing)
+			Dim lstFields As New List(Of String)
+			For intIndex As Integer = 0 To drReader.FieldCount - 1
+				lstFields.Add(drReader.GetName(intIndex).ToLower())
+			Next
+			FieldProductTypeID = lstFields.IndexOf(If(strFieldPrefix, String.Empty) & "producttypeid")
+			FieldProductType = lstFields.IndexOf(If(strFieldPrefix, String.Empty) & "producttype")
+		End Sub
+	End Class
+
+#End Region
+
+#Region " Static Loader Functions "
+
+	Public Shared Async Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsProductType))
+		Using scCommand As SqlCommand = CreateSelect(Nothing, Nothing, Nothing, scConnection, stTransaction)
+			Return Await LoadFromCommandListAsync(scCommand)
+		End Using
+	End Function
+
+#End Region
+
+#Region " SQL Commands "
+
+	Protected Shared Async Function LoadFromCommandListAsync(scCommand As SqlCommand) As Task(Of List(Of DbSmsProductType))
+		Dim lstRecords As New List(Of DbSmsProductType)
+		Using drReader As SqlDataReader = Await scCommand.ExecuteReaderAsync()
+			Dim oOrdinals As New Ordinals(drReader)
+			Do While Await drReader.ReadAsync()
+				lstRecords.Add(New DbSmsProductType(drReader, oOrdinals))
+			Loop
+		End Using
+		Return lstRecords
+	End Function
+
+	Protected Shared Function CreateParam(strName As String, sdtType As SqlDbType, objValue As Object) As SqlParameter
+		Return New SqlParameter(strName, sdtType) With {.Value = objValue}
+	End Function
+
+	''' <summary>
+	''' Each where clause is parenthesised and joined with AND; values go in aspParams.
+	''' </summary>
+	Protected Shared Function CreateSelect(astrWhere As String(), aspParams As SqlParameter(), astrSort As String(), scConnection As SqlConnection, stTransaction As SqlTransaction) As SqlCommand
+		Dim strSQL As String = "SELECT " & String.Join(", ", EscapedSelectFields) & vbCrLf & "FROM [ProductType]"
+		If astrWhere IsNot Nothing AndAlso astrWhere.Length > 0 Then
+			strSQL &= vbCrLf & "WHERE (" & String.Join(")" & vbCrLf & "AND (", astrWhere) & ")"
+		End If
+		If astrSort IsNot Nothing AndAlso astrSort.Length > 0 Then
+			strSQL &= vbCrLf & "ORDER BY " & String.Join(", ", astrSort)
+		End If
+		Dim scCommand As New SqlCommand(strSQL, scConnection, stTransaction) With {.CommandTimeout = SQLTIMEOUT}
+		If aspParams IsNot Nothing AndAlso aspParams.Length > 0 Then scCommand.Parameters.AddRange(aspParams)
+		Return scCommand
+	End Function
+
+#End Region
 
 End Class

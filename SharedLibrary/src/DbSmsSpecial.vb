@@ -1,24 +1,120 @@
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' One row of the SMS [Special] table.
+''' One SMS Specials row.
 ''' </summary>
 Public Class DbSmsSpecial
-    Inherits DbRecordBase
 
-    Public Property SpecialID As Integer
-    Public Property SpecialDescription As String
-    Public Property SpecialAllLevels As Boolean
-    Public Property SpecialActive As Boolean
-    Public Property SpecialStartDate As Date?
-    Public Property SpecialEndDate As Date?
+#Region " Constants "
 
-    ''' <summary>
-    ''' Specials with the given active flag whose dates hold dDate (an open start or end date counts).
-    ''' </summary>
-    Public Shared Function LoadAllActiveByDateAsync(blnActive As Boolean, dDate As Date, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsSpecial))
-        Return LoadListAsync(Of DbSmsSpecial)("SELECT * FROM [Special] WHERE [SpecialActive] = @Active AND ([SpecialStartDate] IS NULL OR [SpecialStartDate] <= @Date) AND ([SpecialEndDate] IS NULL OR [SpecialEndDate] >= @Date)",
-                                    scConnection, stTransaction, CreateParam("@Active", blnActive), CreateParam("@Date", dDate))
-    End Function
+	Public Const SQLTIMEOUT As Integer = 30000
+
+#End Region
+
+#Region " Class Member Declarations "
+
+	Public Shared ReadOnly EscapedSelectFields As String() = {"[SpecialID]", "[SpecialAllLevels]"}
+	Private m_intSpecialID As Integer
+	Private m_blnSpecialAllLevels As Boolean
+
+#End Region
+
+#Region " Class Properties "
+
+	Public Property SpecialID As Integer
+		Get
+			Return m_intSpecialID
+		End Get
+		Set(value As Integer)
+			m_intSpecialID = value
+		End Set
+	End Property
+	Public Property SpecialAllLevels As Boolean
+		Get
+			Return m_blnSpecialAllLevels
+		End Get
+		Set(value As Boolean)
+			m_blnSpecialAllLevels = value
+		End Set
+	End Property
+
+#End Region
+
+#Region " Class Methods "
+
+	Public Sub New()
+	End Sub
+
+	''' <summary>
+	''' Reads the columns that Ordinals found in the reader; a column it did not find (-1) keeps its default.
+	''' </summary>
+	Public Sub New(drReader As SqlDataReader, oOrdinals As Ordinals)
+		If oOrdinals.FieldSpecialID > -1 Then m_intSpecialID = If(drReader.IsDBNull(oOrdinals.FieldSpecialID), Nothing, CInt(drReader(oOrdinals.FieldSpecialID)))
+		If oOrdinals.FieldSpecialAllLevels > -1 Then m_blnSpecialAllLevels = If(drReader.IsDBNull(oOrdinals.FieldSpecialAllLevels), Nothing, CBool(drReader(oOrdinals.FieldSpecialAllLevels)))
+	End Sub
+
+	Public NotInheritable Class Ordinals
+		Public FieldSpecialID As Integer
+		Public FieldSpecialAllLevels As Integer
+		Public Sub New(drReader As SqlDataReader, Optional strFieldPrefix As String = Nothing)
+			Dim lstFields As New List(Of String)
+			For intIndex As Integer = 0 To drReader.FieldCount - 1
+				lstFields.Add(drReader.GetName(intIndex).ToLower())
+			Next
+			FieldSpecialID = lstFields.IndexOf(If(strFieldPrefix, String.Empty) & "specialid")
+			FieldSpecialAllLevels = lstFields.IndexOf(If(strFieldPrefix, String.Empty) & "specialalllevels")
+		End Sub
+	End Class
+
+#End Region
+
+#Region " Static Loader Functions "
+
+	''' <summary>
+	''' Specials with the given active flag whose dates cover dDate, compared in whole days with both ends inclusive.
+	''' </summary>
+	Public Shared Async Function LoadAllActiveByDateAsync(blnActive As Boolean, dDate As Date, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsSpecial))
+		Dim dDay As Date = dDate.Date
+		Using scCommand As SqlCommand = CreateSelect({"[SpecialActive] = @SpecialActive", "[SpecialStartDate] < @NextDate", "[SpecialEndDate] >= @Date"}, {CreateParam("@SpecialActive", SqlDbType.Bit, blnActive), CreateParam("@Date", SqlDbType.DateTime, dDay), CreateParam("@NextDate", SqlDbType.DateTime, dDay.AddDays(1))}, Nothing, scConnection, stTransaction)
+			Return Await LoadFromCommandListAsync(scCommand)
+		End Using
+	End Function
+
+#End Region
+
+#Region " SQL Commands "
+
+	Protected Shared Async Function LoadFromCommandListAsync(scCommand As SqlCommand) As Task(Of List(Of DbSmsSpecial))
+		Dim lstRecords As New List(Of DbSmsSpecial)
+		Using drReader As SqlDataReader = Await scCommand.ExecuteReaderAsync()
+			Dim oOrdinals As New Ordinals(drReader)
+			Do While Await drReader.ReadAsync()
+				lstRecords.Add(New DbSmsSpecial(drReader, oOrdinals))
+			Loop
+		End Using
+		Return lstRecords
+	End Function
+
+	Protected Shared Function CreateParam(strName As String, sdtType As SqlDbType, objValue As Object) As SqlParameter
+		Return New SqlParameter(strName, sdtType) With {.Value = objValue}
+	End Function
+
+	''' <summary>
+	''' Each where clause is parenthesised and joined with AND; values go in aspParams.
+	''' </summary>
+	Protected Shared Function CreateSelect(astrWhere As String(), aspParams As SqlParameter(), astrSort As String(), scConnection As SqlConnection, stTransaction As SqlTransaction) As SqlCommand
+		Dim strSQL As String = "SELECT " & String.Join(", ", EscapedSelectFields) & vbCrLf & "FROM [Specials]"
+		If astrWhere IsNot Nothing AndAlso astrWhere.Length > 0 Then
+			strSQL &= vbCrLf & "WHERE (" & String.Join(")" & vbCrLf & "AND (", astrWhere) & ")"
+		End If
+		If astrSort IsNot Nothing AndAlso astrSort.Length > 0 Then
+			strSQL &= vbCrLf & "ORDER BY " & String.Join(", ", astrSort)
+		End If
+		Dim scCommand As New SqlCommand(strSQL, scConnection, stTransaction) With {.CommandTimeout = SQLTIMEOUT}
+		If aspParams IsNot Nothing AndAlso aspParams.Length > 0 Then scCommand.Parameters.AddRange(aspParams)
+		Return scCommand
+	End Function
+
+#End Region
 
 End Class

@@ -1,18 +1,128 @@
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' One row of the SMS [SpecialProduct] table.
+''' One SMS SpecialsProducts row: a product's price in a special.
 ''' </summary>
 Public Class DbSmsSpecialProduct
-    Inherits DbRecordBase
 
-    Public Property SpecialProductID As Integer
-    Public Property SpecialID As Integer
-    Public Property ProductID As Integer
-    Public Property SpecialPrice As Decimal
+#Region " Constants "
 
-    Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsSpecialProduct))
-        Return LoadListAsync(Of DbSmsSpecialProduct)("SELECT * FROM [SpecialProduct]", scConnection, stTransaction)
-    End Function
+	Public Const SQLTIMEOUT As Integer = 30000
+
+#End Region
+
+#Region " Class Member Declarations "
+
+	Public Shared ReadOnly EscapedSelectFields As String() = {"[SpecialID]", "[ProductID]", "[SpecialPrice]"}
+	Private m_intSpecialID As Integer
+	Private m_intProductID As Integer
+	Private m_decSpecialPrice As Decimal
+
+#End Region
+
+#Region " Class Properties "
+
+	Public Property SpecialID As Integer
+		Get
+			Return m_intSpecialID
+		End Get
+		Set(value As Integer)
+			m_intSpecialID = value
+		End Set
+	End Property
+	Public Property ProductID As Integer
+		Get
+			Return m_intProductID
+		End Get
+		Set(value As Integer)
+			m_intProductID = value
+		End Set
+	End Property
+	Public Property SpecialPrice As Decimal
+		Get
+			Return m_decSpecialPrice
+		End Get
+		Set(value As Decimal)
+			m_decSpecialPrice = value
+		End Set
+	End Property
+
+#End Region
+
+#Region " Class Methods "
+
+	Public Sub New()
+	End Sub
+
+	''' <summary>
+	''' Reads the columns that Ordinals found in the reader; a column it did not find (-1) keeps its default.
+	''' </summary>
+	Public Sub New(drReader As SqlDataReader, oOrdinals As Ordinals)
+		If oOrdinals.FieldSpecialID > -1 Then m_intSpecialID = If(drReader.IsDBNull(oOrdinals.FieldSpecialID), Nothing, CInt(drReader(oOrdinals.FieldSpecialID)))
+		If oOrdinals.FieldProductID > -1 Then m_intProductID = If(drReader.IsDBNull(oOrdinals.FieldProductID), Nothing, CInt(drReader(oOrdinals.FieldProductID)))
+		If oOrdinals.FieldSpecialPrice > -1 Then m_decSpecialPrice = If(drReader.IsDBNull(oOrdinals.FieldSpecialPrice), Nothing, CDec(drReader(oOrdinals.FieldSpecialPrice)))
+	End Sub
+
+	Public NotInheritable Class Ordinals
+		Public FieldSpecialID As Integer
+		Public FieldProductID As Integer
+		Public FieldSpecialPrice As Integer
+		Public Sub New(drReader As SqlDataReader, Optional strFieldPrefix As String = Nothing)
+			Dim lstFields As New List(Of String)
+			For intIndex As Integer = 0 To drReader.FieldCount - 1
+				lstFields.Add(drReader.GetName(intIndex).ToLower())
+			Next
+			FieldSpecialID = lstFields.IndexOf(If(strFieldPrefix, String.Empty) & "specialid")
+			FieldProductID = lstFields.IndexOf(If(strFieldPrefix, String.Empty) & "productid")
+			FieldSpecialPrice = lstFields.IndexOf(If(strFieldPrefix, String.Empty) & "specialprice")
+		End Sub
+	End Class
+
+#End Region
+
+#Region " Static Loader Functions "
+
+	Public Shared Async Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsSpecialProduct))
+		Using scCommand As SqlCommand = CreateSelect(Nothing, Nothing, Nothing, scConnection, stTransaction)
+			Return Await LoadFromCommandListAsync(scCommand)
+		End Using
+	End Function
+
+#End Region
+
+#Region " SQL Commands "
+
+	Protected Shared Async Function LoadFromCommandListAsync(scCommand As SqlCommand) As Task(Of List(Of DbSmsSpecialProduct))
+		Dim lstRecords As New List(Of DbSmsSpecialProduct)
+		Using drReader As SqlDataReader = Await scCommand.ExecuteReaderAsync()
+			Dim oOrdinals As New Ordinals(drReader)
+			Do While Await drReader.ReadAsync()
+				lstRecords.Add(New DbSmsSpecialProduct(drReader, oOrdinals))
+			Loop
+		End Using
+		Return lstRecords
+	End Function
+
+	Protected Shared Function CreateParam(strName As String, sdtType As SqlDbType, objValue As Object) As SqlParameter
+		Return New SqlParameter(strName, sdtType) With {.Value = objValue}
+	End Function
+
+	''' <summary>
+	''' Each where clause is parenthesised and joined with AND; values go in aspParams.
+	''' </summary>
+	Protected Shared Function CreateSelect(astrWhere As String(), aspParams As SqlParameter(), astrSort As String(), scConnection As SqlConnection, stTransaction As SqlTransaction) As SqlCommand
+		Dim strSQL As String = "SELECT " & String.Join(", ", EscapedSelectFields) & vbCrLf & "FROM [SpecialsProducts]"
+		If astrWhere IsNot Nothing AndAlso astrWhere.Length > 0 Then
+			strSQL &= vbCrLf & "WHERE (" & String.Join(")" & vbCrLf & "AND (", astrWhere) & ")"
+		End If
+		If astrSort IsNot Nothing AndAlso astrSort.Length > 0 Then
+			strSQL &= vbCrLf & "ORDER BY " & String.Join(", ", astrSort)
+		End If
+		Dim scCommand As New SqlCommand(strSQL, scConnection, stTransaction) With {.CommandTimeout = SQLTIMEOUT}
+		If aspParams IsNot Nothing AndAlso aspParams.Length > 0 Then scCommand.Parameters.AddRange(aspParams)
+		Return scCommand
+	End Function
+
+#End Region
 
 End Class

@@ -1,16 +1,116 @@
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' One row of the SMS [Species] table.
+''' One SMS Specie row.
 ''' </summary>
 Public Class DbSmsSpecies
-    Inherits DbRecordBase
 
-    Public Property SpecieCode As Short
-    Public Property SpecieDescription As String
+#Region " Constants "
 
-    Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsSpecies))
-        Return LoadListAsync(Of DbSmsSpecies)("SELECT * FROM [Species]", scConnection, stTransaction)
-    End Function
+	Public Const SQLTIMEOUT As Integer = 30000
+
+#End Region
+
+#Region " Class Member Declarations "
+
+	Public Shared ReadOnly EscapedSelectFields As String() = {"[SpecieCode]", "[SpecieDescription]"}
+	Private m_shtSpecieCode As Short
+	Private m_strSpecieDescription As String
+
+#End Region
+
+#Region " Class Properties "
+
+	Public Property SpecieCode As Short
+		Get
+			Return m_shtSpecieCode
+		End Get
+		Set(value As Short)
+			m_shtSpecieCode = value
+		End Set
+	End Property
+	Public Property SpecieDescription As String
+		Get
+			Return m_strSpecieDescription
+		End Get
+		Set(value As String)
+			m_strSpecieDescription = value
+		End Set
+	End Property
+
+#End Region
+
+#Region " Class Methods "
+
+	Public Sub New()
+	End Sub
+
+	''' <summary>
+	''' Reads the columns that Ordinals found in the reader; a column it did not find (-1) keeps its default.
+	''' </summary>
+	Public Sub New(drReader As SqlDataReader, oOrdinals As Ordinals)
+		If oOrdinals.FieldSpecieCode > -1 Then m_shtSpecieCode = If(drReader.IsDBNull(oOrdinals.FieldSpecieCode), Nothing, CShort(drReader(oOrdinals.FieldSpecieCode)))
+		If oOrdinals.FieldSpecieDescription > -1 Then m_strSpecieDescription = If(drReader.IsDBNull(oOrdinals.FieldSpecieDescription), Nothing, CStr(drReader(oOrdinals.FieldSpecieDescription)))
+	End Sub
+
+	Public NotInheritable Class Ordinals
+		Public FieldSpecieCode As Integer
+		Public FieldSpecieDescription As Integer
+		Public Sub New(drReader As SqlDataReader, Optional strFieldPrefix As String = Nothing)
+			Dim lstFields As New List(Of String)
+			For intIndex As Integer = 0 To drReader.FieldCount - 1
+				lstFields.Add(drReader.GetName(intIndex).ToLower())
+			Next
+			FieldSpecieCode = lstFields.IndexOf(If(strFieldPrefix, String.Empty) & "speciecode")
+			FieldSpecieDescription = lstFields.IndexOf(If(strFieldPrefix, String.Empty) & "speciedescription")
+		End Sub
+	End Class
+
+#End Region
+
+#Region " Static Loader Functions "
+
+	Public Shared Async Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsSpecies))
+		Using scCommand As SqlCommand = CreateSelect(Nothing, Nothing, Nothing, scConnection, stTransaction)
+			Return Await LoadFromCommandListAsync(scCommand)
+		End Using
+	End Function
+
+#End Region
+
+#Region " SQL Commands "
+
+	Protected Shared Async Function LoadFromCommandListAsync(scCommand As SqlCommand) As Task(Of List(Of DbSmsSpecies))
+		Dim lstRecords As New List(Of DbSmsSpecies)
+		Using drReader As SqlDataReader = Await scCommand.ExecuteReaderAsync()
+			Dim oOrdinals As New Ordinals(drReader)
+			Do While Await drReader.ReadAsync()
+				lstRecords.Add(New DbSmsSpecies(drReader, oOrdinals))
+			Loop
+		End Using
+		Return lstRecords
+	End Function
+
+	Protected Shared Function CreateParam(strName As String, sdtType As SqlDbType, objValue As Object) As SqlParameter
+		Return New SqlParameter(strName, sdtType) With {.Value = objValue}
+	End Function
+
+	''' <summary>
+	''' Each where clause is parenthesised and joined with AND; values go in aspParams.
+	''' </summary>
+	Protected Shared Function CreateSelect(astrWhere As String(), aspParams As SqlParameter(), astrSort As String(), scConnection As SqlConnection, stTransaction As SqlTransaction) As SqlCommand
+		Dim strSQL As String = "SELECT " & String.Join(", ", EscapedSelectFields) & vbCrLf & "FROM [Specie]"
+		If astrWhere IsNot Nothing AndAlso astrWhere.Length > 0 Then
+			strSQL &= vbCrLf & "WHERE (" & String.Join(")" & vbCrLf & "AND (", astrWhere) & ")"
+		End If
+		If astrSort IsNot Nothing AndAlso astrSort.Length > 0 Then
+			strSQL &= vbCrLf & "ORDER BY " & String.Join(", ", astrSort)
+		End If
+		Dim scCommand As New SqlCommand(strSQL, scConnection, stTransaction) With {.CommandTimeout = SQLTIMEOUT}
+		If aspParams IsNot Nothing AndAlso aspParams.Length > 0 Then scCommand.Parameters.AddRange(aspParams)
+		Return scCommand
+	End Function
+
+#End Region
 
 End Class

@@ -1,20 +1,122 @@
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' One row of the SMS [State] table.
+''' One SMS State row.
 ''' </summary>
 Public Class DbSmsState
-    Inherits DbRecordBase
 
-    Public Property StateID As Integer
-    Public Property StateName As String
+#Region " Constants "
 
-    Public Shared Function LoadByStateNameAsync(strStateName As String, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of DbSmsState)
-        Return LoadOneAsync(Of DbSmsState)("SELECT * FROM [State] WHERE [StateName] = @Name", scConnection, stTransaction, CreateParam("@Name", strStateName))
-    End Function
+	Public Const SQLTIMEOUT As Integer = 30000
 
-    Public Shared Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsState))
-        Return LoadListAsync(Of DbSmsState)("SELECT * FROM [State]", scConnection, stTransaction)
-    End Function
+#End Region
+
+#Region " Class Member Declarations "
+
+	Public Shared ReadOnly EscapedSelectFields As String() = {"[StateID]", "[StateName]"}
+	Private m_intStateID As Integer
+	Private m_strStateName As String
+
+#End Region
+
+#Region " Class Properties "
+
+	Public Property StateID As Integer
+		Get
+			Return m_intStateID
+		End Get
+		Set(value As Integer)
+			m_intStateID = value
+		End Set
+	End Property
+	Public Property StateName As String
+		Get
+			Return m_strStateName
+		End Get
+		Set(value As String)
+			m_strStateName = value
+		End Set
+	End Property
+
+#End Region
+
+#Region " Class Methods "
+
+	Public Sub New()
+	End Sub
+
+	''' <summary>
+	''' Reads the columns that Ordinals found in the reader; a column it did not find (-1) keeps its default.
+	''' </summary>
+	Public Sub New(drReader As SqlDataReader, oOrdinals As Ordinals)
+		If oOrdinals.FieldStateID > -1 Then m_intStateID = If(drReader.IsDBNull(oOrdinals.FieldStateID), Nothing, CInt(drReader(oOrdinals.FieldStateID)))
+		If oOrdinals.FieldStateName > -1 Then m_strStateName = If(drReader.IsDBNull(oOrdinals.FieldStateName), Nothing, CStr(drReader(oOrdinals.FieldStateName)))
+	End Sub
+
+	Public NotInheritable Class Ordinals
+		Public FieldStateID As Integer
+		Public FieldStateName As Integer
+		Public Sub New(drReader As SqlDataReader, Optional strFieldPrefix As String = Nothing)
+			Dim lstFields As New List(Of String)
+			For intIndex As Integer = 0 To drReader.FieldCount - 1
+				lstFields.Add(drReader.GetName(intIndex).ToLower())
+			Next
+			FieldStateID = lstFields.IndexOf(If(strFieldPrefix, String.Empty) & "stateid")
+			FieldStateName = lstFields.IndexOf(If(strFieldPrefix, String.Empty) & "statename")
+		End Sub
+	End Class
+
+#End Region
+
+#Region " Static Loader Functions "
+
+	Public Shared Async Function LoadByStateNameAsync(strStateName As String, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of DbSmsState)
+		Using scCommand As SqlCommand = CreateSelect({"[StateName] = @StateName"}, {CreateParam("@StateName", SqlDbType.NVarChar, strStateName)}, Nothing, scConnection, stTransaction)
+			Return (Await LoadFromCommandListAsync(scCommand)).FirstOrDefault()
+		End Using
+	End Function
+
+	Public Shared Async Function LoadAllAsync(scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsState))
+		Using scCommand As SqlCommand = CreateSelect(Nothing, Nothing, Nothing, scConnection, stTransaction)
+			Return Await LoadFromCommandListAsync(scCommand)
+		End Using
+	End Function
+
+#End Region
+
+#Region " SQL Commands "
+
+	Protected Shared Async Function LoadFromCommandListAsync(scCommand As SqlCommand) As Task(Of List(Of DbSmsState))
+		Dim lstRecords As New List(Of DbSmsState)
+		Using drReader As SqlDataReader = Await scCommand.ExecuteReaderAsync()
+			Dim oOrdinals As New Ordinals(drReader)
+			Do While Await drReader.ReadAsync()
+				lstRecords.Add(New DbSmsState(drReader, oOrdinals))
+			Loop
+		End Using
+		Return lstRecords
+	End Function
+
+	Protected Shared Function CreateParam(strName As String, sdtType As SqlDbType, objValue As Object) As SqlParameter
+		Return New SqlParameter(strName, sdtType) With {.Value = objValue}
+	End Function
+
+	''' <summary>
+	''' Each where clause is parenthesised and joined with AND; values go in aspParams.
+	''' </summary>
+	Protected Shared Function CreateSelect(astrWhere As String(), aspParams As SqlParameter(), astrSort As String(), scConnection As SqlConnection, stTransaction As SqlTransaction) As SqlCommand
+		Dim strSQL As String = "SELECT " & String.Join(", ", EscapedSelectFields) & vbCrLf & "FROM [State]"
+		If astrWhere IsNot Nothing AndAlso astrWhere.Length > 0 Then
+			strSQL &= vbCrLf & "WHERE (" & String.Join(")" & vbCrLf & "AND (", astrWhere) & ")"
+		End If
+		If astrSort IsNot Nothing AndAlso astrSort.Length > 0 Then
+			strSQL &= vbCrLf & "ORDER BY " & String.Join(", ", astrSort)
+		End If
+		Dim scCommand As New SqlCommand(strSQL, scConnection, stTransaction) With {.CommandTimeout = SQLTIMEOUT}
+		If aspParams IsNot Nothing AndAlso aspParams.Length > 0 Then scCommand.Parameters.AddRange(aspParams)
+		Return scCommand
+	End Function
+
+#End Region
 
 End Class

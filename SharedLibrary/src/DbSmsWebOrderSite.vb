@@ -1,17 +1,104 @@
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' One row of the SMS [WebOrderSites] table.
+''' One SMS WebOrderSites row: a web ordering site.
 ''' </summary>
 Public Class DbSmsWebOrderSite
-    Inherits DbRecordBase
 
-    Public Property WebOrderSiteID As Guid
-    Public Property WebOrderSiteName As String
-    Public Property WebOrderSiteType As String
+#Region " Constants "
 
-    Public Shared Function LoadByNameTypeAsync(strName As String, strType As String, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of DbSmsWebOrderSite)
-        Return LoadOneAsync(Of DbSmsWebOrderSite)("SELECT * FROM [WebOrderSites] WHERE [WebOrderSiteName] = @Name AND [WebOrderSiteType] = @Type", scConnection, stTransaction, CreateParam("@Name", strName), CreateParam("@Type", strType))
-    End Function
+	Public Const SQLTIMEOUT As Integer = 30000
+
+#End Region
+
+#Region " Class Member Declarations "
+
+	Public Shared ReadOnly EscapedSelectFields As String() = {"[WebOrderSiteID]"}
+	Private m_gWebOrderSiteID As Guid
+
+#End Region
+
+#Region " Class Properties "
+
+	Public Property WebOrderSiteID As Guid
+		Get
+			Return m_gWebOrderSiteID
+		End Get
+		Set(value As Guid)
+			m_gWebOrderSiteID = value
+		End Set
+	End Property
+
+#End Region
+
+#Region " Class Methods "
+
+	Public Sub New()
+	End Sub
+
+	''' <summary>
+	''' Reads the columns that Ordinals found in the reader; a column it did not find (-1) keeps its default.
+	''' </summary>
+	Public Sub New(drReader As SqlDataReader, oOrdinals As Ordinals)
+		If oOrdinals.FieldWebOrderSiteID > -1 Then m_gWebOrderSiteID = If(drReader.IsDBNull(oOrdinals.FieldWebOrderSiteID), Nothing, DirectCast(drReader(oOrdinals.FieldWebOrderSiteID), Guid))
+	End Sub
+
+	Public NotInheritable Class Ordinals
+		Public FieldWebOrderSiteID As Integer
+		Public Sub New(drReader As SqlDataReader, Optional strFieldPrefix As String = Nothing)
+			Dim lstFields As New List(Of String)
+			For intIndex As Integer = 0 To drReader.FieldCount - 1
+				lstFields.Add(drReader.GetName(intIndex).ToLower())
+			Next
+			FieldWebOrderSiteID = lstFields.IndexOf(If(strFieldPrefix, String.Empty) & "webordersiteid")
+		End Sub
+	End Class
+
+#End Region
+
+#Region " Static Loader Functions "
+
+	Public Shared Async Function LoadByNameTypeAsync(strWebOrderSiteName As String, strWebOrderSiteType As String, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of DbSmsWebOrderSite)
+		Using scCommand As SqlCommand = CreateSelect({"[WebOrderSiteName] = @WebOrderSiteName", "[WebOrderSiteType] = @WebOrderSiteType"}, {CreateParam("@WebOrderSiteName", SqlDbType.NVarChar, strWebOrderSiteName), CreateParam("@WebOrderSiteType", SqlDbType.NVarChar, strWebOrderSiteType)}, Nothing, scConnection, stTransaction)
+			Return (Await LoadFromCommandListAsync(scCommand)).FirstOrDefault()
+		End Using
+	End Function
+
+#End Region
+
+#Region " SQL Commands "
+
+	Protected Shared Async Function LoadFromCommandListAsync(scCommand As SqlCommand) As Task(Of List(Of DbSmsWebOrderSite))
+		Dim lstRecords As New List(Of DbSmsWebOrderSite)
+		Using drReader As SqlDataReader = Await scCommand.ExecuteReaderAsync()
+			Dim oOrdinals As New Ordinals(drReader)
+			Do While Await drReader.ReadAsync()
+				lstRecords.Add(New DbSmsWebOrderSite(drReader, oOrdinals))
+			Loop
+		End Using
+		Return lstRecords
+	End Function
+
+	Protected Shared Function CreateParam(strName As String, sdtType As SqlDbType, objValue As Object) As SqlParameter
+		Return New SqlParameter(strName, sdtType) With {.Value = objValue}
+	End Function
+
+	''' <summary>
+	''' Each where clause is parenthesised and joined with AND; values go in aspParams.
+	''' </summary>
+	Protected Shared Function CreateSelect(astrWhere As String(), aspParams As SqlParameter(), astrSort As String(), scConnection As SqlConnection, stTransaction As SqlTransaction) As SqlCommand
+		Dim strSQL As String = "SELECT " & String.Join(", ", EscapedSelectFields) & vbCrLf & "FROM [WebOrderSites]"
+		If astrWhere IsNot Nothing AndAlso astrWhere.Length > 0 Then
+			strSQL &= vbCrLf & "WHERE (" & String.Join(")" & vbCrLf & "AND (", astrWhere) & ")"
+		End If
+		If astrSort IsNot Nothing AndAlso astrSort.Length > 0 Then
+			strSQL &= vbCrLf & "ORDER BY " & String.Join(", ", astrSort)
+		End If
+		Dim scCommand As New SqlCommand(strSQL, scConnection, stTransaction) With {.CommandTimeout = SQLTIMEOUT}
+		If aspParams IsNot Nothing AndAlso aspParams.Length > 0 Then scCommand.Parameters.AddRange(aspParams)
+		Return scCommand
+	End Function
+
+#End Region
 
 End Class

@@ -1,17 +1,104 @@
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' One row of the SMS [WebOrderSiteProducts] table.
+''' One SMS WebOrderSiteProducts row: a product that a web ordering site offers.
 ''' </summary>
 Public Class DbSmsWebOrderSiteProduct
-    Inherits DbRecordBase
 
-    Public Property WebOrderSiteProductID As Guid
-    Public Property WebOrderSiteID As Guid
-    Public Property ProductID As Integer
+#Region " Constants "
 
-    Public Shared Function LoadByWebOrderSiteIDAsync(gWebOrderSiteID As Guid, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsWebOrderSiteProduct))
-        Return LoadListAsync(Of DbSmsWebOrderSiteProduct)("SELECT * FROM [WebOrderSiteProducts] WHERE [WebOrderSiteID] = @SiteID", scConnection, stTransaction, CreateParam("@SiteID", gWebOrderSiteID))
-    End Function
+	Public Const SQLTIMEOUT As Integer = 30000
+
+#End Region
+
+#Region " Class Member Declarations "
+
+	Public Shared ReadOnly EscapedSelectFields As String() = {"[ProductID]"}
+	Private m_intProductID As Integer
+
+#End Region
+
+#Region " Class Properties "
+
+	Public Property ProductID As Integer
+		Get
+			Return m_intProductID
+		End Get
+		Set(value As Integer)
+			m_intProductID = value
+		End Set
+	End Property
+
+#End Region
+
+#Region " Class Methods "
+
+	Public Sub New()
+	End Sub
+
+	''' <summary>
+	''' Reads the columns that Ordinals found in the reader; a column it did not find (-1) keeps its default.
+	''' </summary>
+	Public Sub New(drReader As SqlDataReader, oOrdinals As Ordinals)
+		If oOrdinals.FieldProductID > -1 Then m_intProductID = If(drReader.IsDBNull(oOrdinals.FieldProductID), Nothing, CInt(drReader(oOrdinals.FieldProductID)))
+	End Sub
+
+	Public NotInheritable Class Ordinals
+		Public FieldProductID As Integer
+		Public Sub New(drReader As SqlDataReader, Optional strFieldPrefix As String = Nothing)
+			Dim lstFields As New List(Of String)
+			For intIndex As Integer = 0 To drReader.FieldCount - 1
+				lstFields.Add(drReader.GetName(intIndex).ToLower())
+			Next
+			FieldProductID = lstFields.IndexOf(If(strFieldPrefix, String.Empty) & "productid")
+		End Sub
+	End Class
+
+#End Region
+
+#Region " Static Loader Functions "
+
+	Public Shared Async Function LoadByWebOrderSiteIDAsync(gWebOrderSiteID As Guid, scConnection As SqlConnection, Optional stTransaction As SqlTransaction = Nothing) As Task(Of List(Of DbSmsWebOrderSiteProduct))
+		Using scCommand As SqlCommand = CreateSelect({"[WebOrderSiteID] = @WebOrderSiteID"}, {CreateParam("@WebOrderSiteID", SqlDbType.UniqueIdentifier, gWebOrderSiteID)}, Nothing, scConnection, stTransaction)
+			Return Await LoadFromCommandListAsync(scCommand)
+		End Using
+	End Function
+
+#End Region
+
+#Region " SQL Commands "
+
+	Protected Shared Async Function LoadFromCommandListAsync(scCommand As SqlCommand) As Task(Of List(Of DbSmsWebOrderSiteProduct))
+		Dim lstRecords As New List(Of DbSmsWebOrderSiteProduct)
+		Using drReader As SqlDataReader = Await scCommand.ExecuteReaderAsync()
+			Dim oOrdinals As New Ordinals(drReader)
+			Do While Await drReader.ReadAsync()
+				lstRecords.Add(New DbSmsWebOrderSiteProduct(drReader, oOrdinals))
+			Loop
+		End Using
+		Return lstRecords
+	End Function
+
+	Protected Shared Function CreateParam(strName As String, sdtType As SqlDbType, objValue As Object) As SqlParameter
+		Return New SqlParameter(strName, sdtType) With {.Value = objValue}
+	End Function
+
+	''' <summary>
+	''' Each where clause is parenthesised and joined with AND; values go in aspParams.
+	''' </summary>
+	Protected Shared Function CreateSelect(astrWhere As String(), aspParams As SqlParameter(), astrSort As String(), scConnection As SqlConnection, stTransaction As SqlTransaction) As SqlCommand
+		Dim strSQL As String = "SELECT " & String.Join(", ", EscapedSelectFields) & vbCrLf & "FROM [WebOrderSiteProducts]"
+		If astrWhere IsNot Nothing AndAlso astrWhere.Length > 0 Then
+			strSQL &= vbCrLf & "WHERE (" & String.Join(")" & vbCrLf & "AND (", astrWhere) & ")"
+		End If
+		If astrSort IsNot Nothing AndAlso astrSort.Length > 0 Then
+			strSQL &= vbCrLf & "ORDER BY " & String.Join(", ", astrSort)
+		End If
+		Dim scCommand As New SqlCommand(strSQL, scConnection, stTransaction) With {.CommandTimeout = SQLTIMEOUT}
+		If aspParams IsNot Nothing AndAlso aspParams.Length > 0 Then scCommand.Parameters.AddRange(aspParams)
+		Return scCommand
+	End Function
+
+#End Region
 
 End Class

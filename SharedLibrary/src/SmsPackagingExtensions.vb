@@ -10,7 +10,7 @@ Public Module SmsPackagingExtensions
     ''' </summary>
     <Extension>
     Public Function DisplayName(smsPackaging As DbSmsProductPackaging) As String
-        Return If(String.IsNullOrWhiteSpace(smsPackaging.ProductPackagingDescription), smsPackaging.ProductPackagingID.ToString(), smsPackaging.ProductPackagingDescription)
+        Return If(String.IsNullOrWhiteSpace(smsPackaging.ProductPackaging), smsPackaging.ProductPackagingID.ToString(), smsPackaging.ProductPackaging)
     End Function
 
 End Module

@@ -249,6 +249,9 @@ Public Class TSqlRewriter
                 lstTokens(intPos + 1) = New Tok(PgName(tkNext.Text.Trim("'"c)), "i"c)
             ElseIf tkToken.Up = "@@IDENTITY" Then
                 lstTokens(intPos) = New Tok("scope_identity()", "w"c)
+            ElseIf tkToken.Kind = "v"c AndAlso tkNext.Up = "IS" Then
+                ' PostgreSQL can't type a parameter first met in IS [NOT] NULL; COALESCE types it as text, as an nvarchar parameter is.
+                lstTokens(intPos) = New Tok("COALESCE(" & tkToken.Text & ", NULL)", "t"c)
             ElseIf tkToken.Up = "COUNT" AndAlso tkNext.Text = "(" AndAlso Not (intPos > 0 AndAlso lstTokens(intPos - 1).Text = "CAST(") Then
                 ' T-SQL's COUNT is an int, PostgreSQL's a bigint.
                 Dim intEnd As Integer = FindClose(lstTokens, intPos + 1) + 1

@@ -14,12 +14,12 @@ Public Class SMSImport
     ''' matched to the SMS product by its ProductCode (PLU); an item whose product is not found stops the import.
     ''' </summary>
     Public Shared Function Import(scSmsConnection As SqlConnection, stSmsTransaction As SqlTransaction, scPcsConnection As SqlConnection, stPcsTransaction As SqlTransaction, soOrder As SMSOrder, Optional blnCheckActive As Boolean = False) As Integer
-        Using scOrder As New SqlCommand("INSERT INTO [Orders] ([CompanyID], [EmployeeID], [SalesRepID], [OrderNumber], [OrderNote], [OrderedDate], [OrderDespatchDate], [OrderDeliveryInstructions], [OrderSource], [OrderCreationSource], [OrderLocationID], [OrderActive], [OrderIsPickup], [ExternalOrderID]) " &
-                                        "VALUES (@CompanyID, @EmployeeID, @SalesRepID, @OrderNumber, @OrderNote, @OrderedDate, @OrderDespatchDate, @OrderDeliveryInstructions, @OrderSource, @OrderCreationSource, @OrderLocationID, @OrderActive, @OrderIsPickup, @ExternalOrderID); SELECT CAST(SCOPE_IDENTITY() AS int)", scSmsConnection, stSmsTransaction)
+        Using scOrder As New SqlCommand("INSERT INTO [Orders] ([CompanyID], [EmployeeID], [SalesRepID], [OrderNo], [OrderNote], [OrderedDate], [OrderCheckoutDate], [OrderInstructions], [OrderSource], [OrderCreatedSource], [OrdersLocationID], [OrderInactive], [OrderPickup], [ExternalOrderID]) " &
+                                        "VALUES (@CompanyID, @EmployeeID, @SalesRepID, @OrderNumber, @OrderNote, @OrderedDate, @OrderDespatchDate, @OrderDeliveryInstructions, @OrderSource, @OrderCreationSource, @OrderLocationID, @OrderInactive, @OrderIsPickup, @ExternalOrderID); SELECT CAST(SCOPE_IDENTITY() AS int)", scSmsConnection, stSmsTransaction)
             scOrder.Parameters.AddRange({Param("@CompanyID", soOrder.CustomerID), Param("@EmployeeID", soOrder.EmployeeID), Param("@SalesRepID", soOrder.SalesRepID),
                 Param("@OrderNumber", soOrder.OrderNumber), Param("@OrderNote", soOrder.OrderNote), Param("@OrderedDate", soOrder.OrderDate), Param("@OrderDespatchDate", soOrder.DespatchDate),
                 Param("@OrderDeliveryInstructions", soOrder.DeliveryInstructions), Param("@OrderSource", soOrder.OrderSource), Param("@OrderCreationSource", soOrder.OrderCreationSource),
-                Param("@OrderLocationID", soOrder.OrderLocationID), Param("@OrderActive", soOrder.Active), Param("@OrderIsPickup", soOrder.IsPickup), Param("@ExternalOrderID", soOrder.ExternalOrderID)})
+                Param("@OrderLocationID", soOrder.OrderLocationID), Param("@OrderInactive", Not soOrder.Active), Param("@OrderIsPickup", soOrder.IsPickup), Param("@ExternalOrderID", soOrder.ExternalOrderID)})
             soOrder.OrderID = CInt(scOrder.ExecuteScalar())
         End Using
 
@@ -38,7 +38,7 @@ Public Class SMSImport
                 End Using
             End If
             If soiItem.AccuracyDigits > 0 Then decPrice = Math.Round(decPrice, soiItem.AccuracyDigits)
-            Using scItem As New SqlCommand("INSERT INTO [OrdersDetails] ([OrderID], [ProductID], [OrdersDetailItemType], [OrderItemQuantity], [OrderItemWeight], [ItemUnitPrice], [OrdersDetailProductTax], [OrdersDetailCartonCount], [OrdersDetailNote], [OrdersDetailMetaData]) " &
+            Using scItem As New SqlCommand("INSERT INTO [OrdersDetails] ([OrderID], [ProductID], [OrderItemType], [OrderItemQuantity], [OrderItemWeight], [ItemUnitPrice], [OrdersDetailProductTax], [OrdersDetailCartonCount], [OrderItemNote], [OrdersDetailMetaData]) " &
                                            "VALUES (@OrderID, @ProductID, @ItemType, @Quantity, @Weight, @UnitPrice, @Tax, @CartonCount, @Note, @MetaData)", scSmsConnection, stSmsTransaction)
                 scItem.Parameters.AddRange({Param("@OrderID", soOrder.OrderID), Param("@ProductID", intProductID), Param("@ItemType", soiItem.ItemType), Param("@Quantity", soiItem.Qty),
                     Param("@Weight", If(soiItem.HasBeenPicked, soiItem.PickedWeight, CType(Nothing, Decimal?))), Param("@UnitPrice", decPrice), Param("@Tax", soiItem.Taxable),
@@ -49,11 +49,11 @@ Public Class SMSImport
 
         Dim sodDelivery As SMSOrderDelivery = soOrder.DeliveryDetails
         If sodDelivery IsNot Nothing Then
-            Using scDelivery As New SqlCommand("INSERT INTO [OrdersDelivery] ([OrderID], [OrderDeliveryOnlineOrderID], [OrderDeliveryEmail], [OrderDeliveryCompanyName], [OrderDeliveryFirstName], [OrderDeliveryLastName], [OrderDeliveryAddress1], [OrderDeliveryAddress2], [OrderDeliveryCity], [OrderDeliveryState], [OrderDeliveryPostcode], [OrderDeliveryPhone], [OrderDeliveryAllowMarketing], [OrderDeliveryCompleted], [OrderDeliveryPaid], [OrderDeliveryPaymentReference], [OrderDeliveryPaymentAmount], [OrderDeliveryExternalIdentifier]) " &
-                                               "VALUES (@OrderID, @OnlineOrderID, @Email, @CompanyName, @FirstName, @LastName, @Address1, @Address2, @City, @State, @Postcode, @Phone, @AllowMarketing, @Completed, @Paid, @PaymentReference, @PaymentAmount, @ExternalIdentifier)", scSmsConnection, stSmsTransaction)
-                scDelivery.Parameters.AddRange({Param("@OrderID", soOrder.OrderID), Param("@OnlineOrderID", sodDelivery.OnlineOrderID), Param("@Email", sodDelivery.Email), Param("@CompanyName", sodDelivery.CompanyName),
+            Using scDelivery As New SqlCommand("INSERT INTO [OrdersDelivery] ([OrderDeliveryID], [OrderID], [OnlineOrderID], [OrderDeliveryEmail], [OrderDeliveryCompanyName], [OrderDeliveryFirstName], [OrderDeliveryLastName], [OrderDeliveryAddress1], [OrderDeliveryAddress2], [OrderDeliveryCity], [OrderDeliveryState], [OrderDeliveryCountry], [OrderDeliveryPostcode], [OrderDeliveryPhone], [OrderDeliveryAllowMarketing], [OrderDeliveryCompleted], [OrderDeliveryPaid], [OrderDeliveryPaymentReference], [OrderDeliveryPaymentAmount], [OrderDeliveryExternalIdentifier]) " &
+                                               "VALUES (@OrderDeliveryID, @OrderID, @OnlineOrderID, @Email, @CompanyName, @FirstName, @LastName, @Address1, @Address2, @City, @State, @Country, @Postcode, @Phone, @AllowMarketing, @Completed, @Paid, @PaymentReference, @PaymentAmount, @ExternalIdentifier)", scSmsConnection, stSmsTransaction)
+                scDelivery.Parameters.AddRange({Param("@OrderDeliveryID", Guid.NewGuid()), Param("@OrderID", soOrder.OrderID), Param("@OnlineOrderID", sodDelivery.OnlineOrderID), Param("@Email", sodDelivery.Email), Param("@CompanyName", sodDelivery.CompanyName),
                     Param("@FirstName", sodDelivery.FirstName), Param("@LastName", sodDelivery.LastName), Param("@Address1", sodDelivery.Address1), Param("@Address2", sodDelivery.Address2), Param("@City", sodDelivery.City),
-                    Param("@State", sodDelivery.State), Param("@Postcode", sodDelivery.Postcode), Param("@Phone", sodDelivery.Phone), Param("@AllowMarketing", sodDelivery.AllowMarketing), Param("@Completed", sodDelivery.Completed),
+                    Param("@State", sodDelivery.State), Param("@Country", sodDelivery.Country), Param("@Postcode", sodDelivery.Postcode), Param("@Phone", sodDelivery.Phone), Param("@AllowMarketing", sodDelivery.AllowMarketing), Param("@Completed", sodDelivery.Completed),
                     Param("@Paid", sodDelivery.Paid), Param("@PaymentReference", sodDelivery.PaymentReference), Param("@PaymentAmount", sodDelivery.PaymentAmount), Param("@ExternalIdentifier", sodDelivery.ExternalIdentifier)})
                 scDelivery.ExecuteNonQuery()
             End Using

@@ -36,11 +36,11 @@ Public Class SystemDataPricingTests
 
     Private Shared Function Products() As List(Of DbSmsProduct)
         Return New List(Of DbSmsProduct) From {
-            New DbSmsProduct With {.ProductID = 1, .ProductPLUCode = "P1", .ProductPrice = 10.5D, .ProductPrice1 = 9.75D},
-            New DbSmsProduct With {.ProductID = 2, .ProductPLUCode = "P2", .ProductPrice = 4.2D, .ProductPrice1 = 4D},
+            New DbSmsProduct With {.ProductID = 1, .ProductPLUCode = "P1", .ProductPrice = 10.5D, .PriceLvl1 = 9.75D},
+            New DbSmsProduct With {.ProductID = 2, .ProductPLUCode = "P2", .ProductPrice = 4.2D, .PriceLvl1 = 4D},
             New DbSmsProduct With {.ProductID = 3, .ProductPLUCode = "P3", .ProductPrice = 0D},
             New DbSmsProduct With {.ProductID = 4, .ProductPLUCode = "P4", .ProductPrice = 8D, .ProductInactive = True},
-            New DbSmsProduct With {.ProductID = 5, .ProductPLUCode = "P5", .ProductPrice = 16D, .ProductPrice1 = 15D}}
+            New DbSmsProduct With {.ProductID = 5, .ProductPLUCode = "P5", .ProductPrice = 16D, .PriceLvl1 = 15D}}
     End Function
 
     Private Function ReadUpload(strFolder As String) As String()
@@ -63,7 +63,7 @@ Public Class SystemDataPricingTests
             {"smsProductList", Products()},
             {"smsCompanyList", New List(Of DbSmsCompany) From {New DbSmsCompany With {.CompanyID = 42, .CompanyCode = "C42", .CompanyName = "Cafe One"}}},
             {"freshoCompanyPriceLevelsList", New List(Of (CompanyID As Integer, PriceLevel As Integer?)) From {(42, 2)}},
-            {"smsProductExceptionList", New List(Of DbSmsProductException) From {New DbSmsProductException With {.ProductID = 1, .CompanyID = 42, .ProductExceptionPrice = 9D}}},
+            {"smsProductExceptionList", New List(Of DbSmsProductException) From {New DbSmsProductException With {.ProductID = 1, .CompanyID = 42, .ExceptionPrice = 9D}}},
             {"smsSpecialPriceList", New List(Of SpecialPrice) From {Special(42, 2, 3.5D), Special(42, 5, 20D)}}})
 
         Await blUpload.DoFreshoPerCustomerPricingUploadAsync()

@@ -1,5 +1,6 @@
 -- Schema of the site's PCS database for the SQL Server stand-in: the tables and columns that the jobs read and
--- write and that no plug-in declares in its own PCSDatabase.xml (the PCS service stand-in creates those).
+-- write and that no plug-in declares in its own PCSDatabase.xml (the PCS service stand-in creates those), and
+-- the columns that part 006, which has no schema resource, uses on tables that other plug-ins declare.
 -- The stand-in runs it each time it starts; a table that already exists is passed over.
 
 -- The PCS service's and the plug-ins' settings, one value a key.
@@ -190,3 +191,78 @@ CREATE TABLE [ElectronicShelfLabel] (
     [ProductCode] nvarchar(50) NULL,
     [Active] bit NULL
 )
+
+-- Part 006 (no schema resource of its own): its columns on the tables that plug-ins declare.
+CREATE TABLE [Product] (
+    [fldProductCode] nvarchar(255) NOT NULL PRIMARY KEY,
+    [fldProductFixWeight] decimal(18,4) NULL,
+    [fldProductMinWeight] decimal(18,4) NULL,
+    [fldProductMaxWeight] decimal(18,4) NULL,
+    [fldProductMSAGrade] smallint NULL,
+    [fldProductHungStyle] nvarchar(255) NULL,
+    [fldMSAGrillGradeID] bigint NULL,
+    [fldMSACornGradeID] bigint NULL,
+    [fldMSARoastGradeID] bigint NULL,
+    [fldMSAStirFryGradeID] bigint NULL,
+    [fldMSASlowCookGradeID] bigint NULL,
+    [fldMSAThinSliceGradeID] bigint NULL,
+    [fldProductTareWeight] decimal(18,4) NULL,
+    [fldProductPackage] nvarchar(255) NULL,
+    [fldProductPieces] int NULL,
+    [fldProductTriger] bit NULL,
+    [fldProductCounter] bit NULL,
+    [fldProductPicked] int NULL,
+    [fldProductNonInventory] bit NULL,
+    [fldProductPackets] decimal(18,4) NULL,
+    [fldProductPacked] decimal(18,4) NULL,
+    [fldProductCategoryID] bigint NULL,
+    [fldMSAShabuShabuGradeID] bigint NULL,
+    [fldMSAYakinikuGradeID] bigint NULL,
+    [fldProductExport] bit NULL,
+    [fldProductWarningDays] int NULL,
+    [fldPriceRetailPrice10] decimal(18,4) NULL,
+    [fldPriceRetailPrice9] decimal(18,4) NULL,
+    [fldPriceRetailPrice8] decimal(18,4) NULL,
+    [fldPriceRetailPrice7] decimal(18,4) NULL,
+    [fldProductPiecesDependent] bit NULL,
+    [fldProductRetailReadyFixWeight] decimal(18,4) NULL,
+    [fldProductPickedTargetWeight] decimal(18,4) NULL,
+    [fldProductPickedTarget] int NULL,
+    [fldProductRetailReadyPackage] nvarchar(255) NULL,
+    [fldPriceRetailPrice6] decimal(18,4) NULL,
+    [fldPriceRetailPrice5] decimal(18,4) NULL,
+    [fldPriceRetailPrice4] decimal(18,4) NULL,
+    [fldPriceRetailPrice3] decimal(18,4) NULL,
+    [fldPriceRetailPrice2] decimal(18,4) NULL,
+    [fldPriceRetailPrice1] decimal(18,4) NULL,
+    [ProductIsSynch] bit NULL
+)
+
+CREATE TABLE [Operator] (
+    [fldOperatorCode] smallint NOT NULL PRIMARY KEY,
+    [fldOperatorPassword] nvarchar(255) NULL,
+    [fldOperatorMaster] bit NULL,
+    [fldOperatorActive] bit NULL,
+    [fldOperatorDomainUser] nvarchar(255) NULL,
+    [fldOperatorMSAGraderCode] nvarchar(255) NULL,
+    [OperatorPreviledge] uniqueidentifier NULL
+)
+
+CREATE TABLE [Package] (
+    [fldPackageCode] nvarchar(255) NOT NULL PRIMARY KEY,
+    [fldPackageActive] bit NULL,
+    [fldPackageButtonSet] smallint NULL,
+    [fldPackageTare] money NULL
+)
+
+CREATE TABLE [ProductLocation] (
+    [fldProductLocationID] bigint NOT NULL PRIMARY KEY,
+    [fldProductLocationActive] bit NULL
+)
+
+CREATE TABLE [Specie] (
+    [fldSpecieCode] smallint NOT NULL PRIMARY KEY,
+    [fldSpecieActive] bit NULL,
+    [fldSpecieID] bigint NULL
+)
+
