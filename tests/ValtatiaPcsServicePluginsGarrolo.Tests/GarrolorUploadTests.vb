@@ -25,6 +25,8 @@ Public Class GarrolorUploadTests
     <Fact>
     Public Sub UploadsOrdersWithItemsAndMarksThemSynchronised()
         Dim strKey As String = Guid.NewGuid().ToString("N").Substring(0, 8)
+        ' The SMS tables come from the site's schema script; the PCS [Transaction] table from the plug-in that declares it (part 005), as the host applies it.
+        PcsServiceHost.SchemaUpdater.Apply(PCS, New Valtatia.PcsServicePlugins.SyleTia.DatabaseSchemaSource().GetPcsDatabaseSchemaXml())
         Dim intFreight = Exec(SMS, "INSERT INTO FreightCompany (FreightCompanyDescription) VALUES (@p0); SELECT CAST(SCOPE_IDENTITY() AS int)", "G" & strKey)
         Dim intID As Integer = New Random().Next(100000, 999999)
         Exec(SMS, "INSERT INTO State (StateID, StateName) VALUES (@p0, 'VIC')", intID)
