@@ -27,6 +27,7 @@ Partial Public Class DbPcsTransaction
     ''' silently into the wrong fields.
     ''' </summary>
     Protected Sub New(ByVal drReader As SqlDataReader)
+        m_blnIsNew = False
         ' Columns 0 to 7 and 9 to 12 are read with no DBNull check, so the query must never
         ' return null in them. A null there makes the cast throw and no object is built.
         Me.m_lngfldTransactionID = CType(drReader.Item(0), Long)
@@ -164,6 +165,7 @@ Partial Public Class DbPcsTransaction
     ''' queries that select any subset of columns, in any order.
     ''' </summary>
     Public Sub New(ByVal drReader As SqlDataReader, ByVal oOrdinals As DbPcsTransaction.Ordinals)
+        m_blnIsNew = False
         ' A skipped non-nullable field keeps its type default: 0, False, Nothing for strings
         ' and Date.MinValue for dates. That default cannot be told apart from a real zero or
         ' False read from the row.

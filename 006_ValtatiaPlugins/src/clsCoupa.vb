@@ -30,7 +30,7 @@ Public Class clsCoupa
 
         'Process Orders
         For Each file As IO.FileInfo In fiArr
-            strFile = LCase(file.ToString)
+            strFile = LCase(file.Name)
             ' The 12-digit yyMMddHHmmss prefix keeps a new archive copy from clashing with an
             ' earlier file of the same name. Because of the LCase above, the archived name is
             ' lower-case.

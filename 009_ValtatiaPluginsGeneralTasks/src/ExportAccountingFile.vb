@@ -40,11 +40,10 @@ Public Class ExportAccountingFile
                 ' Correct ItemQuantity as the column has been reused for price
                 For Each drOrder As DataRow In dtOrders.Rows
                     ' A null in OrderItemWeightBased or in the chosen quantity column throws.
-                    ' "C2" follows the current culture, so 2.5 gives "$2.50" under en-US.
                     If CBool(drOrder("OrderItemWeightBased")) Then
-                        drOrder("ItemQuantity") = CDec(drOrder("OrderItemWeight")).ToString("C2")
+                        drOrder("ItemQuantity") = CDec(drOrder("OrderItemWeight"))
                     Else
-                        drOrder("ItemQuantity") = CDec(drOrder("OrderItemQuantity")).ToString("C2")
+                        drOrder("ItemQuantity") = CDec(drOrder("OrderItemQuantity"))
                     End If
                 Next
                 ' The file is written before any order is flagged. If writing fails, nothing

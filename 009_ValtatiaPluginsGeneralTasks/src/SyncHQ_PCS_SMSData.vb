@@ -136,9 +136,9 @@ Public Class SyncHQPCSData
                                 End If
 
                                 For Each fd As DataColumn In dtGeneral.Columns
-                                    ' Column 0 is never written, so an existing local row
-                                    ' keeps its key value.
-                                    If fd.Ordinal = 0 Then Continue For
+                                    ' Column 0 is written only on a new row, so an existing
+                                    ' local row keeps its key value.
+                                    If fd.Ordinal = 0 AndAlso drGeneral.RowState <> DataRowState.Added Then Continue For
                                     ' Exclusions apply to every table. A column listed once,
                                     ' such as "notes", is skipped wherever it appears.
                                     If arrCols.Contains(fd.ColumnName.ToLower) Then Continue For
@@ -264,7 +264,7 @@ Public Class SyncHQSMSData
                                 End If
 
                                 For Each fd As DataColumn In dtGeneral.Columns
-                                    If fd.Ordinal = 0 Then Continue For
+                                    If fd.Ordinal = 0 AndAlso drGeneral.RowState <> DataRowState.Added Then Continue For
                                     ' Excluded columns are compared in lowercase, so names in
                                     ' config are matched case-insensitively.
                                     If arrCols.Contains(fd.ColumnName.ToLower) Then Continue For

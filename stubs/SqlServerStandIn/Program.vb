@@ -54,9 +54,11 @@ Public Module Program
             Dim ncConnection As New NpgsqlConnection(strBase & ";Database=" & strName)
             ncConnection.Open()
             If hsSchemaApplied.Add(strName) Then
-                ' T-SQL compares bit columns with 1 and 0, joins strings with + and calls these functions.
+                ' T-SQL compares bit columns with 1 and 0, joins strings with +, matches numbers with LIKE, reads a rowversion as a bigint and calls these functions.
                 RunIgnoringExisting(ncConnection, {"UPDATE pg_cast SET castcontext = 'i' WHERE castsource = 'int4'::regtype AND casttarget = 'bool'::regtype",
                     "CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat)",
+                    "CREATE FUNCTION bigint_like(bigint, text) RETURNS boolean LANGUAGE sql AS 'SELECT $1::text LIKE $2'",
+                    "CREATE OPERATOR ~~ (LEFTARG = bigint, RIGHTARG = text, FUNCTION = bigint_like)",
                     "CREATE FUNCTION getdate() RETURNS timestamp LANGUAGE sql AS 'SELECT localtimestamp(3)'",
                     "CREATE FUNCTION getutcdate() RETURNS timestamp LANGUAGE sql AS 'SELECT (now() AT TIME ZONE ''utc'')::timestamp(3)'",
                     "CREATE FUNCTION newid() RETURNS uuid LANGUAGE sql AS 'SELECT gen_random_uuid()'",
@@ -64,7 +66,9 @@ Public Module Program
                     "CREATE FUNCTION len(numeric) RETURNS int LANGUAGE sql AS 'SELECT length($1::text)'",
                     "CREATE FUNCTION charindex(text, text) RETURNS int LANGUAGE sql AS 'SELECT strpos($2, $1)'",
                     "CREATE FUNCTION format(timestamp, text) RETURNS text LANGUAGE sql AS 'SELECT to_char($1, replace(replace(replace(replace(replace($2, ''yyyy'', ''YYYY''), ''dd'', ''DD''), ''HH'', ''HH24''), ''mm'', ''MI''), ''ss'', ''SS''))'",
-                    "CREATE FUNCTION scope_identity() RETURNS numeric LANGUAGE plpgsql AS 'BEGIN RETURN lastval(); EXCEPTION WHEN OTHERS THEN RETURN NULL; END'"})
+                    "CREATE FUNCTION scope_identity() RETURNS numeric LANGUAGE plpgsql AS 'BEGIN RETURN lastval(); EXCEPTION WHEN OTHERS THEN RETURN NULL; END'",
+                    "CREATE FUNCTION rowversion_int8(bytea) RETURNS bigint LANGUAGE sql IMMUTABLE AS 'SELECT (''x'' || lpad(encode($1, ''hex''), 16, ''0''))::bit(64)::bigint'",
+                    "CREATE CAST (bytea AS bigint) WITH FUNCTION rowversion_int8(bytea) AS IMPLICIT"})
                 Dim strScript As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "schema", strName & ".sql")
                 If File.Exists(strScript) Then RunIgnoringExisting(ncConnection, TSqlRewriter.Rewrite(File.ReadAllText(strScript)).Select(Function(st) st.Sql))
             End If
@@ -72,14 +76,14 @@ Public Module Program
         End SyncLock
     End Function
 
-    ''' <summary>Runs each statement; what already exists (a table, column, function or operator) is passed over, so a schema script that grew adds only what is new.</summary>
+    ''' <summary>Runs each statement; what already exists (a schema, table, column, function or operator) is passed over, so a schema script that grew adds only what is new.</summary>
     Private Sub RunIgnoringExisting(ncConnection As NpgsqlConnection, lstStatements As IEnumerable(Of String))
         For Each strStatement As String In lstStatements
             Try
                 Using ncStatement As New NpgsqlCommand(strStatement, ncConnection)
                     ncStatement.ExecuteNonQuery()
                 End Using
-            Catch ex As PostgresException When {"42P07", "42701", "42710", "42723"}.Contains(ex.SqlState)
+            Catch ex As PostgresException When {"42P06", "42P07", "42701", "42710", "42723"}.Contains(ex.SqlState)
             End Try
         Next
     End Sub

@@ -172,8 +172,10 @@ Public Class TSqlRewriter
     End Function
 
     ''' <summary>Rewrites the type that starts at intIndex (a word and an optional argument list) in place.</summary>
-    Private Shared Sub MapTypeAt(lstTokens As List(Of Tok), intIndex As Integer)
+    Private Shared Sub MapTypeAt(lstTokens As List(Of Tok), intIndex As Integer, Optional blnColumn As Boolean = False)
         If intIndex >= lstTokens.Count OrElse lstTokens(intIndex).Kind <> "w"c Then Return
+        ' A rowversion column gets a new 8-byte value when a row is inserted, as SQL Server gives it.
+        Dim strDefault As String = If(blnColumn AndAlso {"ROWVERSION", "TIMESTAMP"}.Contains(lstTokens(intIndex).Up), " DEFAULT int8send((extract(epoch FROM clock_timestamp()) * 1000000)::bigint)", "")
         Dim intEnd As Integer = intIndex + 1
         Dim strArgs As String = ""
         If intEnd < lstTokens.Count AndAlso lstTokens(intEnd).Text = "(" Then
@@ -183,7 +185,7 @@ Public Class TSqlRewriter
         End If
         Dim strType As String = MapType(lstTokens(intIndex).Text, strArgs)
         lstTokens.RemoveRange(intIndex, intEnd - intIndex)
-        lstTokens.Insert(intIndex, New Tok(strType, "t"c))
+        lstTokens.Insert(intIndex, New Tok(strType & strDefault, "t"c))
     End Sub
 
     ''' <summary>IDENTITY [(seed, step)] becomes an identity column that starts at the seed.</summary>
@@ -209,7 +211,7 @@ Public Class TSqlRewriter
             If tkToken.Text = ")" Then intDepth -= 1 : If intDepth = 0 Then Exit While
             If intDepth = 1 AndAlso (tkToken.Text = "(" OrElse tkToken.Text = ",") AndAlso intIndex + 2 < lstTokens.Count _
                 AndAlso Not {"CONSTRAINT", "PRIMARY", "UNIQUE", "FOREIGN", "CHECK", "INDEX"}.Contains(lstTokens(intIndex + 1).Up) Then
-                MapTypeAt(lstTokens, intIndex + 2)
+                MapTypeAt(lstTokens, intIndex + 2, True)
             End If
             If tkToken.Up = "IDENTITY" Then
                 ReplaceIdentity(lstTokens, intIndex)
@@ -315,7 +317,7 @@ Public Class TSqlRewriter
                     Case "INSERT", "UPDATE", "DELETE"
                         If strKind = "MERGE" OrElse (strKind = "WITH" AndAlso Not blnMain) Then blnNew = False : blnMain = True
                     Case "WITH"
-                        If intIndex + 1 < lstTokens.Count AndAlso lstTokens(intIndex + 1).Text = "(" Then blnNew = False
+                        If intIndex + 1 < lstTokens.Count AndAlso {"(", "TIES"}.Contains(lstTokens(intIndex + 1).Up) Then blnNew = False
                 End Select
                 If blnNew Then lstStatements.Add(lstCurrent) : lstCurrent = New List(Of Tok)
             End If
@@ -345,7 +347,7 @@ Public Class TSqlRewriter
                 End If
             Case "ALTER"
                 Dim intAdd As Integer = FindTop(t, 0, "ADD")
-                If intAdd + 2 < t.Count Then MapTypeAt(t, intAdd + 2)
+                If intAdd + 2 < t.Count Then MapTypeAt(t, intAdd + 2, True)
                 Dim intIdentity As Integer = t.FindIndex(Function(k) k.Up = "IDENTITY")
                 If intIdentity > 0 Then ReplaceIdentity(t, intIdentity)
             Case "MERGE"
@@ -381,7 +383,7 @@ Public Class TSqlRewriter
         lstResult.Add(New Statement With {.Sql = Join(t)})
     End Sub
 
-    ''' <summary>SELECT [DISTINCT] TOP (n) [PERCENT] ... becomes SELECT ... LIMIT n at the end of that SELECT.</summary>
+    ''' <summary>SELECT [DISTINCT] TOP (n) [PERCENT] [WITH TIES] ... becomes SELECT ... LIMIT n (FETCH FIRST n ROWS WITH TIES) at the end of that SELECT.</summary>
     Private Shared Sub RewriteTop(t As List(Of Tok))
         Dim intIndex As Integer = -1
         While intIndex < t.Count - 2
@@ -398,6 +400,8 @@ Public Class TSqlRewriter
             End If
             Dim blnPercent As Boolean = intAfter < t.Count AndAlso t(intAfter).Up = "PERCENT"
             If blnPercent Then intAfter += 1
+            Dim blnTies As Boolean = intAfter + 1 < t.Count AndAlso t(intAfter).Up = "WITH" AndAlso t(intAfter + 1).Up = "TIES"
+            If blnTies Then intAfter += 2
             t.RemoveRange(intTop, intAfter - intTop)
             Dim intEnd As Integer = intTop, intDepth As Integer = 0
             While intEnd < t.Count
@@ -408,7 +412,10 @@ Public Class TSqlRewriter
                 End If
                 intEnd += 1
             End While
-            If Not blnPercent Then
+            If blnTies Then
+                ' WITH TIES also keeps the rows that tie with the last one on the ORDER BY.
+                t.InsertRange(intEnd, {New Tok("FETCH FIRST (", "t"c)}.Concat(lstLimit).Concat({New Tok(") ROWS WITH TIES", "t"c)}))
+            ElseIf Not blnPercent Then
                 t.InsertRange(intEnd, lstLimit)
                 t.Insert(intEnd, New Tok("LIMIT", "w"c))
             End If

@@ -196,13 +196,13 @@ Public Class clsSMSCompany
     End Function
 
     ''' <summary>
-    ''' Stored names are compared with all spaces removed, but the argument is used as given, so the
-    ''' caller must pass the name without spaces. A stored "North Depot" is found by "NorthDepot"
-    ''' and not by "North Depot". Returns -1 when nothing matches, else the last row's ID.
+    ''' Stored names are compared with all spaces removed, with LIKE, so the argument (without spaces)
+    ''' may carry wildcards: "%-123" finds a stored "North Depot -123". Returns -1 when nothing
+    ''' matches, else the last row's ID.
     ''' </summary>
     Friend Shared Function GetIDByNameCoupa(ByVal cnn As SqlClient.SqlConnection, ByVal strCompanyName As String) As Integer
         Dim intID As Integer = -1
-        Using sqlc As SqlClient.SqlCommand = SqlCommandFactory.Create("SELECT CompanyID FROM Company WHERE (REPLACE(CompanyName, ' ', '') = @CompanyName)", cnn, Nothing)
+        Using sqlc As SqlClient.SqlCommand = SqlCommandFactory.Create("SELECT CompanyID FROM Company WHERE (REPLACE(CompanyName, ' ', '') LIKE @CompanyName)", cnn, Nothing)
             sqlc.Parameters.AddWithValue("@CompanyName", strCompanyName)
             Using dtrReader As SqlClient.SqlDataReader = sqlc.ExecuteReader()
                 Do While dtrReader.Read()

@@ -955,12 +955,14 @@ Namespace WarehouseManagementSystem
                         If vwOrderStatus Is Nothing Then
                             vwOrderStatus = New DbStatus() With {.StatusID = Guid.NewGuid, .StatusDescription = "Sold"}
                             vwOrderStatuses.Add(vwOrderStatus)
+                            vwOrderStatusDictionary.Add(vwOrderStatus.StatusDescription, vwOrderStatus)
                         End If
                         gTmpExportedStatusID = vwOrderStatus.StatusID
                         vwOrderStatus = vwOrderStatuses.ToLookup(Function(s) s.StatusDescription)("Loaded").FirstOrDefault
                         If vwOrderStatus Is Nothing Then
                             vwOrderStatus = New DbStatus() With {.StatusID = Guid.NewGuid, .StatusDescription = "Loaded"}
                             vwOrderStatuses.Add(vwOrderStatus)
+                            vwOrderStatusDictionary.Add(vwOrderStatus.StatusDescription, vwOrderStatus)
                         End If
                         gTmpLoadedStatusID = vwOrderStatus.StatusID
 

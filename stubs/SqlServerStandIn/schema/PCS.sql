@@ -266,3 +266,27 @@ CREATE TABLE [Specie] (
     [fldSpecieID] bigint NULL
 )
 
+
+-- Part 006's Remote Pallet Sync: the remote sites it reads, and the pallets it copies from them.
+CREATE TABLE [xDBSynch] (
+    [DBSynchID] uniqueidentifier NOT NULL PRIMARY KEY DEFAULT NEWID(),
+    [DBSynchSiteName] nvarchar(100) NULL,
+    [DBSynchURL] nvarchar(500) NULL,
+    [DBSynchSupplierCode] nvarchar(50) NULL,
+    [DBSynchLastPalletRowVersion] bigint NULL,
+    [DBSynchIsActive] bit NULL,
+    [DBSynchIsPallet] bit NULL
+)
+
+CREATE TABLE [PalletRemote] (
+    [PalletRemoteID] uniqueidentifier NOT NULL PRIMARY KEY,
+    [PalletRemotePalletID] bigint NOT NULL,
+    [PalletRemoteSerial] nvarchar(50) NOT NULL,
+    [PalletRemoteProductCode] nvarchar(50) NULL,
+    [PalletRemoteDate] datetime NULL,
+    [PalletRemoteExpDate] datetime NULL,
+    [PalletRemotePieces] int NULL,
+    [PalletRemoteWeight] numeric(18,4) NULL,
+    [PalletRemoteSupplierCode] nvarchar(50) NULL,
+    [PalletRemoteExternalSerial] nvarchar(250) NULL
+)

@@ -21,6 +21,7 @@ CREATE TABLE [CallTransaction] (
     [CallOrder] int NULL,
     [CompanyContactID] int NULL,
     [EmployeeID] int NULL,
+    [ExportedDate] datetime NULL,
     [IsExported] bit NULL
 )
 
@@ -166,7 +167,7 @@ CREATE TABLE [Country] (
 CREATE TABLE [CoupaOrders] (
     [CoupaOrdersID] uniqueidentifier DEFAULT NEWID() PRIMARY KEY,
     [CoupaOrderDownloadedDate] datetime NULL,
-    [CoupaOrderFile] nvarchar(255) NULL,
+    [CoupaOrderFile] nvarchar(max) NULL,
     [CoupaOrderIsUploaded] bit NULL,
     [CoupaOrderOrderNo] nvarchar(255) NULL,
     [CoupaOrderPayloadID] nvarchar(255) NULL,
@@ -204,6 +205,7 @@ CREATE TABLE [DeliveryDetails] (
 )
 
 CREATE TABLE [EDIControlMessages] (
+    [EDIControlMessagesID] int IDENTITY PRIMARY KEY,
     [CreatedDate] datetime NULL,
     [EDIAddressReceiver] nvarchar(255) NULL,
     [EDIAddressSender] nvarchar(255) NULL,
@@ -211,7 +213,7 @@ CREATE TABLE [EDIControlMessages] (
     [InterchangeControlNoTo] nvarchar(255) NULL,
     [MessageFileName] nvarchar(255) NULL,
     [MessageNo] nvarchar(255) NULL,
-    [MessageStatus] int NULL,
+    [MessageStatus] nvarchar(255) NULL,
     [MessageType] nvarchar(255) NULL
 )
 
@@ -277,6 +279,7 @@ CREATE TABLE [Orders] (
     [OrderEmailedDate] datetime NULL,
     [OrderExported] bit NULL,
     [OrderExportedDate] datetime NULL,
+    [OrderExportedDateSalesForce] datetime NULL,
     [OrderExportedSalesForce] bit NULL,
     [OrderFreshCarton] bit NULL,
     [OrderFrozenCarton] bit NULL,
