@@ -170,6 +170,7 @@ Public Class SmsJobTests
     Public Sub EdiExportWritesANavInvoiceFileAndMarksTheOrderExported()
         Dim strFolder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), m_strKey)).FullName
         SetConfig("EDIExportFolder", strFolder)
+        UseSmtp() ' the job reads its error-mail settings first
         Dim intCompany = NewCompany()
         Dim intProduct = NewProduct("P" & m_strKey)
         Dim intOrder = Exec(SMS, "INSERT INTO Orders (CompanyID, OrderNo, OrderAccountID, OrderInactive, OrderExported, OrderCheckoutDate) VALUES (@p0, @p1, @p2, @p3, @p4, @p5); SELECT CAST(SCOPE_IDENTITY() AS int)",
