@@ -12,29 +12,19 @@ End Module
 Public Class CXmlProcessorTests
 
     <Fact>
-    Public Sub AuthenticateXCmlOrder_AcceptsMatchingHeaderFields()
+    Public Sub OrderAuthenticatedConvertedToAnSmsOrderAndInvoiced()
         Dim auth = {New CXmlProcessor.CXmlHeaderField("Sender", "NetworkID", "SharedSecret", "s3cret")}
         Assert.Empty(CXmlProcessor.AuthenticateXCmlOrder(SampleOrder.Load(), auth))
-    End Sub
-
-    <Fact>
-    Public Sub ConvertCXmlOrderToSmsOrder_ReadsOrderDeliveryAndLines()
         Dim data = CXmlProcessor.ConvertCXmlOrderToSmsOrder(SampleOrder.Load(), "Coupa", "cXML")
         Dim order = data.Order
         Assert.Equal({"PO-1001", "Northside Cafe", "Jo", "Citizen", "Leave at the back door"},
                      {order.OrderNumber, order.DeliveryDetails.CompanyName, order.DeliveryDetails.FirstName,
                       order.DeliveryDetails.LastName, order.DeliveryInstructions})
         Assert.Equal(New Date(2024, 5, 3), order.DespatchDate)
-        Dim item = Assert.Single(order.OrderItems)
-        Assert.Equal({"BEEF01", "EA"}, {item.ProductCode, item.ItemType})
-        Assert.Equal({2D, 25D}, {item.Qty, item.PriceExTax})
+        Dim orderItem = Assert.Single(order.OrderItems)
+        Assert.Equal({"BEEF01", "EA"}, {orderItem.ProductCode, orderItem.ItemType})
+        Assert.Equal({2D, 25D}, {orderItem.Qty, orderItem.PriceExTax})
         Assert.Equal("1714554000.1@buyer.example", data.CoupaOrder.CoupaOrderPayloadID)
-    End Sub
-
-    <Fact>
-    Public Sub CreateCXmlInvoiceFromSmsOrder_BillsSuppliedLinesWithGst()
-        Dim data = CXmlProcessor.ConvertCXmlOrderToSmsOrder(SampleOrder.Load(), "Coupa", "cXML")
-        Dim order = data.Order
         order.OrderID = 1001
         For Each item In order.OrderItems
             item.SuppliedQuantity = item.Qty : item.Taxable = True

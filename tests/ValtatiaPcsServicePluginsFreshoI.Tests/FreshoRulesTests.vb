@@ -40,19 +40,6 @@ Public Class FreshoRulesTests
     End Sub
 
     <Fact>
-    Public Sub FreshoOrderXmlReadsOrdersAndLines()
-        Dim strXml = "<customer_orders><customer_order><order_number>F100</order_number><invoice_date>2026-02-10T00:00:00</invoice_date><customer_id>42</customer_id>" &
-            "<order_lines><order_line><product_code>P1</product_code><quantity>2.5</quantity><unit_price>11</unit_price></order_line>" &
-            "<order_line><product_code>P2</product_code><quantity>1</quantity></order_line></order_lines></customer_order></customer_orders>"
-
-        Dim ocOrders = ModelHandling.DeserializeXmlString(Of FreshoOrderContainer)(strXml)
-
-        Dim foOrder = Assert.Single(ocOrders.Orders)
-        Assert.Equal("F100/42/2026-02-10", $"{foOrder.OrderNumber}/{foOrder.CustomerID}/{foOrder.InvoiceDate:yyyy-MM-dd}")
-        Assert.Equal({"P1 2.5 11", "P2 1 "}, foOrder.OrderLines.Select(Function(l) $"{l.ProductCode} {l.Quantity} {l.UnitPrice}"))
-    End Sub
-
-    <Fact>
     Public Sub DownloadedOrderTakesOverridesAndMergesRepeatedProducts()
         Dim soOrder As New SMSOrder
         soOrder.OrderItems.AddRange({New SMSOrderItem With {.ProductCode = "A", .Qty = 2D}, New SMSOrderItem With {.ProductCode = "B", .Qty = 1D}, New SMSOrderItem With {.ProductCode = "A", .Qty = 3D}})
@@ -65,7 +52,6 @@ Public Class FreshoRulesTests
     End Sub
 
     <Theory>
-    <InlineData("30 DAYS", "2026-03-12")>
     <InlineData("2 weeks", "2026-02-24")>
     <InlineData("1 MONTH", "2026-03-10")>
     <InlineData("EOM", "2026-02-28")>

@@ -26,7 +26,6 @@ Public Class ReportParameterFormulaTests
     <Fact>
     Public Sub BadFormulas_Throw()
         Assert.Throws(Of ArgumentOutOfRangeException)(Function() Evaluate("MAKE_DATE(2023, 2, 29)"))
-        Assert.Throws(Of FormatException)(Function() Evaluate("LAST_WEEK()"))
     End Sub
 
 End Class

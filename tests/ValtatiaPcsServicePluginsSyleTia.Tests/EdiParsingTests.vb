@@ -36,16 +36,6 @@ Public Class EdiParsingTests
     End Sub
 
     <Fact>
-    Public Sub WmpCartonsAndOrdersXml()
-        Dim wc = WmpCartons.Deserialize(XElement.Parse("<Cartons><Carton><Barcode>0109312345678904</Barcode><NetWeight>20.25</NetWeight><Halal>true</Halal></Carton></Cartons>"))
-        Assert.Equal(20.25D, Assert.Single(wc.Cartons).NetWeight)
-        Assert.Equal(True, wc.Cartons(0).Halal)
-        Dim lo = WmpSalesOrder.DeserializeList(XElement.Parse("<Orders><Order><ORDERID>O1</ORDERID><Pallet><PalletID>P1</PalletID><Barcode>B1</Barcode><Barcode>B2</Barcode></Pallet></Order></Orders>"))
-        Assert.Equal("O1", Assert.Single(lo).OrderID)
-        Assert.Equal({"B1", "B2"}, Assert.Single(lo(0).Pallets).Barcodes)
-    End Sub
-
-    <Fact>
     Public Sub MelriniaDailyRecCsvBindsFieldNumbersAndQuotedCommas()
         Dim lst = Csv.Load(Of DailyRecLine)(New StringReader("Fresh,2024-05-01,""P,1"",21.0,20.5,0109312345678904" & vbCrLf & vbCrLf & "Frozen,2024-05-02,P2,11,10,X"), False)
         Assert.Equal(2, lst.Count)

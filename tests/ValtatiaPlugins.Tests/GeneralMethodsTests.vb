@@ -3,11 +3,10 @@ Imports Valtatia.Plugins
 ''' <summary>The shared rules that the EDI B2B and standing order tasks rest on.</summary>
 Public Class GeneralMethodsTests
 
-    <Theory>
-    <InlineData("37610425002123456", 9)>
-    <InlineData("1931234500001", 9)>
-    Public Sub CheckDigitCalculation_GivesTheGs1CheckDigitOfSsccAndGtin14(strBody As String, intCheckDigit As Integer)
-        Assert.Equal(intCheckDigit, clsGeneralMethods.CheckDigitCalculation(strBody))
+    <Fact>
+    Public Sub CheckDigitCalculation_GivesTheGs1CheckDigitOfSsccAndGtin14()
+        Assert.Equal(9, clsGeneralMethods.CheckDigitCalculation("37610425002123456"))
+        Assert.Equal(9, clsGeneralMethods.CheckDigitCalculation("1931234500001"))
     End Sub
 
     <Fact>

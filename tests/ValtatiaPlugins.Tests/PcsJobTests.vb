@@ -16,22 +16,29 @@ Public Module JobHost
         End Using
     End Function
 
-    ''' <summary>Pairs of key and value in the PCS Config table.</summary>
-    Public Sub SetPcsConfig(ParamArray arrPairs As String())
+    ''' <summary>Pairs of key and value in the Config table of the PCS or SMS database.</summary>
+    Public Sub SetConfig(strConnection As String, ParamArray arrPairs As String())
         For i = 0 To arrPairs.Length - 1 Step 2
-            Exec(PCS, "DELETE FROM Config WHERE fldConfigKey = @p0; INSERT INTO Config (fldConfigKey, fldConfigValue) VALUES (@p0, @p1)", arrPairs(i), arrPairs(i + 1))
+            Exec(strConnection, "DELETE FROM Config WHERE fldConfigKey = @p0; INSERT INTO Config (fldConfigKey, fldConfigValue) VALUES (@p0, @p1)", arrPairs(i), arrPairs(i + 1))
         Next
     End Sub
 
-    ''' <summary>Runs the task by its name with Key=Value parameters, as the host does.</summary>
-    Public Sub RunTask(strTask As String, Optional hsSettings As PcsServiceHost.HostSettings = Nothing, Optional arrParams As String() = Nothing)
+    ''' <summary>Runs the task by its name with Key=Value parameters, as the host does, and gives back what it logged.</summary>
+    Public Function RunTask(strTask As String, Optional hsSettings As PcsServiceHost.HostSettings = Nothing, Optional arrParams As String() = Nothing) As String
+        Dim strLog = Path.GetTempFileName()
+        Valtatia.Logging.Log.LogFile = strLog
         Dim pcCatalog As New PcsServiceHost.PluginCatalog({AppDomain.CurrentDomain.BaseDirectory})
         Dim dicParams = If(arrParams, {}).ToDictionary(Function(s) s.Split("="c)(0), Function(s) s.Substring(s.IndexOf("="c) + 1))
         hsSettings = If(hsSettings, New PcsServiceHost.HostSettings)
         hsSettings.PcsConnectionString = PCS
         hsSettings.SmsConnectionString = SMS
-        PcsServiceHost.TaskRunner.RunAsync(pcCatalog, pcCatalog.FindTask(strTask), dicParams, hsSettings).Wait()
-    End Sub
+        Try
+            PcsServiceHost.TaskRunner.RunAsync(pcCatalog, pcCatalog.FindTask(strTask), dicParams, hsSettings).Wait()
+        Finally
+            Valtatia.Logging.Log.LogFile = Nothing
+        End Try
+        Return File.ReadAllText(strLog)
+    End Function
 
     Private m_blnSchemaApplied As Boolean
 
@@ -82,7 +89,7 @@ Public Class PcsJobTests
         NewTransaction(strCode, 1.5D, False)
         NewTransaction(strCode, 2D, False)
         NewTransaction(strCode, 5D, True)
-        SetPcsConfig("LevelIncludeNonTraceable", "FALSE")
+        SetConfig(PCS, "LevelIncludeNonTraceable", "FALSE")
         RunTask("PCS Product Level Update")
         Assert.Equal(2, CInt(Exec(PCS, "SELECT fldProductLevel FROM Product WHERE fldProductCode = @p0", strCode)))
         Assert.Equal(3.5D, CDec(Exec(PCS, "SELECT fldProductLevelWeight FROM Product WHERE fldProductCode = @p0", strCode)))
@@ -139,7 +146,7 @@ Public Class PcsJobTests
     <Fact>
     Public Sub EdiFileImportingMakesPurchaseOrdersFromTenciaFiles()
         Dim strRoot = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), m_strKey)).FullName
-        SetPcsConfig("EDIRootFolder", strRoot, "EDIMonitoringFolder", "In", "EDIProcessedFolder", "Done", "EDIErrorFolder", "Failed")
+        SetConfig(PCS, "EDIRootFolder", strRoot, "EDIMonitoringFolder", "In", "EDIProcessedFolder", "Done", "EDIErrorFolder", "Failed")
         Exec(PCS, "INSERT INTO Supplier (fldSupplierCode, fldSupplierName) VALUES (@p0, 'S')", "S" & m_strKey)
         Exec(PCS, "INSERT INTO Product (fldProductCode, fldProductWeightBase, fldProductTax) VALUES (@p0, @p1, @p1)", "P" & m_strKey, False)
         Directory.CreateDirectory(Path.Combine(strRoot, "T", "In"))
@@ -197,7 +204,7 @@ Public Class PcsJobTests
     Public Sub SybizStocktakeExportSendsTodaysCountsPerLocation()
         ' The accounting system's database is a database on the same server, both for reading and for its import tables.
         Const SYBIZ As String = "Data Source=127.0.0.1,14330;Initial Catalog=Sybiz;User ID=sa;Password=standin"
-        SetPcsConfig("ConnectionStringSybiz", SYBIZ, "ConnectionStringSybizTransfer", SYBIZ)
+        SetConfig(PCS, "ConnectionStringSybiz", SYBIZ, "ConnectionStringSybizTransfer", SYBIZ)
         Dim strCode = "K" & m_strKey
         Dim intLocation = CInt(Exec(PCS, "INSERT INTO PalletLocation (fldPalletLocationDescription) VALUES (@p0); SELECT CAST(SCOPE_IDENTITY() AS int)", "Loc" & m_strKey))
         Exec(PCS, "INSERT INTO ProductAdditional (ProductAdditionalID, ProductCode, ProductTraceble) VALUES (NEWID(), @p0, @p1)", strCode, False)

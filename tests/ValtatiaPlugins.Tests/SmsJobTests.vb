@@ -1,31 +1,10 @@
-Imports System.Data.SqlClient
 Imports System.IO
-Imports Valtatia.Logging
 
 ''' <summary>Part 006's SMS tasks, each run by name through the PCS service stand-in on the SQL Server
 ''' stand-in (started by .ci/run), with the mail server and web services on loopback.</summary>
 Public Class SmsJobTests
     Implements IDisposable
-    Private Const SMS As String = "Data Source=127.0.0.1,14330;Initial Catalog=SMS;User ID=sa;Password=standin"
-    Private Const PCS As String = "Data Source=127.0.0.1,14330;Initial Catalog=PCS;User ID=sa;Password=standin"
     Private ReadOnly m_strKey As String = Guid.NewGuid().ToString("N").Substring(0, 8)
-
-    Private Shared Function Exec(strConnection As String, strSql As String, ParamArray arrValues As Object()) As Object
-        Using scConnection As New SqlConnection(strConnection), scCommand As New SqlCommand(strSql, scConnection)
-            For i = 0 To arrValues.Length - 1
-                scCommand.Parameters.AddWithValue("@p" & i, If(arrValues(i), DBNull.Value))
-            Next
-            scConnection.Open()
-            Return scCommand.ExecuteScalar()
-        End Using
-    End Function
-
-    ''' <summary>Pairs of key and value.</summary>
-    Private Shared Sub SetConfig(ParamArray arrPairs As String())
-        For i = 0 To arrPairs.Length - 1 Step 2
-            Exec(SMS, "DELETE FROM Config WHERE fldConfigKey = @p0; INSERT INTO Config (fldConfigKey, fldConfigValue) VALUES (@p0, @p1)", arrPairs(i), arrPairs(i + 1))
-        Next
-    End Sub
 
     Private Function NewCompany(Optional strEmail As String = Nothing, Optional strNameSuffix As String = "") As Integer
         Return CInt(Exec(SMS, "INSERT INTO Company (CompanyName, CompanyCode, CompanyEmailAddress, CompanyInactive) VALUES (@p0, @p1, @p2, @p3); SELECT CAST(SCOPE_IDENTITY() AS int)", "C" & m_strKey & strNameSuffix, "C" & m_strKey, strEmail, False))
@@ -41,33 +20,16 @@ Public Class SmsJobTests
         Return CInt(Exec(SMS, "INSERT INTO Product (ProductPLUCode, ProductDescription, ProductInactive, ProductWeightBased) VALUES (@p0, @p0, @p1, @p1); SELECT CAST(SCOPE_IDENTITY() AS int)", strCode, False))
     End Function
 
-    ''' <summary>One mail server on loopback for the whole run (the EDI import reads its mail settings once a process), writing what it takes to s_strMail.</summary>
-    Private Shared ReadOnly s_strMail As String = Path.Combine(Path.GetTempPath(), "SmsJobTestsMail")
+    ''' <summary>One mail server on loopback for the whole run (the EDI import reads its mail settings once a process).</summary>
     Private Shared ReadOnly s_ssSmtp As SmtpServerStandIn.SmtpServer = StartSmtp()
-
-    Private Shared Function StartSmtp() As SmtpServerStandIn.SmtpServer
-        Dim ssServer As New SmtpServerStandIn.SmtpServer(0, s_strMail)
-        ssServer.Passwords("u") = "pw"
-        ssServer.Start()
-        Return ssServer
-    End Function
 
     ''' <summary>Points the SMS mail settings at the mail server and gives back the mail that holds strText.</summary>
     Private Shared Function UseSmtp() As Func(Of String, String)
-        SetConfig("SMTPServer", "127.0.0.1", "SMTPPort", s_ssSmtp.Port.ToString(), "SMTPEnableSSL", "False", "SMTPEncryptionMethod", "None", "SMTPEmailMethod", "plain",
+        s_ssSmtp.Passwords("u") = "pw"
+        s_ssSmtp.AuthRequired = True
+        SetConfig(SMS, "SMTPServer", "127.0.0.1", "SMTPPort", s_ssSmtp.Port.ToString(), "SMTPEnableSSL", "False", "SMTPEncryptionMethod", "None", "SMTPEmailMethod", "plain",
                   "EmailMethod", "Exchange", "SMTPUser", "u", "SMTPPassword", Valtatia.Plugins.DESEncryptString("pw"))
-        Return Function(strText) File.ReadAllText(Directory.GetFiles(s_strMail, "*.eml").Single(Function(f) File.ReadAllText(f).Contains(strText)))
-    End Function
-
-    ''' <summary>Runs the task as the service does and gives back what it logged.</summary>
-    Private Function Run(strTask As String, ParamArray arrParams As String()) As String
-        Dim strLog = Path.Combine(Path.GetTempPath(), m_strKey & ".log")
-        Log.LogFile = strLog
-        Dim pcCatalog As New PcsServiceHost.PluginCatalog({AppDomain.CurrentDomain.BaseDirectory})
-        Dim dicParams = arrParams.ToDictionary(Function(s) s.Split("="c)(0), Function(s) s.Substring(s.IndexOf("="c) + 1))
-        PcsServiceHost.TaskRunner.RunAsync(pcCatalog, pcCatalog.FindTask(strTask), dicParams, New PcsServiceHost.HostSettings With {.SmsConnectionString = SMS, .PcsConnectionString = PCS}).Wait()
-        Log.LogFile = Nothing
-        Return If(File.Exists(strLog), File.ReadAllText(strLog), "")
+        Return Function(strText) File.ReadAllText(Directory.GetFiles(s_ssSmtp.MailFolder, "*.eml").Single(Function(f) File.ReadAllText(f).Contains(strText)))
     End Function
 
     <Fact>
@@ -78,12 +40,12 @@ Public Class SmsJobTests
                                                       lstSent.Add(r.QueryString)
                                                       Return (200, String.Join(vbLf, r.QueryString("to").Split(","c).Select(Function(n) If(n.All(AddressOf Char.IsDigit), "OK: " & n, "BAD: " & n))))
                                                   End Function)
-            SetConfig("SMSBroadcastAPIURL", hsGateway.BaseUri.ToString() & "api", "SMSBroadcastAPIUser", "u", "SMSBroadcastAPIPassword", "", "SMSBroadcastFrom", "Valtatia", "SMSBroadcastContent", "Hi [FirstName][CRLF][CustomText]")
+            SetConfig(SMS, "SMSBroadcastAPIURL", hsGateway.BaseUri.ToString() & "api", "SMSBroadcastAPIUser", "u", "SMSBroadcastAPIPassword", "", "SMSBroadcastFrom", "Valtatia", "SMSBroadcastContent", "Hi [FirstName][CRLF][CustomText]")
             Dim intCompany = NewCompany()
             Dim strMobile = CStr(New Random().Next(10000000, 99999999))
             Exec(SMS, "INSERT INTO CompanyContact (CompanyID, CompanyContactFirstName, CompanyContactMobile, CompanyContactInactive, EnableSMSBroadcast, CompanyContactSunday, CompanyContactMonday," &
                  " CompanyContactTuesday, CompanyContactWednesday, CompanyContactThursday, CompanyContactFriday, CompanyContactSaturday) VALUES (@p0, 'Ann', @p1, @p2, @p3, @p3, @p3, @p3, @p3, @p3, @p3, @p3)", intCompany, "04 " & strMobile & ";05" & strMobile, False, True)
-            Dim strLog = Run("SMS Broadcast", "customtext=Order by 3pm")
+            Dim strLog = RunTask("SMS Broadcast", arrParams:={"customtext=Order by 3pm"})
 
             Dim nvcSent = lstSent.Single(Function(q) q("to") = "04" & strMobile & ",05" & strMobile)
             Assert.Equal("Hi Ann" & vbCr & "Order by 3pm", nvcSent("message"))
@@ -94,13 +56,13 @@ Public Class SmsJobTests
 
     <Fact>
     Public Sub StandingOrderIsCreatedFromTheTemplateForNextWeek()
-        SetConfig("DefaultOrderTemplateZeroPrices", "FALSE", "DefaultOrderImportEmployeeID", "1", "StandingOrderAutoApproveOrder", "FALSE")
+        SetConfig(SMS, "DefaultOrderTemplateZeroPrices", "FALSE", "DefaultOrderImportEmployeeID", "1", "StandingOrderAutoApproveOrder", "FALSE")
         Dim intCompany = NewCompany()
         Dim intProduct = NewProduct("P" & m_strKey)
         Dim intTemplate = Exec(SMS, "INSERT INTO OrderTemplates (CompanyID, OrderTemplateActive, OrderTemplateDescription, OrderTemplateOrderNo, OrderTemplateMon, OrderTemplateTue)" &
                                " VALUES (@p0, @p1, 'T', @p2, @p1, @p3); SELECT CAST(SCOPE_IDENTITY() AS int)", intCompany, True, "PO" & m_strKey, False)
         Exec(SMS, "INSERT INTO OrderTemplatesDetails (OrderTemplateID, ProductID, OrderTemplateQty, OrderTemplatePrice, OrderTemplateItemType) VALUES (@p0, @p1, 5, 2.5, 'CTN')", intTemplate, intProduct)
-        Run("SMS Create Standing Order")
+        RunTask("SMS Create Standing Order")
 
         Dim intOrder = CInt(Exec(SMS, "SELECT OrderID FROM Orders WHERE CompanyID = @p0 AND OrderCreatedSource = 'TemplateImport'", intCompany))
         Assert.Equal(Valtatia.Plugins.clsGeneralMethods.GetDateOfNextWeek(Date.Today, DayOfWeek.Monday), CDate(Exec(SMS, "SELECT OrderCheckoutDate FROM Orders WHERE OrderID = @p0", intOrder)))
@@ -117,7 +79,7 @@ Public Class SmsJobTests
             Dim intOrder = Exec(SMS, "INSERT INTO Orders (CompanyID, OrderInactive, OrderCheckoutDate) VALUES (@p0, @p1, @p2); SELECT CAST(SCOPE_IDENTITY() AS int)", intCompany, True, Date.Today.AddDays(decQty))
             Exec(SMS, "INSERT INTO OrdersDetails (OrderID, ProductID, OrderItemType, ItemQuantity, OrderItemQuantity, OrderItemWeight) VALUES (@p0, @p1, 'ctn', @p2, @p2, 0), (@p0, @p3, 'ctn', 1, 1, 0)", intOrder, intKept, decQty, intExcluded)
         Next
-        Run("SMS Auto Company Template Creation", "TemplateName=T" & m_strKey, "FromLastXOrders=5", "DefaultOrderedQty=-1", "ExcludePLUCodes=FUEL, X" & m_strKey)
+        RunTask("SMS Auto Company Template Creation", arrParams:={"TemplateName=T" & m_strKey, "FromLastXOrders=5", "DefaultOrderedQty=-1", "ExcludePLUCodes=FUEL, X" & m_strKey})
 
         Dim intTemplate = CInt(Exec(SMS, "SELECT OrderTemplateID FROM OrderTemplates WHERE CompanyID = @p0 AND OrderTemplateDescription = @p1", intCompany, "T" & m_strKey))
         Assert.Equal(1, CInt(Exec(SMS, "SELECT COUNT(*) FROM OrderTemplatesDetails WHERE OrderTemplateID = @p0", intTemplate)))
@@ -130,11 +92,11 @@ Public Class SmsJobTests
         Dim fnMail = UseSmtp()
         Dim strReport = Path.Combine(strFolder, "Invoice.rpt")
         File.WriteAllText(strReport, "")
-        SetConfig("SMTPEmailFrom", "sales@localhost", "SMTPEmailBodyInvoice", "Attached[CR][LF]Thanks", "LicensedCompany", "Lic", "ReportInvoiceName", strReport, "DefaultEmailCCAddress", "...", "DefaultEmailBCCAddress", "...")
+        SetConfig(SMS, "SMTPEmailFrom", "sales@localhost", "SMTPEmailBodyInvoice", "Attached[CR][LF]Thanks", "LicensedCompany", "Lic", "ReportInvoiceName", strReport, "DefaultEmailCCAddress", "...", "DefaultEmailBCCAddress", "...")
         Dim intCompany = NewCompany("inv" & m_strKey & "@localhost")
         Dim intOrder = Exec(SMS, "INSERT INTO Orders (CompanyID, OrderAccountID, OrderInactive, OrderExported, OrderEmailed, OrderCheckoutDate) VALUES (@p0, @p1, @p2, @p2, @p3, @p4); SELECT CAST(SCOPE_IDENTITY() AS int)",
                             intCompany, "A" & m_strKey, True, False, Date.Today)
-        Run("SMS Email Invoice")
+        RunTask("SMS Email Invoice")
 
         Dim strMail = fnMail("inv" & m_strKey)
         Assert.Contains("Subject: Lic Invoice No A" & m_strKey, strMail)
@@ -146,7 +108,7 @@ Public Class SmsJobTests
     Public Sub EdiImportTurnsNavFilesIntoOrdersAndSetsAsideAndReportsAFileOfAnUnknownCompany()
         Dim strRoot = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), m_strKey)).FullName
         Dim fnMail = UseSmtp()
-        SetConfig("EDIRootFolder", strRoot, "EDIMonitoringFolder", "In", "EDIProcessedFolder", "Done", "EDIErrorFolder", "Err", "EDIAutoApproveOrder", "False",
+        SetConfig(SMS, "EDIRootFolder", strRoot, "EDIMonitoringFolder", "In", "EDIProcessedFolder", "Done", "EDIErrorFolder", "Err", "EDIAutoApproveOrder", "False",
                   "SMTPEmailFromEDI", "pcs@localhost", "SMTPEmailToEDIImportSuccess", "edi@localhost", "SMTPEmailToEDIImportFailed", "edierr@localhost", "DefaultCustomerCustomization", "STANDARD")
         Dim intCompany = NewCompany()
         Dim intProduct = NewProduct("P" & m_strKey)
@@ -154,7 +116,7 @@ Public Class SmsJobTests
         For Each strCompany In {"C", "X"}
             File.WriteAllText(Path.Combine(strRoot, "In", strCompany & m_strKey & ".csv"), $"{strCompany}{m_strKey},PO{m_strKey},{Date.Today:yyyy-MM-dd},{Date.Today.AddDays(2):yyyy-MM-dd},,P{m_strKey},,,Lamb,4")
         Next
-        Run("SMS EDI File Importing", "EDIName=nav")
+        RunTask("SMS EDI File Importing", arrParams:={"EDIName=nav"})
 
         Dim intOrder = CInt(Exec(SMS, "SELECT OrderID FROM Orders WHERE CompanyID = @p0 AND OrderNo = @p1", intCompany, "PO" & m_strKey))
         Assert.Equal(4D, CDec(Exec(SMS, "SELECT ItemQuantity FROM OrdersDetails WHERE OrderID = @p0 AND ProductID = @p1", intOrder, intProduct)))
@@ -169,14 +131,14 @@ Public Class SmsJobTests
     <Fact>
     Public Sub EdiExportWritesANavInvoiceFileAndMarksTheOrderExported()
         Dim strFolder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), m_strKey)).FullName
-        SetConfig("EDIExportFolder", strFolder)
+        SetConfig(SMS, "EDIExportFolder", strFolder)
         UseSmtp() ' the job reads its error-mail settings first
         Dim intCompany = NewCompany()
         Dim intProduct = NewProduct("P" & m_strKey)
         Dim intOrder = Exec(SMS, "INSERT INTO Orders (CompanyID, OrderNo, OrderAccountID, OrderInactive, OrderExported, OrderCheckoutDate) VALUES (@p0, @p1, @p2, @p3, @p4, @p5); SELECT CAST(SCOPE_IDENTITY() AS int)",
                             intCompany, "PO" & m_strKey, "A" & m_strKey, True, False, Date.Today)
         Exec(SMS, "INSERT INTO OrdersDetails (OrderID, ProductID, ItemUnitPrice, OrderItemQuantity, OrderItemWeight, OrderItemWeightBased) VALUES (@p0, @p1, 2.5, 3, 0, @p2)", intOrder, intProduct, False)
-        Run("SMS EDI File Exporting", "ediname=NAV")
+        RunTask("SMS EDI File Exporting", arrParams:={"ediname=NAV"})
 
         Dim strDate = Date.Today.ToString("dd/MM/yyyy")
         Assert.Equal({$"C{m_strKey},PO{m_strKey},{strDate},{strDate},A{m_strKey},P{m_strKey},2.50,7.50,""P{m_strKey}"",3.0000"}, File.ReadAllLines(Path.Combine(strFolder, $"INV{intOrder}.csv")))
@@ -186,12 +148,12 @@ Public Class SmsJobTests
     <Fact>
     Public Sub ArrowTenciaExportWritesEdiOrdersAsShipmentFiles()
         Dim strFolder = Path.Combine(Path.GetTempPath(), m_strKey)
-        SetConfig("EDIArrowTenciaExportFolder", strFolder)
+        SetConfig(SMS, "EDIArrowTenciaExportFolder", strFolder)
         Dim intProduct = NewProduct("P" & m_strKey)
         Dim intOrder = Exec(SMS, "INSERT INTO Orders (CompanyID, OrderAccountID, OrderSource, OrderInactive, OrderExported, OrderCheckoutDate) VALUES (@p0, @p1, 'EDI Importing', @p2, @p3, @p4); SELECT CAST(SCOPE_IDENTITY() AS int)",
                             NewCompany(), "A" & m_strKey, True, False, Date.Today)
         Exec(SMS, "INSERT INTO OrdersDetails (OrderID, ProductID, ItemUnitPrice, ItemQuantity, OrderItemQuantity, OrderItemWeight, OrderItemWeightBased) VALUES (@p0, @p1, 2.5, 3, 3, 0, @p2)", intOrder, intProduct, False)
-        Run("SMS ArrowTencia Export Data")
+        RunTask("SMS ArrowTencia Export Data")
 
         Dim strLine = File.ReadAllLines(Directory.GetFiles(strFolder, $"EXI{intOrder}_A{m_strKey}_*.csv").Single()).Last()
         Assert.StartsWith($"{intOrder},{Date.Today:dd/MM/yyyy},A{m_strKey},1,", strLine)
@@ -205,7 +167,7 @@ Public Class SmsJobTests
         For Each strSub In {"in", "done", "err"}
             Directory.CreateDirectory(Path.Combine(strRoot, strSub))
         Next
-        SetConfig("CoupaOrdersFolder", Path.Combine(strRoot, "in"), "CoupaProcessedFolder", Path.Combine(strRoot, "done"), "CoupaErrorFolder", Path.Combine(strRoot, "err"), "CoupaDefaultOperator", "1",
+        SetConfig(SMS, "CoupaOrdersFolder", Path.Combine(strRoot, "in"), "CoupaProcessedFolder", Path.Combine(strRoot, "done"), "CoupaErrorFolder", Path.Combine(strRoot, "err"), "CoupaDefaultOperator", "1",
                   "CoupaCustomAddressField", "", "CoupaIgnoreCompanyType", "TRUE", "CoupaEmailLog", "FALSE", "CoupaUseCompanyPriceExceptions", "FALSE", "CoupaUseDeliveryDate", "FALSE",
                   "CoupaUseCompanyOrderLocation", "FALSE", "CoupaUseShipVia", "FALSE", "DefaultRequireApproval", "N")
         Dim intCompany = NewCompany(, "-B" & m_strKey)
@@ -220,7 +182,7 @@ Public Class SmsJobTests
             $"<ItemOut quantity=""4"" lineNumber=""1""><ItemID><SupplierPartID>P{m_strKey}</SupplierPartID></ItemID><ItemDetail><UnitPrice><Money currency=""AUD"">2.5</Money></UnitPrice>" &
             "<Description>Lamb</Description><UnitOfMeasure>CTN</UnitOfMeasure><Classification domain=""UNSPSC"">1</Classification></ItemDetail>" &
             "<Distribution><Charge><Money currency=""AUD"">10</Money></Charge></Distribution></ItemOut></OrderRequest></Request></cXML>")
-        Run("SMS ALH Coupa Import")
+        RunTask("SMS ALH Coupa Import")
 
         Dim intOrder = CInt(Exec(SMS, "SELECT OrderID FROM Orders WHERE OrderNo = @p0 AND CompanyID = @p1", "PO" & m_strKey, intCompany))
         Assert.Equal(4D, CDec(Exec(SMS, "SELECT ItemQuantity FROM OrdersDetails WHERE OrderID = @p0 AND ProductID = @p1", intOrder, intProduct)))
@@ -232,10 +194,10 @@ Public Class SmsJobTests
     <Fact>
     Public Sub SalesForceExportWritesUnexportedCallsAndMarksThem()
         Dim strFolder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), m_strKey)).FullName
-        SetConfig("SalesForceBatchExportFolder", strFolder, "SalesForceCallsExportFileName", "calls.csv", "SalesForceSalesExportFileName", "sales.csv")
+        SetConfig(SMS, "SalesForceBatchExportFolder", strFolder, "SalesForceCallsExportFileName", "calls.csv", "SalesForceSalesExportFileName", "sales.csv")
         Dim intContact = Exec(SMS, "INSERT INTO CompanyContact (CompanyID, CompanyContactFirstName) VALUES (@p0, 'Ann'); SELECT CAST(SCOPE_IDENTITY() AS int)", NewCompany())
         Dim intCall = Exec(SMS, "INSERT INTO CallTransaction (CompanyContactID, CallDate, CallNote, IsExported) VALUES (@p0, @p1, @p2, @p3); SELECT CAST(SCOPE_IDENTITY() AS int)", intContact, Date.Today, "N" & m_strKey, False)
-        Run("SalesForce Export SMS Data")
+        RunTask("SalesForce Export SMS Data")
 
         Dim strLine = File.ReadAllLines(Path.Combine(strFolder, "calls.csv")).Single(Function(l) l.Contains("N" & m_strKey))
         Assert.Contains("C" & m_strKey, strLine)
@@ -257,11 +219,11 @@ Public Class SmsJobTests
                                                   Dim lstChanged = If(r.Url.AbsolutePath.Contains("/orders/"), lstOrders.Where(Function(o) o.Changed > dFrom).Select(Function(o) o.Order).ToList(), New List(Of Object))
                                                   Return (200, If(lstChanged.Any(), Newtonsoft.Json.JsonConvert.SerializeObject(lstChanged), "NO RESULT"))
                                               End Function)
-            SetConfig("SalesForceEnableIntegration", "TRUE", "SalesForceAPIURL", hsCrm.BaseUri.ToString() & "api", "SalesForceTokenURL", hsCrm.BaseUri.ToString() & "token", "SalesForceUsername", "u",
+            SetConfig(SMS, "SalesForceEnableIntegration", "TRUE", "SalesForceAPIURL", hsCrm.BaseUri.ToString() & "api", "SalesForceTokenURL", hsCrm.BaseUri.ToString() & "token", "SalesForceUsername", "u",
                       "SalesForcePassword", "pw", "SalesForcePasswordToken", "", "SalesForceLastSyncedOrders", Date.Now.AddDays(-1).ToString("s"), "SalesForceLastSyncedCustomers", Date.Now.ToString("s"))
             Dim intCompany = NewCompany()
             Dim intProduct = NewProduct("P" & m_strKey)
-            Run("SalesForce Import SMS Data")
+            RunTask("SalesForce Import SMS Data")
             ' The task hands the import to the thread pool and returns.
             Dim intOrder As Object = Nothing
             For i = 1 To 100
@@ -278,7 +240,7 @@ Public Class SmsJobTests
     <Fact>
     Public Sub EdiB2BImportsALocalOrdersMessageWhileTheSftpLicenceRefuses()
         Dim strFolder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), m_strKey)).FullName
-        SetConfig("FTPLocalDownloadFolder", strFolder, "FTPHost", "127.0.0.1", "FTPRemoteDownloadFolder", "/", "SMTPEmailToEDIImportFailed", "", "SMTPEmailToEDIImportSuccess", "", "EDIAutoApproveOrder", "FALSE", "FTPLocalUploadFolder", Path.Combine(strFolder, "up"))
+        SetConfig(SMS, "FTPLocalDownloadFolder", strFolder, "FTPHost", "127.0.0.1", "FTPRemoteDownloadFolder", "/", "SMTPEmailToEDIImportFailed", "", "SMTPEmailToEDIImportSuccess", "", "EDIAutoApproveOrder", "FALSE", "FTPLocalUploadFolder", Path.Combine(strFolder, "up"))
         Dim strSender = ("S" & m_strKey & "0000").Substring(0, 13)
         Dim intGroup = Exec(SMS, "INSERT INTO [Group] (GroupName, GroupEDIAddress, GroupActive) VALUES (@p0, @p1, @p2); SELECT CAST(SCOPE_IDENTITY() AS int)", "G" & m_strKey, strSender, False)
         Dim intCompany = NewCompany()
@@ -288,7 +250,7 @@ Public Class SmsJobTests
         Exec(SMS, "UPDATE Product SET ProductEANBarcode = @p1 WHERE ProductID = @p0", intProduct, lngEan)
         File.WriteAllText(Path.Combine(strFolder, "po.edi"), $"UNB+UNOC:3+{strSender}:14+RECEIVER00001:14+261214:1000+{lngEan Mod 100000}'UNH+1+ORDERS:D:01B:UN:EAN010'BGM+220+PO{m_strKey}+9'" &
             $"DTM+137:20261214:102'DTM+2:{Date.Today.AddDays(2):yyyyMMdd}:102'NAD+BY+B1::9'NAD+ST+D{m_strKey}::9'NAD+SU+V1::9'LIN+1+1+0{lngEan}5:SRV'QTY+21:4:CT'PRI+AAA:2.5'UNT+11+1'UNZ+1+{lngEan Mod 100000}'")
-        Dim strLog = Run("SMS EDI B2B")
+        Dim strLog = RunTask("SMS EDI B2B")
 
         Dim intOrder = CInt(Exec(SMS, "SELECT OrderID FROM Orders WHERE CompanyID = @p0 AND OrderNo = @p1", intCompany, "PO" & m_strKey))
         Assert.Equal(4D, CDec(Exec(SMS, "SELECT ItemQuantity FROM OrdersDetails WHERE OrderID = @p0 AND ProductID = @p1", intOrder, intProduct)))
@@ -299,7 +261,7 @@ Public Class SmsJobTests
     <Fact>
     Public Sub SybizImportUpdatesTheCompaniesOfTheCustomersChangedSinceTheLastSync()
         ' The accounting system's database is a database on the same server.
-        SetConfig("SybizEnableIntegration", "TRUE", "SybizSQLServerName", "127.0.0.1,14330", "SybizSQLDBName", "Sybiz", "SybizSQLUseWindowAuth", "FALSE", "SybizSQLUsername", "sa",
+        SetConfig(SMS, "SybizEnableIntegration", "TRUE", "SybizSQLServerName", "127.0.0.1,14330", "SybizSQLDBName", "Sybiz", "SybizSQLUseWindowAuth", "FALSE", "SybizSQLUsername", "sa",
                   "SybizSQLPassword", "standin", "SybizSQLConnectionTimeout", "15", "SybizLastSyncedCustomers", Date.Now.AddMinutes(-1).ToString("s"))
         Const SYBIZ As String = "Data Source=127.0.0.1,14330;Initial Catalog=Sybiz;User ID=sa;Password=standin"
         Dim dicCompanies As New Dictionary(Of String, Integer)
@@ -309,7 +271,7 @@ Public Class SmsJobTests
             Exec(SYBIZ, "INSERT INTO DR.CustomerExpanded (Code, Name, PhysicalStreet, PhysicalSuburb, PhysicalState, Email, IsActive, CreatedOn, LastModifiedOn) VALUES (@p0, @p1, '1 Main St', 'Geelong', 'VIC', 'ar@localhost', @p2, @p3, @p3)",
                  strCode & m_strKey, "C" & m_strKey & strCode & " Pty", True, If(strCode = "Y", Date.Now, Date.Now.AddDays(-1)))
         Next
-        Run("Sybiz Import SMS Data")
+        RunTask("Sybiz Import SMS Data")
 
         Assert.Equal("ar@localhost", Exec(SMS, "SELECT CompanyEmailAddress FROM Company WHERE CompanyID = @p0 AND CompanyCode = @p1 AND CompanyName = @p2", dicCompanies("Y"), "Y" & m_strKey, "C" & m_strKey & "Y Pty"))
         Assert.Equal("C" & m_strKey & "Z", Exec(SMS, "SELECT CompanyName FROM Company WHERE CompanyID = @p0", dicCompanies("Z")))
@@ -319,13 +281,13 @@ Public Class SmsJobTests
     Public Sub ArrowTenciaImportAddsTheSiteCompanysNewCreditorsAsSuppliers()
         ' The accounting system's database is a database on the same server.
         Const ARROWTENCIA As String = "Data Source=127.0.0.1,14330;Initial Catalog=ArrowTencia;User ID=sa;Password=standin"
-        SetConfig("SQLConnectionArrowTencia", ARROWTENCIA)
+        SetConfig(SMS, "SQLConnectionArrowTencia", ARROWTENCIA)
         For Each strCreditor In {"A,RENRABEX,N", "D,RENRABEX,D", "O,OTHERCO,N"}
             Dim arrCreditor = strCreditor.Split(","c)
             Exec(ARROWTENCIA, "INSERT INTO CRS_MASTER (CREDITOR_CODE, COMPANY_CODE, CREDITOR_NAME, ADDRESS_3, GENERAL_EMAIL, DELETE_CREDITOR) VALUES (@p0, @p1, @p2, 'Geelong', 'ap@localhost', @p3)",
                  arrCreditor(0) & m_strKey, arrCreditor(1), "Creditor " & arrCreditor(0), arrCreditor(2))
         Next
-        Run("SMS ArrowTencia Import Data", "synctype=Supplier")
+        RunTask("SMS ArrowTencia Import Data", arrParams:={"synctype=Supplier"})
 
         Assert.Equal("Geelong", Exec(PCS, "SELECT fldSupplierCity FROM Supplier WHERE fldSupplierCode = @p0 AND fldSupplierName = 'Creditor A'", "A" & m_strKey))
         Assert.Equal(0, CInt(Exec(PCS, "SELECT COUNT(*) FROM Supplier WHERE fldSupplierCode IN (@p0, @p1)", "D" & m_strKey, "O" & m_strKey)))

@@ -11,7 +11,7 @@ Public Class WmsJobTests
 
     Public Sub New()
         m_ssServer.Passwords("wms") = m_strKey
-        SetPcsConfig("SQLConnectionSMS", WMS, "BIMConnectionString", BIM, "LastSyncPeriod", "6", "LastSyncDate", "")
+        SetConfig(PCS, "SQLConnectionSMS", WMS, "BIMConnectionString", BIM, "LastSyncPeriod", "6", "LastSyncDate", "")
         For Each kvSetting In {("SMTPServer", "127.0.0.1"), ("SMTPPort", CStr(m_ssServer.Port)), ("SMTPUser", "wms"), ("SMTPPassword", m_strKey), ("SMTPEnableSSL", "False"), ("SMTPEmailFrom", "wms@localhost"),
                                ("SMTPEmailTo_DailyFigures", "ops@localhost"), ("SMTPEmailTo_MisclassifiedBags", "ops@localhost"), ("SMTPEmailTo_BagsNotScanned", "ops@localhost")}
             Exec(WMS, "DELETE FROM Config WHERE ConfigKey = @p0; INSERT INTO Config (ConfigKey, ConfigValue) VALUES (@p0, @p1)", kvSetting.Item1, kvSetting.Item2)

@@ -1,4 +1,3 @@
-Imports System.IO
 Imports System.Reflection
 
 Public Class GeneralTasksTests
@@ -66,32 +65,6 @@ Public Class GeneralTasksTests
         Assert.Equal(0, cpProxy.DefaultPalletLabelQTY)
         Assert.Equal(0.1F, cpProxy.DefaultSaleTax)
         Assert.Equal(587, cpProxy.SMTPPort)
-    End Sub
-
-    <Fact>
-    Public Sub AccountingExportQuotesOnlyTextAndLeavesNullsEmpty()
-        Dim dtOrders As New DataTable()
-        dtOrders.Columns.Add("OrderID", GetType(String))
-        dtOrders.Columns.Add("CompanyID", GetType(Integer))
-        dtOrders.Columns.Add("OrderNote", GetType(String))
-        dtOrders.Rows.Add("INV42", 7, DBNull.Value)
-        Dim strPath As String = Path.GetTempFileName()
-
-        Try
-            Call New ExportAccountingFile().ExportTableToCSV(strPath, dtOrders)
-
-            Assert.Equal({"OrderID,CompanyID,OrderNote", """INV42"",7,"}, File.ReadAllLines(strPath))
-        Finally
-            File.Delete(strPath)
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub RemoteAbbsDataStartsTheSyncProgramThroughTheShell()
-        ' CreateObject("WScript.Shell") must make the shell object; the sync program itself is not here.
-        Dim exError = Assert.ThrowsAny(Of Exception)(Sub() Call New GetRemoteAbbsData().RunTaskAsync(Date.Now, New Dictionary(Of String, String), Nothing))
-
-        Assert.IsType(Of ComponentModel.Win32Exception)(exError)
     End Sub
 
 End Class

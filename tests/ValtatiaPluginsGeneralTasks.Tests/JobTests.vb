@@ -121,19 +121,21 @@ Public Class JobTests
     <Fact>
     Public Sub UpdatePalletsCartonsSoldMarksTheOrderedCartonsAndRecountsThePallet()
         Dim strKey = NewKey()
-        Dim intCompany = Exec(SMS, "INSERT INTO Company (CompanyName) VALUES (@p0); SELECT CAST(SCOPE_IDENTITY() AS int)", "C" & strKey)
-        Dim intOrder = Exec(SMS, "INSERT INTO Orders (CompanyID, OrderCheckoutDate) VALUES (@p0, @p1); SELECT CAST(SCOPE_IDENTITY() AS int)", intCompany, Date.Today)
+        ' Databases of its own: the task goes through every unsold pallet carton.
+        Dim strPcs = SiteDatabase("GT_PALLETS", "PCS"), strSms = SiteDatabase("GT_PALLETS_SMS", "SMS")
+        Dim intCompany = Exec(strSms, "INSERT INTO Company (CompanyName) VALUES (@p0); SELECT CAST(SCOPE_IDENTITY() AS int)", "C" & strKey)
+        Dim intOrder = Exec(strSms, "INSERT INTO Orders (CompanyID, OrderCheckoutDate) VALUES (@p0, @p1); SELECT CAST(SCOPE_IDENTITY() AS int)", intCompany, Date.Today)
         Dim strInsert = "INSERT INTO [Transaction] (fldProductCode, fldTransactionNetWeight) VALUES (@p0, @p1); SELECT CAST(SCOPE_IDENTITY() AS bigint)"
-        Dim lngSold = Exec(PCS, strInsert, "T" & strKey, 4.5)
-        Dim lngKept = Exec(PCS, strInsert, "T" & strKey, 2.25)
-        Dim lngPallet = Exec(PCS, "INSERT INTO Pallet (fldPalletDateTime, fldPalletState) VALUES (@p0, 0); SELECT CAST(SCOPE_IDENTITY() AS bigint)", Date.Today)
-        Exec(PCS, "INSERT INTO PalletDetails (fldPalletID, fldTransactionID, fldPalletCartonSold) VALUES (@p0, @p1, 0), (@p0, @p2, 0)", lngPallet, lngSold, lngKept)
-        Exec(SMS, "INSERT INTO OrdersDetails (OrderID, OrderItemNote) VALUES (@p0, @p1)", intOrder, "transaction " & lngSold)
+        Dim lngSold = Exec(strPcs, strInsert, "T" & strKey, 4.5)
+        Dim lngKept = Exec(strPcs, strInsert, "T" & strKey, 2.25)
+        Dim lngPallet = Exec(strPcs, "INSERT INTO Pallet (fldPalletDateTime, fldPalletState) VALUES (@p0, 0); SELECT CAST(SCOPE_IDENTITY() AS bigint)", Date.Today)
+        Exec(strPcs, "INSERT INTO PalletDetails (fldPalletID, fldTransactionID, fldPalletCartonSold) VALUES (@p0, @p1, 0), (@p0, @p2, 0)", lngPallet, lngSold, lngKept)
+        Exec(strSms, "INSERT INTO OrdersDetails (OrderID, OrderItemNote) VALUES (@p0, @p1)", intOrder, "transaction " & lngSold)
 
-        Run("Update Pallets Cartons Sold")
+        Run("Update Pallets Cartons Sold", Nothing, strSms, strPcs)
 
-        Assert.Equal($"Order No: {intOrder} / Customer: C{strKey}", Exec(PCS, "SELECT fldTrasnactionNote FROM [Transaction] WHERE fldTransactionID = @p0 AND fldTransactionSold = 1", lngSold))
-        Assert.Equal(2.25D, CDec(Exec(PCS, "SELECT fldPalletWeight FROM Pallet WHERE fldPalletID = @p0 AND fldPalletQuantity = 1 AND fldPalletProductCode = @p1", lngPallet, "T" & strKey)))
+        Assert.Equal($"Order No: {intOrder} / Customer: C{strKey}", Exec(strPcs, "SELECT fldTrasnactionNote FROM [Transaction] WHERE fldTransactionID = @p0 AND fldTransactionSold = 1", lngSold))
+        Assert.Equal(2.25D, CDec(Exec(strPcs, "SELECT fldPalletWeight FROM Pallet WHERE fldPalletID = @p0 AND fldPalletQuantity = 1 AND fldPalletProductCode = @p1", lngPallet, "T" & strKey)))
     End Sub
 
     <Fact>
