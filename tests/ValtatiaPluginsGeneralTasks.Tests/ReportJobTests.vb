@@ -111,6 +111,8 @@ Public Class ReportJobTests
         SeedSpecieProduct(strKey)
         Dim intOperator = NextCode(PCS, "Operator", "fldOperatorCode")
         Exec(PCS, "INSERT INTO Operator (fldOperatorCode, fldOperatorName) VALUES (@p0, @p1)", intOperator, "O" & strKey)
+        ' The reports list locations above ID 1 only, so a first location on a new database comes before the test's own.
+        Exec(PCS, "INSERT INTO PalletLocation (fldPalletLocationDescription) VALUES ('Dispatch')")
         Dim lngLocation = Exec(PCS, "INSERT INTO PalletLocation (fldPalletLocationDescription) VALUES (@p0); SELECT CAST(SCOPE_IDENTITY() AS bigint)", "L" & strKey)
         Exec(PCS, "INSERT INTO Pallet (fldPalletProductCode, fldPalletLocationID, fldOperatorCode, fldPalletState) VALUES (@p0, @p1, @p2, 0)", "H" & strKey, lngLocation, intOperator)
 
