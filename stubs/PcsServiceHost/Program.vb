@@ -39,7 +39,9 @@ Public Module Program
             For Each dssSource In PluginCatalog.SchemaSources(asmPlugin)
                 For Each strDatabase In {"PCS", "SMS"}
                     Dim strXml = If(strDatabase = "PCS", dssSource.GetPcsDatabaseSchemaXml(), dssSource.GetSmsDatabaseSchemaXml())
-                    If Not String.IsNullOrWhiteSpace(strXml) AndAlso XElement.Parse(strXml).Elements("Table").Any() Then Console.WriteLine("   {0} schema: {1}", strDatabase, String.Join(", ", XElement.Parse(strXml).Elements("Table").Select(Function(t) t.@Name)))
+                    If String.IsNullOrWhiteSpace(strXml) Then Continue For
+                    Dim lstTables = XElement.Parse(strXml).Elements("Table").Select(Function(t) t.@Name).ToList()
+                    If lstTables.Count > 0 Then Console.WriteLine("   {0} schema: {1}", strDatabase, String.Join(", ", lstTables))
                 Next
             Next
             For Each ptTask In pcCatalog.Tasks.Where(Function(t) t.TaskType.Assembly Is asmPlugin).OrderBy(Function(t) t.Name)
