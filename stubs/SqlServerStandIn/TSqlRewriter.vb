@@ -245,7 +245,11 @@ Public Class TSqlRewriter
             If tkToken.Kind = "v"c AndAlso hsTableVariables.Contains(tkToken.Up) Then
                 lstTokens(intPos) = New Tok(PgName(tkToken.Text), "i"c)
             ElseIf tkToken.Up = "COLLATE" AndAlso tkNext.Kind = "w"c Then
+                ' A case-insensitive collation becomes the stand-in's "ci"; any other is dropped.
+                If tkNext.Up.Contains("_CI_") Then lstTokens(intPos + 1) = New Tok("ci", "w"c) : intPos += 2 : Continue While
                 lstTokens.RemoveRange(intPos, 2) : Continue While
+            ElseIf tkToken.Up = "INFORMATION_SCHEMA" AndAlso tkNext.Text = "." AndAlso intPos + 2 < lstTokens.Count AndAlso lstTokens(intPos + 2).Up = "COLUMNS" Then
+                lstTokens(intPos) = New Tok("sys", "w"c) : lstTokens(intPos + 2) = New Tok("information_schema_columns", "w"c)
             ElseIf tkToken.Up = "AS" AndAlso tkNext.Kind = "s"c Then
                 ' A column alias written as a string: AS 'TotalQTY'.
                 lstTokens(intPos + 1) = New Tok(PgName(tkNext.Text.Trim("'"c)), "i"c)

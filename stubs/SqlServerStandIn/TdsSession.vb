@@ -290,7 +290,7 @@ Public Class TdsSession
     End Sub
 
     ''' <summary>Writes the column metadata and every row of the current result; returns the row count.</summary>
-    Private Function WriteResult(nrReader As NpgsqlDataReader, Optional blnWithRows As Boolean = True, Optional blnBrowse As Boolean = False) As Long
+    Private Function WriteResult(nrReader As NpgsqlDataReader, Optional blnWithRows As Boolean = True, Optional blnBrowse As Boolean = False, Optional blnIdentity As Boolean = False) As Long
         Dim lstRows As New List(Of Object())
         While blnWithRows AndAlso nrReader.Read()
             Dim aobjRow(nrReader.FieldCount - 1) As Object
@@ -300,13 +300,13 @@ Public Class TdsSession
             lstRows.Add(aobjRow)
         End While
         Dim attTypes(nrReader.FieldCount - 1) As TdsType
-        ' Browse mode (SqlCommandBuilder) also wants each column's table, key and identity.
-        Dim lstSchema = If(blnBrowse, nrReader.GetColumnSchema(), Nothing)
+        ' Browse mode (SqlCommandBuilder) also wants each column's table, key and identity; SqlBulkCopy the identity, to leave it to the server.
+        Dim lstSchema = If(blnBrowse OrElse blnIdentity, nrReader.GetColumnSchema(), Nothing)
         bwOut.Write(CByte(&H81)) : bwOut.Write(CUShort(nrReader.FieldCount))
         For intColumn As Integer = 0 To nrReader.FieldCount - 1
             Dim intIndex As Integer = intColumn
             attTypes(intColumn) = TdsType.FromColumn(nrReader.GetFieldType(intColumn), nrReader.GetDataTypeName(intColumn), lstRows.Select(Function(r) r(intIndex)))
-            bwOut.Write(0) : bwOut.Write(CUShort(If(blnBrowse AndAlso (lstSchema(intColumn).IsIdentity OrElse lstSchema(intColumn).IsAutoIncrement), &H19, &H9)))
+            bwOut.Write(0) : bwOut.Write(CUShort(If((blnBrowse OrElse blnIdentity) AndAlso (lstSchema(intColumn).IsIdentity OrElse lstSchema(intColumn).IsAutoIncrement), &H19, &H9)))
             attTypes(intColumn).WriteTypeInfo(bwOut)
             WriteBVarChar(TSqlRewriter.OriginalName(nrReader.GetName(intColumn)))
         Next
@@ -345,7 +345,7 @@ Public Class TdsSession
         Dim lstNames As New List(Of String)
         Using ncCommand As New NpgsqlCommand(strPgTable & " LIMIT 0", ncDatabase, ntTransaction)
             Using nrReader = ncCommand.ExecuteReader()
-                WriteResult(nrReader, False)
+                WriteResult(nrReader, False, blnIdentity:=True)
                 For intColumn As Integer = 0 To nrReader.FieldCount - 1
                     lstNames.Add(TSqlRewriter.OriginalName(nrReader.GetName(intColumn)))
                 Next

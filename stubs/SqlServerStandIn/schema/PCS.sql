@@ -255,9 +255,31 @@ CREATE TABLE [Package] (
     [fldPackageTare] money NULL
 )
 
+-- Each product's location: "Stock" for new Sybiz products, the Sybiz bin numbers ("Sybiz Import Product Data").
 CREATE TABLE [ProductLocation] (
-    [fldProductLocationID] bigint NOT NULL PRIMARY KEY,
-    [fldProductLocationActive] bit NULL
+    [fldProductLocationID] bigint IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    [fldProductLocationDescription] nvarchar(255) NULL,
+    [fldProductLocationActive] bit NULL,
+    [fldProductCode] nvarchar(255) NULL,
+    [fldPalletLocationID] bigint NULL,
+    [BinNo] nvarchar(50) NULL
+)
+
+CREATE TABLE [PalletLocation] (
+    [fldPalletLocationID] bigint IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    [fldPalletLocationDescription] nvarchar(255) NULL,
+    [fldPalletLocationActive] bit NULL,
+    [fldPalletLocationLabel] nvarchar(255) NULL
+)
+
+-- The Sybiz product groups are the product types (IDENTITY_INSERT keeps the group id).
+CREATE TABLE [ProductType] (
+    [fldProductTypeID] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    [fldProductTypeDescription] nvarchar(255) NULL,
+    [fldProductTypeActive] bit NULL,
+    [fldProductTypeOrder] int NULL,
+    [fldProductTypeIsSubOp] bit NULL,
+    [ProductExoGroupID] int NULL
 )
 
 CREATE TABLE [Specie] (

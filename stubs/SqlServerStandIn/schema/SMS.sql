@@ -78,7 +78,7 @@ CREATE TABLE [Company] (
     [CompanyTruckRunNo] int NULL,
     [CompanyTypeID] int NULL,
     [CompanyWebsite] nvarchar(255) NULL,
-    [CountryID] int NULL,
+    [CountryID] uniqueidentifier NULL,
     [ExcludeEmailInvoice] bit NULL,
     [ExcludeExport] bit NULL,
     [FreightCompanyID] int NULL,
@@ -159,7 +159,7 @@ CREATE TABLE [Config] (
 )
 
 CREATE TABLE [Country] (
-    [CountryID] int IDENTITY PRIMARY KEY,
+    [CountryID] uniqueidentifier NOT NULL DEFAULT NEWID() PRIMARY KEY,
     [CountryIsActive] bit NULL,
     [CountryName] nvarchar(255) NULL
 )
