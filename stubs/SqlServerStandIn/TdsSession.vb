@@ -344,7 +344,7 @@ Public Class TdsSession
         End Using
         Dim lstNames As New List(Of String)
         Using ncCommand As New NpgsqlCommand(strPgTable & " LIMIT 0", ncDatabase, ntTransaction)
-            Using nrReader = ncCommand.ExecuteReader()
+            Using nrReader = ncCommand.ExecuteReader(CommandBehavior.KeyInfo)
                 WriteResult(nrReader, False, blnIdentity:=True)
                 For intColumn As Integer = 0 To nrReader.FieldCount - 1
                     lstNames.Add(TSqlRewriter.OriginalName(nrReader.GetName(intColumn)))

@@ -283,7 +283,7 @@ CREATE TABLE [ProductType] (
 )
 
 CREATE TABLE [Specie] (
-    [fldSpecieCode] smallint NOT NULL PRIMARY KEY,
+    [fldSpecieCode] smallint IDENTITY(1,1) NOT NULL PRIMARY KEY,
     [fldSpecieActive] bit NULL,
     [fldSpecieID] bigint NULL
 )
