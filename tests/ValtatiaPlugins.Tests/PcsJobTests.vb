@@ -30,7 +30,7 @@ Public Module JobHost
         Dim pcCatalog As New PcsServiceHost.PluginCatalog({AppDomain.CurrentDomain.BaseDirectory})
         Dim dicParams = If(arrParams, {}).ToDictionary(Function(s) s.Split("="c)(0), Function(s) s.Substring(s.IndexOf("="c) + 1))
         hsSettings = If(hsSettings, New PcsServiceHost.HostSettings)
-        hsSettings.PcsConnectionString = PCS
+        hsSettings.PcsConnectionString = If(hsSettings.PcsConnectionString, PCS)
         hsSettings.SmsConnectionString = SMS
         Try
             PcsServiceHost.TaskRunner.RunAsync(pcCatalog, pcCatalog.FindTask(strTask), dicParams, hsSettings).Wait()
