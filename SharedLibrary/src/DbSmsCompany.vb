@@ -24,7 +24,7 @@ Public Class DbSmsCompany
     Private m_strCompanyPostcode As String
     Private m_intSuburbID As Integer?
     Private m_intStateID As Integer?
-    Private m_intCountryID As Integer?
+    Private m_gCountryID As Guid?
     Private m_blnCompanyInactive As Boolean
     Private m_shtCompanyPricingLevel As Short
     Private m_strCompanyWebsite As String
@@ -200,13 +200,13 @@ Public Class DbSmsCompany
         End Set
     End Property
 
-    Public Property CountryID As Integer?
+    Public Property CountryID As Guid?
         Get
-            Return m_intCountryID
+            Return m_gCountryID
         End Get
-        Set(value As Integer?)
-            If Not Object.Equals(m_intCountryID, value) Then
-                m_intCountryID = value
+        Set(value As Guid?)
+            If Not Object.Equals(m_gCountryID, value) Then
+                m_gCountryID = value
                 m_blnIsDirty = True
                 RaisePropertyChanged("CountryID")
             End If
@@ -1048,7 +1048,7 @@ Public Class DbSmsCompany
         If oOrdinals.FieldCompanyPostcode > -1 Then m_strCompanyPostcode = If(drReader.IsDBNull(oOrdinals.FieldCompanyPostcode), Nothing, CStr(drReader(oOrdinals.FieldCompanyPostcode)))
         If oOrdinals.FieldSuburbID > -1 Then m_intSuburbID = If(drReader.IsDBNull(oOrdinals.FieldSuburbID), New Integer?(), CInt(drReader(oOrdinals.FieldSuburbID)))
         If oOrdinals.FieldStateID > -1 Then m_intStateID = If(drReader.IsDBNull(oOrdinals.FieldStateID), New Integer?(), CInt(drReader(oOrdinals.FieldStateID)))
-        If oOrdinals.FieldCountryID > -1 Then m_intCountryID = If(drReader.IsDBNull(oOrdinals.FieldCountryID), New Integer?(), CInt(drReader(oOrdinals.FieldCountryID)))
+        If oOrdinals.FieldCountryID > -1 Then m_gCountryID = If(drReader.IsDBNull(oOrdinals.FieldCountryID), New Guid?(), DirectCast(drReader(oOrdinals.FieldCountryID), Guid))
         If oOrdinals.FieldCompanyInactive > -1 Then m_blnCompanyInactive = If(drReader.IsDBNull(oOrdinals.FieldCompanyInactive), False, CBool(drReader(oOrdinals.FieldCompanyInactive)))
         If oOrdinals.FieldCompanyPricingLevel > -1 Then m_shtCompanyPricingLevel = If(drReader.IsDBNull(oOrdinals.FieldCompanyPricingLevel), 0S, CShort(drReader(oOrdinals.FieldCompanyPricingLevel)))
         If oOrdinals.FieldCompanyWebsite > -1 Then m_strCompanyWebsite = If(drReader.IsDBNull(oOrdinals.FieldCompanyWebsite), Nothing, CStr(drReader(oOrdinals.FieldCompanyWebsite)))
@@ -1125,7 +1125,7 @@ Public Class DbSmsCompany
         scCommand.Parameters(4).Value = If(m_strCompanyPostcode, DirectCast(DBNull.Value, Object))
         scCommand.Parameters(5).Value = If(m_intSuburbID, DirectCast(DBNull.Value, Object))
         scCommand.Parameters(6).Value = If(m_intStateID, DirectCast(DBNull.Value, Object))
-        scCommand.Parameters(7).Value = If(m_intCountryID, DirectCast(DBNull.Value, Object))
+        scCommand.Parameters(7).Value = If(m_gCountryID, DirectCast(DBNull.Value, Object))
         scCommand.Parameters(8).Value = m_blnCompanyInactive
         scCommand.Parameters(9).Value = m_shtCompanyPricingLevel
         scCommand.Parameters(10).Value = If(m_strCompanyWebsite, DirectCast(DBNull.Value, Object))
@@ -1199,7 +1199,7 @@ Public Class DbSmsCompany
         scCommand.Parameters(5).Value = If(m_strCompanyPostcode, DirectCast(DBNull.Value, Object))
         scCommand.Parameters(6).Value = If(m_intSuburbID, DirectCast(DBNull.Value, Object))
         scCommand.Parameters(7).Value = If(m_intStateID, DirectCast(DBNull.Value, Object))
-        scCommand.Parameters(8).Value = If(m_intCountryID, DirectCast(DBNull.Value, Object))
+        scCommand.Parameters(8).Value = If(m_gCountryID, DirectCast(DBNull.Value, Object))
         scCommand.Parameters(9).Value = m_blnCompanyInactive
         scCommand.Parameters(10).Value = m_shtCompanyPricingLevel
         scCommand.Parameters(11).Value = If(m_strCompanyWebsite, DirectCast(DBNull.Value, Object))
@@ -1385,7 +1385,7 @@ Public Class DbSmsCompany
             .Add("@CompanyPostcode", SqlDbType.NVarChar)
             .Add("@SuburbID", SqlDbType.Int)
             .Add("@StateID", SqlDbType.Int)
-            .Add("@CountryID", SqlDbType.Int)
+            .Add("@CountryID", SqlDbType.UniqueIdentifier)
             .Add("@CompanyInactive", SqlDbType.Bit)
             .Add("@CompanyPricingLevel", SqlDbType.SmallInt)
             .Add("@CompanyWebsite", SqlDbType.NVarChar)
@@ -1464,7 +1464,7 @@ Public Class DbSmsCompany
             .Add("@CompanyPostcode", SqlDbType.NVarChar)
             .Add("@SuburbID", SqlDbType.Int)
             .Add("@StateID", SqlDbType.Int)
-            .Add("@CountryID", SqlDbType.Int)
+            .Add("@CountryID", SqlDbType.UniqueIdentifier)
             .Add("@CompanyInactive", SqlDbType.Bit)
             .Add("@CompanyPricingLevel", SqlDbType.SmallInt)
             .Add("@CompanyWebsite", SqlDbType.NVarChar)

@@ -16,7 +16,7 @@ Public Class DbSmsCountry
 
 #Region " Class Member Declarations "
 
-    Private m_intCountryID As Integer
+    Private m_gCountryID As Guid
 
     Public Shared ReadOnly EscapedSelectFields As String() = {"[CountryID]"}
 
@@ -24,13 +24,13 @@ Public Class DbSmsCountry
 
 #Region " Class Properties "
 
-    Public Property CountryID As Integer
+    Public Property CountryID As Guid
         Get
-            Return m_intCountryID
+            Return m_gCountryID
         End Get
-        Set(value As Integer)
-            If Not Object.Equals(m_intCountryID, value) Then
-                m_intCountryID = value
+        Set(value As Guid)
+            If Not Object.Equals(m_gCountryID, value) Then
+                m_gCountryID = value
                 RaisePropertyChanged("CountryID")
             End If
         End Set
@@ -50,7 +50,7 @@ Public Class DbSmsCountry
     End Sub
 
     Public Sub New(drReader As SqlDataReader, oOrdinals As Ordinals)
-        If oOrdinals.FieldCountryID > -1 Then m_intCountryID = CInt(drReader(oOrdinals.FieldCountryID))
+        If oOrdinals.FieldCountryID > -1 Then m_gCountryID = DirectCast(drReader(oOrdinals.FieldCountryID), Guid)
     End Sub
 
     Protected Sub RaisePropertyChanged(strPropertyName As String)

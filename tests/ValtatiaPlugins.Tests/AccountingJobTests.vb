@@ -61,13 +61,14 @@ Public Class AccountingJobTests
         Dim intGroup = New Random().Next(100000, Integer.MaxValue)
         Exec(SYBIZ, "INSERT INTO ic.ProductGroup (ProductGroupId, Description, IsActive) VALUES (@p0, @p1, @p2)", intGroup, "G" & m_strKey, True)
         Dim intProduct = NewSybizProduct("P" & m_strKey, intGroup, True)
-        Exec(SYBIZ, "INSERT INTO ic.ProductBarcode (ProductId, Barcode) VALUES (@p0, @p1)", intProduct, "930 " & m_strKey)
+        Dim strBarcode = CStr(New Random().Next(10000000, 99999999))
+        Exec(SYBIZ, "INSERT INTO ic.ProductBarcode (ProductId, Barcode) VALUES (@p0, @p1)", intProduct, "930 " & strBarcode)
         RunTask("Sybiz Import PCS Data")
 
         Assert.Equal("G" & m_strKey, Exec(PCS, "SELECT fldProductTypeDescription FROM ProductType WHERE fldProductTypeID = @p0", intGroup))
         Assert.Equal("DP" & m_strKey, Exec(PCS, "SELECT fldProductDescription FROM Product WHERE fldProductCode = @p0 AND fldProductTypeID = @p1", "P" & m_strKey, intGroup))
         Assert.True(CBool(Exec(PCS, "SELECT ProductTraceble FROM ProductAdditional WHERE ProductCode = @p0", "P" & m_strKey)))
-        Assert.Equal("930" & m_strKey, Exec(PCS, "SELECT fldProductAltBarcodes FROM ProductBarcodes WHERE fldProductCode = @p0", "P" & m_strKey))
+        Assert.Equal("930" & strBarcode, Exec(PCS, "SELECT fldProductAltBarcodes FROM ProductBarcodes WHERE fldProductCode = @p0", "P" & m_strKey))
     End Sub
 
     ''' <summary>A purchase order already in PCS has each of its lines updated from Sybiz, not only the first.</summary>
@@ -128,7 +129,9 @@ Public Class AccountingJobTests
 
         Assert.Equal(12.5D, CDec(Exec(PCS, "SELECT fldProductPrice FROM Product WHERE fldProductCode = @p0 AND fldProductDescription = 'Snapper'", "P" & m_strKey)))
         Assert.Equal(12.5D, CDec(Exec(SMS, "SELECT ProductPrice FROM Product WHERE ProductPLUCode = @p0", "P" & m_strKey)))
-        Assert.Equal("ap@localhost, boss@localhost", Exec(SMS, "SELECT c.CompanyEmailAddress FROM Company c INNER JOIN Country n ON n.CountryID = c.CountryID WHERE c.CompanyCode = @p0 AND n.CountryName = 'Australia'", "C" & m_strKey))
+        ' The invoice addresses are joined in no set order.
+        Dim strEmails = CStr(Exec(SMS, "SELECT c.CompanyEmailAddress FROM Company c INNER JOIN Country n ON n.CountryID = c.CountryID WHERE c.CompanyCode = @p0 AND n.CountryName = 'Australia'", "C" & m_strKey))
+        Assert.Equal({"ap@localhost", "boss@localhost"}, strEmails.Split({", "}, StringSplitOptions.None).OrderBy(Function(e) e))
         Assert.Equal("Boat", Exec(PCS, "SELECT fldSupplierName FROM Supplier WHERE fldSupplierCode = @p0", "S" & m_strKey))
     End Sub
 
