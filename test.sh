@@ -3,7 +3,6 @@
 # Ends with the line "N passed, N failed"; exits non-zero when a test fails or the build breaks.
 set -u
 cd "$(dirname "$0")"
-export MONO_IOMAP=all
 dotnet build Valtatia.slnx -nologo -v q -clp:ErrorsOnly || exit 1
 RUNNER=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 mkdir -p TestResults

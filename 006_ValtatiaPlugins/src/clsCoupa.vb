@@ -34,8 +34,8 @@ Public Class clsCoupa
             ' The 12-digit yyMMddHHmmss prefix keeps a new archive copy from clashing with an
             ' earlier file of the same name. Because of the LCase above, the archived name is
             ' lower-case.
-            strDestFile = strCoupaProcessedFolder & "\" & Format(Now, "yyMMddHHmmss") & "_" & strFile
-            strFile = strCoupaOrdersFolder & "\" & strFile
+            strDestFile = IO.Path.Combine(strCoupaProcessedFolder, Format(Now, "yyMMddHHmmss") & "_" & strFile)
+            strFile = IO.Path.Combine(strCoupaOrdersFolder, strFile)
             ' The fifth argument is a config key that the callee resolves to the URL. BillTo
             ' selects the table whose single row supplies the address id.
             If Coupa_Process_Orders(strConnection, intCoupaOperator, strFile, strCoupaErrorFolder, "RALVEVO", "CoupaOrdersURL", TableNames.BillTo) Then

@@ -215,7 +215,7 @@ Public Class clsEmails
 
         Dim strDirectory As String = System.Windows.Forms.Application.StartupPath
 
-        strDirectory = strDirectory + "\" + strFileName
+        strDirectory = IO.Path.Combine(strDirectory, strFileName)
         ' This collapses the doubled separator that appears when StartupPath already ends in a
         ' backslash, as it does for a drive root.
         strDirectory = strDirectory.Replace("\\", "\")
@@ -267,7 +267,7 @@ Public Class clsEmails
 
         Dim strDirectory As String = System.Windows.Forms.Application.StartupPath
 
-        strDirectory = strDirectory + "\" + strFileName
+        strDirectory = IO.Path.Combine(strDirectory, strFileName)
         strDirectory = strDirectory.Replace("\\", "\")
 
         Try

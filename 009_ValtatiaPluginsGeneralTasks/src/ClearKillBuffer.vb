@@ -13,13 +13,13 @@ Public Class ClearKillBuffer
         Dim psServices = New PluginServices(pspServiceProvider)
 
         'Create directory if not exists
-        If Not System.IO.Directory.Exists("C:\Plant Control System Reports") Then
+        If Not System.IO.Directory.Exists("C:/Plant Control System Reports") Then
             ' Export needs the fixed report folder to exist before it writes the PDF.
-            System.IO.Directory.CreateDirectory("C:\Plant Control System Reports")
+            System.IO.Directory.CreateDirectory("C:/Plant Control System Reports")
         End If
 
         Dim strReportTitle = "Plant Control System Kill Buffer Report"
-        Dim strReportFileName = "C:\Plant Control System Reports\" + strReportTitle
+        Dim strReportFileName = IO.Path.Combine("C:/Plant Control System Reports", strReportTitle)
         Dim dsReportData = New KnockingBoxDataSet
         Using sqlConn = New SqlClient.SqlConnection(psServices.DatabaseService.PcsConnectionString)
             sqlConn.Open()

@@ -54,16 +54,16 @@ Public Class SendToHqSalesWeeklyReport
         dteStartDate = New Date(dTriggerTimestamp.Year, dTriggerTimestamp.Month, dTriggerTimestamp.Day, 0, 0, 0).AddDays(-6)
 
         ' Ensure the output location exists
-        If Not IO.Directory.Exists("C:\Plant Control System Reports") Then
-            IO.Directory.CreateDirectory("C:\Plant Control System Reports")
+        If Not IO.Directory.Exists("C:/Plant Control System Reports") Then
+            IO.Directory.CreateDirectory("C:/Plant Control System Reports")
         End If
 
         ' Build the report filename
         strReportTitle = "Plant Control System Remote Site Weekly Sales Summary"
         If dteStartDate.Date = dteEndDate.Date Then
-            strFileNameAndPath = "C:\Plant Control System Reports\" & strReportTitle & " " & dteStartDate.ToString("dd-MM-yyyy")
+            strFileNameAndPath = IO.Path.Combine("C:/Plant Control System Reports", strReportTitle & " " & dteStartDate.ToString("dd-MM-yyyy"))
         Else
-            strFileNameAndPath = "C:\Plant Control System Reports\" & strReportTitle & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy")
+            strFileNameAndPath = IO.Path.Combine("C:/Plant Control System Reports", strReportTitle & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy"))
         End If
 
         ' Prepare the data set
@@ -238,16 +238,16 @@ Public Class SendToHqShiftReports
         Me.FixProductPricingBeforeReportExecution(psServices)
 
         ' Ensure the output location exists
-        If Not IO.Directory.Exists("C:\Plant Control System Reports") Then
-            IO.Directory.CreateDirectory("C:\Plant Control System Reports")
+        If Not IO.Directory.Exists("C:/Plant Control System Reports") Then
+            IO.Directory.CreateDirectory("C:/Plant Control System Reports")
         End If
         strReportTitle = "Plant Control System Remote Site Products Sales"
         ' Start and end always share the trigger day's date here, so the file name carries a
         ' single date.
         If dteStartDate.Date = dteEndDate.Date Then
-            strFileNameAndPath = "C:\Plant Control System Reports\" & strReportTitle & " " & dteStartDate.ToString("dd-MM-yyyy")
+            strFileNameAndPath = IO.Path.Combine("C:/Plant Control System Reports", strReportTitle & " " & dteStartDate.ToString("dd-MM-yyyy"))
         Else
-            strFileNameAndPath = "C:\Plant Control System Reports\" & strReportTitle & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy")
+            strFileNameAndPath = IO.Path.Combine("C:/Plant Control System Reports", strReportTitle & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy"))
         End If
 
         ' Get table data

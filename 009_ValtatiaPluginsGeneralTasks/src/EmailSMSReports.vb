@@ -20,8 +20,8 @@ Public Class EmailSmsReports
         Dim psServices As New PluginServices(pspServiceProvider)
         Log.LogDebug("Using date/time: " & dTriggerTimestamp.ToString("yyyy/MM/dd HH:mm:ss"))
         ' Both exports write into this folder, so it is created on the first run.
-        If (Not System.IO.Directory.Exists("C:\Plant Control System Reports")) Then
-            System.IO.Directory.CreateDirectory("C:\Plant Control System Reports")
+        If (Not System.IO.Directory.Exists("C:/Plant Control System Reports")) Then
+            System.IO.Directory.CreateDirectory("C:/Plant Control System Reports")
         End If
 
         'rptStockPalletByLoction
@@ -29,7 +29,7 @@ Public Class EmailSmsReports
         ' The "Sales Management System" prefix keeps this file apart from the stock pallet PDF
         ' of the Email Pallet Stock task.
         strSubject1 = "Sales Management System Stock Pallet By Loction Report"
-        Dim pdfPath1 As String = "C:\Plant Control System Reports\" & strSubject1 & " " & dTriggerTimestamp.ToString("dd-MM-yyyy")
+        Dim pdfPath1 As String = IO.Path.Combine("C:/Plant Control System Reports", strSubject1 & " " & dTriggerTimestamp.ToString("dd-MM-yyyy"))
         Dim strSQL1 As String
         ' Inner joins drop pallets that lack a matching product, location or operator row.
         ' Only location IDs above 1 and states other than 1 are listed.
@@ -64,7 +64,7 @@ Public Class EmailSmsReports
         strSubject2 = "Plant Control System Product Level Report"
         ' The Email Pallet Stock task uses this same path for its product level report, so
         ' both tasks write and delete one file on a given day.
-        Dim pdfPath2 As String = "C:\Plant Control System Reports\" & strSubject2 & " " & dTriggerTimestamp.ToString("dd-MM-yyyy")
+        Dim pdfPath2 As String = IO.Path.Combine("C:/Plant Control System Reports", strSubject2 & " " & dTriggerTimestamp.ToString("dd-MM-yyyy"))
         Dim objProductsLevelDS As New ProductLevelDataSet
         Dim strSQL2 As String
         Using sqlProductsLevelConn2 As New SqlConnection(psServices.DatabaseService.PcsConnectionString)

@@ -22,7 +22,7 @@ Public Class GetRemoteAbbsData
         objShell = CreateObject("WScript.Shell")
         ' The path is quoted so a folder containing spaces still launches. The executable must
         ' sit next to this plugin assembly.
-        Dim strSyncAppPath As String = """" & IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location) & "\PCSRemoteSync.exe"""
+        Dim strSyncAppPath As String = """" & IO.Path.Combine(IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location), "PCSRemoteSync.exe") & """"
         ' Run does not wait for the program to exit, so the task finishes before the sync does
         ' and never sees its result.
         objShell.Run(strSyncAppPath, AppWinStyle.MinimizedNoFocus)

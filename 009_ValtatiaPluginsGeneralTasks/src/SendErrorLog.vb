@@ -19,7 +19,7 @@ Public Class SendErrorLog
         Dim services As New PluginServices(pspServiceProvider)
 
         'Determine where the error log would be if exists
-        Dim strErrorLogPath As String = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) & "\PlantControlSystemServiceErrorLog.txt"
+        Dim strErrorLogPath As String = IO.Path.Combine(IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), "PlantControlSystemServiceErrorLog.txt")
 
         'Does it exist
         If IO.File.Exists(strErrorLogPath) Then

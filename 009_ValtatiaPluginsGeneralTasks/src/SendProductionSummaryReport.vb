@@ -31,9 +31,9 @@ Public Class SendProductionSummaryReport
         Log.LogDebug("Using date/time: " & dteStart.ToString("yyyy/MM/dd HH:mm:ss") & " to " & dteEnd.ToString("yyyy/MM/dd HH:mm:ss"))
 
         'Check if 'Plant Control System Reports' directory exists
-        If Not Directory.Exists("C:\Plant Control System Reports") Then
+        If Not Directory.Exists("C:/Plant Control System Reports") Then
             'Create directory "Plant Control System Reports"
-            Directory.CreateDirectory("C:\Plant Control System Reports")
+            Directory.CreateDirectory("C:/Plant Control System Reports")
         End If
 
         'Set report name
@@ -42,10 +42,10 @@ Public Class SendProductionSummaryReport
         Dim strReportFileName As String
         If dteStart.Date = dteEnd.Date Then
             'Set report file name
-            strReportFileName = "C:\Plant Control System Reports\" & strReportName & " " & dteStart.ToString("dd-MM-yyyy")
+            strReportFileName = IO.Path.Combine("C:/Plant Control System Reports", strReportName & " " & dteStart.ToString("dd-MM-yyyy"))
         Else
             'Set report file name
-            strReportFileName = "C:\Plant Control System Reports\" & strReportName & " " & dteStart.ToString("dd-MM-yyyy") & " to " & dteEnd.ToString("dd-MM-yyyy")
+            strReportFileName = IO.Path.Combine("C:/Plant Control System Reports", strReportName & " " & dteStart.ToString("dd-MM-yyyy") & " to " & dteEnd.ToString("dd-MM-yyyy"))
         End If
 
         'Variables

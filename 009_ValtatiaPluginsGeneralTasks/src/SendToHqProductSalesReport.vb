@@ -108,8 +108,8 @@ Imports System.Data
 
         Log.LogDebug("Using date/time: " & dtStartReport.ToString("yyyy/MM/dd HH:mm:ss") & " to " & dtEndReport.ToString("yyyy/MM/dd HH:mm:ss"))
 
-        If Not Directory.Exists("C:\Plant Control System Reports") Then
-            Directory.CreateDirectory("C:\Plant Control System Reports")
+        If Not Directory.Exists("C:/Plant Control System Reports") Then
+            Directory.CreateDirectory("C:/Plant Control System Reports")
         End If
 
         Dim strReportName As String = "Plant Control System Remote Site Sales Shifts"
@@ -135,7 +135,7 @@ Imports System.Data
                 ' shapes the file name, and the shift ID keeps it distinct.
                 strReportName = "Plant Control System Remote Site Sales Shift  " & lngShiftID
 
-                strReportPath = "C:\Plant Control System Reports\" & strReportName
+                strReportPath = IO.Path.Combine("C:/Plant Control System Reports", strReportName)
                 ' This must run before the payments query below, which reads
                 ' fldSalesShiftPaymentDiffrence for the second subreport.
                 UpdateShiftDifference(psServices, lngShiftID)

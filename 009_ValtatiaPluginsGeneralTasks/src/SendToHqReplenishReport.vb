@@ -22,8 +22,8 @@ Imports System.Net.Mail
 
         Log.LogDebug("Using date/time: " & dtStartReport.ToString("yyyy/MM/dd HH:mm:ss") & " to " & dtEndReport.ToString("yyyy/MM/dd HH:mm:ss"))
 
-        If Not Directory.Exists("C:\Plant Control System Reports") Then
-            Directory.CreateDirectory("C:\Plant Control System Reports")
+        If Not Directory.Exists("C:/Plant Control System Reports") Then
+            Directory.CreateDirectory("C:/Plant Control System Reports")
         End If
 
         Dim strReportName As String = "Plant Control System Remote Site Products Replenishment"
@@ -32,9 +32,9 @@ Imports System.Net.Mail
         If dtStartReport.Date = dtEndReport.Date Then
             ' The dd-MM-yyyy format keeps slashes, which Windows file names do not allow, out of
             ' the path.
-            strReportPath = "C:\Plant Control System Reports\" & strReportName & " " & dtStartReport.ToString("dd-MM-yyyy")
+            strReportPath = IO.Path.Combine("C:/Plant Control System Reports", strReportName & " " & dtStartReport.ToString("dd-MM-yyyy"))
         Else
-            strReportPath = "C:\Plant Control System Reports\" & strReportName & " " & dtStartReport.ToString("dd-MM-yyyy") & " to " & dtEndReport.ToString("dd-MM-yyyy")
+            strReportPath = IO.Path.Combine("C:/Plant Control System Reports", strReportName & " " & dtStartReport.ToString("dd-MM-yyyy") & " to " & dtEndReport.ToString("dd-MM-yyyy"))
         End If
 
         ' A product is listed only if its stock is at or below the minimum, there is room under

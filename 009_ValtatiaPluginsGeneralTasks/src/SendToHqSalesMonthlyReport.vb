@@ -53,8 +53,8 @@ Public Class SendToHqSalesMonthlyReport
         Dim dteStartDate As Date = New Date(dTriggerTimestamp.Date.AddDays(-1).Year, dTriggerTimestamp.Date.AddDays(-1).Month, 1)
 
         ' Check if the temp directory exists OR not
-        If Not System.IO.Directory.Exists("C:\Plant Control System Reports") Then
-            System.IO.Directory.CreateDirectory("C:\Plant Control System Reports")
+        If Not System.IO.Directory.Exists("C:/Plant Control System Reports") Then
+            System.IO.Directory.CreateDirectory("C:/Plant Control System Reports")
         End If
 
         Dim strReportName = "Plant Control System Remote Site Monthly Sales Summary"
@@ -63,9 +63,9 @@ Public Class SendToHqSalesMonthlyReport
         ' The dates match only when the trigger falls on the 2nd. Then the file name carries a
         ' single date.
         If dteStartDate.Date = dteEndDate.Date Then
-            strPDFFilename = "C:\Plant Control System Reports\" & strReportName & " " & dteStartDate.ToString("dd-MM-yyyy")
+            strPDFFilename = IO.Path.Combine("C:/Plant Control System Reports", strReportName & " " & dteStartDate.ToString("dd-MM-yyyy"))
         Else
-            strPDFFilename = "C:\Plant Control System Reports\" & strReportName & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy")
+            strPDFFilename = IO.Path.Combine("C:/Plant Control System Reports", strReportName & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy"))
         End If
 
         ' Now create the report file

@@ -53,8 +53,8 @@ Public Class SendToHqSalesReport
         Log.LogDebug($"Using date/time: {dteStartDate.ToString("yyyy/MM/dd HH:mm:ss")} to {dteEndDate.ToString("yyyy/MM/dd HH:mm:ss")}")
 
         ' Check if the temp directory exists OR not
-        If Not System.IO.Directory.Exists("C:\Plant Control System Reports") Then
-            System.IO.Directory.CreateDirectory("C:\Plant Control System Reports")
+        If Not System.IO.Directory.Exists("C:/Plant Control System Reports") Then
+            System.IO.Directory.CreateDirectory("C:/Plant Control System Reports")
         End If
 
         Dim strReportName = "Plant Control System Remote Site Daily Sales Summary"
@@ -63,9 +63,9 @@ Public Class SendToHqSalesReport
         ' Start and end share the trigger's date here, so this branch always holds and the
         ' file name carries one date.
         If dteStartDate.Date = dteEndDate.Date Then
-            strPDFFilename = "C:\Plant Control System Reports\" & strReportName & " " & dteStartDate.ToString("dd-MM-yyyy")
+            strPDFFilename = IO.Path.Combine("C:/Plant Control System Reports", strReportName & " " & dteStartDate.ToString("dd-MM-yyyy"))
         Else
-            strPDFFilename = "C:\Plant Control System Reports\" & strReportName & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy")
+            strPDFFilename = IO.Path.Combine("C:/Plant Control System Reports", strReportName & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy"))
         End If
 
         ' Now create the report file

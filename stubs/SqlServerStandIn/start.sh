@@ -19,7 +19,7 @@ if ! "${RUN[@]}" "$PGBIN/pg_ctl" -D "$DATA/pg" status >/dev/null 2>&1; then
 fi
 if (exec 3<>/dev/tcp/127.0.0.1/14330) 2>/dev/null; then exit 0; fi
 dotnet build SqlServerStandIn.vbproj -nologo -v q -clp:ErrorsOnly >/dev/null
-MONO_IOMAP=all setsid nohup mono bin/Debug/SqlServerStandIn.exe >"$DATA/standin.log" 2>&1 < /dev/null &
+setsid nohup mono bin/Debug/SqlServerStandIn.exe >"$DATA/standin.log" 2>&1 < /dev/null &
 echo $! >"$DATA/standin.pid"
 for _ in $(seq 1 100); do
   if (exec 3<>/dev/tcp/127.0.0.1/14330) 2>/dev/null; then exit 0; fi

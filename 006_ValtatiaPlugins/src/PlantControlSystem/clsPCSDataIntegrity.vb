@@ -55,7 +55,7 @@ Namespace PlantControlSystem
 
         Public Shared Function CreateExcelReport(scConnection As SqlConnection, strFileName As String) As String
             Dim strFullPath As String = Application.StartupPath
-            strFullPath &= "\" & strFileName
+            strFullPath = IO.Path.Combine(strFullPath, strFileName)
 
             ' This collapses the doubled separator when StartupPath already ends in "\": "C:\" +
             ' "\" + "r.xlsx" gives "C:\r.xlsx".

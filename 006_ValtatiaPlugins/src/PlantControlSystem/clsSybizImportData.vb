@@ -35,7 +35,7 @@ Namespace PlantControlSystem
                 End If
 
                 Dim strSybizConnectionString As String = ""
-                Dim strSybizScriptesFolder As String = "C:\Program Files (x86)\Valtatia Pty Ltd\Plant Control System Service\"
+                Dim strSybizScriptesFolder As String = System.Windows.Forms.Application.StartupPath & IO.Path.DirectorySeparatorChar
                 Dim strSqlText As String
                 Dim strScriptFilePath As String
                 Dim dsLocations As DataSet
@@ -214,7 +214,7 @@ Namespace PlantControlSystem
 
                 End Using
 
-                Dim strSybizScriptesFolder As String = "C:\Program Files (x86)\Valtatia Pty Ltd\Plant Control System Service\"
+                Dim strSybizScriptesFolder As String = System.Windows.Forms.Application.StartupPath & IO.Path.DirectorySeparatorChar
 
                 Dim strScriptFilePath As String = strSybizScriptesFolder & "SybizEmployeeScript.txt"
                 If Not IO.File.Exists(strScriptFilePath) Then
@@ -272,7 +272,7 @@ Namespace PlantControlSystem
 
             Try
                 Dim strSybizConnectionString As String = ""
-                Dim strSybizScriptesFolder As String = "C:\Program Files (x86)\Valtatia Pty Ltd\Plant Control System Service\"
+                Dim strSybizScriptesFolder As String = System.Windows.Forms.Application.StartupPath & IO.Path.DirectorySeparatorChar
                 Dim strSqlText As String
                 Dim strScriptFilePath As String
 
@@ -462,7 +462,7 @@ Namespace PlantControlSystem
 
 
                 Dim strSybizConnectionString As String = ""
-                Dim strSybizScriptesFolder As String = "C:\Program Files (x86)\Valtatia Pty Ltd\Plant Control System Service\"
+                Dim strSybizScriptesFolder As String = System.Windows.Forms.Application.StartupPath & IO.Path.DirectorySeparatorChar
                 Dim strScriptFilePath As String
 
                 Dim strSybizProduct_SQL As String
@@ -1057,7 +1057,7 @@ Namespace PlantControlSystem
 
             Try
                 Dim strSybizConnectionString As String
-                Dim strScriptesFolder As String = "C:\Program Files (x86)\Valtatia Pty Ltd\Plant Control System Service\Script Purchase Order.txt"
+                Dim strScriptesFolder As String = IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "Script Purchase Order.txt")
                 Dim strSqlText As String
 
                 If Not IO.File.Exists(strScriptesFolder) Then
@@ -1295,7 +1295,7 @@ Namespace PlantControlSystem
 
             Try
                 Dim strSybizConnectionString As String
-                Dim strScriptesFolder As String = "C:\Program Files (x86)\Valtatia Pty Ltd\Plant Control System Service\Script B2B.txt"
+                Dim strScriptesFolder As String = IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "Script B2B.txt")
 
                 'Script : Find B2B Purchase order
                 If Not IO.File.Exists(strScriptesFolder) Then

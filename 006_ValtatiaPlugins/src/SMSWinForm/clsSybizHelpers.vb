@@ -87,7 +87,7 @@ Namespace SMSWinForm
             Dim dtPurchases As DataTable
             Try
                 If blnBack2Back Then
-                    strFierPath = "C:\Program Files (x86)\Valtatia Pty Ltd\Plant Control System Service\SybizOrderScript B2B.txt"
+                    strFierPath = IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "SybizOrderScript B2B.txt")
                     If Not System.IO.File.Exists(strFierPath) Then
                         Log.LogError("Missing script file - " & strFierPath)
                         ' When the script file is missing, the error is logged and the function
@@ -96,7 +96,7 @@ Namespace SMSWinForm
                     End If
                     strSQLFile = My.Computer.FileSystem.ReadAllText(strFierPath)
                 Else
-                    strFierPath = "C:\Program Files (x86)\Valtatia Pty Ltd\Plant Control System Service\SybizOrderScript.txt"
+                    strFierPath = IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "SybizOrderScript.txt")
                     If Not System.IO.File.Exists(strFierPath) Then
                         Log.LogError("Missing script file - " & strFierPath)
                         GoTo LABEL_UNKNOWN_ERROR

@@ -478,7 +478,7 @@ Namespace WarehouseManagementSystem
                 If strBIMConnectionString <> "" Then
                     ' If BIMSamples.txt exists in the service folder, its whole text replaces the
                     ' default query. It must return a [Sample Ref] column with one row per sample.
-                    Dim strApplicationFilePath As String = "C:\Program Files (x86)\Valtatia Pty Ltd\Plant Control System Service\BIMSamples.txt"
+                    Dim strApplicationFilePath As String = IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "BIMSamples.txt")
                     If Not System.IO.File.Exists(strApplicationFilePath) Then
                         strSqlBags = "SELECT [Sample Ref] FROM vw_Lot_Assay_Data WHERE LotNumberStatus IN('Lot Zeroed','In Stock BWIP','In Stock BFG') GROUP BY [Sample Ref]"
                     Else
@@ -499,7 +499,7 @@ Namespace WarehouseManagementSystem
                         ' return every column read below: Sample Ref, StockLotNumber, Tonnes, BWIP
                         ' StockCode, LIMSDeterminedFGStockCode, LotNumberStatus, ProductionDate,
                         ' ProductionTime and FC.
-                        strApplicationFilePath = "C:\Program Files (x86)\Valtatia Pty Ltd\Plant Control System Service\BIMSamplesDetails.txt"
+                        strApplicationFilePath = IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "BIMSamplesDetails.txt")
                         If Not System.IO.File.Exists(strApplicationFilePath) Then
                             strSqlBags = "SELECT [Sample Ref], [StockLotNumber], [Tonnes], [BWIP StockCode], [LIMSDeterminedFGStockCode], [Transaction Date], [LotNumberStatus], [Date Sample Received From LIMS], [ProductionDate], [ProductionTime], [FC]  FROM vw_Lot_Assay_Data WHERE LotNumberStatus IN('Lot Zeroed','In Stock BWIP','In Stock BFG') ORDER BY [Sample Ref]"
                         Else
@@ -1222,7 +1222,7 @@ Namespace WarehouseManagementSystem
 
                     Dim decPickedQty As Decimal
 
-                    Dim strApplicationFilePath As String = "C:\Program Files (x86)\Valtatia Pty Ltd\Plant Control System Service\BIMSaleOrders.txt"
+                    Dim strApplicationFilePath As String = IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "BIMSaleOrders.txt")
                     If Not System.IO.File.Exists(strApplicationFilePath) Then
                         ' Orders are read in descending order of the order number text. A query
                         ' file must also return a [Sales Order] column.

@@ -269,7 +269,7 @@ Namespace WarehouseManagementSystem
             Try
                 ' The report template must sit in a Reports folder under the application's startup
                 ' folder.
-                strReportPath = System.Windows.Forms.Application.StartupPath & "\Reports\rptSampleSubmission.rpt"
+                strReportPath = IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "Reports", "rptSampleSubmission.rpt")
                 If Not File.Exists(strReportPath) Then
                     Logging.Log.LogError("Report file " & strReportPath & " does not exists.")
                     Exit Try
@@ -278,7 +278,7 @@ Namespace WarehouseManagementSystem
                 crReportDocument.Load(strReportPath)
                 crReportDocument.SetDataSource(dsReport.Tables(0))
 
-                strFilePath = strFilePath & "\" & strFileName
+                strFilePath = IO.Path.Combine(strFilePath, strFileName)
                 ' Joining the two parts gives a doubled separator when StartupPath already ends
                 ' with one, as a drive root does.
                 strFilePath = strFilePath.Replace("\\", "\")
@@ -328,7 +328,7 @@ Namespace WarehouseManagementSystem
 
             dsReport.Tables.Add(dtSamples)
 
-            strFilePath = strFilePath & "\" & strFileName
+            strFilePath = IO.Path.Combine(strFilePath, strFileName)
             strFilePath = strFilePath.Replace("\\", "\")
 
             Try
