@@ -126,8 +126,8 @@ Public Class PcsJobTests
     Public Sub DataIntegrityReportListsProductsWithMissingGrades()
         Dim strCode = "I" & m_strKey
         Exec(PCS, "INSERT INTO Product (fldProductCode, fldProductGrade, fldProductPackage) VALUES (@p0, @p1, '')", strCode, "G" & m_strKey)
-        ' The report goes beside the program, joined with a Windows separator.
-        Dim strPrefix = Windows.Forms.Application.StartupPath & "\PCS_Data_Integrity_"
+        ' The report goes beside the program.
+        Dim strPrefix = Path.Combine(Windows.Forms.Application.StartupPath, "PCS_Data_Integrity_")
         Dim dStart = Date.Now.AddSeconds(-1)
         RunTask("PCS Data Integrity")
         Dim strFile = Directory.GetFiles(Path.GetDirectoryName(strPrefix), Path.GetFileName(strPrefix) & "*.xlsx").Single(Function(f) File.GetLastWriteTime(f) >= dStart)

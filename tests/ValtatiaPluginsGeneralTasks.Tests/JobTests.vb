@@ -45,7 +45,7 @@ Public Class JobTests
         SetConfig("ErrorLogSending", "True")
         SetConfig("SMTPEmailTo", "it@localhost")
         SetConfig("SMTPEmailSubject", "Error log")
-        Dim strLog = Path.GetDirectoryName(GetType(SendErrorLog).Assembly.Location) & "\PlantControlSystemServiceErrorLog.txt"
+        Dim strLog = Path.Combine(Path.GetDirectoryName(GetType(SendErrorLog).Assembly.Location), "PlantControlSystemServiceErrorLog.txt")
         File.WriteAllText(strLog, "failure " & strKey)
 
         Run("Send Error Log")

@@ -35,7 +35,11 @@ Public Class ReportJobTests
 
         Run("Clear Kill Buffer")
 
-        Assert.Contains("txtLicenseCompany: Licensed Co", Mail("Plant Control System Kill Buffer Report", "K" & strKey))
+        Dim strMail = Mail("Plant Control System Kill Buffer Report", "K" & strKey)
+        Assert.Contains("txtLicenseCompany: Licensed Co", strMail)
+        ' The PDF goes out under its own name and is deleted once sent.
+        Assert.Contains("filename=""Plant Control System Kill Buffer Report.pdf""", strMail)
+        Assert.False(File.Exists(Path.Combine("C:/Plant Control System Reports", "Plant Control System Kill Buffer Report.pdf")))
         Assert.Equal(0, CInt(Exec(PCS, "SELECT COUNT(*) FROM KnockingBox WHERE fldKnockingBoxEarTag = @p0", "K" & strKey)))
     End Sub
 

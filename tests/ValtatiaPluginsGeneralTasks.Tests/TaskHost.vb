@@ -84,9 +84,6 @@ Public Module TaskHost
     ''' <summary>Runs the task by its name through the host's catalog and runner.</summary>
     Public Sub Run(strTask As String, Optional dicParams As Dictionary(Of String, String) = Nothing, Optional strSms As String = SMS, Optional strPcs As String = PCS)
         Dim pcCatalog = m_lazyCatalog.Value
-        ' The report tasks write to "C:\Plant Control System Reports\…", which Mono's file streams take as C:/… below the
-        ' current folder.
-        Directory.CreateDirectory("C:/Plant Control System Reports")
         Dim ptTask = pcCatalog.FindTask(strTask)
         Assert.NotNull(ptTask)
         PcsServiceHost.TaskRunner.RunAsync(pcCatalog, ptTask, If(dicParams, New Dictionary(Of String, String)), New PcsServiceHost.HostSettings With {
