@@ -156,10 +156,13 @@ Public Class JobTests
         Assert.Equal(9.75D, CDec(Exec(strRemote, "SELECT ExceptionPrice FROM ProductException WHERE ProductID = @p0 AND CompanyID = @p1", intRemoteProduct, intRemoteCompany)))
     End Sub
 
-    ''' <summary>The order lines the HQ web service was sent for the product.</summary>
-    Private Shared Function HqOrderLines(strOperation As String, lngEan As Long) As List(Of DataRow)
-        Return HQ.Value.Requests.Where(Function(r) r.Key = strOperation & " 77").SelectMany(Function(r) r.Value.Tables(0).Rows.Cast(Of DataRow)()).
-            Where(Function(r) CStr(r("EAN")) = CStr(lngEan)).ToList()
+    ''' <summary>The quantities of the product's lines in the orders that HQ's SMS database took for the company.</summary>
+    Private Shared Function HqOrderQuantities(lngEan As Long) As List(Of Decimal)
+        Using sdaLines As New SqlClient.SqlDataAdapter("SELECT d.OrderItemQuantity FROM OrdersDetails d JOIN Orders o ON o.OrderID = d.OrderID WHERE o.CompanyID = 77 AND d.OrdersDetailEANCode = @p0", HQ.Value.HqSms), dtLines As New DataTable()
+            sdaLines.SelectCommand.Parameters.AddWithValue("@p0", CStr(lngEan))
+            sdaLines.Fill(dtLines)
+            Return dtLines.Rows.Cast(Of DataRow)().Select(Function(r) CDec(r(0))).ToList()
+        End Using
     End Function
 
     <Fact>
@@ -173,7 +176,7 @@ Public Class JobTests
 
         Run("Sent To HQ Product Sales as Order Picking", strPcs:=strPcs)
 
-        Assert.Equal(5D, CDec(HqOrderLines("InsertNewOrder", lngEan).Single()("QTY")))
+        Assert.Equal(5D, HqOrderQuantities(lngEan).Single())
     End Sub
 
     <Fact>
@@ -186,7 +189,7 @@ Public Class JobTests
         Run("Sent To HQ Product Level as Order Picking", strPcs:=strPcs)
 
         ' 10 max less 2 in stock is 8, rounded up to whole packs of 4 past it: 12.
-        Assert.Equal(12D, CDec(HqOrderLines("InsertNewOrderWithDate", lngEan).Single()("QTY")))
+        Assert.Equal(12D, HqOrderQuantities(lngEan).Single())
     End Sub
 
     <Fact>

@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.Text.RegularExpressions
 
 ''' <summary>Runs this part's tasks as the PCS service stand-in does, on the SQL Server stand-in, with an
-''' in-process SMTP stand-in and a loopback HQ web service.</summary>
+''' in-process SMTP stand-in and the HQ web service stand-in.</summary>
 Public Module TaskHost
     Public Const PCS As String = "Data Source=127.0.0.1,14330;Initial Catalog=PCS;User ID=sa;Password=standin"
     Public Const SMS As String = "Data Source=127.0.0.1,14330;Initial Catalog=SMS;User ID=sa;Password=standin"
@@ -15,7 +15,7 @@ Public Module TaskHost
             Return ssServer
         End Function)
     Private ReadOnly m_lazyCatalog As New Lazy(Of PcsServiceHost.PluginCatalog)(Function() New PcsServiceHost.PluginCatalog({AppDomain.CurrentDomain.BaseDirectory}))
-    Public ReadOnly HQ As New Lazy(Of HqWebService)(Function() New HqWebService())
+    Public ReadOnly HQ As New Lazy(Of HqWebService)(Function() New HqWebService(SiteDatabase("HQ_PCS", "PCS"), SiteDatabase("HQ_SMS", "SMS")))
 
     ''' <summary>The site's databases with every plug-in's tables, as the host brings them up to date before a task runs.</summary>
     Private ReadOnly m_lazySite As New Lazy(Of String)(Function() SiteDatabase("PCS", "PCS") & SiteDatabase("SMS", "SMS"))
@@ -46,16 +46,8 @@ Public Module TaskHost
     Public Function SiteDatabase(strName As String, strSite As String) As String
         Dim strConnection = PCS.Replace("Catalog=PCS", "Catalog=" & strName)
         Dim strRoot = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..")
-        Dim strScript = File.ReadAllText(Path.Combine(strRoot, "stubs", "SqlServerStandIn", "schema", strSite & ".sql"))
-        ' The stand-in runs the script on the site's own databases; a database made here gets it once.
-        If CInt(Exec(strConnection, "SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_SCHEMA = 'public'")) > 0 Then strScript = ""
-        For Each strStatement In Regex.Split(Regex.Replace(strScript, "(?m)^--.*\n", ""), "\r?\n\s*\r?\n").Where(Function(s) s.TrimStart().StartsWith("CREATE"))
-            Try
-                Exec(strConnection, strStatement)
-            Catch ex As SqlException
-                ' The table exists.
-            End Try
-        Next
+        ' The stand-in runs the script on the site's own databases; a database made here gets it once, as HQ's do.
+        HqWebService.CreateTables(strConnection, Path.Combine(strRoot, "stubs", "SqlServerStandIn", "schema", strSite & ".sql"))
         Dim pcPlugins As New PcsServiceHost.PluginCatalog(Directory.GetDirectories(strRoot, "0*").Select(Function(d) Path.Combine(d, "src", "bin", "Debug")))
         For Each dssSource In pcPlugins.Assemblies.SelectMany(AddressOf PcsServiceHost.PluginCatalog.SchemaSources)
             PcsServiceHost.SchemaUpdater.Apply(strConnection, If(strSite = "PCS", dssSource.GetPcsDatabaseSchemaXml(), dssSource.GetSmsDatabaseSchemaXml()))
