@@ -193,6 +193,21 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub GetRemoteAbbsDataStartsTheSyncProgramBesideThePlugin()
+        Dim strLog = Path.Combine(Path.GetDirectoryName(GetType(GetRemoteAbbsData).Assembly.Location), "PCSRemoteSync.log")
+        Dim intBefore = If(File.Exists(strLog), File.ReadAllLines(strLog).Length, 0)
+
+        Run("Get Remote Abbs Data")
+
+        ' The program is started, not waited for.
+        Dim swWait = Stopwatch.StartNew()
+        While (Not File.Exists(strLog) OrElse File.ReadAllLines(strLog).Length = intBefore) AndAlso swWait.Elapsed.TotalSeconds < 30
+            Threading.Thread.Sleep(100)
+        End While
+        Assert.Contains("PCSRemoteSync stand-in started", File.ReadAllLines(strLog).Last())
+    End Sub
+
+    <Fact>
     Public Sub GetFromHqProductDeliveriesAddsEachPackedHqOrderToStockOnce()
         Dim strKey = NewKey()
         ' The local side is a database of its own, so that only these products take part.
