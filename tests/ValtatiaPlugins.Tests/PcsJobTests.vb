@@ -146,20 +146,30 @@ Public Class PcsJobTests
     <Fact>
     Public Sub EdiFileImportingMakesPurchaseOrdersFromTenciaFiles()
         Dim strRoot = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), m_strKey)).FullName
-        SetConfig(PCS, "EDIRootFolder", strRoot, "EDIMonitoringFolder", "In", "EDIProcessedFolder", "Done", "EDIErrorFolder", "Failed")
+        Dim ssServer = StartSmtp()
+        SetConfig(PCS, "EDIRootFolder", strRoot, "EDIMonitoringFolder", "In", "EDIProcessedFolder", "Done", "EDIErrorFolder", "Failed", "SMTPServer", "127.0.0.1", "SMTPPort", CStr(ssServer.Port),
+                  "SMTPEmailMethod", "none", "SMTPEncryptionMethod", "None", "SMTPEmailFromEDI", "pcs@localhost", "SMTPEmailToEDIImportSuccess", "edi@localhost", "SMTPEmailToEDIImportFailed", "edierr@localhost")
         Exec(PCS, "INSERT INTO Supplier (fldSupplierCode, fldSupplierName) VALUES (@p0, 'S')", "S" & m_strKey)
+        ' Order A is already there, neither exported nor received, so the file's lines replace its own.
+        Dim gOrder = Guid.NewGuid()
+        Exec(PCS, "INSERT INTO [Order] (OrderID, OrderNumber, OrderIsExported, OrderIsInactive) VALUES (@p0, @p1, @p2, @p2); INSERT INTO OrderDetail (OrderDetailID, OrderID, ProductCode, OrderDetailsQTY, OrderDetailsQTYReceived) VALUES (NEWID(), @p0, @p3, 9, 0)",
+             gOrder, "A" & m_strKey, False, "P" & m_strKey)
         Exec(PCS, "INSERT INTO Product (fldProductCode, fldProductWeightBase, fldProductTax) VALUES (@p0, @p1, @p1)", "P" & m_strKey, False)
         Directory.CreateDirectory(Path.Combine(strRoot, "T", "In"))
         Dim strLine = "1,PO,{0},,S{1},Supplier,,,,,3000,20240105,20240107,{2},S,{3},Rump,{4},A,9.5"
         File.WriteAllLines(Path.Combine(strRoot, "T", "In", "po.txt"), {String.Format(strLine, "A" & m_strKey, m_strKey, 1, "P" & m_strKey, 3),
                                                                         String.Format(strLine, "B" & m_strKey, m_strKey, 1, "X" & m_strKey, 1)})
         RunTask("PCS EDI File Importing", arrParams:={"ediname=tencia", "subrootfolder=T"})
-        Dim strOrder = CStr(Exec(PCS, "SELECT CAST(OrderID AS nvarchar(50)) FROM [Order] WHERE OrderNumber = @p0", "A" & m_strKey))
-        Assert.Equal(3D, CDec(Exec(PCS, "SELECT OrderDetailsQTY FROM OrderDetail WHERE OrderID = @p0 AND ProductCode = @p1", New Guid(strOrder), "P" & m_strKey)))
+        ssServer.Stop()
+        Assert.Equal(3D, CDec(Exec(PCS, "SELECT SUM(OrderDetailsQTY) FROM OrderDetail WHERE OrderID = @p0 AND ProductCode = @p1", gOrder, "P" & m_strKey)))
         ' The order whose product is unknown fails, so the file goes to the error folder.
         Assert.Null(Exec(PCS, "SELECT OrderID FROM [Order] WHERE OrderNumber = @p0", "B" & m_strKey))
         Assert.True(File.Exists(Path.Combine(strRoot, "T", "Failed", "po.txt")))
         Assert.False(File.Exists(Path.Combine(strRoot, "T", "In", "po.txt")))
+        ' Each summary is mailed to its own recipient, under the subject that names the sub-root folder.
+        Dim arrMails = Directory.GetFiles(ssServer.MailFolder, "*.eml").Select(AddressOf File.ReadAllText).ToArray()
+        Assert.Contains(arrMails, Function(m) m.Contains("To: edi@localhost") AndAlso m.Contains("Subject: [Success] EDI Importing Log - T") AndAlso m.Contains("A" & m_strKey))
+        Assert.Contains(arrMails, Function(m) m.Contains("To: edierr@localhost") AndAlso m.Contains("Subject: [Error] EDI Importing Log - T") AndAlso m.Contains("po.txt"))
     End Sub
 
     <Fact>

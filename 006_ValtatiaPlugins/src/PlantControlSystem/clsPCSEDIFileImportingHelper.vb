@@ -414,10 +414,29 @@ Public Class clsPCSEDIFileImportingHelper
                         clsGeneralMethods.DeleteFile(fileOrders, 3)
                     End Try
                 Next
+
+                SendImportEmail(strErrorDetails, m_strEmailToImportFailed, m_strEmailSubjectImportFailed, m_strEmailBodyImportFailed, "[ErrorMessage]", "#ff0000")
+                SendImportEmail(strImportedOrderIDs, m_strEmailToImportSuccess, m_strEmailSubjectImportSuccess, m_strEmailBodyImportSuccess, "[SuccessMessage]", "#008000")
             End If
 
         Catch ex As Exception
             Log.LogError("ImportTenciaCSV Error: " & ex.ToString)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Sends a run's summary as the SMS twin does: nothing when the summary or the recipient is
+    ''' blank, the summary's lines in place of the body's token, and a failure only logged.
+    ''' </summary>
+    Private Sub SendImportEmail(strMessage As String, strTo As String, strSubject As String, strBody As String, strToken As String, strColour As String)
+        Try
+            If strMessage.Trim.Length > 0 AndAlso strTo.Trim.Length > 0 Then
+                Dim strBodyHTML As String = "<div style='background-color: " & strColour & "; width:200px; height: 30px'>&nbsp;</div><br><br>" &
+                    strBody.Replace(strToken, strMessage.Replace(vbCrLf, "<br>")).Replace("[CR][LF]", vbCrLf) & "<br><br>" & DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss")
+                clsGeneralMethods.SendEmail_V2(m_strConnectionString_PCS, m_strEmailFrom, strTo, strSubject, strBodyHTML, True, "", "", "", False)
+            End If
+        Catch ex As Exception
+            Log.LogError("Error In Sending Email '" & strSubject & "'. Error: " & ex.Message)
         End Try
     End Sub
 
