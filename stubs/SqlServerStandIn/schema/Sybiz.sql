@@ -1,6 +1,6 @@
 -- Schema of the accounting system's database that part 006's Sybiz tasks read and write (PCS Config keys
 -- ConnectionStringSybiz and ConnectionStringSybizTransfer name it), for the SQL Server stand-in: the tables and
--- columns of its ic (inventory), cr (creditors), DR (debtors) and ABS (import) schemas that the Sybiz jobs read
+-- columns of its ic (inventory), cr (creditors), DR (debtors), sy (users) and ABS (import) schemas that the Sybiz jobs read
 -- and write. Its "Expanded" views are plain tables of the same names and columns here, their plainest working form.
 
 CREATE SCHEMA ic
@@ -8,6 +8,8 @@ CREATE SCHEMA ic
 CREATE SCHEMA ABS
 
 CREATE SCHEMA cr
+
+CREATE SCHEMA sy
 
 CREATE TABLE ic.Location (
     [LocationId] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
@@ -59,7 +61,8 @@ CREATE TABLE ic.ProductBarcode (
 CREATE TABLE ic.ProductBalance (
     [ProductId] int NOT NULL,
     [LocationId] int NOT NULL,
-    [Quantity] money NULL
+    [Quantity] money NULL,
+    [QuantityHeld] money NULL
 )
 
 CREATE TABLE ic.ProductLocation (
@@ -120,7 +123,8 @@ CREATE TABLE cr.PurchaseOrderExpanded (
     [Total] money NULL,
     [CreatedBy] int NULL,
     [CreatedOn] datetime NULL,
-    [LastModifiedOn] datetime NULL
+    [LastModifiedOn] datetime NULL,
+    [SourceSalesOrderNumber] nvarchar(50) NULL
 )
 
 CREATE TABLE cr.PurchaseOrderLineExpanded (
@@ -250,7 +254,11 @@ CREATE TABLE DR.SalesOrderExpanded (
     [DeliveryCustomerId] int NULL,
     [InvoiceCustomerCode] nvarchar(50) NULL,
     [OrderCustomerCode] nvarchar(50) NULL,
-    [Reference] nvarchar(100) NULL
+    [Reference] nvarchar(100) NULL,
+    [OrderCustomerName] nvarchar(100) NULL,
+    [TransactionDate] datetime NULL,
+    [DeliveryDate] datetime NULL,
+    [DeliveryInstructions] nvarchar(max) NULL
 )
 
 CREATE TABLE DR.SalesOrderLineExpanded (
@@ -258,5 +266,19 @@ CREATE TABLE DR.SalesOrderLineExpanded (
     [SalesOrderId] int NOT NULL,
     [ProductId] int NULL,
     [ProductCode] nvarchar(50) NULL,
-    [ProductDescription] nvarchar(100) NULL
+    [ProductDescription] nvarchar(100) NULL,
+    [LineNo] int NULL,
+    [QuantityToBePicked] money NULL,
+    [QuantityBackOrderedIncludingSaved] money NULL,
+    [UnitCharge] money NULL,
+    [UnitOfMeasureCode] nvarchar(20) NULL,
+    [LocationDescription] nvarchar(100) NULL,
+    [SourceLocationDescription] nvarchar(100) NULL
+)
+
+-- The accounting system's users, that the employee script reads.
+CREATE TABLE sy.Users (
+    [UserId] int NOT NULL PRIMARY KEY,
+    [UserName] nvarchar(100) NULL,
+    [IsActive] bit NULL
 )
