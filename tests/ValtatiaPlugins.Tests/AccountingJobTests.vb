@@ -71,7 +71,8 @@ Public Class AccountingJobTests
         Assert.Equal("930" & strBarcode, Exec(PCS, "SELECT fldProductAltBarcodes FROM ProductBarcodes WHERE fldProductCode = @p0", "P" & m_strKey))
     End Sub
 
-    ''' <summary>A purchase order already in PCS has each of its lines updated from Sybiz, not only the first.</summary>
+    ''' <summary>A purchase order already in PCS has each of its lines updated from Sybiz, not only the first. The job reads the
+    ''' site's purchase order script from the service's program folder: it runs as the service.</summary>
     <Fact>
     Public Sub SybizImportPcsDataUpdatesEveryLineOfAnExistingPurchaseOrder()
         SetConfig(PCS, "ConnectionStringSybiz", SYBIZ, "LastSyncSybizPO", Date.Now.AddDays(-1).ToString("s"))
@@ -81,11 +82,11 @@ Public Class AccountingJobTests
         For Each strLine In {"A", "B"}
             Exec(SYBIZ, "INSERT INTO cr.PurchaseOrderLineExpanded (PurchaseOrderId, [LineNo], ProductCode, QuantityOrdered, QuantityDelivered, UnitCost) VALUES (@p0, @p1, @p2, 10, 0, 2)", intOrder, Asc(strLine), strLine & m_strKey)
         Next
-        RunTask("Sybiz Import PCS Data")
+        SiteFileJobTests.RunService("Sybiz Import PCS Data")
         Exec(SYBIZ, "UPDATE cr.PurchaseOrderLineExpanded SET QuantityDelivered = 4 WHERE PurchaseOrderId = @p0", intOrder)
         ' The job stamps its last sync in UTC+8: the second run reads from yesterday again.
         SetConfig(PCS, "LastSyncSybizPO", Date.Now.AddDays(-1).ToString("s"))
-        RunTask("Sybiz Import PCS Data")
+        SiteFileJobTests.RunService("Sybiz Import PCS Data")
 
         Dim strOrder = CStr(Exec(PCS, "SELECT CAST(OrderID AS nvarchar(50)) FROM [Order] WHERE OrderNumber = @p0 AND SupplierCode = @p1", "PO" & m_strKey, "S" & m_strKey))
         Assert.Equal({6D, 6D}, {"A", "B"}.Select(Function(l) CDec(Exec(PCS, "SELECT OrderDetailsQTY FROM OrderDetail WHERE OrderID = @p0 AND ProductCode = @p1", New Guid(strOrder), l & m_strKey))))

@@ -12,7 +12,7 @@ Public Class SiteFileJobTests
     End Sub
 
     ''' <summary>Runs PcsServiceHost.exe run "strTask", at intHour o'clock local time when given, and gives back what it logged.</summary>
-    Private Shared Function RunService(strTask As String, Optional intHour As Integer = -1) As String
+    Friend Shared Function RunService(strTask As String, Optional intHour As Integer = -1) As String
         Dim strHost = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "PcsServiceHost", "bin", "Debug", "PcsServiceHost.exe")
         Dim psiHost As New ProcessStartInfo("mono", $"""{strHost}"" run ""{strTask}""") With {.UseShellExecute = False, .RedirectStandardOutput = True}
         If intHour >= 0 Then
