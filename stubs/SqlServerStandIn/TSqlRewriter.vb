@@ -40,6 +40,7 @@ Public Class TSqlRewriter
     End Function
 
     Private Shared Function PgName(strName As String) As String
+        strName = strName.TrimEnd() ' SQL Server ignores trailing spaces in a name
         dicNames(strName.ToLowerInvariant()) = strName
         If Regex.IsMatch(strName, "^[A-Za-z_][A-Za-z0-9_]*$") AndAlso Not hsReserved.Contains(strName.ToLowerInvariant()) Then Return strName
         Return """" & strName.ToLowerInvariant().Replace("""", """""") & """"

@@ -190,7 +190,7 @@ Public Class TdsSession
             Dim ttType As TdsType = TdsType.ReadTypeInfo(br)
             Dim objValue As Object = ttType.ReadValue(br)
             lstValues.Add(objValue)
-            lstParameters.Add(New NpgsqlParameter(strName.TrimStart("@"c), ttType.PgType()) With {.Value = objValue})
+            lstParameters.Add(New NpgsqlParameter(strName.TrimStart("@"c).TrimEnd(), ttType.PgType()) With {.Value = objValue})
         End While
         If strProcedure = "#10" OrElse strProcedure.EndsWith("sp_executesql", StringComparison.OrdinalIgnoreCase) Then
             ExecuteBatch(CStr(lstValues(0)), lstParameters.Skip(2).ToList(), True)
