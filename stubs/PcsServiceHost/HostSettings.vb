@@ -1,8 +1,10 @@
-' Stand-in for the PCS service's settings: the connection strings, the mail server, the plug-in folders,
-' the log file and the folders that the stand-in services write to, read from PcsServiceHost.exe.config.
+' Stand-in for the PCS service's settings: the site's culture, the connection strings, the mail server, the
+' plug-in folders, the log file and the folders that the stand-in services write to, read from PcsServiceHost.exe.config.
 Imports System.Configuration
 
 Public Class HostSettings
+    ''' <summary>The culture of the site's Windows, that tasks run under.</summary>
+    Public Property Culture As String = "en-AU"
     Public Property PcsConnectionString As String
     Public Property SmsConnectionString As String
     Public Property PluginFolders As New List(Of String)
@@ -22,6 +24,7 @@ Public Class HostSettings
         Dim strBase As String = AppDomain.CurrentDomain.BaseDirectory
         Dim strRoot As String = Path.GetFullPath(Path.Combine(strBase, Setting("RepoRoot")))
         Return New HostSettings With {
+            .Culture = Setting("Culture"),
             .PcsConnectionString = ConfigurationManager.ConnectionStrings("PCS").ConnectionString,
             .SmsConnectionString = ConfigurationManager.ConnectionStrings("SMS").ConnectionString,
             .PluginFolders = Setting("PluginFolders").Split(";"c).Where(Function(s) s.Trim() <> "").Select(Function(s) Path.Combine(strRoot, s.Trim())).ToList(),

@@ -1,11 +1,15 @@
 ' Stand-in for the plant control system's Windows service: "list" shows every plug-in task, "run" runs
 ' one task by name once, with Key=Value parameters, on the services configured in PcsServiceHost.exe.config.
+Imports System.Globalization
 Imports Valtatia.Logging
 
 Public Module Program
 
     Public Function Main(arrArgs As String()) As Integer
         Dim hsSettings = HostSettings.Load()
+        ' The site's culture, before the plug-ins load, for every thread of the service.
+        CultureInfo.DefaultThreadCurrentCulture = New CultureInfo(hsSettings.Culture)
+        Threading.Thread.CurrentThread.CurrentCulture = CultureInfo.DefaultThreadCurrentCulture
         Log.LogFile = hsSettings.LogFile
         Dim pcCatalog As New PluginCatalog(hsSettings.PluginFolders)
         If arrArgs.Length = 1 AndAlso arrArgs(0) = "list" Then

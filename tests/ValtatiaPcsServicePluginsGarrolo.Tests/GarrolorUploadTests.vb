@@ -52,11 +52,16 @@ Public Class GarrolorUploadTests
         thServer.Start()
         Threading.Thread.Sleep(500)
 
+        ' The alert mail goes to an SMTP stand-in of this test's own.
+        Dim ssMail As New SmtpServerStandIn.SmtpServer(0, Path.Combine(strFolder, "mail")) With {.AuthRequired = False}
+        ssMail.Start()
         Log.LogFile = Path.Combine(strFolder, "task.log")
         Dim pcCatalog As New PcsServiceHost.PluginCatalog({AppDomain.CurrentDomain.BaseDirectory})
-        Dim dicParams As New Dictionary(Of String, String) From {{"BaseUri", strBaseUri}, {"ApiKey", "k"}, {"POPrefix", "FETT-"}, {"SendTo", "ops@localhost"}, {"FreightCompanyDescription", "G" & strKey}}
-        PcsServiceHost.TaskRunner.RunAsync(pcCatalog, pcCatalog.FindTask("GARROLOR Order/Deliveries Upload"), dicParams, New PcsServiceHost.HostSettings With {.SmsConnectionString = SMS, .PcsConnectionString = PCS}).Wait()
+        Dim dicParams As New Dictionary(Of String, String) From {{"BaseUri", strBaseUri}, {"ApiKey", "k"}, {"POPrefix", "FETT-"}, {"SendTo", "ops@localhost"}, {"EnableEmail", "True"}, {"FreightCompanyDescription", "G" & strKey}}
+        PcsServiceHost.TaskRunner.RunAsync(pcCatalog, pcCatalog.FindTask("GARROLOR Order/Deliveries Upload"), dicParams, New PcsServiceHost.HostSettings With {.SmsConnectionString = SMS, .PcsConnectionString = PCS,
+            .SmtpServer = "127.0.0.1", .SmtpPort = ssMail.Port}).Wait()
         Log.LogFile = Nothing
+        ssMail.Stop()
 
         Dim joDelivery = JObject.Parse(File.ReadAllText(Directory.GetFiles(strFolder, "*.json").Single()))
         Dim dExpected = Date.Today.AddDays(3)
@@ -71,6 +76,7 @@ Public Class GarrolorUploadTests
         Assert.True(CBool(Exec(SMS, "SELECT OrderIsSync FROM Orders WHERE OrderID = @p0", intOrder)))
         Assert.False(CBool(Exec(SMS, "SELECT OrderIsSync FROM Orders WHERE OrderID = @p0", intEmptyOrder)))
         Assert.Contains($"Order {intEmptyOrder} has no order items", File.ReadAllText(Path.Combine(strFolder, "task.log")))
+        Assert.Contains($"Order {intEmptyOrder} has no order items", File.ReadAllText(Directory.GetFiles(ssMail.MailFolder, "*.eml").Single()))
     End Sub
 
     <Fact>

@@ -64,8 +64,10 @@ Public Class JobTests
         Assert.Contains(astrMail, Function(l) l.Contains("Daily.pdf"))
         ' The renderer's stand-in writes the data and parameters it was given.
         Dim strReport = File.ReadAllText(Directory.GetFiles(Path.Combine(m_strFolder, "reports")).Single())
-        Assert.Contains("Day = " & Convert.ToString(Date.Today.AddDays(-1)), strReport)
-        Assert.Contains("Daily" & vbTab & Convert.ToString(Date.Today.AddDays(-1)), strReport)
+        ' The task runs under the site's culture.
+        Dim strDay = Convert.ToString(Date.Today.AddDays(-1), New Globalization.CultureInfo("en-AU"))
+        Assert.Contains("Day = " & strDay, strReport)
+        Assert.Contains("Daily" & vbTab & strDay, strReport)
 
         Dim ex = Assert.Throws(Of AggregateException)(Function() RunTask("E-mail scheduled PCS reports", m_strKey, "Weekly"))
         Assert.Equal("Report named ""Weekly"" was not found.", ex.InnerException.Message)

@@ -221,16 +221,11 @@ Public Class SmsJobTests
                                               End Function)
             SetConfig(SMS, "SalesForceEnableIntegration", "TRUE", "SalesForceAPIURL", hsCrm.BaseUri.ToString() & "api", "SalesForceTokenURL", hsCrm.BaseUri.ToString() & "token", "SalesForceUsername", "u",
                       "SalesForcePassword", "pw", "SalesForcePasswordToken", "", "SalesForceLastSyncedOrders", Date.Now.AddDays(-1).ToString("s"), "SalesForceLastSyncedCustomers", Date.Now.ToString("s"))
+            SetConfig(SMS, "DefaultCustomerCustomization", "STANDARD")
             Dim intCompany = NewCompany()
             Dim intProduct = NewProduct("P" & m_strKey)
             RunTask("SalesForce Import SMS Data")
-            ' The task hands the import to the thread pool and returns.
-            Dim intOrder As Object = Nothing
-            For i = 1 To 100
-                intOrder = Exec(SMS, "SELECT OrderID FROM Orders WHERE CompanyID = @p0 AND OrderNo = @p1", intCompany, "SF" & m_strKey)
-                If intOrder IsNot Nothing Then Exit For
-                Threading.Thread.Sleep(100)
-            Next
+            Dim intOrder = Exec(SMS, "SELECT OrderID FROM Orders WHERE CompanyID = @p0 AND OrderNo = @p1", intCompany, "SF" & m_strKey)
             Assert.Equal(6D, CDec(Exec(SMS, "SELECT ItemQuantity FROM OrdersDetails WHERE OrderID = @p0 AND ProductID = @p1", intOrder, intProduct)))
             Assert.Null(Exec(SMS, "SELECT OrderID FROM Orders WHERE OrderNo = @p0", "OLD" & m_strKey))
         End Using

@@ -25,9 +25,12 @@ Public Class WmsJobTests
         Exec(WMS, "INSERT INTO Customer (CustomerName) SELECT 'TALDERIA' WHERE NOT EXISTS (SELECT 1 FROM Customer WHERE CustomerName = 'TALDERIA')")
     End Sub
 
+    ' Produced on a day past the 12th, which the site's day-first culture reads back.
+    Private ReadOnly m_dProduced As New Date(2026, 3, 14, 6, 15, 0)
+
     Private Sub NewLot(strStatus As String, Optional strSalesOrder As String = Nothing)
-        Exec(BIM, "INSERT INTO vw_Lot_Assay_Data ([Sample Ref], StockLotNumber, Tonnes, [BWIP StockCode], LotNumberStatus, [Sales Order], [Pline-8 Date Entered], BFGStockCode, BaggingLine) VALUES (@p0, @p1, 1.5, @p2, @p3, @p4, @p5, @p2, 'Bag Line 2')",
-             "S " & m_strKey, "L" & m_strKey, "P" & m_strKey, strStatus, strSalesOrder, Date.Today)
+        Exec(BIM, "INSERT INTO vw_Lot_Assay_Data ([Sample Ref], StockLotNumber, Tonnes, [BWIP StockCode], LotNumberStatus, [Sales Order], [Pline-8 Date Entered], BFGStockCode, BaggingLine, ProductionDate, ProductionTime) VALUES (@p0, @p1, 1.5, @p2, @p3, @p4, @p5, @p2, 'Bag Line 2', @p6, @p7)",
+             "S " & m_strKey, "L" & m_strKey, "P" & m_strKey, strStatus, strSalesOrder, Date.Today, m_dProduced.Date, m_dProduced.TimeOfDay)
     End Sub
 
     Private Function NewBag(strStatus As String, dProduced As Date) As Guid
@@ -47,7 +50,7 @@ Public Class WmsJobTests
         NewLot("In Stock BWIP")
         RunTask("WMS Import Samples")
         Dim gSample = CType(Exec(WMS, "SELECT SampleGuid FROM Sample s INNER JOIN SampleState ss ON ss.SampleStateID = s.SampleStateID WHERE SampleCode = @p0 AND SampleDescription = @p1 AND SampleStateDescription = 'Pending'", "S" & m_strKey, "P" & m_strKey), Guid)
-        Assert.Equal(gSample, CType(Exec(WMS, "SELECT SampleGuid FROM Bag b INNER JOIN Status s ON s.StatusID = b.StatusID WHERE BagID = @p0 AND BagWeight = 1.5 AND StatusDescription = 'In Stock BWIP' AND LocationID = @p1", "L" & m_strKey, m_gLocation), Guid))
+        Assert.Equal(gSample, CType(Exec(WMS, "SELECT SampleGuid FROM Bag b INNER JOIN Status s ON s.StatusID = b.StatusID WHERE BagID = @p0 AND BagWeight = 1.5 AND StatusDescription = 'In Stock BWIP' AND LocationID = @p1 AND BagProducedDate = @p2", "L" & m_strKey, m_gLocation, m_dProduced), Guid))
         Assert.NotEqual("", CStr(Exec(PCS, "SELECT fldConfigValue FROM Config WHERE fldConfigKey = 'LastSyncDate'")))
     End Sub
 
@@ -57,7 +60,7 @@ Public Class WmsJobTests
         NewLot("Lot Zeroed")
         RunTask("WMS Import All Bags")
         Dim gSample = CType(Exec(WMS, "SELECT SampleGuid FROM Sample s INNER JOIN SampleState ss ON ss.SampleStateID = s.SampleStateID WHERE SampleCode = @p0 AND SampleStateDescription = 'Lot Zeroed'", "S " & m_strKey), Guid)
-        Assert.Equal(gSample, CType(Exec(WMS, "SELECT SampleGuid FROM Bag b INNER JOIN Status s ON s.StatusID = b.StatusID WHERE BagID = @p0 AND ProductCode = @p1 AND StatusDescription = 'Lot Zeroed'", "L" & m_strKey, "P" & m_strKey), Guid))
+        Assert.Equal(gSample, CType(Exec(WMS, "SELECT SampleGuid FROM Bag b INNER JOIN Status s ON s.StatusID = b.StatusID WHERE BagID = @p0 AND ProductCode = @p1 AND StatusDescription = 'Lot Zeroed' AND BagProducedDate = @p2", "L" & m_strKey, "P" & m_strKey, m_dProduced), Guid))
     End Sub
 
     <Fact>
