@@ -32,26 +32,31 @@ Public Class SmsJobTests
         Return Function(strText) File.ReadAllText(Directory.GetFiles(s_ssSmtp.MailFolder, "*.eml").Single(Function(f) File.ReadAllText(f).Contains(strText)))
     End Function
 
+    ''' <summary>Starts a stand-in's Serve on a free loopback port and gives back its address.</summary>
+    Private Shared Function Serve(actServe As Action(Of String)) As String
+        Dim tlPort As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        tlPort.Start()
+        Dim strBaseUri = "http://127.0.0.1:" & CType(tlPort.LocalEndpoint, Net.IPEndPoint).Port & "/"
+        tlPort.Stop()
+        Call New Threading.Thread(Sub() actServe(strBaseUri)) With {.IsBackground = True}.Start()
+        Threading.Thread.Sleep(500)
+        Return strBaseUri
+    End Function
+
     <Fact>
     Public Sub BroadcastTextsTodaysContactsThroughTheGateway()
-        Dim lstSent As New List(Of Specialized.NameValueCollection)
-        ' The gateway answers one line per number: OK for digits, BAD for anything else.
-        Using hsGateway As New LoopbackHttpServer(Function(r, b)
-                                                      lstSent.Add(r.QueryString)
-                                                      Return (200, String.Join(vbLf, r.QueryString("to").Split(","c).Select(Function(n) If(n.All(AddressOf Char.IsDigit), "OK: " & n, "BAD: " & n))))
-                                                  End Function)
-            SetConfig(SMS, "SMSBroadcastAPIURL", hsGateway.BaseUri.ToString() & "api", "SMSBroadcastAPIUser", "u", "SMSBroadcastAPIPassword", "", "SMSBroadcastFrom", "Valtatia", "SMSBroadcastContent", "Hi [FirstName][CRLF][CustomText]")
-            Dim intCompany = NewCompany()
-            Dim strMobile = CStr(New Random().Next(10000000, 99999999))
-            Exec(SMS, "INSERT INTO CompanyContact (CompanyID, CompanyContactFirstName, CompanyContactMobile, CompanyContactInactive, EnableSMSBroadcast, CompanyContactSunday, CompanyContactMonday," &
-                 " CompanyContactTuesday, CompanyContactWednesday, CompanyContactThursday, CompanyContactFriday, CompanyContactSaturday) VALUES (@p0, 'Ann', @p1, @p2, @p3, @p3, @p3, @p3, @p3, @p3, @p3, @p3)", intCompany, "04 " & strMobile & ";05" & strMobile, False, True)
-            Dim strLog = RunTask("SMS Broadcast", arrParams:={"customtext=Order by 3pm"})
+        Dim strFolder = Path.Combine(Path.GetTempPath(), m_strKey, "sms")
+        Dim strGateway = Serve(Sub(p) Call New SmsGatewayStandIn.SmsGateway("u", "pw", strFolder).Serve(p))
+        SetConfig(SMS, "SMSBroadcastAPIURL", strGateway & "api", "SMSBroadcastAPIUser", "u", "SMSBroadcastAPIPassword", Valtatia.Plugins.DESEncryptString("pw"), "SMSBroadcastFrom", "Valtatia", "SMSBroadcastContent", "Hi [FirstName][CRLF][CustomText]")
+        Dim intCompany = NewCompany()
+        Dim strMobile = CStr(New Random().Next(10000000, 99999999))
+        Exec(SMS, "INSERT INTO CompanyContact (CompanyID, CompanyContactFirstName, CompanyContactMobile, CompanyContactInactive, EnableSMSBroadcast, CompanyContactSunday, CompanyContactMonday," &
+             " CompanyContactTuesday, CompanyContactWednesday, CompanyContactThursday, CompanyContactFriday, CompanyContactSaturday) VALUES (@p0, 'Ann', @p1, @p2, @p3, @p3, @p3, @p3, @p3, @p3, @p3, @p3)", intCompany, "04 " & strMobile & ";05" & strMobile, False, True)
+        Dim strLog = RunTask("SMS Broadcast", arrParams:={"customtext=Order by 3pm"})
 
-            Dim nvcSent = lstSent.Single(Function(q) q("to") = "04" & strMobile & ",05" & strMobile)
-            Assert.Equal("Hi Ann" & vbCr & "Order by 3pm", nvcSent("message"))
-            Assert.Equal("u", nvcSent("username"))
-            Assert.Contains("Sent SMS Reminder Successfully. Customer 'C" & m_strKey, strLog)
-        End Using
+        Dim lstSent = Directory.GetFiles(strFolder).Select(AddressOf File.ReadAllText).Where(Function(t) t.Contains(strMobile)).OrderBy(Function(t) t).ToList()
+        Assert.Equal({"04", "05"}.Select(Function(n) "From: Valtatia" & vbLf & "To: " & n & strMobile & vbLf & vbLf & "Hi Ann" & vbCr & "Order by 3pm"), lstSent)
+        Assert.Contains("Sent SMS Reminder Successfully. Customer 'C" & m_strKey, strLog)
     End Sub
 
     <Fact>
@@ -206,34 +211,27 @@ Public Class SmsJobTests
 
     <Fact>
     Public Sub SalesForceImportSignsInAndImportsTheOrdersChangedSinceTheLastSync()
-        ' The CRM's REST service: a password grant gives a token, which the order and customer queries need; they answer what changed after the date in the path.
-        Dim strToken = Guid.NewGuid().ToString("N")
-        Dim lstOrders As New List(Of (Changed As Date, Order As Object)) From {
-            (Date.UtcNow, New With {.orderNumber = "SF" & m_strKey, .companyID = "C" & m_strKey, .orderCheckOutDate = Date.Today.AddDays(1).ToString("yyyy-MM-dd"),
-                                    .orderLineItems = {New With {.productPLUCode = "P" & m_strKey, .orderItemType = "CTN", .itemQuantity = 6}}}),
-            (New Date(2000, 1, 1), New With {.orderNumber = "OLD" & m_strKey, .companyID = "C" & m_strKey})}
-        Using hsCrm As New LoopbackHttpServer(Function(r, b)
-                                                  If r.HttpMethod = "POST" Then Return If(b.Contains("password=pw"), (200, "{""access_token"":""" & strToken & """}"), (400, "{}"))
-                                                  If r.Headers("Authorization") <> "Bearer " & strToken Then Return (401, "")
-                                                  Dim dFrom = Date.Parse(r.Url.Segments.Last(), Nothing, Globalization.DateTimeStyles.AdjustToUniversal)
-                                                  Dim lstChanged = If(r.Url.AbsolutePath.Contains("/orders/"), lstOrders.Where(Function(o) o.Changed > dFrom).Select(Function(o) o.Order).ToList(), New List(Of Object))
-                                                  Return (200, If(lstChanged.Any(), Newtonsoft.Json.JsonConvert.SerializeObject(lstChanged), "NO RESULT"))
-                                              End Function)
-            SetConfig(SMS, "SalesForceEnableIntegration", "TRUE", "SalesForceAPIURL", hsCrm.BaseUri.ToString() & "api", "SalesForceTokenURL", hsCrm.BaseUri.ToString() & "token", "SalesForceUsername", "u",
-                      "SalesForcePassword", "pw", "SalesForcePasswordToken", "", "SalesForceLastSyncedOrders", Date.Now.AddDays(-1).ToString("s"), "SalesForceLastSyncedCustomers", Date.Now.ToString("s"))
-            Dim intCompany = NewCompany()
-            Dim intProduct = NewProduct("P" & m_strKey)
-            RunTask("SalesForce Import SMS Data")
-            ' The task hands the import to the thread pool and returns.
-            Dim intOrder As Object = Nothing
-            For i = 1 To 100
-                intOrder = Exec(SMS, "SELECT OrderID FROM Orders WHERE CompanyID = @p0 AND OrderNo = @p1", intCompany, "SF" & m_strKey)
-                If intOrder IsNot Nothing Then Exit For
-                Threading.Thread.Sleep(100)
-            Next
-            Assert.Equal(6D, CDec(Exec(SMS, "SELECT ItemQuantity FROM OrdersDetails WHERE OrderID = @p0 AND ProductID = @p1", intOrder, intProduct)))
-            Assert.Null(Exec(SMS, "SELECT OrderID FROM Orders WHERE OrderNo = @p0", "OLD" & m_strKey))
-        End Using
+        ' The CRM's stand-in serves the orders of its data folder written after the last sync: the old one is not imported.
+        Dim strFolder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), m_strKey, "crm", "orders")).FullName
+        File.WriteAllText(Path.Combine(strFolder, "new.json"), Newtonsoft.Json.JsonConvert.SerializeObject(New With {.orderNumber = "SF" & m_strKey, .companyID = "C" & m_strKey,
+            .orderCheckOutDate = Date.Today.AddDays(1).ToString("yyyy-MM-dd"), .orderLineItems = {New With {.productPLUCode = "P" & m_strKey, .orderItemType = "CTN", .itemQuantity = 6}}}))
+        File.WriteAllText(Path.Combine(strFolder, "old.json"), Newtonsoft.Json.JsonConvert.SerializeObject(New With {.orderNumber = "OLD" & m_strKey, .companyID = "C" & m_strKey}))
+        File.SetLastWriteTimeUtc(Path.Combine(strFolder, "old.json"), New Date(2000, 1, 1))
+        Dim strCrm = Serve(Sub(p) Call New SalesForceStandIn.SalesForceService("u", "pw", Path.GetDirectoryName(strFolder)).Serve(p))
+        SetConfig(SMS, "SalesForceEnableIntegration", "TRUE", "SalesForceAPIURL", strCrm & "api", "SalesForceTokenURL", strCrm & "token", "SalesForceUsername", "u",
+                  "SalesForcePassword", "pw", "SalesForcePasswordToken", "", "SalesForceLastSyncedOrders", Date.Now.AddDays(-1).ToString("s"), "SalesForceLastSyncedCustomers", Date.Now.ToString("s"))
+        Dim intCompany = NewCompany()
+        Dim intProduct = NewProduct("P" & m_strKey)
+        RunTask("SalesForce Import SMS Data")
+        ' The task hands the import to the thread pool and returns.
+        Dim intOrder As Object = Nothing
+        For i = 1 To 100
+            intOrder = Exec(SMS, "SELECT OrderID FROM Orders WHERE CompanyID = @p0 AND OrderNo = @p1", intCompany, "SF" & m_strKey)
+            If intOrder IsNot Nothing Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Equal(6D, CDec(Exec(SMS, "SELECT ItemQuantity FROM OrdersDetails WHERE OrderID = @p0 AND ProductID = @p1", intOrder, intProduct)))
+        Assert.Null(Exec(SMS, "SELECT OrderID FROM Orders WHERE OrderNo = @p0", "OLD" & m_strKey))
     End Sub
 
     ''' <summary>The SFTP transfers stop at the SFTP component's licence check, which stays in force; the orders already in the local folder are still imported.</summary>

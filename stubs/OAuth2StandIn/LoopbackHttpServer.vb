@@ -3,8 +3,8 @@ Imports System.Net
 Imports System.Net.Sockets
 
 ''' <summary>
-''' A web server on 127.0.0.1 for the tests: each request goes to the handler, which gets the request
-''' and its body and gives back the status and the reply body (for a redirect, the Location).
+''' A web server on 127.0.0.1, at listenUri or on a free port: each request goes to the handler, which gets
+''' the request and its body and gives back the status and the reply body (for a redirect, the Location).
 ''' </summary>
 Public Class LoopbackHttpServer
     Implements IDisposable
@@ -13,11 +13,14 @@ Public Class LoopbackHttpServer
 
     Public ReadOnly Property BaseUri As Uri
 
-    Public Sub New(handler As Func(Of HttpListenerRequest, String, (Status As Integer, Body As String)))
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        BaseUri = New Uri($"http://127.0.0.1:{CType(probe.LocalEndpoint, IPEndPoint).Port}/")
-        probe.Stop()
+    Public Sub New(handler As Func(Of HttpListenerRequest, String, (Status As Integer, Body As String)), Optional listenUri As Uri = Nothing)
+        If listenUri Is Nothing Then
+            Dim probe As New TcpListener(IPAddress.Loopback, 0)
+            probe.Start()
+            listenUri = New Uri($"http://127.0.0.1:{CType(probe.LocalEndpoint, IPEndPoint).Port}/")
+            probe.Stop()
+        End If
+        BaseUri = listenUri
         _listener.Prefixes.Add(BaseUri.ToString())
         _listener.Start()
         Task.Run(Sub() Serve(handler))
