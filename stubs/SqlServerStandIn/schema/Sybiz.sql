@@ -24,7 +24,7 @@ CREATE TABLE ic.Product (
     [Code] nvarchar(50) NULL,
     [Description] nvarchar(100) NOT NULL DEFAULT '',
     [IsActive] bit NULL,
-    [LastModifiedOn] datetime NULL,
+    [LastModifiedOn] datetime NOT NULL DEFAULT GETDATE(),
     [IsSerialTracked] bit NOT NULL DEFAULT 0,
     [ExtendedDescription] nvarchar(255) NOT NULL DEFAULT '',
     [SortCodeId] int NULL,
