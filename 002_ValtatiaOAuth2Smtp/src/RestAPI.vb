@@ -205,8 +205,8 @@ Friend NotInheritable Class RestAPI
     End Function
 
     Private Shared Sub HandleResponse(response As HttpWebResponse)
-        ' Anything at or above 300 counts as a failure. On success the body is never read, so
-        ' a reply body is simply discarded.
+        ' Anything at or above 300 counts as a failure. On success the body is never read: the
+        ' response is closed, which frees its connection for the next request to the host.
         If response.StatusCode >= HttpStatusCode.MultipleChoices Then
             Dim data As String = Nothing
 
@@ -229,6 +229,7 @@ Friend NotInheritable Class RestAPI
                 data
             )
         End If
+        response.Close()
     End Sub
 
     ''' <summary>
@@ -382,7 +383,7 @@ Friend NotInheritable Class RestAPI
 
     ''' <summary>
     ''' The async counterpart of HandleResponse. A status of 300 or above throws, and the body
-    ''' is read only to attach it to the exception.
+    ''' is read only to attach it to the exception; a successful response is closed.
     ''' </summary>
     Private Shared Async Function HandleResponseAsync(response As HttpWebResponse) As Task
         If response.StatusCode >= HttpStatusCode.MultipleChoices Then
@@ -404,6 +405,7 @@ Friend NotInheritable Class RestAPI
                 data
             )
         End If
+        response.Close()
     End Function
 
     ''' <summary>
