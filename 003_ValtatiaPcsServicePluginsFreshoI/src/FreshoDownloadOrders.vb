@@ -577,7 +577,7 @@ Public Class FreshoDownloadOrders
             .Active = True,
             .OrderLocationID = orderLocation?.OrdersLocationID,
             .IsPickup = False,
-            .ExternalOrderID = order.OrderNumber,
+            .ExternalOrderID = String.Join(" - ", {order.OrderNumber, order.Ref}.Where(Function(s) Not String.IsNullOrEmpty(s))),
             .UseSpecifiedPrice = taskData.OrderLinePriceSource <> OrderLinePriceSource.SmsPrice
         }
 

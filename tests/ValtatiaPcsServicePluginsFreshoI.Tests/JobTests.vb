@@ -71,16 +71,22 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub UploadInvoicesWritesAnInvoiceForEachCheckedOutOrderAndMarksItUploaded()
+    Public Sub UploadInvoicesWritesAnInvoiceForEachDownloadedOrderAndMarksItUploaded()
         ' An order without the Fresho order number is logged and left, and the next is still uploaded.
         Dim intNoNumberID = CInt(Exec(SMS, "INSERT INTO Orders (CompanyID, OrderSource, OrderCheckoutDate) VALUES (@p0, @p1, '2026-02-10'); SELECT CAST(SCOPE_IDENTITY() AS int)", m_intCompanyID, "S" & m_strKey))
-        Dim intOrderID = CInt(Exec(SMS, "INSERT INTO Orders (CompanyID, OrderSource, OrderCheckoutDate, ExternalOrderID) VALUES (@p0, @p1, '2026-02-10', 'F100 - R7'); SELECT CAST(SCOPE_IDENTITY() AS int)", m_intCompanyID, "S" & m_strKey))
-        Exec(SMS, "INSERT INTO OrdersDetails (OrderID, ProductID, OrderItemQuantity, ItemUnitPrice, OrderItemWeightBased) VALUES (@p0, @p1, 3, 10, @p2)", intOrderID, m_intProductID, False)
+        Dim intEmployee = New Random().Next(100000, 999999)
+        Exec(SMS, "INSERT INTO Employee (EmployeeCode, EmployeeFirstName) VALUES (@p0, 'Sam')", intEmployee)
+        File.WriteAllText(Path.Combine(m_strFolder, "order.xml"), $"<customer_orders><customer_order><order_number>F100</order_number><ref>PO-9</ref><invoice_date>2026-02-10T00:00:00</invoice_date>" &
+            $"<customer_id>{m_intCompanyID}</customer_id><customer_name>Cafe {m_strKey}</customer_name><delivery_address>12 Smith St, Parramatta NSW 2150</delivery_address>" &
+            $"<order_lines><order_line><product_code>P{m_strKey}</product_code><quantity>3</quantity></order_line></order_lines></customer_order></customer_orders>")
+        RunTask("Fresho download orders", "EmployeeCode=" & intEmployee, "SalesRepCode=" & intEmployee, "OrderSource=S" & m_strKey)
+        Dim intOrderID = CInt(Exec(SMS, "SELECT OrderID FROM Orders WHERE CompanyID = @p0 AND OrderSource = @p1 AND OrderID <> @p2", m_intCompanyID, "S" & m_strKey, intNoNumberID))
 
         RunTask("Fresho upload invoices", "OrderSource=S" & m_strKey)
 
         Dim strInvoice = File.ReadAllText(Path.Combine(m_strFolder, $"Invoice{intOrderID}.xml"))
-        Assert.Contains($"<customer_id>Cafe {m_strKey}</customer_id>", strInvoice)
+        Assert.Contains("<ref>PO-9</ref>", strInvoice)
+        Assert.Contains($"<customer_id>{m_intCompanyID}</customer_id>", strInvoice)
         Assert.Contains("<due_date>2026-03-12", strInvoice)
         Assert.Contains($"<product_code>P{m_strKey}</product_code>", strInvoice)
         Assert.Contains("<tax>3.0", strInvoice)
