@@ -541,9 +541,9 @@ Public Class TeltaBexOtherSaleImport
             ' SMS products are keyed by PLU, which is matched against the PCS product code.
             Dim lAllSmsProducts As Lookup(Of String, DbSmsProduct) = DirectCast(lstAllSmsProducts.ToLookup(Function(p) p.ProductPLUCode), Lookup(Of String, DbSmsProduct))
 
-            ' The PalletLocation parameter selects the SMS orders location. When it is empty, the
+            ' The OrderLocation parameter selects the SMS orders location. When it is empty, the
             ' order's OrderLocationID stays Nothing.
-            Dim strPalletLocation As String = modGlobals.GetParamString(params, "PalletLocation", Nothing)
+            Dim strPalletLocation As String = modGlobals.GetParamString(params, "OrderLocation", Nothing)
 
             Dim sscOrdersLocation As DbSmsOrdersLocation
 

@@ -237,9 +237,9 @@ Public Class TeltaBexSaleImport
             ' PLUs may repeat. Every lookup here takes the first product found.
             Dim lSmsProductsByPLU = (Await DbSmsProduct.LoadAllAsync(scSmsConnection, Nothing)).ToLookup(Function(p) p.ProductPLUCode)
 
-            Dim strPalletLocation = GetParamString(dicParameters, "PalletLocation", Nothing)
+            Dim strPalletLocation = GetParamString(dicParameters, "OrderLocation", Nothing)
             Dim olSmsPalletLocation As DbSmsOrdersLocation
-            ' A blank PalletLocation means no order location. A name that is not an active SMS
+            ' A blank OrderLocation means no order location. A name that is not an active SMS
             ' location throws, which stops the whole run before any order.
             If Not String.IsNullOrEmpty(strPalletLocation) Then
 
@@ -791,7 +791,7 @@ Public Class TeltaBexSaleImport
         soOrder.OrderSource = taskData.OrderSource
         soOrder.OrderCreationSource = ORDER_CREATED_SOURCE
         soOrder.Active = False 'set once pallet data is invoiced
-        ' With no PalletLocation parameter the order gets no location.
+        ' With no OrderLocation parameter the order gets no location.
         soOrder.OrderLocationID = taskData.SmsOrderLocation?.OrdersLocationID
         soOrder.IsPickup = False
         ' This is the value the duplicate check in RunTaskAsync looks up on later runs.

@@ -163,6 +163,7 @@ Public Class JobTests
         Dim intEmployee = AddSmsCustomer(strKey, "E" & strKey)
         Dim lngCarton = AddCartonAt("E" & strKey, "EA" & strKey, 11D, 1)
         Dim intOrderNo As Integer = NewNumber(), intLine As Integer = NewNumber()
+        Dim intLocation = CInt(Exec(SMS, "INSERT INTO OrdersLocation (OrdersLocationDescription, OrdersLocationActive) VALUES (@p0, @p1); SELECT CAST(SCOPE_IDENTITY() AS int)", "Cool" & strKey, True))
         Using tbsApi As New TeltaBexStandIn()
             tbsApi.Products.Add(New JDProduct With {.ProductID = "JE" & strKey, .GTIN = $"0{lngEan}0"})
             Dim joOrder As New JDOrder With {.OrderNo = intOrderNo, .BuyerReference = "PO" & strKey, .OrderStatusText = "DISPATCHED", .OrderCreatedDateTime = Date.Now}
@@ -170,10 +171,10 @@ Public Class JobTests
             tbsApi.Orders.Add(joOrder)
             tbsApi.Orders.Add(New JDOrder With {.OrderNo = intOrderNo + 1, .BuyerReference = "Open" & strKey, .OrderStatusText = "Open", .OrderCreatedDateTime = Date.Now})
             tbsApi.Cartons.Add(New JDCarton With {.CartonID = 1, .Barcode = "EA" & strKey, .ProductID = "JE" & strKey, .ProducedDate = Date.Today.AddDays(-1), .SalesOrderNo = intOrderNo, .SalesOrderLine = intLine})
-            Run("Import TeltaBex API Sales", tbsApi.Params("EmployeeCode=" & intEmployee, "SalesRepCode=" & intEmployee, "CompanyCode=C" & strKey))
+            Run("Import TeltaBex API Sales", tbsApi.Params("EmployeeCode=" & intEmployee, "SalesRepCode=" & intEmployee, "CompanyCode=C" & strKey, "OrderLocation=Cool" & strKey))
         End Using
-        Dim arrOrder = Row(SMS, "SELECT OrderID, OrderNo FROM Orders WHERE ExternalOrderID = @p0", intOrderNo.ToString())
-        Assert.Equal("PO" & strKey, arrOrder(1))
+        Dim arrOrder = Row(SMS, "SELECT OrderID, OrderNo, OrdersLocationID FROM Orders WHERE ExternalOrderID = @p0", intOrderNo.ToString())
+        Assert.Equal({"PO" & strKey, intLocation}, arrOrder.Skip(1))
         Assert.Equal({2D, 1, 11D}, Row(SMS, "SELECT OrderItemQuantity, OrdersDetailCartonCount, OrderItemWeight FROM OrdersDetails WHERE OrderID = @p0", arrOrder(0)))
         Assert.Equal({True, arrOrder(0)}, Row(PCS, "SELECT fldTransactionSold, fldTransactionOrderID FROM [Transaction] WHERE fldTransactionID = @p0", lngCarton))
         Assert.Null(Row(SMS, "SELECT 1 FROM Orders WHERE OrderNo = @p0", "Open" & strKey))
@@ -188,6 +189,7 @@ Public Class JobTests
         Dim intEmployee = AddSmsCustomer(strKey, "O" & strKey)
         Dim lngCarton = AddCartonAt("O" & strKey, "OA" & strKey, 8D, 1)
         Dim intHidden As Integer = NewNumber()
+        Dim intLocation = CInt(Exec(SMS, "INSERT INTO OrdersLocation (OrdersLocationDescription, OrdersLocationActive) VALUES (@p0, @p1); SELECT CAST(SCOPE_IDENTITY() AS int)", "Cool" & strKey, True))
         Using tbsApi As New TeltaBexStandIn()
             tbsApi.Products.Add(New JDProduct With {.ProductID = "JO" & strKey, .GTIN = $"0{lngEan}0"})
             For Each strBarcode In {"OA", "OB"}
@@ -197,9 +199,10 @@ Public Class JobTests
             ' A carton of a reported order is left to "Import TeltaBex API Sales".
             tbsApi.Cartons.Add(New JDCarton With {.Barcode = "OC" & strKey, .ProductID = "JO" & strKey, .ProducedDate = Date.Today.AddDays(-2), .SalesOrderNo = intHidden + 1, .SalesOrderLine = 1})
             tbsApi.Orders.Add(New JDOrder With {.OrderNo = intHidden + 1, .OrderCreatedDateTime = Date.Today.AddDays(-1)})
-            Run("Import TeltaBex API Other Sales", tbsApi.Params("EmployeeCode=" & intEmployee, "SalesRepCode=" & intEmployee, "CompanyCode=C" & strKey, "SearchPreviousDaysStart=30", "SearchPreviousDaysEnd=0"))
+            Run("Import TeltaBex API Other Sales", tbsApi.Params("EmployeeCode=" & intEmployee, "SalesRepCode=" & intEmployee, "CompanyCode=C" & strKey, "SearchPreviousDaysStart=30", "SearchPreviousDaysEnd=0", "OrderLocation=Cool" & strKey))
         End Using
         Dim intOrder = CInt(Exec(SMS, "SELECT OrderID FROM Orders WHERE ExternalOrderID = @p0 AND OrderNo = '[Unknown]'", intHidden.ToString()))
+        Assert.Equal(Of Object)(intLocation, Exec(SMS, "SELECT OrdersLocationID FROM Orders WHERE OrderID = @p0", intOrder))
         Assert.Equal({16D, 2, 16D}, Row(SMS, "SELECT OrderItemQuantity, OrdersDetailCartonCount, OrderItemWeight FROM OrdersDetails WHERE OrderID = @p0", intOrder))
         Assert.Equal({True, intOrder}, Row(PCS, "SELECT fldTransactionSold, fldTransactionOrderID FROM [Transaction] WHERE fldTransactionID = @p0", lngCarton))
         Assert.Null(Row(SMS, "SELECT 1 FROM Orders WHERE ExternalOrderID = @p0", (intHidden + 1).ToString()))
