@@ -138,10 +138,12 @@ Public Class WmpTransferImport
 
         For iOrderIndex As Integer = 0 To lstOrders.Count - 1
             Dim wsoSource As WmpSalesOrder = lstOrders(iOrderIndex)
-            Dim iUpdated As Integer
-            Dim iUnchanged As Integer
+            Dim iUpdated As Integer = 0
+            Dim iUnchanged As Integer = 0
+            Dim lstOrderErrorLog As New List(Of String)
 
-            Dim lstTransactionPairs As List(Of TransactionPair) = Await LoadTransactionsListAsync(strSourceFile, lstErrorLog, wsoSource, scPcsConnection, stPcsTransaction)
+            Dim lstTransactionPairs As List(Of TransactionPair) = Await LoadTransactionsListAsync(strSourceFile, lstOrderErrorLog, wsoSource, scPcsConnection, stPcsTransaction)
+            lstErrorLog.AddRange(lstOrderErrorLog)
 
             If lstTransactionPairs.Count > 0 Then
                 For Each tpTransaction As TransactionPair In lstTransactionPairs
@@ -198,13 +200,13 @@ Public Class WmpTransferImport
 
             DbPcsTransactionAdditional.Save(lstTransactionAdditionals, scPcsConnection, stPcsTransaction)
 
-            If lstErrorLog.Count = 0 Then
+            If lstOrderErrorLog.Count = 0 Then
                 m_plsLogger?.LogInfo($"Successfully imported WMP transfer data: ""{strSourceFile}"", order index {iOrderIndex}. {iUpdated} cartons updated, {iUnchanged} cartons unchanged.")
             Else
-                For Each strWarning In lstErrorLog
+                For Each strWarning In lstOrderErrorLog
                     m_plsLogger?.LogWarning(strWarning)
                 Next
-                m_plsLogger?.LogInfo($"Partially imported WMP transfer data: ""{strSourceFile}"", order index {iOrderIndex}. {lstErrorLog.Count} cartons not found, {iUpdated} cartons updated, {iUnchanged} cartons unchanged.")
+                m_plsLogger?.LogInfo($"Partially imported WMP transfer data: ""{strSourceFile}"", order index {iOrderIndex}. {lstOrderErrorLog.Count} cartons not found, {iUpdated} cartons updated, {iUnchanged} cartons unchanged.")
             End If
         Next
 

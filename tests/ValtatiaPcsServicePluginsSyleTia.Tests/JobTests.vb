@@ -218,8 +218,11 @@ Public Class JobTests
         Dim lngB = AddCartonAt("W" & strKey, "WB" & strKey, 10D, lngFrom)
         File.WriteAllText(Path.Combine(strFolder, "In", "T.xml"), $"<Orders><Order><ORDERID>1</ORDERID><Pallet><PalletID>P1</PalletID><Barcode>WA{strKey}</Barcode><Barcode>WX{strKey}</Barcode></Pallet></Order>
 <Order><ORDERID>2</ORDERID><Pallet><PalletID>P2</PalletID><Barcode>WB{strKey}</Barcode></Pallet></Order></Orders>")
-        Run("Import WMP EDI XML Transfers", FolderParams(strFolder, "*.xml", "TransferLocationID=" & (lngFrom + 1), "MarkUnsold=False"))
+        Dim strLog = Run("Import WMP EDI XML Transfers", FolderParams(strFolder, "*.xml", "TransferLocationID=" & (lngFrom + 1), "MarkUnsold=False"))
         Assert.Contains("WX" & strKey, File.ReadAllText(Directory.GetFiles(Path.Combine(strFolder, "Failed"), "*.txt").Single()))
+        ' Each order logs its own counts.
+        Assert.Contains("order index 0. 1 cartons not found, 1 cartons updated, 0 cartons unchanged.", strLog)
+        Assert.Contains("order index 1. 1 cartons updated, 0 cartons unchanged.", strLog)
         For Each lngCarton In {lngA, lngB}
             Assert.Equal({lngFrom + 1, lngFrom}, Row(PCS, "SELECT fldPalletLocationID, fldPreviousLocationID FROM TransactionAdditional WHERE fldTransactionID = @p0", lngCarton))
         Next
