@@ -71,7 +71,7 @@ Public Class AccountingJobTests
         Assert.Equal("930" & strBarcode, Exec(PCS, "SELECT fldProductAltBarcodes FROM ProductBarcodes WHERE fldProductCode = @p0", "P" & m_strKey))
     End Sub
 
-    ''' <summary>A purchase order already in PCS has each of its lines updated from Sybiz, not only the first. The job reads the
+    ''' <summary>A new purchase order is made in PCS, and then each of its lines is updated from Sybiz, not only the first. The job reads the
     ''' site's purchase order script from the service's program folder: it runs as the service.</summary>
     <Fact>
     Public Sub SybizImportPcsDataUpdatesEveryLineOfAnExistingPurchaseOrder()
@@ -80,15 +80,17 @@ Public Class AccountingJobTests
         Dim intOrder = CInt(Exec(SYBIZ, "INSERT INTO cr.PurchaseOrderExpanded (PurchaseOrderNumber, InvoiceSupplierId, TransactionDate, DeliveryDate, Reference, LastModifiedOn) VALUES (@p0, @p1, @p2, @p2, 'R', @p2); SELECT CAST(SCOPE_IDENTITY() AS int)",
                                  "PO" & m_strKey, intSupplier, Date.Now))
         For Each strLine In {"A", "B"}
-            Exec(SYBIZ, "INSERT INTO cr.PurchaseOrderLineExpanded (PurchaseOrderId, [LineNo], ProductCode, QuantityOrdered, QuantityDelivered, UnitCost) VALUES (@p0, @p1, @p2, 10, 0, 2)", intOrder, Asc(strLine), strLine & m_strKey)
+            Exec(SYBIZ, "INSERT INTO cr.PurchaseOrderLineExpanded (PurchaseOrderId, [LineNo], ProductCode, LocationDescription, QuantityOrdered, QuantityDelivered, UnitCost) VALUES (@p0, @p1, @p2, @p3, 10, 0, 2)", intOrder, Asc(strLine), strLine & m_strKey, "Room " & m_strKey)
         Next
         SiteFileJobTests.RunService("Sybiz Import PCS Data")
+        ' A new purchase order is made for the outstanding quantities, shipped to its lines' location.
+        Dim strOrder = CStr(Exec(PCS, "SELECT CAST(OrderID AS nvarchar(50)) FROM [Order] WHERE OrderNumber = @p0 AND SupplierCode = @p1 AND OrderShipTo1 = @p2", "PO" & m_strKey, "S" & m_strKey, "Room " & m_strKey))
+        Assert.Equal(10D, CDec(Exec(PCS, "SELECT OrderDetailsQTY FROM OrderDetail WHERE OrderID = @p0 AND ProductCode = @p1 AND OrderDetailsUnitPrice = 2", New Guid(strOrder), "A" & m_strKey)))
         Exec(SYBIZ, "UPDATE cr.PurchaseOrderLineExpanded SET QuantityDelivered = 4 WHERE PurchaseOrderId = @p0", intOrder)
         ' The job stamps its last sync in UTC+8: the second run reads from yesterday again.
         SetConfig(PCS, "LastSyncSybizPO", Date.Now.AddDays(-1).ToString("s"))
         SiteFileJobTests.RunService("Sybiz Import PCS Data")
 
-        Dim strOrder = CStr(Exec(PCS, "SELECT CAST(OrderID AS nvarchar(50)) FROM [Order] WHERE OrderNumber = @p0 AND SupplierCode = @p1", "PO" & m_strKey, "S" & m_strKey))
         Assert.Equal({6D, 6D}, {"A", "B"}.Select(Function(l) CDec(Exec(PCS, "SELECT OrderDetailsQTY FROM OrderDetail WHERE OrderID = @p0 AND ProductCode = @p1", New Guid(strOrder), l & m_strKey))))
     End Sub
 

@@ -42,15 +42,6 @@ Public Class SiteFileJobTests
     End Function
 
     <Fact>
-    Public Sub SybizImportPcsDataMakesAPurchaseOrderOfTheOutstandingQuantities()
-        NewSybizPurchaseOrder(NewSybizProduct(), "Room " & m_strKey, Date.Now)
-        RunService("Sybiz Import PCS Data")
-
-        Dim gOrder = CType(Exec(PCS, "SELECT OrderID FROM [Order] WHERE OrderNumber = @p0 AND OrderShipTo1 = @p1", "PO" & m_strKey, "Room " & m_strKey), Guid)
-        Assert.Equal(6D, CDec(Exec(PCS, "SELECT OrderDetailsQTY FROM OrderDetail WHERE OrderID = @p0 AND ProductCode = @p1 AND OrderDetailsUnitPrice = 2.5", gOrder, "P" & m_strKey)))
-    End Sub
-
-    <Fact>
     Public Sub SybizExportDataHandsAReceivedPurchaseOrderToSybizAsADelivery()
         ' Not changed since the last sync, so the job's purchase order import after the export leaves it.
         Dim intProduct = NewSybizProduct()
