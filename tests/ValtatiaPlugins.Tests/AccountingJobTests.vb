@@ -139,14 +139,20 @@ Public Class AccountingJobTests
     End Sub
 
     <Fact>
-    Public Sub SybizImportSmsDataAddsACompanyForANewCustomer()
+    Public Sub SybizImportSmsDataAddsACompanyForANewCustomerAndImportsItsSalesOrder()
         SetConfig(SMS, "SybizEnableIntegration", "TRUE", "SybizSQLServerName", "127.0.0.1,14330", "SybizSQLDBName", "Sybiz", "SybizSQLUseWindowAuth", "FALSE", "SybizSQLUsername", "sa",
                   "SybizSQLPassword", "standin", "SybizSQLConnectionTimeout", "15", "SybizLastSyncedCustomers", Date.Now.AddMinutes(-1).ToString("s"))
         Exec(SYBIZ, "INSERT INTO DR.CustomerExpanded (Code, Name, PhysicalStreet, PhysicalSuburb, PhysicalState, Email, IsActive, CreatedOn, LastModifiedOn) VALUES (@p0, @p1, '2 Main St', 'Geelong', 'VIC', 'new@localhost', @p2, @p3, @p3)",
              "N" & m_strKey, "New " & m_strKey, True, Date.Now)
-        RunTask("Sybiz Import SMS Data")
+        ' Its sales order, read by the site's order script from the service's program folder: the job runs as the service.
+        Exec(SMS, "INSERT INTO Product (ProductPLUCode, ProductDescription, ProductInactive, ProductWeightBased) VALUES (@p0, 'Rump', @p1, @p1)", "P" & m_strKey, False)
+        Dim intSalesOrder = CInt(Exec(SYBIZ, "INSERT INTO DR.SalesOrderExpanded (SalesOrderNumber, OrderCustomerCode, OrderCustomerName, TransactionDate, DeliveryDate, Reference) VALUES (@p0, @p1, @p2, @p3, @p3, 'R'); SELECT CAST(SCOPE_IDENTITY() AS int)",
+                                      "SO" & m_strKey, "N" & m_strKey, "New " & m_strKey, Date.Now))
+        Exec(SYBIZ, "INSERT INTO DR.SalesOrderLineExpanded (SalesOrderId, [LineNo], ProductCode, ProductDescription, QuantityToBePicked) VALUES (@p0, 1, @p1, 'Rump', 4)", intSalesOrder, "P" & m_strKey)
+        SiteFileJobTests.RunService("Sybiz Import SMS Data")
 
-        Assert.Equal("new@localhost", Exec(SMS, "SELECT CompanyEmailAddress FROM Company WHERE CompanyCode = @p0 AND CompanyName = @p1 AND CompanyAddress = '2 Main St'", "N" & m_strKey, "New " & m_strKey))
+        Dim intCompany = CInt(Exec(SMS, "SELECT CompanyID FROM Company WHERE CompanyCode = @p0 AND CompanyName = @p1 AND CompanyAddress = '2 Main St' AND CompanyEmailAddress = 'new@localhost'", "N" & m_strKey, "New " & m_strKey))
+        Assert.Equal(4D, CDec(Exec(SMS, "SELECT d.ItemQuantity FROM Orders o INNER JOIN OrdersDetails d ON d.OrderID = o.OrderID WHERE o.OrderNo = @p0 AND o.CompanyID = @p1", "SO" & m_strKey, intCompany)))
     End Sub
 
 End Class
