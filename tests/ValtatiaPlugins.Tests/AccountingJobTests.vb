@@ -30,7 +30,7 @@ Public Class AccountingJobTests
         Return strConnection
     End Function
 
-    Private Function NewSybizProduct(strCode As String, intGroup As Integer, blnSerialTracked As Boolean) As Integer
+    Friend Shared Function NewSybizProduct(strCode As String, intGroup As Integer, blnSerialTracked As Boolean) As Integer
         Return CInt(Exec(SYBIZ, "INSERT INTO ic.Product (Code, Description, ExtendedDescription, IsActive, ProductGroupId, LastCost, IsSerialTracked, LastModifiedOn) VALUES (@p0, @p1, 'Ext', @p2, @p3, 4.5, @p4, @p5); SELECT CAST(SCOPE_IDENTITY() AS int)",
                          strCode, "D" & strCode, True, intGroup, blnSerialTracked, Date.Now))
     End Function

@@ -27,10 +27,6 @@ Public Class SiteFileJobTests
         End Using
     End Function
 
-    Private Function NewSybizProduct() As Integer
-        Return CInt(Exec(SYBIZ, "INSERT INTO ic.Product (Code, Description, ExtendedDescription, IsActive, ProductGroupId, LastModifiedOn) VALUES (@p0, 'Rump', 'Rump', @p1, 0, @p2); SELECT CAST(SCOPE_IDENTITY() AS int)", "P" & m_strKey, True, Date.Now))
-    End Function
-
     ''' <summary>A purchase order of 10 of the product, 4 of them delivered.</summary>
     Private Function NewSybizPurchaseOrder(intProduct As Integer, strLocation As String, dModified As Date) As Integer
         Dim intSupplier = CInt(Exec(SYBIZ, "INSERT INTO cr.Supplier (Code, Name, IsActive, Telephone1, Email, LastModifiedOn) VALUES (@p0, 'S', @p1, '', '', @p2); SELECT CAST(SCOPE_IDENTITY() AS int)", "S" & m_strKey, True, Date.Now))
@@ -44,7 +40,7 @@ Public Class SiteFileJobTests
     <Fact>
     Public Sub SybizExportDataHandsAReceivedPurchaseOrderToSybizAsADelivery()
         ' Not changed since the last sync, so the job's purchase order import after the export leaves it.
-        Dim intProduct = NewSybizProduct()
+        Dim intProduct = AccountingJobTests.NewSybizProduct("P" & m_strKey, 0, False)
         Dim intOrder = NewSybizPurchaseOrder(intProduct, "", Date.Now.AddDays(-2))
         Dim gOrder = Guid.NewGuid()
         Exec(PCS, "INSERT INTO [Order] (OrderID, OrderNumber, OrderIsCompleted, OrderIsExported, OrderReceivedDate, OrderShipTo2) VALUES (@p0, @p1, @p2, @p3, @p4, ''); INSERT INTO OrderDetail (OrderDetailID, OrderID, ProductCode, OrderDetailsQTY, OrderDetailsQTYReceived, SaleOrderID) VALUES (NEWID(), @p0, @p5, 6, 5, 0)",
@@ -69,7 +65,7 @@ Public Class SiteFileJobTests
         Exec(PCS, "INSERT INTO Product (fldProductCode, fldProductGrade, fldProductPackage, fldProductEANBarcode, fldProductPrice) VALUES (@p0, '', '', 0, 1)", "P" & m_strKey)
         Exec(PCS, "INSERT INTO PalletLocation (fldPalletLocationDescription, fldPalletLocationActive) VALUES (@p0, @p1)", "Room " & m_strKey, True)
         Dim intLocation = CInt(Exec(SYBIZ, "INSERT INTO ic.Location (Code, Description, IsActive) VALUES (@p0, @p1, @p2); SELECT CAST(SCOPE_IDENTITY() AS int)", "L" & m_strKey, "Room " & m_strKey, True))
-        Dim intProduct = NewSybizProduct()
+        Dim intProduct = AccountingJobTests.NewSybizProduct("P" & m_strKey, 0, False)
         Exec(SYBIZ, "INSERT INTO ic.ProductBalance (ProductId, LocationId, Quantity, QuantityHeld) VALUES (@p0, @p1, 12, 2)", intProduct, intLocation)
         For Each kvPrice In {("Web Price Incl", 12.5D), ("Cheaper In Store Price Incl", 0D), ("Retail Price Incl", 9.95D)}
             Exec(SYBIZ, "INSERT INTO ic.PriceScale (Description) SELECT CAST(@p0 AS nvarchar(100)) WHERE NOT EXISTS (SELECT 1 FROM ic.PriceScale WHERE Description = @p0);" &
