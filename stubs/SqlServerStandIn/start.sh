@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Starts the SQL Server stand-in: a private PostgreSQL 15 on 127.0.0.1:54330 (data in $STANDIN_DATA,
 # run as the postgres user when started by root), then the stand-in itself on 127.0.0.1:14330.
-# Does nothing when both already run. Its log is $STANDIN_DATA/standin.log, its process id in standin.pid.
+# Starts neither that answers on its port already. Its log is $STANDIN_DATA/standin.log, its process id in
+# standin.pid; stop.sh stops both.
 set -eu
 cd "$(dirname "$0")"
 DATA=${STANDIN_DATA:-/tmp/sqlserverstandin}
@@ -10,10 +11,10 @@ RUN=()
 if [ "$(id -u)" = 0 ]; then RUN=(runuser -u postgres --); fi
 mkdir -p "$DATA"
 [ "$(id -u)" = 0 ] && chown postgres "$DATA"
-if [ ! -f "$DATA/pg/PG_VERSION" ]; then
-  "${RUN[@]}" "$PGBIN/initdb" -D "$DATA/pg" -U postgres --auth=trust -E UTF8 --locale=C.UTF-8 >"$DATA/initdb.log"
-fi
-if ! "${RUN[@]}" "$PGBIN/pg_ctl" -D "$DATA/pg" status >/dev/null 2>&1; then
+if ! (exec 3<>/dev/tcp/127.0.0.1/54330) 2>/dev/null; then
+  if [ ! -f "$DATA/pg/PG_VERSION" ]; then
+    "${RUN[@]}" "$PGBIN/initdb" -D "$DATA/pg" -U postgres --auth=trust -E UTF8 --locale=C.UTF-8 >"$DATA/initdb.log"
+  fi
   "${RUN[@]}" "$PGBIN/pg_ctl" -D "$DATA/pg" -l "$DATA/pg.log" -w \
     -o "-h 127.0.0.1 -p 54330 -k $DATA" start >/dev/null
 fi
