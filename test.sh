@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Builds every project of the solution and runs every test project under Mono with xunit.runner.console.
-# The tests run on a SQL Server stand-in of their own, on a fresh data folder ($STANDIN_DATA when set, else a
-# temporary one that is removed after), which test.sh starts and stops; it refuses to run while another one runs.
+# The tests run on a SQL Server stand-in of their own, on a fresh temporary data folder, which test.sh starts,
+# stops and removes; it refuses to run while another one runs.
 # Ends with the line "N passed, N failed"; exits non-zero when a test fails or the build breaks.
 set -u
 cd "$(dirname "$0")"
@@ -14,12 +14,8 @@ dotnet build Valtatia.slnx -nologo -v q -clp:ErrorsOnly || exit 1
 RUNNER=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 mkdir -p TestResults
 passed=0; failed=0; rc=0
-if [ -z "${STANDIN_DATA:-}" ]; then
-  export STANDIN_DATA=$(mktemp -d /tmp/sqlserverstandin-test.XXXXXX)
-  trap 'bash stubs/SqlServerStandIn/stop.sh; rm -rf "$STANDIN_DATA"' EXIT
-else
-  trap 'bash stubs/SqlServerStandIn/stop.sh' EXIT
-fi
+export STANDIN_DATA=$(mktemp -d /tmp/sqlserverstandin-test.XXXXXX)
+trap 'bash stubs/SqlServerStandIn/stop.sh; rm -rf "$STANDIN_DATA"' EXIT
 bash stubs/SqlServerStandIn/start.sh || exit 1
 for dll in tests/*/bin/Debug/*.Tests.dll; do
   name=$(basename "$dll" .dll)
