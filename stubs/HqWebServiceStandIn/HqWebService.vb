@@ -11,8 +11,10 @@ Public Module Program
 
     Public Sub Main()
         Dim strHqPcs = ConfigurationManager.ConnectionStrings("HQ_PCS").ConnectionString, strHqSms = ConfigurationManager.ConnectionStrings("HQ_SMS").ConnectionString
-        HqWebService.CreateTables(strHqPcs, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigurationManager.AppSettings("PcsSchema")))
-        HqWebService.CreateTables(strHqSms, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigurationManager.AppSettings("SmsSchema")))
+        Dim strRoot = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigurationManager.AppSettings("RepoRoot"))
+        Dim lstPlugins = ConfigurationManager.AppSettings("PluginFolders").Split(";"c).Select(Function(s) Path.Combine(strRoot, s.Trim())).ToList()
+        HqWebService.CreateSiteTables(strHqPcs, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigurationManager.AppSettings("PcsSchema")), lstPlugins, True)
+        HqWebService.CreateSiteTables(strHqSms, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigurationManager.AppSettings("SmsSchema")), lstPlugins, False)
         Dim hwsService As New HqWebService(strHqPcs, strHqSms, ConfigurationManager.AppSettings("Prefix"))
         Console.WriteLine("HQ web service stand-in listening on " & hwsService.Url)
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
@@ -48,6 +50,15 @@ Public Class HqWebService
                                           Threading.Tasks.Task.Run(Sub() Answer(hlcContext))
                                       Loop
                                   End Sub) With {.IsBackground = True}.Start()
+    End Sub
+
+    ''' <summary>HQ is a site like the others: a database with the tables of the site's schema script (PCS.sql or SMS.sql) and those that
+    ''' every plug-in in the folders declares for it, as the PCS service applies them.</summary>
+    Public Shared Sub CreateSiteTables(strConnection As String, strScriptPath As String, lstPluginFolders As IEnumerable(Of String), blnPcs As Boolean)
+        CreateTables(strConnection, strScriptPath)
+        For Each dssSource In New PcsServiceHost.PluginCatalog(lstPluginFolders).Assemblies.SelectMany(AddressOf PcsServiceHost.PluginCatalog.SchemaSources)
+            PcsServiceHost.SchemaUpdater.Apply(strConnection, If(blnPcs, dssSource.GetPcsDatabaseSchemaXml(), dssSource.GetSmsDatabaseSchemaXml()))
+        Next
     End Sub
 
     ''' <summary>Runs the CREATE statements of the schema script (statements apart by blank lines) on a database that holds no tables yet.</summary>

@@ -39,12 +39,12 @@ Public Class SiteFileJobTests
 
     <Fact>
     Public Sub SybizExportDataHandsAReceivedPurchaseOrderToSybizAsADelivery()
-        ' Not changed since the last sync, so the job's purchase order import after the export leaves it.
+        ' The purchase order as the Sybiz import brings it in (its lines with no sales order), then received and completed at the plant.
         Dim intProduct = AccountingJobTests.NewSybizProduct("P" & m_strKey, 0, False)
-        Dim intOrder = NewSybizPurchaseOrder(intProduct, "", Date.Now.AddDays(-2))
-        Dim gOrder = Guid.NewGuid()
-        Exec(PCS, "INSERT INTO [Order] (OrderID, OrderNumber, OrderIsCompleted, OrderIsExported, OrderReceivedDate, OrderShipTo2) VALUES (@p0, @p1, @p2, @p3, @p4, ''); INSERT INTO OrderDetail (OrderDetailID, OrderID, ProductCode, OrderDetailsQTY, OrderDetailsQTYReceived, SaleOrderID) VALUES (NEWID(), @p0, @p5, 6, 5, 0)",
-             gOrder, "PO" & m_strKey, True, False, Date.Today, "P" & m_strKey)
+        Dim intOrder = NewSybizPurchaseOrder(intProduct, "", Date.Now)
+        RunService("Sybiz Import PCS Data")
+        Dim gOrder = New Guid(CStr(Exec(PCS, "SELECT CAST(OrderID AS nvarchar(50)) FROM [Order] WHERE OrderNumber = @p0", "PO" & m_strKey)))
+        Exec(PCS, "UPDATE OrderDetail SET OrderDetailsQTYReceived = 5 WHERE OrderID = @p0; UPDATE [Order] SET OrderIsCompleted = @p1 WHERE OrderID = @p0", gOrder, True)
         RunService("Sybiz Export Data")
 
         Dim intDelivery = CInt(Exec(SYBIZ, "SELECT PurchaseDeliveryId FROM ABS.PurchaseDelivery WHERE Reference = @p0", "R" & m_strKey))

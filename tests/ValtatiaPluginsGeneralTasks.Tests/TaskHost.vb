@@ -42,16 +42,12 @@ Public Module TaskHost
     End Sub
 
     ''' <summary>A database on the SQL Server stand-in with the site's tables (from its schema script) and those that every
-    ''' plug-in declares, as the host applies them.</summary>
+    ''' plug-in declares, made as the HQ web service stand-in makes HQ's.</summary>
     Public Function SiteDatabase(strName As String, strSite As String) As String
         Dim strConnection = PCS.Replace("Catalog=PCS", "Catalog=" & strName)
         Dim strRoot = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..")
-        ' The stand-in runs the script on the site's own databases; a database made here gets it once, as HQ's do.
-        HqWebService.CreateTables(strConnection, Path.Combine(strRoot, "stubs", "SqlServerStandIn", "schema", strSite & ".sql"))
-        Dim pcPlugins As New PcsServiceHost.PluginCatalog(Directory.GetDirectories(strRoot, "0*").Select(Function(d) Path.Combine(d, "src", "bin", "Debug")))
-        For Each dssSource In pcPlugins.Assemblies.SelectMany(AddressOf PcsServiceHost.PluginCatalog.SchemaSources)
-            PcsServiceHost.SchemaUpdater.Apply(strConnection, If(strSite = "PCS", dssSource.GetPcsDatabaseSchemaXml(), dssSource.GetSmsDatabaseSchemaXml()))
-        Next
+        HqWebService.CreateSiteTables(strConnection, Path.Combine(strRoot, "stubs", "SqlServerStandIn", "schema", strSite & ".sql"),
+                                      Directory.GetDirectories(strRoot, "0*").Select(Function(d) Path.Combine(d, "src", "bin", "Debug")), strSite = "PCS")
         Return strConnection
     End Function
 

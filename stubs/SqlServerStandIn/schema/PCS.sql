@@ -84,7 +84,7 @@ CREATE TABLE [OrderDetail] (
     [OrderDetailEstUnit] decimal(18,4) NULL,
     [OrderDetailUpdatePrice] bit NULL,
     [ExternalLineNumber] nvarchar(50) NULL,
-    [SaleOrderID] int NULL
+    [SaleOrderID] int NULL DEFAULT 0
 )
 
 CREATE TABLE [Supplier] (
