@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Text.RegularExpressions
 
 ''' <summary>Part 006's tasks that read and write the accounting systems' databases (Sybiz, ArrowTencia, MYOB EXO),
 ''' each a database of that name on the SQL Server stand-in, run by name through the PCS service stand-in.</summary>
@@ -16,17 +15,8 @@ Public Class AccountingJobTests
     ''' <summary>A PCS database of the test's own: the site's tables from the stand-in's PCS.sql, then the plug-ins', as the host applies them.</summary>
     Private Shared Function OwnPcsDatabase(strName As String) As String
         Dim strConnection = PCS.Replace("Catalog=PCS", "Catalog=" & strName)
-        Dim strScript = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "SqlServerStandIn", "schema", "PCS.sql"))
-        For Each strStatement In Regex.Split(Regex.Replace(strScript, "(?m)^--.*\n", ""), "\r?\n\s*\r?\n").Where(Function(s) s.TrimStart().StartsWith("CREATE"))
-            Try
-                Exec(strConnection, strStatement)
-            Catch ex As SqlClient.SqlException
-                ' The table exists.
-            End Try
-        Next
-        For Each dssSource In New PcsServiceHost.PluginCatalog({AppDomain.CurrentDomain.BaseDirectory}).Assemblies.SelectMany(AddressOf PcsServiceHost.PluginCatalog.SchemaSources)
-            PcsServiceHost.SchemaUpdater.Apply(strConnection, dssSource.GetPcsDatabaseSchemaXml())
-        Next
+        HqWebServiceStandIn.HqWebService.CreateSiteTables(strConnection, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "SqlServerStandIn", "schema", "PCS.sql"),
+                                                          {AppDomain.CurrentDomain.BaseDirectory}, True)
         Return strConnection
     End Function
 
