@@ -11,10 +11,9 @@ Public Module Program
 
     Public Sub Main()
         Dim strHqPcs = ConfigurationManager.ConnectionStrings("HQ_PCS").ConnectionString, strHqSms = ConfigurationManager.ConnectionStrings("HQ_SMS").ConnectionString
-        Dim strRoot = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigurationManager.AppSettings("RepoRoot"))
-        Dim lstPlugins = ConfigurationManager.AppSettings("PluginFolders").Split(";"c).Select(Function(s) Path.Combine(strRoot, s.Trim())).ToList()
-        HqWebService.CreateSiteTables(strHqPcs, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigurationManager.AppSettings("PcsSchema")), lstPlugins, True)
-        HqWebService.CreateSiteTables(strHqSms, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigurationManager.AppSettings("SmsSchema")), lstPlugins, False)
+        Dim pcPlugins As New PcsServiceHost.PluginCatalog(PcsServiceHost.HostSettings.LoadPluginFolders())
+        HqWebService.CreateSiteTables(strHqPcs, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigurationManager.AppSettings("PcsSchema")), pcPlugins, True)
+        HqWebService.CreateSiteTables(strHqSms, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigurationManager.AppSettings("SmsSchema")), pcPlugins, False)
         Dim hwsService As New HqWebService(strHqPcs, strHqSms, ConfigurationManager.AppSettings("Prefix"))
         Console.WriteLine("HQ web service stand-in listening on " & hwsService.Url)
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
@@ -53,10 +52,10 @@ Public Class HqWebService
     End Sub
 
     ''' <summary>HQ is a site like the others: a database with the tables of the site's schema script (PCS.sql or SMS.sql) and those that
-    ''' every plug-in in the folders declares for it, as the PCS service applies them.</summary>
-    Public Shared Sub CreateSiteTables(strConnection As String, strScriptPath As String, lstPluginFolders As IEnumerable(Of String), blnPcs As Boolean)
+    ''' every loaded plug-in declares for it, as the PCS service applies them.</summary>
+    Public Shared Sub CreateSiteTables(strConnection As String, strScriptPath As String, pcPlugins As PcsServiceHost.PluginCatalog, blnPcs As Boolean)
         CreateTables(strConnection, strScriptPath)
-        For Each dssSource In New PcsServiceHost.PluginCatalog(lstPluginFolders).Assemblies.SelectMany(AddressOf PcsServiceHost.PluginCatalog.SchemaSources)
+        For Each dssSource In pcPlugins.Assemblies.SelectMany(AddressOf PcsServiceHost.PluginCatalog.SchemaSources)
             PcsServiceHost.SchemaUpdater.Apply(strConnection, If(blnPcs, dssSource.GetPcsDatabaseSchemaXml(), dssSource.GetSmsDatabaseSchemaXml()))
         Next
     End Sub

@@ -22,12 +22,11 @@ Public Class HostSettings
     ''' <summary>Reads the program's own configuration file.</summary>
     Public Shared Function Load() As HostSettings
         Dim strBase As String = AppDomain.CurrentDomain.BaseDirectory
-        Dim strRoot As String = Path.GetFullPath(Path.Combine(strBase, Setting("RepoRoot")))
         Return New HostSettings With {
             .Culture = Setting("Culture"),
             .PcsConnectionString = ConfigurationManager.ConnectionStrings("PCS").ConnectionString,
             .SmsConnectionString = ConfigurationManager.ConnectionStrings("SMS").ConnectionString,
-            .PluginFolders = Setting("PluginFolders").Split(";"c).Where(Function(s) s.Trim() <> "").Select(Function(s) Path.Combine(strRoot, s.Trim())).ToList(),
+            .PluginFolders = LoadPluginFolders(),
             .LogFile = FullPath(strBase, Setting("LogFile")),
             .SmtpServer = Setting("SmtpServer"),
             .SmtpPort = CInt(Setting("SmtpPort")),
@@ -38,6 +37,12 @@ Public Class HostSettings
             .SmtpPickupFolder = FullPath(strBase, Setting("SmtpPickupFolder")),
             .ReportFolder = FullPath(strBase, Setting("ReportFolder")),
             .LabelFolder = FullPath(strBase, Setting("LabelFolder"))}
+    End Function
+
+    ''' <summary>The program's PluginFolders setting, each folder from its RepoRoot setting (from the program's folder).</summary>
+    Public Shared Function LoadPluginFolders() As List(Of String)
+        Dim strRoot As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Setting("RepoRoot")))
+        Return Setting("PluginFolders").Split(";"c).Where(Function(s) s.Trim() <> "").Select(Function(s) Path.Combine(strRoot, s.Trim())).ToList()
     End Function
 
     Private Shared Function Setting(strKey As String) As String

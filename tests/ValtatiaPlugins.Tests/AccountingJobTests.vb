@@ -16,7 +16,7 @@ Public Class AccountingJobTests
     Private Shared Function OwnPcsDatabase(strName As String) As String
         Dim strConnection = PCS.Replace("Catalog=PCS", "Catalog=" & strName)
         HqWebServiceStandIn.HqWebService.CreateSiteTables(strConnection, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "SqlServerStandIn", "schema", "PCS.sql"),
-                                                          {AppDomain.CurrentDomain.BaseDirectory}, True)
+                                                          New PcsServiceHost.PluginCatalog({AppDomain.CurrentDomain.BaseDirectory}), True)
         Return strConnection
     End Function
 

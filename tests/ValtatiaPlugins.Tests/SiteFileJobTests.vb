@@ -28,10 +28,10 @@ Public Class SiteFileJobTests
     End Function
 
     ''' <summary>A purchase order of 10 of the product, 4 of them delivered.</summary>
-    Private Function NewSybizPurchaseOrder(intProduct As Integer, strLocation As String, dModified As Date) As Integer
+    Private Function NewSybizPurchaseOrder(intProduct As Integer, strLocation As String) As Integer
         Dim intSupplier = CInt(Exec(SYBIZ, "INSERT INTO cr.Supplier (Code, Name, IsActive, Telephone1, Email, LastModifiedOn) VALUES (@p0, 'S', @p1, '', '', @p2); SELECT CAST(SCOPE_IDENTITY() AS int)", "S" & m_strKey, True, Date.Now))
         Dim intOrder = CInt(Exec(SYBIZ, "INSERT INTO cr.PurchaseOrderExpanded (PurchaseOrderNumber, SupplierId, InvoiceSupplierId, TransactionDate, DeliveryDate, Reference, LastModifiedOn) VALUES (@p0, @p1, @p1, @p2, @p2, @p3, @p4); SELECT CAST(SCOPE_IDENTITY() AS int)",
-                                 "PO" & m_strKey, intSupplier, Date.Now, "R" & m_strKey, dModified))
+                                 "PO" & m_strKey, intSupplier, Date.Now, "R" & m_strKey, Date.Now))
         Exec(SYBIZ, "INSERT INTO cr.PurchaseOrderLineExpanded (PurchaseOrderId, [LineNo], ProductId, ProductCode, LocationDescription, QuantityOrdered, QuantityDelivered, UnitCost) VALUES (@p0, 1, @p1, @p2, @p3, 10, 4, 2.5)",
              intOrder, intProduct, "P" & m_strKey, strLocation)
         Return intOrder
@@ -41,7 +41,7 @@ Public Class SiteFileJobTests
     Public Sub SybizExportDataHandsAReceivedPurchaseOrderToSybizAsADelivery()
         ' The purchase order as the Sybiz import brings it in (its lines with no sales order), then received and completed at the plant.
         Dim intProduct = AccountingJobTests.NewSybizProduct("P" & m_strKey, 0, False)
-        Dim intOrder = NewSybizPurchaseOrder(intProduct, "", Date.Now)
+        Dim intOrder = NewSybizPurchaseOrder(intProduct, "")
         RunService("Sybiz Import PCS Data")
         Dim gOrder = New Guid(CStr(Exec(PCS, "SELECT CAST(OrderID AS nvarchar(50)) FROM [Order] WHERE OrderNumber = @p0", "PO" & m_strKey)))
         Exec(PCS, "UPDATE OrderDetail SET OrderDetailsQTYReceived = 5 WHERE OrderID = @p0; UPDATE [Order] SET OrderIsCompleted = @p1 WHERE OrderID = @p0", gOrder, True)
