@@ -79,6 +79,8 @@ Public Class MessageCompiler
             EncodeAttachment(returnValue, boundary, attachment)
         Next
 
+        returnValue.Add("--" & boundary & "--")
+
         Return returnValue
 
     End Function
@@ -206,6 +208,8 @@ Public Class MessageCompiler
         For Each attachment As Attachment In message.Attachments
             Await EncodeAttachmentAsync(returnValue, boundary, attachment)
         Next
+
+        returnValue.Add("--" & boundary & "--")
 
         Return returnValue
 
