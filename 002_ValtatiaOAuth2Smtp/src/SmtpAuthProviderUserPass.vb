@@ -134,7 +134,7 @@ Public Class SmtpAuthProviderUserPass
         Dim challenge As Byte() = Convert.FromBase64String(line.Substring(4))
         Dim hash As Byte()
         Using md5 As HMACMD5 = New HMACMD5(encodedPassword)
-            hash = md5.TransformFinalBlock(challenge, 0, challenge.Length)
+            hash = md5.ComputeHash(challenge)
         End Using
         Dim hashStr As String = String.Empty
         Dim s As Byte
@@ -225,7 +225,7 @@ Public Class SmtpAuthProviderUserPass
         Dim challenge As Byte() = Convert.FromBase64String(line.Substring(4))
         Dim hash As Byte()
         Using md5 As HMACMD5 = New HMACMD5(encodedPassword)
-            hash = md5.TransformFinalBlock(challenge, 0, challenge.Length)
+            hash = md5.ComputeHash(challenge)
         End Using
         Dim hashStr As String = String.Empty
         Dim s As Byte
