@@ -125,8 +125,8 @@ Public NotInheritable Class CsvParser
 
         'Parse the header record and map each incoming column to a property
         Dim strLine As String = trReader.ReadLine()
-        ' An empty reader makes strLine Nothing, which ParseCsvLine cannot split, so the input
-        ' needs at least a header line.
+        ' An empty reader makes strLine Nothing; there is no header, so an empty list is returned.
+        If strLine Is Nothing Then Return New List(Of T)()
         Dim lstColumnNames As List(Of String) = ParseCsvLine(strLine)
         Dim lstModelProperties As New List(Of PropertyInfo)
         ' One entry per header column, Nothing for unmatched headers, so the index lines up with
@@ -152,12 +152,11 @@ Public NotInheritable Class CsvParser
                 'Create and populate the model; note that column matching allows for skipping empty
                 'columns, or ignoring columns not defined as properties of the data model
                 oModel = Activator.CreateInstance(Of T)()
-                ' Values are taken by header position. A row shorter than the header throws
-                ' ArgumentOutOfRangeException once a mapped column passes its end; extra trailing
-                ' values are ignored.
+                ' Values are taken by header position. In a row shorter than the header, mapped
+                ' columns past its end keep their default values; extra trailing values are ignored.
                 For iCol As Integer = 0 To lstModelProperties.Count - 1
                     piProperty = lstModelProperties(iCol)
-                    If piProperty Is Nothing Then Continue For
+                    If piProperty Is Nothing OrElse iCol >= lstValues.Count Then Continue For
                     ' Conversion errors propagate and abort the whole parse; no partial list is
                     ' returned.
                     piProperty.SetValue(oModel, ParseValue(piProperty.PropertyType, lstValues(iCol)))
