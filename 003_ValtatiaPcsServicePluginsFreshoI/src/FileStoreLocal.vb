@@ -15,13 +15,13 @@ Public Class FileStoreLocal
 
     ''' <summary>
     ''' Every method here runs synchronously and returns a finished task, so errors are thrown
-    ''' directly rather than through the task. strFullPath is the folder to list; GetDirectoryName
-    ''' gives its parent, so only the parent is created, except with a trailing separator: in\ gives
-    ''' in. Only top-level file names, without paths, are returned.
+    ''' directly rather than through the task. strFullPath is the folder to list; it is created
+    ''' if it does not exist yet.
+    ''' Only top-level file names, without paths, are returned.
     ''' </summary>
     Public Overrides Function ListFilesAsync(strFullPath As String) As Task(Of List(Of String))
         'Ensure directory exists
-        Dim strDirectory As String = Path.GetDirectoryName(strFullPath)
+        Dim strDirectory As String = strFullPath
         If Not Directory.Exists(strDirectory) Then
             Directory.CreateDirectory(strDirectory)
         End If
