@@ -525,6 +525,7 @@ Public Class FreshoDownloadOrders
         Else
             companyAccount.CompanyAccountActive = True
             companyAccount.CompanyAccountName = order.CustomerID
+            companyAccount.CompanyID = company.CompanyID
             If companyAccount.IsDirty Then
                 _logger.LogDebug($"Updated existing company account ""{company.CompanyName}"" with CompanyID {company.CompanyID}")
                 companyAccount.Save(smsConn, smsTrans)
@@ -663,7 +664,7 @@ Public Class FreshoDownloadOrders
                         priceExTax = Nothing
                     Case OrderLinePriceSource.FreshoPrice
                         If orderLine.UnitPrice.HasValue Then
-                            priceExTax = orderLine.UnitPrice.Value - (orderLine.Tax.GetValueOrDefault / orderLine.Quantity)
+                            priceExTax = orderLine.UnitPrice.Value - If(orderLine.Quantity = 0, 0D, orderLine.Tax.GetValueOrDefault / orderLine.Quantity)
                         Else
                             priceExTax = Nothing
                         End If
