@@ -232,18 +232,18 @@ Public Class FreshoUploadInvoices
                 Case ProductIdentity.SMSProductAccountingCode
                     product = Products.FirstOrDefault(Function(x) x.SMSProduct.ProductAccountingCode = productIdentifier)
                 Case ProductIdentity.PCSProductCode
-                    product = Products.FirstOrDefault(Function(x) x.PCSProduct.fldProductCode = productIdentifier)
+                    product = Products.FirstOrDefault(Function(x) x.PCSProduct IsNot Nothing AndAlso x.PCSProduct.fldProductCode = productIdentifier)
                 Case ProductIdentity.PCSProductBarcode
                     Dim productBarcode As Long
                     If Long.TryParse(productIdentifier, productBarcode) Then
-                        product = Products.FirstOrDefault(Function(x) x.PCSProduct.fldProductEANBarcode = productBarcode)
+                        product = Products.FirstOrDefault(Function(x) x.PCSProduct IsNot Nothing AndAlso x.PCSProduct.fldProductEANBarcode = productBarcode)
                     Else
                         product = Nothing
                     End If
                 Case ProductIdentity.PCSProductCustCode
-                    product = Products.FirstOrDefault(Function(x) x.PCSProduct.fldProductCustCode = productIdentifier)
+                    product = Products.FirstOrDefault(Function(x) x.PCSProduct IsNot Nothing AndAlso x.PCSProduct.fldProductCustCode = productIdentifier)
                 Case ProductIdentity.PCSProductAccountingCode
-                    product = Products.FirstOrDefault(Function(x) x.PCSProduct.fldProductAccountingCode = productIdentifier)
+                    product = Products.FirstOrDefault(Function(x) x.PCSProduct IsNot Nothing AndAlso x.PCSProduct.fldProductAccountingCode = productIdentifier)
                 Case Else
                     Throw New ApplicationException($"Invalid product identity setting {identityField}")
             End Select
@@ -502,11 +502,11 @@ Public Class FreshoUploadInvoices
 
             ' Translate child products to parent products here
             If taskData.ProductTranslateToParent Then
-                ' If no parent matches, the line keeps the child product. Code, unit of order,
-                ' unit and name all come from whichever product is chosen.
+                ' If no parent matches, or the parent has no PCS row, the line keeps the child
+                ' product. Code, unit of order, unit and name all come from whichever product is chosen.
                 Dim productIdentifier As String = orderLineProduct.GetProductIdentifier(taskData.ProductTranslateToParentFromIdentity)
                 Dim parentProduct As LocalProduct = lookups.GetProductByIdentifier(productIdentifier, taskData.ProductTranslateToParentToIdentity)
-                If parentProduct IsNot Nothing Then
+                If parentProduct IsNot Nothing AndAlso parentProduct.PCSProduct IsNot Nothing Then
                     ' Product translated
                     orderLineProduct = parentProduct
                 End If
