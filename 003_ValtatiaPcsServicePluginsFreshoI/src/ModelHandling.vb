@@ -3,6 +3,8 @@ Imports System.Xml.Linq
 Imports System.Text
 
 Friend Class ModelHandling
+  Private Shared ReadOnly dicItemSerializers As New System.Collections.Concurrent.ConcurrentDictionary(Of Tuple(Of Type, String), XmlSerializer)
+
 #Region "File Reading"
   ''' <summary>
   ''' Load a Xml file in XElement format.
@@ -89,7 +91,8 @@ Friend Class ModelHandling
     'Create the serializer, with the item element name as root if provided.
     If Not String.IsNullOrEmpty(strItemElement) Then
       ' Without a name, each item element takes T's default root name.
-      xsSerializer = New XmlSerializer(GetType(T), New XmlRootAttribute(strItemElement))
+      xsSerializer = dicItemSerializers.GetOrAdd(Tuple.Create(GetType(T), strItemElement),
+                                                 Function(k) New XmlSerializer(k.Item1, New XmlRootAttribute(k.Item2)))
     Else
       xsSerializer = New XmlSerializer(GetType(T))
     End If
@@ -107,7 +110,7 @@ Friend Class ModelHandling
     Dim strReturn As String
     'Save the base container and children to a Xml string
     Using mstResult As New IO.MemoryStream()
-      Using srWriter As New IO.StreamWriter(mstResult, Text.Encoding.UTF8)
+      Using srWriter As New IO.StreamWriter(mstResult, New Text.UTF8Encoding(False))
         'Set up params to properly store the Xml string.
         xdDoc = New XDocument(xeBase)
         ' A new XDocument never has a declaration, so this always adds one.
