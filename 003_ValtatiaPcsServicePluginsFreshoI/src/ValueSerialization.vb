@@ -15,10 +15,12 @@ Friend Class ValueSerialization
             Dim oListItemType As Type = tType.GenericTypeArguments(0)
             Dim oList As Object = Activator.CreateInstance(tType)
             ' Parts are not trimmed, so "A, B" passes " B" to the item parser; empty text gives
-            ' one empty part, not an empty list.
-            For Each oPart As String In strValue.Split(","c)
-                oList.Add(ParseValue(oListItemType, oPart))
-            Next
+            ' an empty list.
+            If Not String.IsNullOrEmpty(strValue) Then
+                For Each oPart As String In strValue.Split(","c)
+                    oList.Add(ParseValue(oListItemType, oPart))
+                Next
+            End If
             Return oList
         Else
 
@@ -145,7 +147,7 @@ Friend Class ValueSerialization
         Dim tsValue As TimeSpan
         ' Empty text, "0" or text matching none of the formats gives no value rather than an
         ' error.
-        If Not String.IsNullOrEmpty(strValue) AndAlso strValue <> "0" AndAlso TimeSpan.TryParseExact(strValue, {"h\:mm", "hh\:mm", "hh\:mm\:ss"}, CultureInfo.InvariantCulture, tsValue) Then
+        If Not String.IsNullOrEmpty(strValue) AndAlso strValue <> "0" AndAlso (TimeSpan.TryParseExact(strValue, {"h\:mm", "hh\:mm", "hh\:mm\:ss"}, CultureInfo.InvariantCulture, tsValue) OrElse TryParseTotalHours(strValue, tsValue)) Then
             Return tsValue
         Else
             Return Nothing
@@ -156,11 +158,21 @@ Friend Class ValueSerialization
         Dim tsValue As TimeSpan
         ' Formats need a colon, so plain "0" or any other unmatched text falls through; returning
         ' Nothing here gives TimeSpan.Zero.
-        If Not String.IsNullOrEmpty(strValue) AndAlso TimeSpan.TryParseExact(strValue, {"h\:mm", "hh\:mm", "hh\:mm\:ss"}, CultureInfo.InvariantCulture, tsValue) Then
+        If Not String.IsNullOrEmpty(strValue) AndAlso (TimeSpan.TryParseExact(strValue, {"h\:mm", "hh\:mm", "hh\:mm\:ss"}, CultureInfo.InvariantCulture, tsValue) OrElse TryParseTotalHours(strValue, tsValue)) Then
             Return tsValue
         Else
             Return Nothing
         End If
+    End Function
+
+    Private Shared Function TryParseTotalHours(strValue As String, ByRef tsValue As TimeSpan) As Boolean
+        ' Reads the "[-]H:mm" form SerializeTimeSpan writes, where hours may exceed 23.
+        Dim astrParts As String() = strValue.Split(":"c)
+        Dim lHours As Long, iMinutes As Integer
+        If astrParts.Length <> 2 OrElse Not Long.TryParse(astrParts(0), NumberStyles.AllowLeadingSign, CultureInfo.InvariantCulture, lHours) OrElse Not Integer.TryParse(astrParts(1), NumberStyles.None, CultureInfo.InvariantCulture, iMinutes) OrElse iMinutes > 59 OrElse lHours >= Int(TimeSpan.MaxValue.TotalHours) OrElse lHours <= -Int(TimeSpan.MaxValue.TotalHours) Then Return False
+        tsValue = TimeSpan.FromMinutes(Math.Abs(lHours) * 60 + iMinutes)
+        If astrParts(0).StartsWith("-") Then tsValue = tsValue.Negate()
+        Return True
     End Function
 
     Private Shared Function ParseDate(strValue As String) As DateTime
@@ -321,7 +333,7 @@ Friend Class ValueSerialization
     Private Shared Function SerializeTimeSpan(tsTime As TimeSpan) As String
         ' Hours come from TotalHours, so days fold into hours and seconds are dropped: 1 day 2 h
         ' 30 min 45 s gives "26:30", and 1 h 5 min gives "01:05".
-        Return Int(tsTime.TotalHours).ToString("#00") & ":" & tsTime.Minutes.ToString("00")
+        Return If(tsTime < TimeSpan.Zero, "-", "") & Int(tsTime.Duration().TotalHours).ToString("#00") & ":" & tsTime.Duration().Minutes.ToString("00")
     End Function
 
     Private Shared Function SerializeDate(dDate As Date) As String
