@@ -146,7 +146,7 @@ Partial Public Class EmailReportAsExcel
         m_plsLogger.LogDebug("Emailing report...")
 
         ' Build email.
-        Dim msgMessage As New MailMessage()
+        Using msgMessage As New MailMessage()
         ' MailAddressCollection.Add accepts a comma-separated list, so the semicolon-separated
         ' SendTo is converted first.
         msgMessage.To.Add(tdTaskData.SendTo.Replace(";", ","))
@@ -158,6 +158,7 @@ Partial Public Class EmailReportAsExcel
 
         ' Send e-mail
         Await pesEmailer.Send(msgMessage)
+        End Using
     End Function
 
 #End Region
