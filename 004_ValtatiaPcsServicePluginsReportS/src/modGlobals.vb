@@ -134,7 +134,7 @@ Module modGlobals
             Select Case dicParameters(strParam).ToLower()
                 Case "y", "yes", "t", "true", "1"
                     Return True
-                Case "n", "no", "f", "false", 0
+                Case "n", "no", "f", "false", "0"
                     Return False
                 Case Else
                     Throw New ApplicationException(String.Format("Task parameter ""{0}"" has an invalid value.", strParam))
@@ -148,7 +148,7 @@ Module modGlobals
             Select Case dicParameters(strParam).ToLower()
                 Case "y", "yes", "t", "true", "1"
                     Return True
-                Case "n", "no", "f", "false", 0
+                Case "n", "no", "f", "false", "0"
                     Return False
                 Case Else
                     Throw New ApplicationException(String.Format("Task parameter ""{0}"" has an invalid value.", strParam))
