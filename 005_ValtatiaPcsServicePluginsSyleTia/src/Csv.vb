@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Reflection
+Imports System.Text
 Imports System.Xml.Serialization
 
 Public Class Csv
@@ -154,11 +155,12 @@ Public Class Csv
     Next
 
     ' The first line is always taken as the header. There is no headerless mode here, unlike Load.
-    Dim strHeadLine As String = trReader.ReadLine()
+    Dim strHeadLine As String = ReadCsvRecord(trReader)
+    If strHeadLine Is Nothing Then Return New List(Of T)
     Dim lstEntries As List(Of String) = ParseCsvLine(strHeadLine)
     Dim lstColumnInfos As New List(Of PropertyInfo)
     For Each strCell In lstEntries
-      If dict.ContainsKey(strCell.ToLower()) Then
+      If dict.ContainsKey(strCell.ToLower()) AndAlso dict(strCell.ToLower()).CanWrite Then
         lstColumnInfos.Add(dict(strCell.ToLower()))
       Else
         ' The Nothing placeholder keeps positions aligned with the cells, and the null-conditional
@@ -169,7 +171,7 @@ Public Class Csv
 
     Dim ModelReturn As New List(Of T)
 
-    strHeadLine = trReader.ReadLine()
+    strHeadLine = ReadCsvRecord(trReader)
 
     While Not strHeadLine Is Nothing
 
@@ -190,7 +192,7 @@ Public Class Csv
 
       End If
 
-      strHeadLine = trReader.ReadLine()
+      strHeadLine = ReadCsvRecord(trReader)
 
     End While
 
@@ -236,7 +238,8 @@ Public Class Csv
     Dim strHeadLine As String = ""
 
     If blnContainsHeaders Then
-      strHeadLine = trReader.ReadLine()
+      strHeadLine = ReadCsvRecord(trReader)
+      If strHeadLine Is Nothing Then Return dtOutDT
       lstColumns = ParseCsvLine(strHeadLine)
       For Each strCell As String In lstColumns
         dtOutDT.Columns.Add(New DataColumn(strCell))
@@ -245,7 +248,7 @@ Public Class Csv
       lstColumns = New List(Of String)
     End If
 
-    strHeadLine = trReader.ReadLine()
+    strHeadLine = ReadCsvRecord(trReader)
 
     While Not strHeadLine Is Nothing
 
@@ -268,7 +271,7 @@ Public Class Csv
 
       End If
 
-      strHeadLine = trReader.ReadLine()
+      strHeadLine = ReadCsvRecord(trReader)
 
     End While
 
@@ -308,11 +311,12 @@ Public Class Csv
 
     ' The first line is read in both modes. It is consumed as headers only when blnContainsHeaders
     ' is set.
-    strHeadLine = trReader.ReadLine()
+    strHeadLine = ReadCsvRecord(trReader)
 
     If blnContainsHeaders Then
+      If strHeadLine Is Nothing Then Return lstRecords
       lstHeaders = ParseCsvLine(strHeadLine)
-      strHeadLine = trReader.ReadLine()
+      strHeadLine = ReadCsvRecord(trReader)
     Else
       lstHeaders = New List(Of String)
     End If
@@ -342,7 +346,14 @@ Public Class Csv
             If dtPropTable.TryGetValue(strProperty.ToLower(), propRecord) Then
               ' Convert.ChangeType throws when a cell cannot be converted, which aborts the whole
               ' load.
-              objValue = Convert.ChangeType(objValue, propRecord.PropertyType)
+              Dim typTarget As Type = If(Nullable.GetUnderlyingType(propRecord.PropertyType), propRecord.PropertyType)
+              If String.IsNullOrEmpty(CStr(objValue)) AndAlso typTarget IsNot GetType(String) Then
+                objValue = Nothing
+              ElseIf typTarget.IsEnum Then
+                objValue = [Enum].Parse(typTarget, CStr(objValue), True)
+              Else
+                objValue = Convert.ChangeType(objValue, typTarget)
+              End If
               propRecord.SetValue(objRecord, objValue)
             End If
           End If
@@ -351,7 +362,7 @@ Public Class Csv
         lstRecords.Add(objRecord)
       End If
 
-      strHeadLine = trReader.ReadLine()
+      strHeadLine = ReadCsvRecord(trReader)
 
     End While
 
@@ -439,6 +450,27 @@ Public Class Csv
     lstReturn.Add(strHold)
 
     Return lstReturn
+  End Function
+
+  Private Shared Function ReadCsvRecord(trReader As TextReader) As String
+    Dim sbRecord As New StringBuilder()
+    Dim blnInQuotes As Boolean = False
+    Dim intChar As Integer = trReader.Read()
+
+    If intChar = -1 Then Return Nothing
+
+    While intChar <> -1
+      Dim chFocus As Char = ChrW(intChar)
+      If Not blnInQuotes AndAlso (chFocus = ControlChars.Cr OrElse chFocus = ControlChars.Lf) Then
+        If chFocus = ControlChars.Cr AndAlso trReader.Peek() = AscW(ControlChars.Lf) Then trReader.Read()
+        Exit While
+      End If
+      If chFocus = """"c Then blnInQuotes = Not blnInQuotes
+      sbRecord.Append(chFocus)
+      intChar = trReader.Read()
+    End While
+
+    Return sbRecord.ToString()
   End Function
 
   Private Shared Function GetTypePropertyNameDictionary(Of T As Class)() As Dictionary(Of String, PropertyInfo)
