@@ -18,7 +18,7 @@ Partial Public Class DbPcsTransaction : Implements INotifyPropertyChanged
         Dim lpWhere As New List(Of String)
         Dim lstParams As New List(Of SqlClient.SqlParameter)
 
-        lpWhere.Add("[fldTransactionSold] IS NULL OR [fldTransactionSold] = 1")
+        lpWhere.Add("[fldTransactionSold] IS NULL OR [fldTransactionSold] = 0")
         lpWhere.Add("[fldProductCode] = @fldProductCode")
         lstParams.Add(CreateParam("@fldProductCode", SqlDbType.NVarChar, strProductCode))
 
@@ -71,7 +71,7 @@ Partial Public Class DbPcsTransaction : Implements INotifyPropertyChanged
         Dim lpWhere As New List(Of String)
         Dim lstParams As New List(Of SqlClient.SqlParameter)
 
-        lpWhere.Add("[fldTransactionSold] IS NULL OR [fldTransactionSold] = 1")
+        lpWhere.Add("[fldTransactionSold] IS NULL OR [fldTransactionSold] = 0")
         lpWhere.Add("[fldProductCode] = @fldProductCode")
         lstParams.Add(CreateParam("@fldProductCode", SqlDbType.NVarChar, strProductCode))
 
