@@ -172,7 +172,8 @@ Public Class MelriniaCartonImport
         If taAlsoEdit Is Nothing Then
             ' TransactionAdditional record didn't exist, create it.
             taAlsoEdit = New DbPcsTransactionAdditional With {
-                .fldTransactionID = tTransaction.fldTransactionID
+                .fldTransactionID = tTransaction.fldTransactionID,
+                .CreatedDateTime = Date.Now
             }
             Await taAlsoEdit.SaveAsync(scPcsConnection, stPcsTransaction)
         End If
@@ -180,7 +181,7 @@ Public Class MelriniaCartonImport
         ' Transaction object model
 
         With tTransaction
-            .fldTransactionDateTime = scCarton.TransactionDateAndTime.Date
+            .fldTransactionDateTime = scCarton.TransactionDateAndTime
             .fldTransactionPieces = scCarton.Pieces
             .fldTransactionNetWeight = scCarton.NetWeight
             .fldTransactionStateID = tdData.CreateStateID
@@ -234,7 +235,8 @@ Public Class MelriniaCartonImport
         If taAlsoEdit Is Nothing Then
             ' TransactionAdditional record didn't exist, create it.
             taAlsoEdit = New DbPcsTransactionAdditional With {
-                .fldTransactionID = tTransaction.fldTransactionID
+                .fldTransactionID = tTransaction.fldTransactionID,
+                .CreatedDateTime = Date.Now
             }
             Await taAlsoEdit.SaveAsync(scPcsConnection, stPcsTransaction)
         End If
@@ -331,9 +333,9 @@ Public Class MelriniaCartonImport
                                 ' Dry run - discard
                                 stPcsTransaction.Rollback()
                             Else
-                                ' Operation successful - move file and commit
-                                MoveFileToComplete(strSourceFile, strCompletedPath)
+                                ' Operation successful - commit and move file
                                 stPcsTransaction.Commit()
+                                MoveFileToComplete(strSourceFile, strCompletedPath)
                             End If
 
                             ' Record success
@@ -361,14 +363,15 @@ Public Class MelriniaCartonImport
 
                 ' Prepare email
                 Dim dImportTimestamp As Date = Date.Now
-                Dim mMessage As New Net.Mail.MailMessage
-                mMessage.To.Add(tdData.ResultReportSendTo)
-                mMessage.Subject = If(tdData.ResultReportSubject, $"Carton import report for {dImportTimestamp:yyyy-MM-dd HH-mm-ss}")
-                mMessage.Body = "See attached for carton import result."
-                mMessage.IsBodyHtml = False
-                mMessage.Attachments.Add(New System.Net.Mail.Attachment(New System.IO.MemoryStream(arrPdfBytes), $"Carton import report {dImportTimestamp:yyyy-MM-dd HH-mm-ss}.pdf", "application/pdf"))
+                Using mMessage As New Net.Mail.MailMessage
+                    If Not String.IsNullOrEmpty(tdData.ResultReportSendTo) Then mMessage.To.Add(tdData.ResultReportSendTo.Replace(";"c, ","c))
+                    mMessage.Subject = If(tdData.ResultReportSubject, $"Carton import report for {dImportTimestamp:yyyy-MM-dd HH-mm-ss}")
+                    mMessage.Body = "See attached for carton import result."
+                    mMessage.IsBodyHtml = False
+                    mMessage.Attachments.Add(New System.Net.Mail.Attachment(New System.IO.MemoryStream(arrPdfBytes), $"Carton import report {dImportTimestamp:yyyy-MM-dd HH-mm-ss}.pdf", "application/pdf"))
 
-                Await _mailService.Send(mMessage)
+                    Await _mailService.Send(mMessage)
+                End Using
             Else
                 _logger.LogWarning("Melrinia carton import report resource not found in Melrinia plugin DLL")
             End If
