@@ -589,13 +589,13 @@ Public Class MelriniaSaleImport
                             ' Skipped cartons do not stop the commit. Everything that was
                             ' found is saved, and the file still goes to FailedPath with the
                             ' joined error list.
+                            stSmsTransaction.Commit()
+                            stPcsTransaction.Commit()
                             If lstErrorLog.Count > 0 Then
                                 MoveFileToFailed(strSourceFile, String.Join(vbCrLf, lstErrorLog), strFailedPath)
                             Else
                                 MoveFileToComplete(strSourceFile, strCompletedPath)
                             End If
-                            stSmsTransaction.Commit()
-                            stPcsTransaction.Commit()
                         End If
                     End Using
 
