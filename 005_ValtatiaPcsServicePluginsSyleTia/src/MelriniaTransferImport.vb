@@ -58,13 +58,13 @@ Public Class MelriniaTransferImport
               If blnDryRun Then
                 stPcsTransaction.Rollback()
               Else
+                stPcsTransaction.Commit()
                 ' Move the input file to FailedPath if there are any errors, otherwise move it to CompletePath
                 If lstErrors.Count > 0 Then
                   MoveFileToFailed(strInputFile, String.Join(vbNewLine, lstErrors), strFailedPath)
                 Else
                   MoveFileToComplete(strInputFile, strCompletedPath)
                 End If
-                stPcsTransaction.Commit()
               End If
             End Using
           Catch ex As Exception
