@@ -72,8 +72,8 @@ Public Class ProductLookups
             p Is Nothing AndAlso
                 IsSearchMethodEnabled(ProductSearchMethodEnum.ExternalSyncID) Then
             ' This table is only built when a sync source was given at load. Otherwise it is
-            ' Nothing and this call throws.
-            p = ProductByExternalSyncID.Item(externalSyncID).FirstOrDefault
+            ' Nothing and this search is skipped.
+            p = ProductByExternalSyncID?.Item(externalSyncID).FirstOrDefault
         End If
         '
         ' 2.) Second, try productCode
