@@ -19,9 +19,9 @@ Public Class Serialization
 			Dim t As Type = objValue.GetType()
 
 			If t.IsEnum Then
-				' Enums are stored by name. Enum.GetName gives Nothing for a value with no
-				' single named constant, such as combined flags.
-				Return System.Enum.GetName(t, objValue)
+				' Enums are stored by name. Combined flags give a comma-separated list of
+				' names, which Enum.Parse reads back.
+				Return objValue.ToString()
 			ElseIf t.IsGenericType AndAlso t.GetGenericTypeDefinition() = GetType(List(Of )) Then
 				Dim l As New List(Of String)
 				For Each objItem As Object In DirectCast(objValue, IEnumerable)
