@@ -561,10 +561,20 @@ Public Class TeltaBexCartonImport
             ' ===========================================================
 
             Me._logger?.LogInfo($"Attempting to import {ccCartons.Count} cartons")
+            Dim blnReloadTransactionPCs As Boolean = False
             For Each cartonFile In ccCartons
                 ' An exception for one carton is logged and counted as failed, and the loop
                 ' moves on to the next carton.
                 Try
+                    ' A carton that threw was rolled back, so TransactionPC rows it added or
+                    ' activated may not exist; reload them from the database.
+                    If blnReloadTransactionPCs Then
+                        blnReloadTransactionPCs = False
+                        tdTaskData.TransactionPCs.Clear()
+                        For Each tpPC As DbPcsTransactionPC In Await DbPcsTransactionPC.LoadAllAsync(scPcsConnection, Nothing)
+                            tdTaskData.TransactionPCs(tpPC.fldTransactionPC) = tpPC
+                        Next
+                    End If
                     Me._logger?.LogDebug($"Importing TeltaBex carton ID  {cartonFile.CartonID}")
 
                     ' (Re)start a transaction for the import
@@ -621,6 +631,7 @@ Public Class TeltaBexCartonImport
 
                 Catch ex As Exception
                     intFailedCartonCount += 1
+                    blnReloadTransactionPCs = True
                     Me._logger?.LogError($"An error ocurred importing TeltaBex carton ID {cartonFile.CartonID}.", ex)
                 End Try
             Next
@@ -823,7 +834,7 @@ Public Class TeltaBexCartonImport
         Dim taTA As New DbPcsTransactionAdditional With {
             .fldTransactionID = tTransaction.fldTransactionID,
             .CreatedDateTime = DateTime.Now,
-            .TransactionKillDate = jcCarton.SlaughterDate,
+            .TransactionKillDate = jcCarton.SlaughterDate?.Date,
             .fldPalletLocationID = tdData.PalletLocationID
         }
 
