@@ -180,8 +180,8 @@ Public Class WmpBoneImport
               stPcsTransaction As SqlTransaction
           ) As Task
 
-      ' The dictionary persists for the whole run. A PC created or reactivated for one carton is
-      ' not saved again for later cartons or files.
+      ' The dictionary persists across files until a file's changes are not kept. A PC created or
+      ' reactivated for one carton is not saved again for later cartons or files.
       If TransactionPCs.ContainsKey(strTransactionPC) = True Then
         Dim tPC = TransactionPCs(strTransactionPC)
         If tPC.fldTransactionPCActive = False Then
@@ -293,22 +293,30 @@ Public Class WmpBoneImport
 
       Await scPcsConnection.OpenAsync()
 
-      ' Loaded once per run, outside any transaction. A missing processor code or a duplicate PC
-      ' key throws here, outside the per-file Try, so the whole run stops and no file is moved.
+      ' Loaded at the start of the run, outside any transaction, and loaded again after a file
+      ' whose changes are not kept. A missing processor code or a duplicate PC key throws here,
+      ' outside the per-file Try, so the whole run stops and no file is moved.
       Dim tdData = Await TaskData.LoadAsync(dicParameters, scPcsConnection)
       Dim aryToImport = aryFiles
       Dim blnDryRun = GetParamBool(dicParameters, "DryRun", False)
+      Dim blnReloadData = False
       For Each strFilePath In aryToImport
         Dim strFileName = IO.Path.GetFileName(strFilePath)
 
         m_plsLogger?.LogDebug($"Importing WMP-format carton XML file ""{strFileName}""")
 
         Try
+          ' Cached lookups may hold rows from a file whose changes were not kept.
+          If blnReloadData = True Then
+            tdData = Await TaskData.LoadAsync(dicParameters, scPcsConnection)
+            blnReloadData = False
+          End If
+
           Dim wcSource = WmpCartons.Deserialize(ModelHandling.LoadXml(strFilePath))
 
           ' There is one transaction per file, so all cartons in a file are saved or rolled back
-          ' together. Cartons skipped with a warning do not fail the file. Any exception rolls
-          ' back every carton already written from it.
+          ' together. Cartons skipped with a warning do not fail the file. Any exception before
+          ' the commit rolls back every carton already written from it.
           Using stPcsTransaction = scPcsConnection.BeginTransaction()
 
             Await ProcessCartons(
@@ -319,13 +327,14 @@ Public Class WmpBoneImport
             ' A dry run rolls back every change and leaves the file where it is.
             If blnDryRun = True Then
               stPcsTransaction.Rollback()
+              blnReloadData = True
             Else
-              ' The file is moved before the commit. If the move throws, the Using block
-              ' disposes the uncommitted transaction, which rolls it back, and the catch below
-              ' sends the file to the failed folder. Nothing from that file is kept.
-              MoveFileToComplete(strFilePath, strCompletedPath)
-
+              ' The commit runs before the file is moved. If the commit throws, the file is still
+              ' in the pick-up folder and the catch below sends it to the failed folder. If the
+              ' move throws after the commit, the data is kept and the file goes to the failed folder.
               stPcsTransaction.Commit()
+
+              MoveFileToComplete(strFilePath, strCompletedPath)
             End If
 
           End Using
@@ -333,6 +342,7 @@ Public Class WmpBoneImport
           m_plsLogger?.LogInfo($"Successfully imported WMP carton data: ""{strFileName}""")
 
         Catch ex As Exception
+          blnReloadData = True
 
           ' In a dry run, failed files stay in the pick-up folder and are tried again on the
           ' next run.
@@ -530,8 +540,7 @@ Public Class WmpBoneImport
         tdData As TaskData
       ) As Task(Of (Transaction As DbPcsTransaction, Additional As DbPcsTransactionAdditional))
 
-    ' Unlike creation, the update keeps only the date part of the production timestamp.
-    tTransaction.fldTransactionDateTime = wcCarton.ProductionDate.Date
+    tTransaction.fldTransactionDateTime = wcCarton.ProductionDate
     tTransaction.fldTransactionPieces = wcCarton.Pieces
     tTransaction.fldTransactionNetWeight = wcCarton.NetWeight
     tTransaction.fldTransactionStateID = tdData.StateID
@@ -562,6 +571,7 @@ Public Class WmpBoneImport
       ' A missing additional row is created here, so a carton always leaves the update with one.
       tAdditional = New DbPcsTransactionAdditional With {
         .fldTransactionID = tTransaction.fldTransactionID,
+        .CreatedDateTime = Date.Now,
         .ModifiedDateTime = Date.Now,
         .TransactionKillDate = wcCarton.SlaughterDate,
         .fldPalletLocationID = tdData.PalletLocationID
