@@ -127,6 +127,7 @@ Public Class WmpOffalImport
     Dim strSourceFileName As String
     Dim strCompletedPath As String
     Dim strFailedPath As String
+    Dim bReloadData As Boolean
 
     m_plsLogger = pspServiceProvider.GetService(Of IPluginLoggerService)
     Dim strPickUpPath As String = GetParamString(dicParameters, "PickUpPath")
@@ -148,6 +149,10 @@ Public Class WmpOffalImport
           strSourceFileName = Path.GetFileName(strSourceFile)
           m_plsLogger?.LogDebug($"Importing WMP-format carton Excel file ""{strSourceFileName}""")
           Try
+            If bReloadData Then
+              tdData = Await TaskData.LoadAsync(dicParameters, scPcsConnection)
+              bReloadData = False
+            End If
             If Path.GetExtension(strSourceFile).Equals(".csv", StringComparison.OrdinalIgnoreCase) Then
               lsData = Csv.ParseModel(Of WmpOffal)(strSourceFile)
             ElseIf Path.GetExtension(strSourceFile).Equals(".xlsx", StringComparison.OrdinalIgnoreCase) Then
@@ -159,14 +164,16 @@ Public Class WmpOffalImport
             Using stPcsTransaction = scPcsConnection.BeginTransaction
               Await ProcessCartons(strSourceFileName, lsData, tdData, scPcsConnection, stPcsTransaction)
               If bDryRun Then
+                bReloadData = True
                 stPcsTransaction.Rollback()
               Else
-                MoveFileToComplete(strSourceFile, strCompletedPath)
                 stPcsTransaction.Commit()
+                MoveFileToComplete(strSourceFile, strCompletedPath)
               End If
             End Using
             m_plsLogger?.LogInfo($"Successfully imported WMP carton data: ""{strSourceFileName}""")
           Catch ex As Exception
+            bReloadData = True
             If Not bDryRun Then
               MoveFileToFailed(
                   strSourceFile, $"{ex.GetType.Name}: {ex.Message}{vbCrLf}{ex.StackTrace}", strFailedPath)
