@@ -48,6 +48,10 @@ Module modExcel
                 dtData.Columns.Add(wCell.Value.ToString)
             Next
             intFirstRow += 1
+        Else
+            For n As Integer = 0 To intLastColumn
+                dtData.Columns.Add()
+            Next
         End If
 
         For n As Integer = intFirstRow To intLastRow
@@ -140,11 +144,11 @@ Module modExcel
         'Get mapping by the attribute name
         For Each piProperty As PropertyInfo In GetType(T).GetProperties(BindingFlags.Instance Or BindingFlags.Public)
             ' This pass runs second, so an XmlElement name equal to another property's lowercased
-            ' name replaces that entry.
+            ' name leaves that entry in place.
             If piProperty.CanWrite Then
                 Dim attAttribute As XmlElementAttribute
                 attAttribute = TryCast(piProperty.GetCustomAttribute(Of XmlElementAttribute), XmlElementAttribute)
-                If attAttribute IsNot Nothing Then
+                If attAttribute IsNot Nothing AndAlso Not dictData.ContainsKey(attAttribute.ElementName.ToLower) Then
                     dictData(attAttribute.ElementName.ToLower) = piProperty
                 End If
             End If
