@@ -70,7 +70,7 @@ Module modFiles
         'Compare 1 file name set against all files for existing file names that will cause a conflict
         For Each strFileName As String In astrFileNames
             ' One clash anywhere in the set is enough to move every name to the next counter.
-            If astrExistingFiles.Contains(strFileName) Then
+            If astrExistingFiles.Contains(strFileName, StringComparer.OrdinalIgnoreCase) Then
                 Return True
             End If
         Next
