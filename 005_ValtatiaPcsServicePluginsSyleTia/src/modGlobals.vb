@@ -335,7 +335,7 @@ Module modGlobals
                                                 strParam))
             End If
         Else
-            Return New T()
+            Return Nothing
         End If
 
     End Function
