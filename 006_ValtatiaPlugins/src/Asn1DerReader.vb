@@ -101,11 +101,11 @@ Public Class Asn1DerReader
     End Function
 
     Private Function ReadBytes(ByVal intLength As Integer) As Byte()
-        Dim abytResult(intLength - 1) As Byte
-
         If m_intReadPos + intLength > m_abytSource.Length Then
             Throw New IndexOutOfRangeException("Ran out of data reading ASN.1 DER")
         End If
+
+        Dim abytResult(intLength - 1) As Byte
 
         Array.Copy(m_abytSource, m_intReadPos, abytResult, 0, intLength)
         m_intReadPos += intLength
@@ -123,10 +123,20 @@ Public Class Asn1DerReader
         ' Per ASN.1, the first value is special, and combines the
         ' first two values (40 * value1 + value2)
         Dim currentValue As Byte = abytRawValue(currentPosition)
+        Dim firstValue As ULong = 0
+        Do
+            currentValue = abytRawValue(currentPosition)
+            firstValue = (firstValue << 7) Or (currentValue And &H7FUL)
+            currentPosition += 1
+        Loop While currentPosition < abytRawValue.Length AndAlso (currentValue And &H80) <> 0
         ' For example, a first byte of 42 yields arcs 1 and 2. An empty array throws here.
-        sb.Add(Int(currentValue / 40))
-        sb.Add(currentValue Mod 40)
-        currentPosition += 1
+        If firstValue < 80UL Then
+            sb.Add((firstValue \ 40UL).ToString())
+            sb.Add((firstValue Mod 40UL).ToString())
+        Else
+            sb.Add("2")
+            sb.Add((firstValue - 80UL).ToString())
+        End If
 
         While currentPosition < abytRawValue.Length
             currentValue = abytRawValue(currentPosition)
