@@ -76,6 +76,10 @@ Public Class clsAtria
                 End Using
             End Using
 
+            If strSpecieDescriptions Is Nothing OrElse strProductType Is Nothing Then
+                Return strResult
+            End If
+
             strSql = "Select HelmGroupCode FROM HelmGroupCodes WHERE (HelmGroupSpecies Like @HelmGroupSpecies) And (HelmGroupProductType Like @HelmGroupProductType) ORDER BY HelmGroupCode"
             Using sqlCommand As SqlCommand = SqlCommandFactory.Create(strSql, sqlConnection, Nothing)
                 sqlCommand.Parameters.AddWithValue("@HelmGroupSpecies", strSpecieDescriptions)
@@ -540,7 +544,7 @@ Public Class clsAtria
 
     ''' <summary>
     ''' Builds one Item per row with a numeric product code and uploads the batch. Exceptions are
-    ''' logged here and are not passed to the caller's Wait.
+    ''' logged here and passed on to the caller's Wait.
     ''' </summary>
     Private Shared Async Function ProcessingData(ByVal strPcsConnectionString As String, ByVal dsData As DataSet) As Task
         ' This local hides the shared field of the same name.
@@ -628,7 +632,7 @@ Public Class clsAtria
                     For intRowIndex As Integer = 0 To m_intCommodityRows - 1
                         strCommodity &= arrstrCommodity(intRowIndex).Replace(vbCrLf, "").Replace(vbCrLf, "") & vbCrLf
                     Next
-                    strCommodity.TrimEnd({ControlChars.Cr})
+                    strCommodity = strCommodity.TrimEnd({ControlChars.Cr, ControlChars.Lf})
 
                     Dim commodityItemText As New ItemText
                     commodityItemText.Type = TextType.CommodityDescription
@@ -752,7 +756,7 @@ Public Class clsAtria
                         For intRowIndex As Integer = 0 To m_intIngredientRows - 1
                             strIngredients &= arrstrIngredients(intRowIndex).Replace(vbCrLf, "").Replace(vbCrLf, "") & vbCrLf
                         Next
-                        strIngredients.TrimEnd({ControlChars.Cr})
+                        strIngredients = strIngredients.TrimEnd({ControlChars.Cr, ControlChars.Lf})
                         Dim ingredientTextItem As New ItemText
                         ingredientTextItem.Type = TextType.Ingredients
                         ingredientTextItem.Content = strIngredients
@@ -859,7 +863,7 @@ Public Class clsAtria
                                 For intRowIndex As Integer = 0 To m_intCoOlDescriptionRows - 1
                                     strCoOlLines &= arrCoOlDescription(intRowIndex).Replace(vbCrLf, "").Replace(vbCrLf, "") & vbCrLf
                                 Next
-                                strCoOlLines.TrimEnd({ControlChars.Cr})
+                                strCoOlLines = strCoOlLines.TrimEnd({ControlChars.Cr, ControlChars.Lf})
                                 strCoOLDescription = strCoOlLines
                             End If
                             Dim ItextItem As New ItemText
@@ -915,6 +919,7 @@ Public Class clsAtria
 
         Catch ex As Exception
             Log.LogError(ex.ToString())
+            Throw
         End Try
 
     End Function
