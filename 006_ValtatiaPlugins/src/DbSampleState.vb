@@ -80,7 +80,7 @@ Public Class DbSampleState
     ''' </summary>
     Protected Sub New(drReader As SqlClient.SqlDataReader)
         m_gSampleStateID = drReader(0)
-        m_strSampleStateDescription = drReader(1)
+        m_strSampleStateDescription = If(drReader.IsDBNull(1), Nothing, drReader.GetString(1))
     End Sub
 
 #End Region
@@ -98,12 +98,12 @@ Public Class DbSampleState
     ''' </summary>
     Protected Sub SetParamsInsert(scCommand As SqlClient.SqlCommand)
         scCommand.Parameters(0).Value = m_gSampleStateID
-        scCommand.Parameters(1).Value = m_strSampleStateDescription
+        scCommand.Parameters(1).Value = If(m_strSampleStateDescription, CObj(DBNull.Value))
     End Sub
 
     Protected Sub SetParamsUpdate(scCommand As SqlClient.SqlCommand)
         scCommand.Parameters(0).Value = m_gSampleStateID
-        scCommand.Parameters(1).Value = m_strSampleStateDescription
+        scCommand.Parameters(1).Value = If(m_strSampleStateDescription, CObj(DBNull.Value))
     End Sub
 
     Protected Sub SetParamsDelete(scCommand As SqlClient.SqlCommand)
