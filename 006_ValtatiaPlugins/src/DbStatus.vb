@@ -67,10 +67,10 @@ Public Class DbStatus
 
     Protected Sub New(drReader As SqlDataReader)
         ' These ordinals depend on the column order in CreateSelect (StatusID, then
-        ' StatusDescription). Loaded records are neither new nor dirty. CStr fails on a NULL
-        ' description.
+        ' StatusDescription). Loaded records are neither new nor dirty. A NULL description
+        ' loads as Nothing.
         m_gStatusID = CType(drReader(0), System.Guid)
-        m_strStatusDescription = CStr(drReader(1))
+        m_strStatusDescription = CStr(If(drReader.IsDBNull(1), Nothing, drReader(1)))
     End Sub
 
     Protected Sub RaisePropertyChanged(strPropertyName As String)
@@ -81,12 +81,12 @@ Public Class DbStatus
         ' Parameter indexes follow the Add order in CreateInsert and CreateUpdate (StatusID at 0,
         ' description at 1). The SQL text binds them by name.
         scCommand.Parameters(0).Value = m_gStatusID
-        scCommand.Parameters(1).Value = m_strStatusDescription
+        scCommand.Parameters(1).Value = If(CObj(m_strStatusDescription), DBNull.Value)
     End Sub
 
     Protected Sub SetParamsUpdate(scCommand As SqlCommand)
         scCommand.Parameters(0).Value = m_gStatusID
-        scCommand.Parameters(1).Value = m_strStatusDescription
+        scCommand.Parameters(1).Value = If(CObj(m_strStatusDescription), DBNull.Value)
     End Sub
 
     Protected Sub SetParamsDelete(scCommand As SqlCommand)
