@@ -699,22 +699,22 @@ Public Class DbVwLotAssayData
         Dim scInsert As SqlCommand = SqlCommandFactory.Create("INSERT INTO [vw_Lot_Assay_Data] ([Sample Ref], [StockLotNumber], [Tonnes], [BWIP StockCode], " &
                                     "[LIMSDeterminedFGStockCode], [Transaction Date], [LotNumberStatus], [Date Sample Received From LIMS], [ProductionDate], " &
                                     "[ProductionTime], [FC], [Sales Order], [Pline-8 Date Entered], [BFGStockCode], [BaggingLine])" & vbCrLf &
-                                    "VALUES (@Sample Ref, @StockLotNumber, @Tonnes, @BWIP StockCode, @LIMSDeterminedFGStockCode, @Transaction Date, @LotNumberStatus, @Date Sample Received From LIMS, " &
-                                    "@ProductionDate, @ProductionTime, @FC, @Sales Order, @Pline-8 Date Entered, @BFGStockCode, @BaggingLine)", scConnection, stTransaction)
+                                    "VALUES (@Sample_Ref, @StockLotNumber, @Tonnes, @BWIP_StockCode, @LIMSDeterminedFGStockCode, @Transaction_Date, @LotNumberStatus, @Date_Sample_Received_From_LIMS, " &
+                                    "@ProductionDate, @ProductionTime, @FC, @Sales_Order, @Pline_8_Date_Entered, @BFGStockCode, @BaggingLine)", scConnection, stTransaction)
 
-        scInsert.Parameters.Add("@Sample Ref", SqlDbType.NVarChar)
+        scInsert.Parameters.Add("@Sample_Ref", SqlDbType.NVarChar)
         scInsert.Parameters.Add("@StockLotNumber", SqlDbType.NVarChar)
         scInsert.Parameters.Add("@Tonnes", SqlDbType.Decimal)
-        scInsert.Parameters.Add("@BWIP StockCode", SqlDbType.NVarChar)
+        scInsert.Parameters.Add("@BWIP_StockCode", SqlDbType.NVarChar)
         scInsert.Parameters.Add("@LIMSDeterminedFGStockCode", SqlDbType.NVarChar)
-        scInsert.Parameters.Add("@Transaction Date", SqlDbType.Date)
+        scInsert.Parameters.Add("@Transaction_Date", SqlDbType.Date)
         scInsert.Parameters.Add("@LotNumberStatus", SqlDbType.NVarChar)
-        scInsert.Parameters.Add("@Date Sample Received From LIMS", SqlDbType.Date)
+        scInsert.Parameters.Add("@Date_Sample_Received_From_LIMS", SqlDbType.Date)
         scInsert.Parameters.Add("@ProductionDate", SqlDbType.Date)
         scInsert.Parameters.Add("@ProductionTime", SqlDbType.Time)
         scInsert.Parameters.Add("@FC", SqlDbType.Decimal)
-        scInsert.Parameters.Add("@Sales Order", SqlDbType.NVarChar)
-        scInsert.Parameters.Add("@Pline-8 Date Entered", SqlDbType.Date)
+        scInsert.Parameters.Add("@Sales_Order", SqlDbType.NVarChar)
+        scInsert.Parameters.Add("@Pline_8_Date_Entered", SqlDbType.Date)
         scInsert.Parameters.Add("@BFGStockCode", SqlDbType.NVarChar)
         scInsert.Parameters.Add("@BaggingLine", SqlDbType.NVarChar)
 
