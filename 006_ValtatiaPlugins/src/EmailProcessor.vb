@@ -302,6 +302,7 @@ Public NotInheritable Class EmailProcessor
             Throw New ApplicationException("No token found in key store. Please authorize first.")
         End If
         Await GetMailSender(settings, api, keyStore, smtpUser, smtpPass).SendMailAsync(message, False, Nothing)
+        Return Task.FromResult(True)
     End Function
 
     Public Shared Async Function SendDraftAsync(connectionString As String, message As MailMessage, Optional smtpUser As String = Nothing, Optional smtpPass As String = Nothing, Optional settings As SettingsContainer = Nothing, Optional keyStore As OAuth2KeyStore = Nothing) As Task(Of Task)
@@ -313,6 +314,7 @@ Public NotInheritable Class EmailProcessor
             Throw New ApplicationException("No token found in key store. Please authorize first.")
         End If
         Await GetMailSender(settings, api, keyStore, smtpUser, smtpPass).SendMailAsync(message, True, Nothing)
+        Return Task.FromResult(True)
     End Function
 
 End Class
