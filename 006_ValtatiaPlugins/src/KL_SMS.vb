@@ -83,7 +83,7 @@ Public Class clsSMSAutoCompanyTemplateCreationTask
                 ElseIf kvpParam.Key.Equals("FromLastXOrders", StringComparison.OrdinalIgnoreCase) Then
                     Me.FromLastXOrders = clsGeneralMethods.ParseInteger(kvpParam.Value, 10)
                 ElseIf kvpParam.Key.Equals("DefaultOrderedQty", StringComparison.OrdinalIgnoreCase) Then
-                    Me.DefaultOrderedQty = clsGeneralMethods.ParseInteger(kvpParam.Value, 1)
+                    Me.DefaultOrderedQty = clsGeneralMethods.ParseInteger(kvpParam.Value, 0)
                 ElseIf kvpParam.Key.Equals("ExcludePLUCodes", StringComparison.OrdinalIgnoreCase) Then
                     Me.ExcludePLUCodes = kvpParam.Value
                 End If
