@@ -46,10 +46,10 @@ Namespace PlantControlSystem
 
                     dbConn.Open()
 
-                    ' The stamp is day, month, two-digit year and seconds, with no hour or minute.
-                    ' Two runs on the same day at the same second of a minute get the same file
+                    ' The stamp is day, month, two-digit year, hour, minute and seconds.
+                    ' Only two runs within the same second get the same file
                     ' name.
-                    clsPCSDataIntegrity.CreateExcelReport(dbConn, "PCS_Data_Integrity_" & Now.ToString("ddMMyyss") & ".xlsx")
+                    clsPCSDataIntegrity.CreateExcelReport(dbConn, "PCS_Data_Integrity_" & Now.ToString("ddMMyyHHmmss") & ".xlsx")
 
                     dbConn.Close()
                 End Using
