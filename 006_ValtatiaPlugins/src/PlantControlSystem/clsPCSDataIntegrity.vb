@@ -58,8 +58,9 @@ Namespace PlantControlSystem
             strFullPath = IO.Path.Combine(strFullPath, strFileName)
 
             ' This collapses the doubled separator when StartupPath already ends in "\": "C:\" +
-            ' "\" + "r.xlsx" gives "C:\r.xlsx".
-            strFullPath = strFullPath.Replace("\\", "\")
+            ' "\" + "r.xlsx" gives "C:\r.xlsx". The first two characters are kept as they are, so
+            ' the leading "\\" of a network share path stays.
+            strFullPath = strFullPath.Substring(0, 2) & strFullPath.Substring(2).Replace("\\", "\")
 
             Try
                 Dim wbWorkbook As New Workbook(CType(6, WorkbookFormat))
