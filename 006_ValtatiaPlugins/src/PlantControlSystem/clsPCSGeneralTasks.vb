@@ -18,8 +18,8 @@ Namespace PlantControlSystem
             m_strConnectionString_SMS = strSMSConnection
             m_dicParameters = dicParameters
             ServicePointManager.SecurityProtocol = ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls12
-            Log.LogDebug("clsPCSGeneralTasks - PCS Connection: " & m_strConnectionString_PCS)
-            Log.LogDebug("clsPCSGeneralTasks - SMS Connection: " & m_strConnectionString_SMS)
+            Log.LogDebug("clsPCSGeneralTasks - PCS Connection set: " & (Not String.IsNullOrEmpty(m_strConnectionString_PCS)).ToString())
+            Log.LogDebug("clsPCSGeneralTasks - SMS Connection set: " & (Not String.IsNullOrEmpty(m_strConnectionString_SMS)).ToString())
         End Sub
 
         Public Function GenerateProductLevelReportExcel(blnIncludeDateColumns As Boolean, strSQLExtraFilter As String, Optional lstStorageLocations As List(Of String) = Nothing) As Byte()
@@ -328,12 +328,12 @@ Namespace PlantControlSystem
                             wcCellData.Value = strValue
                         Case "fldProductValue", "fldProductPrice"
                             Dim decValue As Decimal = 0D
-                            Decimal.TryParse(strValue, NumberStyles.Any, CultureInfo.InvariantCulture, decValue)
+                            Decimal.TryParse(strValue, NumberStyles.Any, CultureInfo.CurrentCulture, decValue)
                             wcCellData.Value = decValue
                             wcCellData.CellFormat.FormatString = "0.00"
                         Case "Total Wgt"
                             Dim dcTotalWgt As Decimal = 0D
-                            Decimal.TryParse(strValue, NumberStyles.Any, CultureInfo.InvariantCulture, dcTotalWgt)
+                            Decimal.TryParse(strValue, NumberStyles.Any, CultureInfo.CurrentCulture, dcTotalWgt)
                             wcCellData.Value = dcTotalWgt
                             wcCellData.CellFormat.FormatString = "0.000"
                             wcCellData.CellFormat.Font.Bold = ExcelDefaultableBoolean.True
