@@ -42,8 +42,9 @@ Namespace PlantControlSystem
 
         End Function
         ''' <summary>
-        ''' Returns Guid.Empty when no row matches or when an error is logged, and decQty then keeps
-        ''' the value the caller passed in. The product code is used as a LIKE pattern, so % and _
+        ''' Returns Guid.Empty when no row matches, and decQty then keeps the value the caller
+        ''' passed in. Errors are logged and rethrown as ApplicationException with the original as
+        ''' the inner exception. The product code is used as a LIKE pattern, so % and _
         ''' in it act as wildcards. If several lines match, the values of the last row read are
         ''' returned.
         ''' </summary>
@@ -75,6 +76,7 @@ Namespace PlantControlSystem
 
             Catch exp As Exception
                 Log.LogError(exp.ToString)
+                Throw New ApplicationException("clsPCSOrderDetail.GetID: Error reading record from table ""OrderDetail"": " & exp.Message, exp)
             End Try
 
         End Function
