@@ -19,7 +19,7 @@ Public Class clsPCSPRODUCTTYPE
 
             Dim dsPRODUCTTYPE As DataSet
 
-            Using cmdPRODUCTTYPE As SqlCommand = SqlCommandFactory.Create("SELECT [fldfldProductTypeID], [fldProductTypeDescription], [fldProductTypeActive], " &
+            Using cmdPRODUCTTYPE As SqlCommand = SqlCommandFactory.Create("SELECT [fldProductTypeID], [fldProductTypeDescription], [fldProductTypeActive], " &
                                                 "[fldProductTypeOrder] FROM [PRODUCTTYPE]", scConnection, Nothing)
 
                 Using daPRODUCTTYPE As New SqlDataAdapter(cmdPRODUCTTYPE)
