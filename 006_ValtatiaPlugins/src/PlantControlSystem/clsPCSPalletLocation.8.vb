@@ -524,11 +524,12 @@ Namespace PlantControlSystem
 
       Using sqlComm As SqlCommand = SqlCommandFactory.Create(strSQL, SqlConnection, Nothing)
         sqlComm.Parameters.AddWithValue("@fldPalletLocationID", lngLocationID)
-        Dim rdr As SqlDataReader = sqlComm.ExecuteReader()
-        While rdr.Read()
-          strLocation = rdr.Item(0)
-        End While
-        rdr.Close()
+        Using rdr As SqlDataReader = sqlComm.ExecuteReader()
+          While rdr.Read()
+            strLocation = rdr.Item(0)
+          End While
+          rdr.Close()
+        End Using
       End Using
 
       Return strLocation
