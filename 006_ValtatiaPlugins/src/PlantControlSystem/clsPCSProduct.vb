@@ -34,7 +34,7 @@ Public Class clsPCSProduct
                 SMS_Connection.Close()
             End Using
         Catch ex As Exception
-
+            Log.LogError("PCSSMSSync: " & ex.ToString)
         End Try
     End Function
 
