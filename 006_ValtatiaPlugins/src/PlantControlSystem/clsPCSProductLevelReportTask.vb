@@ -77,7 +77,7 @@ Public Class clsPCSProductLevelReportTask
             ' without any log entry.
             If excelBytes IsNot Nothing Then
                 Dim fileName As String = taskParams.ReportFileName
-                fileName = If(fileName, "Fresh")
+                fileName = If(String.IsNullOrEmpty(fileName), "Fresh", fileName)
                 Dim ts As String = "_"
                 ' The local-time stamp has a resolution of one second, so two runs within the same
                 ' second produce the same name and the second overwrites the first file.
@@ -99,7 +99,7 @@ Public Class clsPCSProductLevelReportTask
                 ' The whole comma-separated string goes to a single Add call. An empty value
                 ' throws here, so the outer Catch logs it and no mail is sent.
                 msg.To.Add(taskParams.MailSendTo)
-                msg.Subject = If(taskParams.MailSubject, "PCS Product Level Report")
+                msg.Subject = If(String.IsNullOrEmpty(taskParams.MailSubject), "PCS Product Level Report", taskParams.MailSubject)
                 msg.Body = "Please find attached automated report """ & fileName2 & """ generated from PCS Service"
                 msg.IsBodyHtml = False
                 msg.Attachments.Add(New Attachment(New MemoryStream(excelBytes), fileName2, "application/vnd.ms-excel"))
