@@ -23,7 +23,7 @@ Public Class clsPCSProductRetailSpecial
 
         ' Comparing against noon of the given day means the time of day in dtDate has no effect on
         ' which dated specials match.
-        Dim dtDateQuery As DateTime = CDate(Format(dtDate, "dd/MM/yyyy 12:00:00"))
+        Dim dtDateQuery As DateTime = dtDate.Date.AddHours(12)
 
         Dim dsSpecialRetail As DataSet
 
