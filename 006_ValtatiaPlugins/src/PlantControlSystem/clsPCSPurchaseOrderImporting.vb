@@ -125,6 +125,7 @@ Namespace PlantControlSystem
                         objTransaction.Rollback()
                     Catch objError2 As Exception
                     End Try
+                    Throw
                 End Try
 
             Catch ex As Exception
