@@ -114,7 +114,7 @@ Public Class clsPCSSpecie
         Try
 
             Using sqlCmd As SqlCommand = SqlCommandFactory.Create("SET IDENTITY_INSERT [Specie] ON;" &
-                                " INSERT INTO [Specie] ([fldSpecieID], [fldSpecieDescription], [fldSpecieActive]) " &
+                                " INSERT INTO [Specie] ([fldSpecieCode], [fldSpecieDescription], [fldSpecieActive]) " &
                                 "VALUES (@fldSpecieID, @fldSpecieDescription, @fldSpecieActive)" &
                                 " SET IDENTITY_INSERT [Specie] OFF;", scConnection, Nothing)
                 With sqlCmd.Parameters
