@@ -148,7 +148,10 @@ Public Class clsPCSStocktake
                                 lngBatchNumber = Right(dtsTables.Tables(0).Rows(intIndex).Item("fldStockTakeProductBarCode"), 8)
                                 strBarcode = lngBarcode
                                 lngStockTakeEAN = lngBarcode
+                                blnResult = False
                                 dstProduct = clsPCSProduct.GetDataSetLike(xscPCSConnection, New SqlParameter("@fldProductEANBarcode", lngBarcode))
+                                If dstProduct.Tables(0).Rows.Count > 0 Then
+                                blnResult = True
                                 strGrade = dstProduct.Tables(0).Rows(0).Item("fldProductGrade")
                                 strProdCode = dstProduct.Tables(0).Rows(0).Item("fldProductCode")
                                 strDescription = dstProduct.Tables(0).Rows(0).Item("fldProductDescription")
@@ -163,6 +166,7 @@ Public Class clsPCSStocktake
                                     ' stored barcode. Nothing here catches a parse failure, so it
                                     ' reaches the outer handler.
                                     dcmWeight = clsPCSStocktake.GetProductWeightByEAN128(dtsTables.Tables(0).Rows(intIndex).Item("fldStockTakeProductBarCode"))
+                                End If
                                 End If
                                 dstProduct.Clear()
                             End If
@@ -184,8 +188,10 @@ Public Class clsPCSStocktake
                                 lngBatchNumber = Right(dtsTables.Tables(0).Rows(intIndex).Item("fldStockTakeProductBarCode"), 8)
                                 strBarcode = lngBarcode
                                 lngStockTakeEAN = lngBarcode
+                                blnResult = False
                                 dstProduct = clsPCSProduct.GetDataSetLike(xscPCSConnection, New SqlParameter("@fldProductEANBarcode", lngBarcode))
                                 If dstProduct.Tables(0).Rows.Count > 0 Then
+                                    blnResult = True
                                     strGrade = dstProduct.Tables(0).Rows(0).Item("fldProductGrade")
                                     strProdCode = dstProduct.Tables(0).Rows(0).Item("fldProductCode")
                                     strDescription = dstProduct.Tables(0).Rows(0).Item("fldProductDescription")
@@ -363,13 +369,16 @@ Public Class clsPCSStocktake
 
 
             Next
+            LoadProductDetails = True
         Catch ex As Exception
             Log.LogError(ex.ToString)
         Finally
             ' Runs on success and after a logged error alike, so an opened connection is released
             ' either way.
-            xscPCSConnection.Close()
-            xscPCSConnection.Dispose()
+            If xscPCSConnection IsNot Nothing Then
+                xscPCSConnection.Close()
+                xscPCSConnection.Dispose()
+            End If
         End Try
 
     End Function
