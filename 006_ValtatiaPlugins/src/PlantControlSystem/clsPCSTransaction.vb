@@ -117,7 +117,7 @@ Public Class clsPCSTransaction
             End Using
 
         Catch ex As Exception
-
+            Log.LogError("SetStockQtyZero: " & ex.ToString)
         End Try
 
 
