@@ -191,9 +191,9 @@ Public Class clsPcsSupplier
             Using sqlCmd As SqlCommand = SqlCommandFactory.Create( _
                                              "UPDATE [Supplier] " & _
                                              "SET " & String.Join(", ", setParts.ToArray()) & " " & _
-                                             "WHERE [fldSupplierCode] = @fldSupplierCode", _
+                                             "WHERE [fldSupplierCode] = @keySupplierCode", _
                                              scConnection, Nothing)
-                sqlCmd.Parameters.Add("@fldSupplierCode", SqlDbType.NVarChar).Value = strfldSupplierCode
+                sqlCmd.Parameters.Add("@keySupplierCode", SqlDbType.NVarChar).Value = strfldSupplierCode
                 ' A SqlParameter can belong to only one command's collection, so the supplied
                 ' parameters must not already be attached to another command.
                 sqlCmd.Parameters.AddRange(aspParams)
