@@ -42,11 +42,14 @@ Namespace PlantControlSystem
             ' ExecuteReader requires cnn to be open already.
             DataReader = sqlCmd.ExecuteReader
 
-            While DataReader.Read
-                boolReturn = True
-            End While
-
-            DataReader.Close()
+            Try
+                While DataReader.Read
+                    boolReturn = True
+                End While
+            Finally
+                DataReader.Close()
+                sqlCmd.Dispose()
+            End Try
 
             Return boolReturn
         End Function
