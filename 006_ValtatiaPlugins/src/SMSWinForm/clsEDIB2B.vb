@@ -530,6 +530,21 @@ Public Class clsEDIB2B
                                     objOrderDetail.LayerPerPallet,
                                     objOrderDetail.ConsumerUnit)
                         Else
+                            ' On a change PO an existing line for the product is updated, or removed
+                            ' when marked Deleted, instead of being inserted again.
+                            Dim blnLineExisting As Boolean = False
+                            If objEDIB2BOrder.EDIPOStatus = EDIB2BOrderState.ChangePO AndAlso clsSMSOrdersDetails.CheckOrderLineExisting(sqlConnSMS, intOrderID, intProductID) > 0 Then
+                                blnLineExisting = True
+                                If objOrderDetail.LineStage = EDIB2BOrderDetailState.Deleted Then
+                                    clsSMSOrdersDetails.DeleteOrderDetail(sqlConnSMS, intOrderID, intProductID)
+                                Else
+                                    clsSMSOrdersDetails.Update(sqlConnSMS, intOrderID, intProductID,
+                                                               New SqlClient.SqlParameter("@ItemUnitPrice", decOrderItemPrice),
+                                                               New SqlClient.SqlParameter("@ItemQuantity", objOrderDetail.Quantity),
+                                                               New SqlClient.SqlParameter("@ItemQuantityOriginal", objOrderDetail.Quantity))
+                                End If
+                            End If
+                            If Not blnLineExisting Then
                             'Insert into SMS order detail table
                             clsSMSOrdersDetails.InsertOrderDetail(sqlConnSMS, intOrderID, intProductID,
                                     strUOM, decOrderItemPrice, decQuantityOrder, 0, False, "",
@@ -545,6 +560,7 @@ Public Class clsEDIB2B
                                     objOrderDetail.UnitPerLayer,
                                     objOrderDetail.LayerPerPallet,
                                     objOrderDetail.ConsumerUnit)
+                            End If
                         End If
                     End If
                 Next
@@ -1347,7 +1363,7 @@ Public Class clsEDIB2B
             ' EDIBuyerName.Costco gets no despatch advice, although the ASN record was already
             ' written above.
             Return ""
-        ElseIf objEDIBuyer = EDIBuyerName.Coles Then
+        ElseIf objEDIBuyer = EDIBuyerName.Coles OrElse objEDIBuyer = EDIBuyerName.Unknown Then
             strGeneratedEDIContent = "UNB+UNOA:3+" & strSenderEDIAddress & ":ZZ+" & strReceiverEDIAddress & ":ZZ+" & dtmMessageDate.ToString("ddMMyy:HHmm") & "+" & strInterchangeRef & "++++1'"
 
             strGeneratedEDIContent += vbCrLf & "UNH+" & strClientMessageRef & "+DESADV:D:01B:UN:EAN007'"
@@ -1437,7 +1453,7 @@ Public Class clsEDIB2B
                             strCTN_Pallet += vbCrLf & "GIN+AW+00" & strGTIN18 & "'"
                             strCTN_Pallet += vbCrLf & "LIN+1++" & strGTIN14 & ":SRV'" 'Item details
                             strCTN_Pallet += vbCrLf & "QTY+12:" & intCarton.ToString("F0") & "'"
-                        ElseIf objEDIBuyer = EDIBuyerName.Coles Then
+                        ElseIf objEDIBuyer = EDIBuyerName.Coles OrElse objEDIBuyer = EDIBuyerName.Unknown Then
                             'Repeating group 0102
                             ctrCTN = ctrCTN + 1
 
@@ -1807,7 +1823,7 @@ Public Class clsEDIB2B
             Dim strProductPLUCode = CStr(dr("ProductPLUCode"))
             ' Apostrophes end a segment, so they are removed here; commas are replaced by spaces
             ' where the description is written.
-            Dim strProductName = dr("ProductDescription").ToString().Replace("'", "")
+            Dim strProductName = dr("ProductDescription").ToString().Replace("'", "").Replace("?", "??").Replace("+", "?+").Replace(":", "?:")
             Dim intItemQuantity = CDec(dr("OrderItemQuantity"))
             Dim decItemWeight = CDec(dr("OrderItemWeight"))
             Dim decUnitPrice = CDec(dr("ItemUnitPrice"))
