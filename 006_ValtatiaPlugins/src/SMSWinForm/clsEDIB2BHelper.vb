@@ -43,11 +43,14 @@ Namespace SMSWinForm
 
         Dim byteArray As Byte() = Encoding.ASCII.GetBytes(userName & ":" & password)
 
-        Dim request As New HttpRequestMessage(HttpMethod.Post, requestUri)
-        request.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(byteArray))
+        Using request As New HttpRequestMessage(HttpMethod.Post, requestUri)
+          request.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(byteArray))
 
-        Dim client As New HttpClient()
-        Dim response As HttpResponseMessage = client.SendAsync(request).GetAwaiter().GetResult()
+          Using client As New HttpClient()
+            Using response As HttpResponseMessage = client.SendAsync(request).GetAwaiter().GetResult()
+            End Using
+          End Using
+        End Using
 
       Catch hEx As HttpRequestException
         Log.LogError("CallRenvariaCostcoScript HttpRequestException Error:" + hEx.InnerException.Message)
@@ -208,7 +211,13 @@ Namespace SMSWinForm
 
           If strError.Trim.Length = 0 Then
             For Each strRemoteDownloadSubFolder As String In objFolderList
-              Dim objFiles As String() = objSFTP.GetFiles(strRemoteDownloadSubFolder)
+              Dim objFiles As String()
+              Try
+                objFiles = objSFTP.GetFiles(strRemoteDownloadSubFolder)
+              Catch ex As IOException
+                Log.LogError("List Folder Error!" & vbCrLf & ex.Message)
+                Continue For
+              End Try
               For Each strFileName As String In objFiles
                 Dim strRemoteFilePath As String = Path.Combine(strRemoteDownloadSubFolder, strFileName)
                 Dim strLocalFilePath As String = Path.Combine(strLocalDownloadFolder, strFileName)
@@ -216,6 +225,10 @@ Namespace SMSWinForm
                 strError = objSFTP.DownloadFile(strRemoteFilePath, strLocalFilePath)
                 If strError.Trim.Length = 0 Then
                   strError = objSFTP.DeleteFile(strRemoteFilePath)
+                  If strError.Trim.Length > 0 Then
+                    Log.LogError("Delete File Error!" & vbCrLf & strError)
+                    File.Delete(strLocalFilePath)
+                  End If
                 Else
                   Log.LogError("Download File Error!" & vbCrLf & strError)
                 End If
