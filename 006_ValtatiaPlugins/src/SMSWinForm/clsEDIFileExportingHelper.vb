@@ -337,7 +337,7 @@ Namespace SMSWinForm
                                         ' or non-numeric text gives a due date one day after
                                         ' export. The date counts from Now, not from the checkout
                                         ' date.
-                                        If Not String.IsNullOrEmpty(drwOrder.Item("CompanyCreditDays")) Then
+                                        If Not drwOrder.IsNull("CompanyCreditDays") AndAlso Not String.IsNullOrEmpty(drwOrder.Item("CompanyCreditDays")) Then
                                             Dim strCreditDays As String = Trim(Replace(LCase(drwOrder.Item("CompanyCreditDays")), "days", "", 1, -1, vbTextCompare))
                                             If IsNumeric(strCreditDays) Then
                                                 dtmDUEDATE = Now.AddDays(CInt(strCreditDays))
@@ -482,6 +482,9 @@ Namespace SMSWinForm
                                             Dim dblTAXRATE As Double = dblDefaultSaleTax * 100
 
                                             Dim decLINETOTAL_TAX As Decimal
+                                            If drwOrderDetails.Item("ProductTax") Then
+                                                decLINETOTAL_TAX = decLINETOTAL_INCTAX - clsAccountingFunctions.RoundCommon((drwOrderDetails.Item("ItemUnitPrice") * decQUANTITY), intAccountingDigits)
+                                            End If
                                             decLINETOTAL_TAX = Math.Round(decLINETOTAL_TAX, 2)
                                             decLINETOTAL_INCTAX = Math.Round(decLINETOTAL_INCTAX, 2)
 
