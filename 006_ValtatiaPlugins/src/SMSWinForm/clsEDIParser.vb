@@ -249,7 +249,7 @@ Public Class clsEDIParser
                     ' This joins the two notes with "; " and drops the separator when the supplier
                     ' note is empty. "" and "Leave at door" give "; Leave at door", which becomes
                     ' "Leave at door". Two empty notes give "; ", which becomes "".
-                    notes = notes.TrimStart(";").TrimEnd(";").Trim()
+                    notes = notes.Trim().TrimStart(";").TrimEnd(";").Trim()
                     orderDetail.Notes = notes
                     objOrder.OrderDetails.Add(orderDetail)
                 Next
@@ -579,7 +579,7 @@ Public Class clsEDIParser
 
                         If Not arrItems.Contains(orderDetail.CustomerCodeCode) Then
                             objOrder.OrderDetails.Add(orderDetail)
-                            arrItems.Add(orderDetail.ItemCode)
+                            arrItems.Add(orderDetail.CustomerCodeCode)
                         End If
                     End If
                 Next
