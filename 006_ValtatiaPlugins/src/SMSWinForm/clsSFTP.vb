@@ -63,8 +63,16 @@ Namespace SMSWinForm
 
             Dim handle As String
             handle = m_sftp.OpenDir(strDirectory)
+            If (handle Is Nothing) Then
+                Throw New IOException(m_sftp.LastErrorText)
+            End If
             Dim dirListing As Chilkat.SFtpDir
             dirListing = m_sftp.ReadDir(handle)
+            If (dirListing Is Nothing) Then
+                Dim strError As String = m_sftp.LastErrorText
+                m_sftp.CloseHandle(handle)
+                Throw New IOException(strError)
+            End If
 
             If (dirListing IsNot Nothing) Then
                 Dim i As Integer
@@ -105,7 +113,9 @@ Namespace SMSWinForm
             Dim DeleteRemoteFiles As Boolean = True
 
 
-            m_sftp.SyncTreeDownload(strRemoteDirectory, strLocalDirectory, LevelsToRecurse, DeleteRemoteFiles)
+            If (m_sftp.SyncTreeDownload(strRemoteDirectory, strLocalDirectory, LevelsToRecurse, DeleteRemoteFiles) = False) Then
+                Throw New IOException(m_sftp.LastErrorText)
+            End If
 
             Return files.ToArray()
         End Function
