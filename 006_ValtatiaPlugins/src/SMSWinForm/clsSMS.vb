@@ -40,15 +40,17 @@ Public Class clsSMSCompanyAccount
         Using cmd1 As SqlCommand = SqlCommandFactory.Create( _
                     "SELECT CompanyID " & _
                     "FROM CompanyAccount " & _
-                    "WHERE (CompanyAccountName LIKE @CompanyAccountName)", SqlConnection, Nothing)
+                    "WHERE (CompanyAccountName LIKE @CompanyAccountName) " & _
+                    "ORDER BY CASE WHEN CompanyAccountName = @DCNumber THEN 1 ELSE 0 END", SqlConnection, Nothing)
 
             ' Prefix match: "12" finds "12", "123" and "12AB". Any % or _ inside strDCNumber also
             ' acts as a LIKE wildcard.
             cmd1.Parameters.AddWithValue("@CompanyAccountName", strDCNumber & "%")
+            cmd1.Parameters.AddWithValue("@DCNumber", strDCNumber)
             Using dr As SqlDataReader = cmd1.ExecuteReader()
                 While dr.Read()
-                    ' With several prefix matches the last row read wins, and with no ORDER BY
-                    ' which row that is can vary.
+                    ' The last row read wins. An exact name match is sorted last, so it wins over
+                    ' the other prefix matches.
                     intCompanyAccountID = dr(0)
                 End While
                 dr.Close()
