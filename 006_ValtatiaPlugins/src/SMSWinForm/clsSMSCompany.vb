@@ -316,15 +316,16 @@ Public Class clsSMSCompany
                 .Parameters.AddWithValue("@VendorNo", strDCNumber)
             End With
 
-            Dim objSQLDR As SqlClient.SqlDataReader = sqlc.ExecuteReader
-            Do While objSQLDR.Read()
-                If Not objSQLDR(0) Is DBNull.Value Then
-                    intID = objSQLDR("CompanyID")
-                    strCompanyName = objSQLDR("CompanyName")
-                    strGroupName = objSQLDR("GroupName")
-                End If
-            Loop
-            objSQLDR.Close()
+            Using objSQLDR As SqlClient.SqlDataReader = sqlc.ExecuteReader
+                Do While objSQLDR.Read()
+                    If Not objSQLDR(0) Is DBNull.Value Then
+                        intID = objSQLDR("CompanyID")
+                        strCompanyName = objSQLDR("CompanyName") & ""
+                        strGroupName = objSQLDR("GroupName") & ""
+                    End If
+                Loop
+                objSQLDR.Close()
+            End Using
         End Using
         Return intID
     End Function
@@ -442,7 +443,7 @@ Public Class clsSMSCompany
                     .Parameters.AddWithValue("@ExceptionActive", True)
                 End With
 
-                Dim objSQLDR As SqlClient.SqlDataReader = sqlc.ExecuteReader
+                Using objSQLDR As SqlClient.SqlDataReader = sqlc.ExecuteReader
                 ' Several active rows for the same company and product are not combined. Each row
                 ' overwrites the fields, so the last row read decides, and a NULL column in that
                 ' row keeps the value from an earlier row.
@@ -453,6 +454,7 @@ Public Class clsSMSCompany
                     If objSQLDR.Item("ExceptionPrice") IsNot DBNull.Value Then decExceptionPrice = objSQLDR.Item("ExceptionPrice")
                 Loop
                 objSQLDR.Close()
+                End Using
             End Using
             If blnDateRequired Then
                 ' The window is inclusive and is compared with Date.Now, time of day included, so
@@ -466,7 +468,7 @@ Public Class clsSMSCompany
                 decPrice = decExceptionPrice
             End If
         Catch ex As Exception
-
+            Throw New ApplicationException("clsSMSCompany.GetCompanyProductException: Error selecting record from table ""ProductException"": " & ex.Message, ex)
         End Try
         Return decPrice
     End Function
@@ -1123,7 +1125,7 @@ Public Class clsSMSCompany
                 End Using
             End Using
         Catch ex As Exception
-
+            Throw New ApplicationException("clsSMSCompany.GetCompanyType: Error selecting record from table ""Company"": " & ex.Message, ex)
         End Try
 
 
