@@ -18,7 +18,7 @@ Namespace SMSWinForm
                                                 "SELECT CountryID FROM [Country]" &
                                                 " WHERE (CountryName = @CountryName) ", sqlConn, Nothing)
                 sqlCmd.Parameters.AddWithValue("@CountryName", strCountryName).Value = strCountryName
-                Dim dr As SqlDataReader = sqlCmd.ExecuteReader
+                Using dr As SqlDataReader = sqlCmd.ExecuteReader
                 ' If several rows share the name, the last row read wins.
                 While dr.Read
                     GetID = dr.Item(0)
@@ -26,6 +26,7 @@ Namespace SMSWinForm
                 ' The reader must be closed before Insert runs another command on this connection.
                 ' Without MARS, a second command fails while a reader is still open.
                 dr.Close()
+                End Using
                 ' force insert
                 If GetID = System.Guid.Empty And blnForceInsert Then
                     ' Countries created by this lookup are always stored with CountryIsActive set
