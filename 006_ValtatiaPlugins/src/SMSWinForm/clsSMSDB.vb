@@ -20,6 +20,7 @@ Public Class clsSMSDB
                 End Using
             End Using
         Catch ex As Exception
+            Throw
         End Try
 
         Return objValue
