@@ -287,7 +287,7 @@ Public Class clsSMSDBHelpers
 
                             If strProductTypeAbbreviation.Length > 0 AndAlso dtProductTypeAbbreviation.Rows.Count > 0 Then
 
-                                drFoundAbbreviation = dtProductTypeAbbreviation.Select("AbbreviatedString = '" & strProductTypeAbbreviation & "'")
+                                drFoundAbbreviation = dtProductTypeAbbreviation.Select("AbbreviatedString = '" & strProductTypeAbbreviation.Replace("'", "''") & "'")
 
                                 ' The first matching abbreviation supplies the order unit. With no
                                 ' match the unit stays "EACH".
@@ -303,7 +303,7 @@ Public Class clsSMSDBHelpers
                             ' the product just inserted instead of inserting it twice.
                             ' DataTable.Select ignores letter case by default, so codes that
                             ' differ only in case are treated as the same product.
-                            drRowFound = dtProduct.Select("ProductPLUCode = '" & strProductCode & "'")
+                            drRowFound = dtProduct.Select("ProductPLUCode = '" & strProductCode.Replace("'", "''") & "'")
 
                             ' New products take zero for every price level and the default IDs
                             ' resolved before the loop.
@@ -674,7 +674,7 @@ Public Class clsSMSDBHelpers
 
                         ' Detail lines are filtered by OrderID from the whole details table. An
                         ' order with no matching lines is still passed on with an empty line list.
-                        For Each orderDetailRow As DataRow In dtOrderDetails.[Select]("OrderID='" & order.OrderID & "'")
+                        For Each orderDetailRow As DataRow In dtOrderDetails.[Select]("OrderID='" & order.OrderID.Replace("'", "''") & "'")
                             Dim orderLine As New OrderLine
                             ' LineNo must already hold a boxed Integer. DirectCast does not
                             ' convert, so a Long, Decimal, string or DBNull value throws and the
