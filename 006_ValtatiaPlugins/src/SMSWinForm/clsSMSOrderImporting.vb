@@ -41,6 +41,8 @@ Public Class clsSMSOrderImporting
 				SQLConnection.Close()
 			End Using
 		Catch ex As Exception
+			Log.LogError(ex.ToString)
+			Throw
 
 		End Try
 		Return intNoOfRows
@@ -223,6 +225,8 @@ Public Class clsSMSOrderImporting
 			For Each objOrderLine In objOrder.OrderLines
 				Dim strCustomerCodeCode As String = objOrderLine.CustomerCodeCode
 				Dim strItemCode As String = objOrderLine.ItemCode
+				If strItemCode Is Nothing Then strItemCode = ""
+				If strCustomerCodeCode Is Nothing Then strCustomerCodeCode = ""
 				Dim strDescription As String = objOrderLine.Notes
 				If strDescription Is Nothing Then strDescription = ""
 				Dim strUOM As String = objOrderLine.UOM
@@ -382,6 +386,7 @@ Public Class clsSMSOrderImporting
 				Catch ex2 As Exception
 
 				End Try
+				Throw
 			End Try
 		Catch ex As Exception
 			Throw ex
@@ -561,7 +566,7 @@ Public Class clsSMSOrderImporting
 				End If
 			End If
 
-			If Not objOrder.InvoiceNo.Trim.Length = 0 Then
+			If Not String.IsNullOrEmpty(objOrder.InvoiceNo) AndAlso Not objOrder.InvoiceNo.Trim.Length = 0 Then
 				'We will restrict to import order if we invoice number is already available in the database...in order to avoid duplicated order.
 				Dim blnOrderSupplyOnly As Boolean = False
 				Dim decOrderBalance As Decimal = 0.0
@@ -584,7 +589,7 @@ Public Class clsSMSOrderImporting
 				End If
 			End If
 
-			If blnCheckOrderNoExisting Then
+			If blnCheckOrderNoExisting And Not (blnUpdateOrder And lngOrderID > 0) Then
 				'We will restrict to import order if we order number is already available in the database...in order to avoid duplicated order.
 				lngOrderID = clsSMSOrders.CheckByOrderNumber(objSQLConnection_SMS, lngCompanyID, strOrderNumber)
 				If lngOrderID > 0 Then
@@ -708,6 +713,8 @@ Public Class clsSMSOrderImporting
 				Dim strCustomerCodeCode As String = objOrderLine.CustomerCodeCode
 				Dim strItemCode As String = objOrderLine.ItemCode
 				Dim strDescription As String = objOrderLine.ItemDescription
+				If strItemCode Is Nothing Then strItemCode = ""
+				If strCustomerCodeCode Is Nothing Then strCustomerCodeCode = ""
 				Dim strGTIN As String = ""
 				Dim strUOM As String = objOrderLine.UOM
 				If strUOM Is Nothing Then strUOM = ""
@@ -885,6 +892,7 @@ Public Class clsSMSOrderImporting
 
 				'BuyEnd 
 				If UCase(strConfigValue.Trim) = "TRUE" Then
+					blnPicked = True
 					If blnIsWeightBased Then
 						' If a picked weight is given, it is used; otherwise the ordered quantity
 						' counts as the weight. Picked quantity is the supplied value if positive,
@@ -948,6 +956,7 @@ Public Class clsSMSOrderImporting
 				Catch ex2 As Exception
 
 				End Try
+				Throw
 			End Try
 		Catch ex As Exception
 			Throw ex
@@ -1128,6 +1137,8 @@ Public Class clsSMSOrderImporting
 				Dim strCustomerCodeCode As String = objOrderLine.CustomerCodeCode
 				Dim strItemCode As String = objOrderLine.ItemCode
 				Dim strDescription As String = objOrderLine.ItemDescription
+				If strItemCode Is Nothing Then strItemCode = ""
+				If strCustomerCodeCode Is Nothing Then strCustomerCodeCode = ""
 				Dim strNote As String = ""
 				Dim decUnitCost As Decimal = objOrderLine.PriceExGST
 				Dim strUOM As String = objOrderLine.UOM
@@ -1231,6 +1242,7 @@ Public Class clsSMSOrderImporting
 				Dim intTotalItemQty As Integer = 0
 				Dim arrSerialNos() As String = Nothing
 				strDescription = objOrderLine.Notes
+				If strDescription Is Nothing Then strDescription = ""
 				If strDescription.Length > 0 Then
 					If strDescription.ToUpper.Contains("SERIAL NO") Then
 						' The text is taken from the first "SERIAL NO" to the end, upper-cased,
@@ -1256,10 +1268,10 @@ Public Class clsSMSOrderImporting
 								Dim decFld_TransactionNetWeight As Decimal = clsGeneralMethods.ParseDecimal(drow("fldTransactionNetWeight"), -1, 0)
 								decTotalItemWeight += decFld_TransactionNetWeight
 								intTotalItemQty += 1
-								Dim strNewNote As String = "Imported Order No: " & lngOrderID & " / Customer: " & strCompanyName
+								Dim strNewNote As String = "Imported Order No: " & lngOrderID & " / Customer: " & objOrder.CompanyName
 								clsPCSTransaction.Update(objSQLConnection_PCS, lngFlD_TransactionID _
 									, New SqlParameter("@fldTransactionSold", True) _
-									, New SqlParameter("@fldTransactionCustomer", strCompanyName) _
+									, New SqlParameter("@fldTransactionCustomer", objOrder.CompanyName) _
 									, New SqlParameter("@fldTrasnactionNote", strNewNote) _
 									, New SqlParameter("@fldTransactionOrderID", lngOrderID)
 								)
@@ -1322,6 +1334,7 @@ Public Class clsSMSOrderImporting
 				Catch ex2 As Exception
 
 				End Try
+				Throw
 			End Try
 		Catch ex As Exception
 			Throw ex
