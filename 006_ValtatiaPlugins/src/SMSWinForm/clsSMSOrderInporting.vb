@@ -188,8 +188,8 @@ Public Class clsSMSOrderInporting
 
             For Each objOrderLine As Models.OrderLine In objOrder.OrderLines
 
-                Dim strCustomerProdCode As String = objOrderLine.CustomerCodeCode
-                Dim strProdCode As String = objOrderLine.ItemCode
+                Dim strCustomerProdCode As String = If(objOrderLine.CustomerCodeCode, "")
+                Dim strProdCode As String = If(objOrderLine.ItemCode, "")
                 Dim strComment As String = objOrderLine.Notes
                 If strComment Is Nothing Then
                     strComment = ""
@@ -354,6 +354,7 @@ Public Class clsSMSOrderInporting
                 Catch ex2 As Exception
 
                 End Try
+                Throw
             End Try
 
         Catch ex As Exception
@@ -376,8 +377,8 @@ Public Class clsSMSOrderInporting
         End Try
     End Sub
     ''' <summary>
-    ''' Inserts a new order only. A company is matched by name or vendor name, and products are
-    ''' matched by PLU or by external codes.
+    ''' Inserts a new order only. A company is matched by name or vendor name, or by the default
+    ''' company code when the order gives neither, and products are matched by PLU or by external codes.
     ''' </summary>
     Sub ImportOrderSaleForce(ByVal objOrder As Models.Order, ByVal strDefaultSMSCompanyCode As String, Optional ByVal blnThrowOrderExistingMsg As Boolean = True, Optional intCurrentEmmployeeIDLogin As Integer = 1)
         Dim objSQLTransaction_SMS As SqlTransaction = Nothing
@@ -420,6 +421,12 @@ Public Class clsSMSOrderInporting
 
             If strSMSCompanyName.Trim.Length = 0 And strSMSCompanyCode.Trim.Length = 0 Then
                 strSMSCompanyCode = strDefaultSMSCompanyCode
+                If strSMSCompanyCode IsNot Nothing AndAlso strSMSCompanyCode.Trim.Length > 0 Then
+                    lngCompanyID = clsSMSCompanyAccount.GetCompanyIDByAccountName(objSqlConn_SMS, strSMSCompanyCode)
+                    If lngCompanyID < 0 Then
+                        lngCompanyID = clsSMSCompany.GetIDByCompanyCode(objSqlConn_SMS, strSMSCompanyCode)
+                    End If
+                End If
             End If
             'Check Company/Supplier exists or not in SMS
             If lngCompanyID <= 0 Then
@@ -504,7 +511,7 @@ Public Class clsSMSOrderInporting
                 End If
 
                 'Check if exists product plu code
-                If strProdCode.Trim.Length > 0 Then
+                If Not String.IsNullOrEmpty(strProdCode) AndAlso strProdCode.Trim.Length > 0 Then
                     intProductID = clsSMSProduct.GetIDByPLU(objSqlConn_SMS, strProdCode)
                 End If
 
@@ -521,6 +528,9 @@ Public Class clsSMSOrderInporting
                             'get product plu 
                             strProdCode = clsSMSProduct.GetPLUCode(objSqlConn_SMS, intProductID)
                         End If
+                    Else
+                        'get product plu 
+                        strProdCode = clsSMSProduct.GetPLUCode(objSqlConn_SMS, intProductID)
                     End If
                 End If
 
@@ -616,6 +626,7 @@ Public Class clsSMSOrderInporting
                 Catch ex2 As Exception
 
                 End Try
+                Throw
             End Try
 
         Catch ex As Exception
