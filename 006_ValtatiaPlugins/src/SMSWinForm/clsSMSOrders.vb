@@ -337,7 +337,7 @@ Public Class clsSMSOrders
                             ' keyword. It only matches a note written with exactly one space
                             ' before the keyword. "12  CARTONS", with two spaces, is not stripped.
                             strIsNumeric = strTemp(i).Trim + " CARTONS"
-                            RemoveCartonHookFromOrderNote = RemoveCartonHookFromOrderNote.Replace(strIsNumeric, "").Trim
+                            RemoveCartonHookFromOrderNote = Replace(RemoveCartonHookFromOrderNote, strIsNumeric, "", Compare:=CompareMethod.Text).Trim
                         End If
                     Next
 
@@ -355,7 +355,7 @@ Public Class clsSMSOrders
                     For i As Integer = 0 To strTemp.Length - 1
                         If IsNumeric(strTemp(i)) Then
                             strIsNumeric = strTemp(i).Trim + " HOOKS"
-                            RemoveCartonHookFromOrderNote = RemoveCartonHookFromOrderNote.Replace(strIsNumeric, "").Trim
+                            RemoveCartonHookFromOrderNote = Replace(RemoveCartonHookFromOrderNote, strIsNumeric, "", Compare:=CompareMethod.Text).Trim
                         End If
                     Next
 
