@@ -136,7 +136,7 @@ Public Class clsSMSOrdersDetails
       ' connection is used again.
       sqlDr.Close()
     Catch ex As Exception
-
+      Log.LogError(ex.ToString)
     End Try
     Return blnReturn
   End Function
@@ -553,13 +553,13 @@ Public Class clsSMSOrdersDetails
         If decOrderItemCost Is Nothing Then sqlComm.Parameters.Add("@OrderItemCost", SqlDbType.Decimal).Value = DBNull.Value Else sqlComm.Parameters.Add("@OrderItemCost", SqlDbType.Decimal).Value = decOrderItemCost
         ' A missing production mark is stored as False instead of NULL.
         If blnOrderDetailMarkProduction Is Nothing Then sqlComm.Parameters.Add("@OrderDetailMarkProduction", SqlDbType.Bit).Value = False Else sqlComm.Parameters.Add("@OrderDetailMarkProduction", SqlDbType.Bit).Value = blnOrderDetailMarkProduction
-        If decItemQuantityOriginal Is Nothing Then sqlComm.Parameters.Add("@ItemQuantityOriginal", SqlDbType.Decimal).Value = False Else sqlComm.Parameters.Add("@ItemQuantityOriginal", SqlDbType.Decimal).Value = decItemQuantityOriginal
-        If strOrdersDetailEANCode Is Nothing Then sqlComm.Parameters.Add("@OrdersDetailEANCode", SqlDbType.NVarChar).Value = False Else sqlComm.Parameters.Add("@OrdersDetailEANCode", SqlDbType.NVarChar).Value = strOrdersDetailEANCode
-        If strOrdersDetailItemRefNo Is Nothing Then sqlComm.Parameters.Add("@OrdersDetailItemRefNo", SqlDbType.NVarChar).Value = False Else sqlComm.Parameters.Add("@OrdersDetailItemRefNo", SqlDbType.NVarChar).Value = strOrdersDetailItemRefNo
-        If strOrdersDetailItemVendorRefNo Is Nothing Then sqlComm.Parameters.Add("@OrdersDetailItemVendorRefNo", SqlDbType.NVarChar).Value = False Else sqlComm.Parameters.Add("@OrdersDetailItemVendorRefNo", SqlDbType.NVarChar).Value = strOrdersDetailItemVendorRefNo
-        If strOrdersDetailUOM Is Nothing Then sqlComm.Parameters.Add("@OrdersDetailUOM", SqlDbType.NVarChar).Value = False Else sqlComm.Parameters.Add("@OrdersDetailUOM", SqlDbType.NVarChar).Value = strOrdersDetailUOM
-        If intOrdersDetailUnitPerLayer Is Nothing Then sqlComm.Parameters.Add("@OrdersDetailUnitPerLayer", SqlDbType.Int).Value = False Else sqlComm.Parameters.Add("@OrdersDetailUnitPerLayer", SqlDbType.Int).Value = intOrdersDetailUnitPerLayer
-        If intOrdersDetailLayerPerPallet Is Nothing Then sqlComm.Parameters.Add("@OrdersDetailLayerPerPallet", SqlDbType.Int).Value = False Else sqlComm.Parameters.Add("@OrdersDetailLayerPerPallet", SqlDbType.Int).Value = intOrdersDetailLayerPerPallet
+        If decItemQuantityOriginal Is Nothing Then sqlComm.Parameters.Add("@ItemQuantityOriginal", SqlDbType.Decimal).Value = DBNull.Value Else sqlComm.Parameters.Add("@ItemQuantityOriginal", SqlDbType.Decimal).Value = decItemQuantityOriginal
+        If strOrdersDetailEANCode Is Nothing Then sqlComm.Parameters.Add("@OrdersDetailEANCode", SqlDbType.NVarChar).Value = DBNull.Value Else sqlComm.Parameters.Add("@OrdersDetailEANCode", SqlDbType.NVarChar).Value = strOrdersDetailEANCode
+        If strOrdersDetailItemRefNo Is Nothing Then sqlComm.Parameters.Add("@OrdersDetailItemRefNo", SqlDbType.NVarChar).Value = DBNull.Value Else sqlComm.Parameters.Add("@OrdersDetailItemRefNo", SqlDbType.NVarChar).Value = strOrdersDetailItemRefNo
+        If strOrdersDetailItemVendorRefNo Is Nothing Then sqlComm.Parameters.Add("@OrdersDetailItemVendorRefNo", SqlDbType.NVarChar).Value = DBNull.Value Else sqlComm.Parameters.Add("@OrdersDetailItemVendorRefNo", SqlDbType.NVarChar).Value = strOrdersDetailItemVendorRefNo
+        If strOrdersDetailUOM Is Nothing Then sqlComm.Parameters.Add("@OrdersDetailUOM", SqlDbType.NVarChar).Value = DBNull.Value Else sqlComm.Parameters.Add("@OrdersDetailUOM", SqlDbType.NVarChar).Value = strOrdersDetailUOM
+        If intOrdersDetailUnitPerLayer Is Nothing Then sqlComm.Parameters.Add("@OrdersDetailUnitPerLayer", SqlDbType.Int).Value = DBNull.Value Else sqlComm.Parameters.Add("@OrdersDetailUnitPerLayer", SqlDbType.Int).Value = intOrdersDetailUnitPerLayer
+        If intOrdersDetailLayerPerPallet Is Nothing Then sqlComm.Parameters.Add("@OrdersDetailLayerPerPallet", SqlDbType.Int).Value = DBNull.Value Else sqlComm.Parameters.Add("@OrdersDetailLayerPerPallet", SqlDbType.Int).Value = intOrdersDetailLayerPerPallet
         If strOrdersDetailConsumerUnit Is Nothing Then sqlComm.Parameters.Add("@OrdersDetailConsumerUnit", SqlDbType.NVarChar).Value = DBNull.Value Else sqlComm.Parameters.Add("@OrdersDetailConsumerUnit", SqlDbType.NVarChar).Value = strOrdersDetailConsumerUnit
 
         '---execute command---
