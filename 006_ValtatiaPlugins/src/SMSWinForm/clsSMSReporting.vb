@@ -233,7 +233,7 @@ Namespace SMSWinForm
                     For Each delRow As DataRow In getDelivery.Tables(0).Rows
 
                         ' Falls back to first and last name when the delivery has no company name.
-                        If String.IsNullOrEmpty(delRow.Item("OrderDeliveryCompanyName")) Then
+                        If String.IsNullOrEmpty(delRow.Item("OrderDeliveryCompanyName").ToString) Then
                             row.Item("CompanyName") = delRow.Item("OrderDeliveryFirstName") & " " & delRow.Item("OrderDeliveryLastName")
                         Else
                             row.Item("CompanyName") = delRow.Item("OrderDeliveryCompanyName")
@@ -438,7 +438,7 @@ Namespace SMSWinForm
                 ' CSng runs outside SetReportParamValue's Try, so a non-numeric DefaultSaleTax
                 ' aborts the export.
                 SetReportParamValue(rptDocument, "sngTaxValue", CSng(clsSMSConfig.GetValue(sqlConn, "DefaultSaleTax")))
-                SetReportParamValue(rptDocument, "strPrefix", CSng(clsSMSConfig.GetValue(sqlConn, strOrderPrefix)))
+                SetReportParamValue(rptDocument, "strPrefix", strOrderPrefix)
                 SetReportParamValue(rptDocument, "decDiscount", decDiscount)
 
                 ' Any existing file at the output path is removed before exporting.
