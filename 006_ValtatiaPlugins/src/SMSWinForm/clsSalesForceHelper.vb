@@ -222,7 +222,7 @@ Public Class clsSalesForceHelper
                 For intIndex As Integer = 0 To intCount - 1
                     ' Cancellation is checked before each record, so records already written stay
                     ' in place when the loop exits.
-                    If (bgImportData IsNot Nothing AndAlso bgImportData.CancellationPending) OrElse intIndex > 5 Then Exit For
+                    If bgImportData IsNot Nothing AndAlso bgImportData.CancellationPending Then Exit For
 
                     'Map Record
                     '-----------------------------------------------------------------------------------------------------------------------------
@@ -370,6 +370,9 @@ Public Class clsSalesForceHelper
 
                 'Map SO
                 oSO.OrderNumber = oItem.orderNumber
+                ' The number is kept outside the Try so the error message can name the order that
+                ' failed.
+                strOrderSO = oSO.OrderNumber
                 ' The CRM companyID is passed as the local company code.
                 oSO.CompanyCode = oItem.companyID
                 ' Both OrderDate and OrderCheckoutDate take the CRM checkout date.
@@ -377,9 +380,6 @@ Public Class clsSalesForceHelper
                 oSO.OrderCheckoutDate = oItem.orderCheckOutDate
                 oSO.OrderNotes = oItem.orderInstructions
                 oSO.OrderLines = New List(Of OrderLine)
-                ' The number is kept outside the Try so the error message can name the order that
-                ' failed.
-                strOrderSO = oSO.OrderNumber
 
                 For Each oItemSO In oItem.orderLineItems
                     Dim oLine As New Models.OrderLine
@@ -437,8 +437,11 @@ Public Class clsSalesForceHelper
             'Import Sales Orders
             Try
                 m_dtmSyncStarted = Date.Now
+                Dim intErrorLength As Integer = m_strErrorMsg.Length
                 Await ImportSalesOrders()
-                clsSMSConfig.SetConfigItem(m_strConnectionString_SMS, "SalesForceLastSyncedOrders", m_dtmSyncStarted)
+                If m_strErrorMsg.Length = intErrorLength Then
+                    clsSMSConfig.SetConfigItem(m_strConnectionString_SMS, "SalesForceLastSyncedOrders", m_dtmSyncStarted)
+                End If
                 Log.LogInfo("SalesForce - End Importing Orders")
             Catch ex As Exception
                 Log.LogError("SalesForce - Importing Sales Orders Error: " & ex.Message)
@@ -454,7 +457,8 @@ Public Class clsSalesForceHelper
     Public Async Sub ExportData()
         If m_blnEnableIntegration Then
             Try
-                ExportSalesCallsToCSV()
+                Dim strExportError As String = ExportSalesCallsToCSV()
+                If strExportError.Trim.Length > 0 Then Log.LogError("SalesForce - Sales/Calls to CSV: " & strExportError)
             Catch ex As Exception
                 Log.LogError("SalesForce - Sales/Calls to CSV: " & ex.Message)
             End Try
