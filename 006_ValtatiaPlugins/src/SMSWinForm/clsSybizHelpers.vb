@@ -470,6 +470,10 @@ LABEL_UNKNOWN_ERROR:
                     'Order Details
                     lngOrderID = drOrder("SalesOrderId")
                     strOrderNumber = drOrder("SalesOrderNumber")
+                    strCreditNote = ""
+                    strOrderSource = ""
+                    strOrderCreatedSource = ""
+                    strLocation = ""
 
                     ' The normal and back-to-back scripts return different columns, so each
                     ' optional field is read only when its column is present.
@@ -477,9 +481,9 @@ LABEL_UNKNOWN_ERROR:
                     ' note, and the one that comes later in column order wins.
                     For Each objCol As DataColumn In dtOrders.Columns
                         If objCol.ColumnName = "SOLineLocationDescription" Then
-                            ' These variables are declared outside the order loop and are not
-                            ' reset for each order. When a field is DBNull, the value from the
-                            ' previous order stays.
+                            ' These variables are declared outside the order loop and are
+                            ' reset for each order. When a field is DBNull, the value stays
+                            ' empty.
                             If drOrder("SOLineLocationDescription") IsNot DBNull.Value Then
 
                                 strCreditNote = drOrder("SOLineLocationDescription")
@@ -508,11 +512,15 @@ LABEL_UNKNOWN_ERROR:
                         End If
 
                         If objCol.ColumnName = "LineSourceLocationDescription" Then
-                            strLocation = drOrder("LineSourceLocationDescription")
+                            If drOrder("LineSourceLocationDescription") IsNot DBNull.Value Then
+                                strLocation = drOrder("LineSourceLocationDescription")
+                            End If
                         End If
 
                         If objCol.ColumnName = "POLocationDescription" Then
-                            strLocation = drOrder("POLocationDescription")
+                            If drOrder("POLocationDescription") IsNot DBNull.Value Then
+                                strLocation = drOrder("POLocationDescription")
+                            End If
                         End If
 
                     Next
@@ -530,7 +538,7 @@ LABEL_UNKNOWN_ERROR:
 
                     ' Order Lines
                     objOrder.OrderLines = New List(Of Models.OrderLine)
-                    objOrder.OrderInstructions = drOrder("DeliveryInstructions")
+                    objOrder.OrderInstructions = drOrder("DeliveryInstructions") & ""
                     objOrder.CreditNote = strCreditNote
                     objOrder.OrderSource = strOrderSource
                     objOrder.OrderCreatedSource = strOrderCreatedSource
