@@ -42,7 +42,7 @@ Namespace SalesForce.OAuth2
         Private Sub ReadFromFile()
             Try
                 ' Per-user store, further isolated by app domain and assembly identity.
-                Dim store As IsolatedStorageFile = IsolatedStorageFile.GetStore(IsolatedStorageScope.User Or IsolatedStorageScope.Domain Or IsolatedStorageScope.Assembly, Nothing, Nothing)
+                Using store As IsolatedStorageFile = IsolatedStorageFile.GetStore(IsolatedStorageScope.User Or IsolatedStorageScope.Domain Or IsolatedStorageScope.Assembly, Nothing, Nothing)
 
                 Using sourceFile As IsolatedStorageFileStream = New IsolatedStorageFileStream(m_strTokensFile, FileMode.Open, FileAccess.Read, FileShare.Read)
                     Using reader As StreamReader = New StreamReader(sourceFile)
@@ -53,6 +53,7 @@ Namespace SalesForce.OAuth2
 
                     store.Dispose()
                     store.Close()
+                End Using
                 End Using
             Catch ex As FileNotFoundException
                 ' Assigning through the property also saves, so a missing file is recreated
