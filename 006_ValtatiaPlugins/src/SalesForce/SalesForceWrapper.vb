@@ -41,7 +41,7 @@ Public Class SalesForceWrapper
     Public Async Function GetOrders(dtFrom As Date) As Task(Of List(Of Model.Order))
         Dim lstOrders As New List(Of Model.Order)
         ' The date is sent in UTC with a trailing Z, and milliseconds are always written as .000.
-        Dim strRequestURL As String = "orders/" & dtFrom.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ss.000Z")
+        Dim strRequestURL As String = "orders/" & dtFrom.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ss.000Z", Globalization.CultureInfo.InvariantCulture)
         Dim strResult = Await GetData(strRequestURL)
         ' A body containing "NO RESULT", in any case, yields an empty list rather than being
         ' parsed.
@@ -61,6 +61,9 @@ Public Class SalesForceWrapper
         ' Pass in a request body and append it to query string.
         Dim httpResponse As HttpResponseMessage = Await m_hcClient.PostAsync(strRequestURL, formbody)
         Dim strResult As String = Await httpResponse.Content.ReadAsStringAsync
+        If Not httpResponse.IsSuccessStatusCode Then
+            Throw New HttpRequestException(strResult)
+        End If
 
         Dim objKey As OAuth2.SalesForceOAuthTokens = JsonConvert.DeserializeObject(Of OAuth2.SalesForceOAuthTokens)(strResult)
         Return objKey
@@ -112,7 +115,7 @@ Public Class SalesForceWrapper
 
     Public Async Function GetCustomers(dtFrom As Date) As Task(Of List(Of Model.Customer))
         Dim lstOrders As New List(Of Model.Customer)
-        Dim strRequestURL As String = "customers/" & dtFrom.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ss.000Z")
+        Dim strRequestURL As String = "customers/" & dtFrom.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ss.000Z", Globalization.CultureInfo.InvariantCulture)
         Dim strResult = Await GetData(strRequestURL)
         If Not strResult.ToUpper.Contains("NO RESULT") Then
             lstOrders = JsonConvert.DeserializeObject(Of List(Of Model.Customer))(strResult)
