@@ -292,12 +292,14 @@ Namespace WarehouseManagementSystem
                                     If UCase(dr("LotNumberStatus").ToString.Trim) = UCase("Results Recieved") Then
                                         gTmpBagStatusID = clsStatus.GetID(cnDest, "In Stock BFG")
                                     Else
-                                        ' When no Status row matches the trimmed text,
-                                        ' gTmpBagStatusID is not assigned. The lot then takes the
-                                        ' status ID left from the previous row.
+                                        ' When no Status row matches the trimmed text, the
+                                        ' status is added.
                                         drStockStatus = dsStockStatus.Tables(0).Select("StatusDescription = '" & dr("LotNumberStatus").ToString.Trim & "'")
                                         If drStockStatus.Length >= 1 Then
                                             gTmpBagStatusID = drStockStatus(0)("StatusID")
+                                        Else
+                                            gTmpBagStatusID = clsStatus.Insert(cnDest, dr("LotNumberStatus").ToString.Trim)
+                                            dsStockStatus = clsStatus.GetDataSet(cnDest)
                                         End If
                                     End If
                                 Else
@@ -332,12 +334,9 @@ Namespace WarehouseManagementSystem
                                 If dr("ProductionDate") Is DBNull.Value Or dr("ProductionTime") Is DBNull.Value Then
                                     newBagProducedDate = Nothing
                                 Else
-                                    ' The date is written day-first and read back by CDate in the
-                                    ' current culture, so this round-trips correctly only under a
-                                    ' day-first culture. Example: day 7 of month 3 with time
-                                    ' "06:15" becomes "07/03/" plus the year and " 06:15"; read
-                                    ' month-first, it would land in month 7.
-                                    newBagProducedDate = CDate(Format((CDate(dr("ProductionDate").ToString)), "dd/MM/yyyy") & " " & dr("ProductionTime").ToString)
+                                    ' The date is written and read back by CDate in the current
+                                    ' culture, so it round-trips under any culture.
+                                    newBagProducedDate = CDate(CDate(dr("ProductionDate").ToString).ToShortDateString & " " & dr("ProductionTime").ToString)
                                 End If
 
                                 ' These are reset for each lot so a frozen status found for the
@@ -644,6 +643,9 @@ Namespace WarehouseManagementSystem
                                         drStockStatus = dsStockStatus.Tables(0).Select("StatusDescription = '" & dr("LotNumberStatus").ToString.Trim & "'")
                                         If drStockStatus.Length >= 1 Then
                                             gTmpBagStatusID = drStockStatus(0)("StatusID")
+                                        Else
+                                            gTmpBagStatusID = clsStatus.Insert(cnDest, dr("LotNumberStatus").ToString.Trim)
+                                            dsStockStatus = clsStatus.GetDataSet(cnDest)
                                         End If
                                     End If
                                 Else
@@ -673,7 +675,7 @@ Namespace WarehouseManagementSystem
                                 If dr("ProductionDate") Is DBNull.Value Or dr("ProductionTime") Is DBNull.Value Then
                                     newBagProducedDate = Nothing
                                 Else
-                                    newBagProducedDate = CDate(Format((CDate(dr("ProductionDate").ToString)), "dd/MM/yyyy") & " " & dr("ProductionTime").ToString)
+                                    newBagProducedDate = CDate(CDate(dr("ProductionDate").ToString).ToShortDateString & " " & dr("ProductionTime").ToString)
                                 End If
 
                                 ' A lot with no product code gets neither an insert nor an update.
@@ -1088,9 +1090,9 @@ Namespace WarehouseManagementSystem
                                         newInputDate = Nothing
                                     End If
                                 Else
-                                    ' This uses the same day-first text round trip through the
-                                    ' current culture as the row-by-row imports.
-                                    newBagProducedDate = CDate(Format(CDate(vwInfo.ProductionDate.ToString), "dd/MM/yyyy") & " " & vwInfo.ProductionTime.ToString)
+                                    ' This uses the same text round trip through the current
+                                    ' culture as the row-by-row imports.
+                                    newBagProducedDate = CDate(CDate(vwInfo.ProductionDate.ToString).ToShortDateString & " " & vwInfo.ProductionTime.ToString)
                                     newInputDate = Nothing
                                 End If
 
@@ -1427,7 +1429,7 @@ Namespace WarehouseManagementSystem
         ''' <summary>
         ''' In-memory order sync. It reads the whole sales order view once, retrying for up to 5
         ''' minutes, then indexes statuses, orders and details, merges each source line,
-        ''' recalculates order totals, and saves statuses, orders and details. Orders in picking or
+        ''' saves statuses, orders and details, and recalculates order totals. Orders in picking or
         ''' later stages keep their status and line quantities.
         ''' </summary>
         Friend Shared Function SyncOrders(strConnectionString As String) As Boolean
@@ -1654,9 +1656,14 @@ Namespace WarehouseManagementSystem
 
                             Next
 
-                            ' This recalculation runs before the Save calls below, so it sees only
-                            ' orders, details and bags already in the database; orders, details
-                            ' and changes made in this pass are not in its totals. Example: an
+                            ' Statuses go first, then orders, then details, because new orders may
+                            ' point at new statuses and new details point at new order GUIDs.
+                            DbStatus.Save(vwStatuses, cnDest, CType(Nothing, SqlClient.SqlTransaction))
+                            DbOrder.Save(vwNewOrders, cnDest, CType(Nothing, SqlClient.SqlTransaction))
+                            DbOrderDetail.Save(vwNewOrderDetails, cnDest, CType(Nothing, SqlClient.SqlTransaction))
+
+                            ' This recalculation runs after the Save calls above, so its totals
+                            ' include the orders, details and changes made in this pass. Example: an
                             ' order whose two details hold 3 and 2 linked bags of 1.5 tonnes each,
                             ' with OrderedQty 4 and 6, gets DispatchedQty 5, OrderedQty 10 and
                             ' DispatchedWeight 7.5. The inner join means an order with no details
@@ -1669,12 +1676,6 @@ Namespace WarehouseManagementSystem
                                 Dim upCount As Integer = cmdText.ExecuteNonQuery()
                                 Log.LogInfo("Orders Updated: (" & upCount & ")")
                             End Using
-
-                            ' Statuses go first, then orders, then details, because new orders may
-                            ' point at new statuses and new details point at new order GUIDs.
-                            DbStatus.Save(vwStatuses, cnDest, CType(Nothing, SqlClient.SqlTransaction))
-                            DbOrder.Save(vwNewOrders, cnDest, CType(Nothing, SqlClient.SqlTransaction))
-                            DbOrderDetail.Save(vwNewOrderDetails, cnDest, CType(Nothing, SqlClient.SqlTransaction))
 
                             cnDest.Close()
                         End Using
@@ -1869,7 +1870,7 @@ Namespace WarehouseManagementSystem
 
                                         drStatus = dsStatus.Tables(0).Select("StatusDescription = '" & Trim(drList("Status")) & "'")
                                         If drStatus.Length = 0 Then
-                                            clsStatus.Insert(cnDestApp, drList("Status"))
+                                            gTmpStatusID = clsStatus.Insert(cnDestApp, drList("Status"))
                                             dsStatus = clsStatus.GetDataSet(cnDestApp)
                                         Else
                                             gTmpStatusID = drStatus(0)("StatusID")
@@ -2024,7 +2025,7 @@ Namespace WarehouseManagementSystem
 
                                     drStatus = dsStatus.Tables(0).Select("StatusDescription = '" & Trim(dr("Status")) & "'")
                                     If drStatus.Length = 0 Then
-                                        clsStatus.Insert(cnDestApp, dr("Status"))
+                                        gTmpStatusID = clsStatus.Insert(cnDestApp, dr("Status"))
                                         dsStatus = clsStatus.GetDataSet(cnDestApp)
                                     Else
                                         gTmpStatusID = drStatus(0)("StatusID")
@@ -2033,12 +2034,13 @@ Namespace WarehouseManagementSystem
                                     strProductCode = Trim(dr("Product"))
                                     iOrderLineNo = dr("Line Number")
 
-                                    ' Only the first line of a new order reaches this branch. It
-                                    ' inserts the order and that line's detail, and sets
-                                    ' gSalesOrderID, so every later line of the same order goes
-                                    ' through Update instead.
+                                    ' Only the first line of a new order inserts the order and
+                                    ' sets gSalesOrderID. Each line inserts its own detail, or
+                                    ' updates it if that line number is already stored.
                                     If gSalesOrderID = Nothing Then
                                         gSalesOrderID = clsOrder.Insert(cnDestApp, strSalesOrderNumber, gTmpSalesCustomerID, dtOrderDate, dtShipDate, dtActualDeliveryDate, decTotOrdered, decTotDespatch, intMaxLineNo, gTmpStatusID)
+                                    End If
+                                    If clsOrderDetail.GetID(cnDestApp, gSalesOrderID, iOrderLineNo) = Nothing Then
                                         clsOrderDetail.Insert(cnDestApp, gSalesOrderID, strProductCode, iOrderLineNo, decOrderedQty, decPickedQty, gTmpStatusID)
                                     Else
                                         clsOrderDetail.Update(cnDestApp, gSalesOrderID, New SqlClient.SqlParameter("@ProductCode", strProductCode), New SqlClient.SqlParameter("@OrderLineNumber", iOrderLineNo), New SqlClient.SqlParameter("@OrderedQty", decOrderedQty), New SqlClient.SqlParameter("@PickedQty", decPickedQty), New SqlClient.SqlParameter("@StatusID", gTmpStatusID))
@@ -2311,7 +2313,7 @@ Namespace WarehouseManagementSystem
 
                                     drStatus = dsStockStatus.Tables(0).Select("StatusDescription = '" & Trim(drOrderLine("Status")) & "'")
                                     If drStatus.Length = 0 Then
-                                        clsStatus.Insert(cnDestApp, drOrderLine("Status"))
+                                        gTmpStatusID = clsStatus.Insert(cnDestApp, drOrderLine("Status"))
                                         dsStockStatus = clsStatus.GetDataSet(cnDestApp)
                                     Else
                                         gTmpStatusID = drStatus(0)("StatusID")
