@@ -272,7 +272,7 @@ Namespace WarehouseManagementSystem
                 strReportPath = IO.Path.Combine(System.Windows.Forms.Application.StartupPath, "Reports", "rptSampleSubmission.rpt")
                 If Not File.Exists(strReportPath) Then
                     Logging.Log.LogError("Report file " & strReportPath & " does not exists.")
-                    Exit Try
+                    Return Nothing
                 End If
 
                 crReportDocument.Load(strReportPath)
@@ -497,10 +497,9 @@ Namespace WarehouseManagementSystem
                             For Each uID As Guid In GroupID
 
                                 Dim dsSubmissionForm As DataRow() = dsSamples.Tables(0).Select("GroupingID = '" & uID.ToString + "'")
-                                ' The name uses day, month, two-digit year and the current second,
-                                ' with no hour or minute.
-                                Dim strSampleSubmissionPDFReport As String = "sample_submission_form_" & Now.ToString("ddMMyyss") & ".pdf"
-                                Dim strSampleSubmissionExcelReport As String = "sample_submission_form_" & Now.ToString("ddMMyyss") & ".xlsx"
+                                ' The name uses day, month, two-digit year, hour, minute and second.
+                                Dim strSampleSubmissionPDFReport As String = "sample_submission_form_" & Now.ToString("ddMMyyHHmmss") & ".pdf"
+                                Dim strSampleSubmissionExcelReport As String = "sample_submission_form_" & Now.ToString("ddMMyyHHmmss") & ".xlsx"
 
                                 templatePDFPath = clsSamples.CreateSampleSubmissionPDFReport(dsSubmissionForm, strSampleSubmissionPDFReport)
                                 templateExcelPath = clsSamples.CreateSampleSubmissionExcelReport(dsSubmissionForm, strSampleSubmissionExcelReport)
@@ -510,7 +509,7 @@ Namespace WarehouseManagementSystem
                                 If Not String.IsNullOrWhiteSpace(templatePDFPath) And Not String.IsNullOrWhiteSpace(templateExcelPath) Then
                                     Logging.Log.LogInfo("Sending Email")
                                     Dim email As MailMessage = New MailMessage()
-                                    email.Subject = "Sample Submission Form " & Now.ToString("yyyy-MM-dd hh:mm:ss")
+                                    email.Subject = "Sample Submission Form " & Now.ToString("yyyy-MM-dd HH:mm:ss")
                                     email.Body = ""
                                     email.From = New MailAddress("a@a.com")
                                     email.Attachments.Add(New System.Net.Mail.Attachment(templatePDFPath, "application/pdf"))
@@ -521,9 +520,8 @@ Namespace WarehouseManagementSystem
                                     email.Attachments.Add(New System.Net.Mail.Attachment(templateExcelPath, "application/vnd.openxmlformats-officedocument.spreadsheetml.sheet"))
                                     lstFiles.Add(templateExcelPath)
 
-                                    email.To.Add(strSMTPTo)
-
                                     Try
+                                        email.To.Add(strSMTPTo)
                                         emailService.Send(email)
                                         Logging.Log.LogInfo("Sample Submission Email sent... ([" & uID.ToString + "])")
 
