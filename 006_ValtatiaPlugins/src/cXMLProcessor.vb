@@ -557,7 +557,7 @@ Public Class cXMLProcessor
   Private Function Post(ByVal strBaseUri As String, Optional ByVal strData As String = Nothing) As String
     Try
       Dim uri As New Uri(strBaseUri)
-      Dim bytes As Byte() = Encoding.UTF8.GetBytes(strData)
+      Dim bytes As Byte() = Encoding.UTF8.GetBytes(If(strData, String.Empty))
       Dim request As HttpWebRequest = CType(WebRequest.Create(uri), HttpWebRequest)
 
       request.AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate
