@@ -397,6 +397,9 @@ Partial Public Class clsBag
         If TypeOf (oParam.Value) Is String Then
           lstClauses.Add(oParam.ParameterName.Substring(1) & " = '" & _
                          CStr(oParam.Value).Replace("'", "''") & "'")
+        ElseIf TypeOf (oParam.Value) Is Guid Then
+          lstClauses.Add(oParam.ParameterName.Substring(1) & " = '" & _
+                         DirectCast(oParam.Value, Guid).ToString & "'")
         ElseIf TypeOf (oParam.Value) Is Boolean Then
           ' Example: True gives the clause IsManuallyCreated = 'True'.
           lstClauses.Add(oParam.ParameterName.Substring(1) & " = '" & _
@@ -447,6 +450,9 @@ Partial Public Class clsBag
         If TypeOf (oParam.Value) Is String Then
           lstClauses.Add(oParam.ParameterName.Substring(1) & " = '" & _
                          CStr(oParam.Value).Replace("'", "''") & "'")
+        ElseIf TypeOf (oParam.Value) Is Guid Then
+          lstClauses.Add(oParam.ParameterName.Substring(1) & " = '" & _
+                         DirectCast(oParam.Value, Guid).ToString & "'")
         ElseIf TypeOf (oParam.Value) Is Boolean Then
           lstClauses.Add(oParam.ParameterName.Substring(1) & " = '" & _
                          CBool(oParam.Value) & "'")
