@@ -80,7 +80,7 @@ Partial Public Class clsBag
         Public Property LocationID() As Guid
             Get
                 Dim val = Me(Me.m_dtBag.LocationIDColumn)
-                If val Is Nothing Then Return Nothing
+                If val Is Nothing OrElse IsDBNull(val) Then Return Nothing
                 Return CType(val, Guid)
             End Get
             Set(value As Guid)
