@@ -338,6 +338,7 @@ Public Class clsCoupa
                             Next
 
                             'Insert already configured Required Products
+                            If intOrderNo > 0 Then
                             Log.LogInfo($"RALVEVO Coupa Import - Insert Required Products for CompanyID: {iCompanyId}")
                             Dim requireProducts As DataTable = clsSMSCompanyProduct.GetRequireProducts(objSqlConnection, objTransaction, iCompanyId)
                             Log.LogInfo($"RALVEVO Coupa Import - Insert Required Products Count: {requireProducts.Rows.Count}")
@@ -359,15 +360,19 @@ Public Class clsCoupa
 
                             'Update Order Site Name
                             clsSMSCoupaOrders.Update(objSqlConnection, objTransaction, intCoupaOrderID, New SqlClient.SqlParameter("@CoupaOrderSiteName", strSite))
+                            End If
 
                             If blnUseEmailLog Then
                                 If String.IsNullOrWhiteSpace(strErrMess) Then
                                     objTransaction.Commit()
-                                    ' This runs after the commit. If the email throws, the
-                                    ' Catch below moves the file to the error folder and
-                                    ' returns False, while the order stays committed.
-                                    CoupaSuccessEmailNotification(strConnectionString, strFileName)
                                     blnReturn = True
+                                    ' This runs after the commit. If the email throws, the
+                                    ' error is logged and the order still counts as imported.
+                                    Try
+                                        CoupaSuccessEmailNotification(strConnectionString, strFileName)
+                                    Catch ex As Exception
+                                        Log.LogError("Coupa_Process_Orders-" & ex.ToString)
+                                    End Try
                                 Else
                                     objTransaction.Rollback()
                                     CoupaErrorHandle(strConnectionString, strErrMess, strFilePath, strErrorDestFilePath)
