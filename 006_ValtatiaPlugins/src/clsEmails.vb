@@ -139,8 +139,8 @@ Public Class clsEmails
                 dtShiftFigures.Columns.Add("Day Shift")
                 dtShiftFigures.Columns.Add("Night Shift")
 
-                ' The figures are for the day before dtDate, while the heading shows dtDate
-                ' itself. Yesterday's night window closes at 06:00 on dtDate, so a run before then
+                ' The figures and the heading are for the day before dtDate.
+                ' Yesterday's night window closes at 06:00 on dtDate, so a run before then
                 ' sees a partly open night shift.
                 Dim dtYesterday As Date = dtDate.AddDays(-1)
 
@@ -186,7 +186,7 @@ Public Class clsEmails
 
                 If dtShiftFigures.Rows.Count > 0 Then
                     Log.LogInfo("Daily Figures Count (" & dtShiftFigures.Rows.Count & ")")
-                    strBodyHTML = DailyFiguresHtmlBody(dtDate, dtShiftFigures)
+                    strBodyHTML = DailyFiguresHtmlBody(dtYesterday, dtShiftFigures)
                     Log.LogInfo("Sending Email")
                     If clsEmail.SendEmailHtml(smtpServer, smtpUser, smtpPassword, intSMTPPort, boolSMTPEnableSSL, smtpEmailFrom, smtpEmailTo, "Daily Figures Mail", strBodyHTML) Then
                         Log.LogInfo("Daily Figures Email sent... ([" & dtDate.ToString() & "])")
@@ -473,12 +473,12 @@ Public Class clsEmails
                 If dtMisClassifiedBags.Rows.Count > 0 Then
                     ' The timestamp in the name separates files from runs at different times
                     ' within the startup folder.
-                    Dim misclassifiedBagsFileName As String = "misclassified_bags_form" & Now.ToString("yyyy-MM-ddhhmmss") & ".xlsx"
+                    Dim misclassifiedBagsFileName As String = "misclassified_bags_form" & Now.ToString("yyyy-MM-ddHHmmss") & ".xlsx"
                     strAttachmentFile = CreateMisclassifiedBagsExcelReport(dtMisClassifiedBags, misclassifiedBagsFileName)
                     Log.LogInfo(strAttachmentFile)
                     If Not String.IsNullOrWhiteSpace(strAttachmentFile) Then
                         Log.LogInfo("Sending Email")
-                        If clsEmail.SendEmailMail(smtpServer, smtpUser, smtpPassword, intSMTPPort, boolSMTPEnableSSL, smtpEmailFrom, smtpEmailTo, "Misclassified Bags " & Now.ToString("yyyy-MM-dd hh:mm:ss"), "", New String() {strAttachmentFile}) Then
+                        If clsEmail.SendEmailMail(smtpServer, smtpUser, smtpPassword, intSMTPPort, boolSMTPEnableSSL, smtpEmailFrom, smtpEmailTo, "Misclassified Bags " & Now.ToString("yyyy-MM-dd HH:mm:ss"), "", New String() {strAttachmentFile}) Then
                             Log.LogInfo("Misclassified Bags Email sent...")
                             ' The attachment is removed only after a successful send. If the send
                             ' fails, the workbook stays in the startup folder.
@@ -548,8 +548,8 @@ Public Class clsEmails
 
         Dim strBodyHTML As String = ""
 
-        ' This keeps the time of day, but GetShiftFilter and the date formats use only the date
-        ' part for the window and the body.
+        ' The time of day picks the production day, which starts at 06:00; GetShiftFilter and
+        ' the body then use only the date part.
         Dim dtDate As Date = DateAndTime.Now
 
         Try
@@ -631,7 +631,7 @@ Public Class clsEmails
                                 INNER JOIN [Location] l ON l.[LocationID] = b.[LocationID]
                                 INNER JOIN [Warehouse] w ON w.[WarehouseID] = l.[WarehouseID]
                                 INNER JOIN [Status] s ON s.[StatusID] = b.[StatusID]
-                                WHERE " & GetShiftFilter(dtDate, "Total", "b.[BagProducedDate]") & " AND
+                                WHERE " & GetShiftFilter(dtDate.AddHours(-6), "Total", "b.[BagProducedDate]") & " AND
                                 (s.[StatusDescription] <> 'Sold' AND s.[StatusDescription] <> 'Loaded') AND 
                                 (l.[AisleNumber] = '0' AND l.[RowNumber] = 0 AND w.[WarehouseName] = 'BWIP')
                                 ORDER BY b.[BagProducedDate] DESC;"
@@ -657,12 +657,12 @@ Public Class clsEmails
                                 </body>
                                 </html>"
 
-                    Dim bagsNotScannedFileName As String = "bags_not_scanned_form" & dtDate.ToString("yyyy-MM-ddhhmmss") & ".xlsx"
+                    Dim bagsNotScannedFileName As String = "bags_not_scanned_form" & dtDate.ToString("yyyy-MM-ddHHmmss") & ".xlsx"
                     strAttachmentFile = CreateBagsNotScannedExcelReport(dtBagsNotScanned, bagsNotScannedFileName)
                     Log.LogInfo(strAttachmentFile)
                     If Not String.IsNullOrWhiteSpace(strAttachmentFile) Then
                         Log.LogInfo("Sending Email")
-                        If clsEmail.SendEmailHtml(smtpServer, smtpUser, smtpPassword, intSMTPPort, boolSMTPEnableSSL, smtpEmailFrom, smtpEmailTo, "Bags Not Scanned " & dtDate.ToString("yyyy-MM-dd hh:mm:ss"), strBodyHTML, True, New String() {strAttachmentFile}) Then
+                        If clsEmail.SendEmailHtml(smtpServer, smtpUser, smtpPassword, intSMTPPort, boolSMTPEnableSSL, smtpEmailFrom, smtpEmailTo, "Bags Not Scanned " & dtDate.ToString("yyyy-MM-dd HH:mm:ss"), strBodyHTML, True, New String() {strAttachmentFile}) Then
                             Log.LogInfo("Bags Not Scanned Email sent...")
                             ' The attachment is removed only after a successful send. If the send
                             ' fails, the workbook stays in the startup folder.
