@@ -230,10 +230,10 @@ Public Class clsGeneralMethods
           If blnWithDoubleQuote Then
             ' Only String values are wrapped in quotes; numbers, dates and DBNull (written empty)
             ' are not, and header names are never quoted.
-            strData &= String.Join(",", dr.ItemArray.Select(Function(rw) If(TypeOf rw Is String, String.Format("""{0}""", rw.ToString()), (rw.ToString())))
+            strData &= String.Join(",", dr.ItemArray.Select(Function(rw) If(TypeOf rw Is String, String.Format("""{0}""", rw.ToString().Replace("""", """""")), (rw.ToString())))
               )
           Else
-            strData &= String.Join(",", dr.ItemArray.Select(Function(rw) If(TypeOf rw Is String, String.Format("{0}", rw.ToString()), (rw.ToString())))
+            strData &= String.Join(",", dr.ItemArray.Select(Function(rw) If(TypeOf rw Is String AndAlso (rw.ToString().Contains(",") OrElse rw.ToString().Contains("""")), String.Format("""{0}""", rw.ToString().Replace("""", """""")), (rw.ToString())))
               )
           End If
 
