@@ -48,12 +48,12 @@ Public Class clsSMSProductException
 
         ' Use the price of an exception whose date range includes today
         For Each dr In ds.Tables(0).Rows
-            ' Formatting drops the time of day, so the range is compared in whole days with both
+            ' Taking the date part drops the time of day, so the range is compared in whole days with both
             ' ends inclusive. A start on the 1st and an end on the 5th still matches all day on
             ' the 5th.
-            dtAltStartDate = Format(dr("ExceptionStartDate"), "dd/MM/yy 00:00:00")
-            dtAltEndDate = Format(dr("ExceptionEndDate"), "dd/MM/yy 00:00:00")
-            dtToday = Format(Now, "dd/MM/yy 00:00:00")
+            dtAltStartDate = CDate(dr("ExceptionStartDate")).Date
+            dtAltEndDate = CDate(dr("ExceptionEndDate")).Date
+            dtToday = Now.Date
             dbl = (dtToday - dtAltStartDate).TotalDays
             ' Rows come back in no set order, so when several ranges cover today the last one read
             ' wins.
