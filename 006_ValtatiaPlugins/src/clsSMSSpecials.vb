@@ -52,7 +52,7 @@ Public Class clsSMSSpecials
             ' If record exists
             If dtSpecials.Tables(0).Rows.Count > 0 Then
                 ' Declare variables
-                Dim dtToday As Date = Format(Now, "dd/MM/yyyy 00:00:00")
+                Dim dtToday As Date = Now.Date
                 ' Start and end dates are compared as whole days, both inclusive.
                 Dim dtAltDate As Date
                 ' A special whose end date has passed is set inactive inside the caller's
@@ -66,7 +66,7 @@ Public Class clsSMSSpecials
                 For Each dr In dtSpecials.Tables(0).Rows
 
                     ' Get special date range
-                    dtAltDate = Format(CDate(dr("SpecialStartDate")), "dd/MM/yyyy 00:00:00")
+                    dtAltDate = CDate(dr("SpecialStartDate")).Date
 
                     ' Calculate difference between Today and the SpecialStartDate
                     ts = dtToday - dtAltDate
@@ -74,7 +74,7 @@ Public Class clsSMSSpecials
                     ' Is date in range?
                     If (ts.TotalHours >= 0) Then
                         ' Get end date
-                        dtAltDate = Format(CDate(dr("SpecialEndDate")), "dd/MM/yyyy 00:00:00")
+                        dtAltDate = CDate(dr("SpecialEndDate")).Date
 
                         ' Calculate difference between the SpecialEndDate and Today
                         ts = dtAltDate - dtToday
