@@ -1022,19 +1022,19 @@ Public Class DbVwSalesOrders : Implements INotifyPropertyChanged
 
         ' Create the command object.
         Dim scCommand As SqlCommand = SqlCommandFactory.Create("INSERT INTO [vw_Sales_Orders] ([Sales Order], [Line Number], [Product], [Order Date], [Actual Delivery Date], [Deliver Date], [Ordered Qty], [Despatched Qty], [Status], [Hold Reason], [Comments])" & vbNewLine & _
-                                                               "VALUES (@Sales Order, @Line Number, @Product, @Order Date, @Actual Delivery Date, @Deliver Date, @Ordered Qty, @Despatched Qty, @Status, @Hold Reason, @Comments)", scConnection, stTransaction)
+                                                               "VALUES (@Sales_Order, @Line_Number, @Product, @Order_Date, @Actual_Delivery_Date, @Deliver_Date, @Ordered_Qty, @Despatched_Qty, @Status, @Hold_Reason, @Comments)", scConnection, stTransaction)
 
         ' Add the parameters.
-        scCommand.Parameters.Add("@Sales Order", SqlDbType.NVarChar)
-        scCommand.Parameters.Add("@Line Number", SqlDbType.Decimal)
+        scCommand.Parameters.Add("@Sales_Order", SqlDbType.NVarChar)
+        scCommand.Parameters.Add("@Line_Number", SqlDbType.Decimal)
         scCommand.Parameters.Add("@Product", SqlDbType.Char)
-        scCommand.Parameters.Add("@Order Date", SqlDbType.Date)
-        scCommand.Parameters.Add("@Actual Delivery Date", SqlDbType.Date)
-        scCommand.Parameters.Add("@Deliver Date", SqlDbType.Date)
-        scCommand.Parameters.Add("@Ordered Qty", SqlDbType.Decimal)
-        scCommand.Parameters.Add("@Despatched Qty", SqlDbType.Decimal)
+        scCommand.Parameters.Add("@Order_Date", SqlDbType.Date)
+        scCommand.Parameters.Add("@Actual_Delivery_Date", SqlDbType.Date)
+        scCommand.Parameters.Add("@Deliver_Date", SqlDbType.Date)
+        scCommand.Parameters.Add("@Ordered_Qty", SqlDbType.Decimal)
+        scCommand.Parameters.Add("@Despatched_Qty", SqlDbType.Decimal)
         scCommand.Parameters.Add("@Status", SqlDbType.NVarChar)
-        scCommand.Parameters.Add("@Hold Reason", SqlDbType.[Char])
+        scCommand.Parameters.Add("@Hold_Reason", SqlDbType.[Char])
         scCommand.Parameters.Add("@Comments", SqlDbType.[Char])
         ' Values are left unset here; SetParamsInsert fills them by position before execution.
         Return scCommand
