@@ -58,6 +58,8 @@ Public Class ClearKillBuffer
             .ExportFormatType = ExportFormatType.PortableDocFormat
         End With
         rdReportDocument.Export()
+        rdReportDocument.Close()
+        rdReportDocument.Dispose()
 
         'Send Email
         Dim mmMailMessage = New MailMessage()
@@ -67,6 +69,7 @@ Public Class ClearKillBuffer
         mmMailMessage.Attachments.Add(New Attachment(strReportFileName + ".pdf"))
         ' Awaited so the PDF is not deleted while the send is still in progress.
         Await psServices.EmailService.Send(mmMailMessage)
+        mmMailMessage.Dispose()
 
         'Remove pdf file once email sent
         If File.Exists(strReportFileName + ".pdf") Then
@@ -74,8 +77,8 @@ Public Class ClearKillBuffer
         End If
 
         ' Runs only after the email send has completed, so a failed export or send leaves the
-        ' buffer intact. It removes every row, including any added after the report query ran.
-        Database.ExecuteNonQueryPCS(psServices, "DELETE [KNOCKINGBOX]")
+        ' buffer intact. It removes only the rows that the report read, so any added since stay.
+        Database.ExecuteNonQueryPCS(psServices, "DELETE [KNOCKINGBOX] WHERE [fldKnockingBoxID] <= @MaxID", Database.Param("@MaxID", SqlDbType.BigInt, dsReportData.Tables(0).Compute("MAX(fldKnockingBoxID)", "")))
 
     End Function
 End Class
