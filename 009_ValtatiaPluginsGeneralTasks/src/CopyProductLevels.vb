@@ -90,10 +90,10 @@ Public Class CopyProductLevels
                                          Database.Param("@fldPalletID", SqlDbType.Int, lngPalletID))
             End If
 
-            Dim strPalletProductCode As String = CStr(Database.ExecuteScalar(sqlConn, "SELECT [fldPalletProductCode] FROM [Pallet] WHERE [fldPalletID] = @fldPalletID", Database.Param("@fldPalletID", SqlDbType.Int, lngPalletID)))
+            Dim strPalletProductCode As String = Convert.ToString(Database.ExecuteScalar(sqlConn, "SELECT [fldPalletProductCode] FROM [Pallet] WHERE [fldPalletID] = @fldPalletID", Database.Param("@fldPalletID", SqlDbType.Int, lngPalletID)))
             Dim strProductDescription As String = CStr(Database.ExecuteScalar(sqlConn, "SELECT [fldProductDescription] FROM [Product] WHERE [fldProductCode] = @fldProductCode", Database.Param("@fldProductCode", SqlDbType.NVarChar, strPalletProductCode)))
             Database.ExecuteNonQuery(sqlConn, "UPDATE Pallet SET fldPalletProductDescription = @fldPalletProductDescription WHERE fldPalletID = @fldPalletID", _
-                                         Database.Param("@fldPalletProductDescription", SqlDbType.NVarChar, strProductDescription), _
+                                         Database.Param("@fldPalletProductDescription", SqlDbType.NVarChar, If(CObj(strProductDescription), DBNull.Value)), _
                                          Database.Param("@fldPalletID", SqlDbType.Int, lngPalletID))
 
             'Set EMPTY PALLET TO NOT SOLD
