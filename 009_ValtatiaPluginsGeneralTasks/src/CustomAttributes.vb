@@ -75,6 +75,7 @@ Public Class SendToHqSalesWeeklyReport
 
         ' Populate
         conPCS = New SqlClient.SqlConnection(psServices.DatabaseService.PcsConnectionString)
+        Try
         conPCS.Open()
         ' The LEFT JOIN keeps sales with no matching operator, whose name comes back NULL. The
         ' INNER JOIN drops sales whose customer ID has no Customer row. Unlike
@@ -93,13 +94,18 @@ Public Class SendToHqSalesWeeklyReport
 "T1.[fldSaleComputerName], " & _
 "T1.[fldSaleGrandTotalEx] " & _
 "FROM (([Sales] T1 LEFT JOIN [Operator] T2 ON T2.[fldOperatorCode] = T1.[fldOperatorCode]) INNER JOIN [Customer] T3 ON T3.[fldCustomerID] = T1.[fldCustomerID]) " & _
-"WHERE T1.[fldSaleDateTime] >= @dteStartDate and T1.[fldSaleDateTime] <= @dteEndDate"
+"WHERE T1.[fldSaleDateTime] >= @dteStartDate and T1.[fldSaleDateTime] < @dteEndDate"
         cmdSQL = New SqlClient.SqlCommand(strSQL, conPCS)
         cmdSQL.Parameters.Add(New SqlClient.SqlParameter("@dteStartDate", SqlDbType.DateTime)).Value = dteStartDate
-        cmdSQL.Parameters.Add(New SqlClient.SqlParameter("@dteEndDate", SqlDbType.DateTime)).Value = dteEndDate
+        cmdSQL.Parameters.Add(New SqlClient.SqlParameter("@dteEndDate", SqlDbType.DateTime)).Value = dteEndDate.Date.AddDays(1)
         adpSQL = New SqlClient.SqlDataAdapter(cmdSQL)
         adpSQL.Fill(dsReport)
         conPCS.Close()
+        Finally
+            If adpSQL IsNot Nothing Then adpSQL.Dispose()
+            If cmdSQL IsNot Nothing Then cmdSQL.Dispose()
+            conPCS.Dispose()
+        End Try
 
         ' Save report
         rptDoc = New rptSalesSummaryMain
@@ -111,6 +117,7 @@ Public Class SendToHqSalesWeeklyReport
         ' Attach sub reports
         ' Attach sub-report 1
         Dim rptDocSub As CrystalDecisions.CrystalReports.Engine.ReportDocument = New CrystalDecisions.CrystalReports.Engine.ReportDocument
+        rptDocSub.Dispose()
         rptDocSub = rptDoc.OpenSubreport("rptSalesSummarySubreport1.rpt")
         ' Sub-report 1 receives the sale rows loaded above; sub-report 2 gets the product
         ' summary below.
@@ -151,6 +158,7 @@ Public Class SendToHqSalesWeeklyReport
         ' table name sub-report 2 uses.
         dt.TableName = "vwSalesProductSummary"
         rptDocSub = New CrystalDecisions.CrystalReports.Engine.ReportDocument
+        rptDocSub.Dispose()
         rptDocSub = rptDoc.OpenSubreport("rptSalesSummarySubreport2.rpt")
         rptDocSub.SetDataSource(dt)
 
@@ -178,6 +186,8 @@ Public Class SendToHqSalesWeeklyReport
             .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat
         End With
         rptDoc.Export()
+        rptDoc.Close()
+        rptDoc.Dispose()
 
         ' Send to HQ
         Dim mlMail As Net.Mail.MailMessage = New System.Net.Mail.MailMessage
@@ -189,6 +199,7 @@ Public Class SendToHqSalesWeeklyReport
         mlMail.Attachments.Add(New System.Net.Mail.Attachment(strFileNameAndPath & ".pdf"))
 
         Await psServices.EmailService.Send(mlMail)
+        mlMail.Dispose()
 
         ' Delete local pdf
         If IO.File.Exists(strFileNameAndPath & ".pdf") Then
@@ -303,6 +314,8 @@ Public Class SendToHqShiftReports
             .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat
         End With
         rptDoc.Export()
+        rptDoc.Close()
+        rptDoc.Dispose()
 
         ' Send to HQ
         Dim mlMail As Net.Mail.MailMessage = New System.Net.Mail.MailMessage
@@ -311,6 +324,7 @@ Public Class SendToHqShiftReports
         mlMail.Body = strReportTitle & " - See Attached PDF File For Further Information"
         mlMail.Attachments.Add(New System.Net.Mail.Attachment(strFileNameAndPath & ".pdf"))
         Await psServices.EmailService.Send(mlMail)
+        mlMail.Dispose()
 
         ' Delete local pdf
         If IO.File.Exists(strFileNameAndPath & ".pdf") Then
@@ -362,10 +376,10 @@ Public Class SentToHqProductSalesAsOrderPicking
                         "FROM dbo.SALES " & _
                         "INNER JOIN dbo.SALESPRODUCTS ON dbo.SALES.fldSaleID = dbo.SALESPRODUCTS.fldSaleID " & _
                         "INNER JOIN dbo.PRODUCT ON dbo.SalesProducts.fldSaleProductCode = dbo.PRODUCT.fldProductEANBarcode " & _
-                        "WHERE (dbo.SALES.fldSaleDateTime BETWEEN @DateStart AND @DateEnd) AND (dbo.PRODUCT.fldSpecieCode = @fldSpecieCode) AND ISNULL(dbo.PRODUCT.[fldProductHideReplenishment], 0) = 0 " & _
+                        "WHERE (dbo.SALES.fldSaleDateTime >= @DateStart AND dbo.SALES.fldSaleDateTime < @DateEnd) AND (dbo.PRODUCT.fldSpecieCode = @fldSpecieCode) AND ISNULL(dbo.PRODUCT.[fldProductHideReplenishment], 0) = 0 " & _
                         "GROUP BY dbo.SalesProducts.fldSaleProductCode, dbo.SalesProducts.fldSaleProductDescription"
-                    ' BETWEEN includes both ends, so a sale stamped exactly on a window edge
-                    ' is counted by two runs two hours apart. Rows are grouped by code and
+                    ' The window includes its start but not its end, so a sale stamped exactly
+                    ' on a window edge is counted by one run only. Rows are grouped by code and
                     ' description, so a code sold under two descriptions is sent as two order
                     ' lines. A NULL fldProductHideReplenishment counts as 0, so that product
                     ' is included.
