@@ -68,6 +68,10 @@ Public Class EmailExportGroupSalesEdiSms
 
         Using dtOrdersData = ExecuteDataTableSMS(psServices, sqlQuery, Param("@OrderID", SqlDbType.Int, lngOrderID))
 
+            If dtOrdersData.Rows.Count = 0 Then
+                Return strOrderIDEDIDataString
+            End If
+
             ' Tax, ex-tax and the line count each run the same query again and apply the same
             ' weight or quantity greater-than-zero filter. The header agrees with the D lines
             ' only while all four filters stay the same.
@@ -126,7 +130,7 @@ Public Class EmailExportGroupSalesEdiSms
                                                   & Format(drDataRow("OrderItemWeight"), "0.00").PadLeft(8, " "c) _
                                                   & Format(drDataRow("ItemUnitPrice"), "0.00").PadLeft(10, " "c) _
                                                   & Format(singOrderItemValue, "0.00").PadLeft(10, " "c) _
-                                                  & Format(drDataRow("OrderItemWeight") * drDataRow("ItemUnitPrice") * (1 + psServices.Config.DefaultSaleTax), "0.00").PadLeft(10, " "c) _
+                                                  & Format(drDataRow("OrderItemWeight") * drDataRow("ItemUnitPrice") + singOrderItemValue, "0.00").PadLeft(10, " "c) _
                                                   & CStr(drDataRow("ProductDescription")).PadRight(30, " "c).Substring(0, 30) _
                                                   & vbNewLine
                     End If
@@ -152,7 +156,7 @@ Public Class EmailExportGroupSalesEdiSms
                                                   & Format(drDataRow("OrderItemQuantity"), "0.00").PadLeft(8, " "c) _
                                                   & Format(drDataRow("ItemUnitPrice"), "0.00").PadLeft(10, " "c) _
                                                   & Format(singOrderItemValue, "0.00").PadLeft(10, " "c) _
-                                                  & Format(drDataRow("OrderItemQuantity") * drDataRow("ItemUnitPrice") * (1 + psServices.Config.DefaultSaleTax), "0.00").PadLeft(10, " "c) _
+                                                  & Format(drDataRow("OrderItemQuantity") * drDataRow("ItemUnitPrice") + singOrderItemValue, "0.00").PadLeft(10, " "c) _
                                                   & CStr(drDataRow("ProductDescription")).PadRight(30, " "c).Substring(0, 30) _
                                                   & vbNewLine
 
