@@ -58,6 +58,8 @@ Public Class EmailSmsReports
             .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat
         End With
         rptStockPalletByLoc1.Export()
+        rptStockPalletByLoc1.Close()
+        rptStockPalletByLoc1.Dispose()
 
         'rptProductsLevel
         Dim strSubject2 As String
@@ -96,6 +98,8 @@ Public Class EmailSmsReports
             .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat
         End With
         swProductsLevel2.Export()
+        swProductsLevel2.Close()
+        swProductsLevel2.Dispose()
 
         'send email
         Dim strSubject As String
@@ -114,6 +118,7 @@ Public Class EmailSmsReports
         ' these paths. If Send throws, the PDFs remain until the next same-day run deletes
         ' them before export.
         Await psServices.EmailService.Send(eMail)
+        eMail.Dispose()
         If System.IO.File.Exists(pdfPath1 & ".pdf") Then
             System.IO.File.Delete(pdfPath1 & ".pdf")
         End If
