@@ -26,7 +26,7 @@ Public Class ExportAccountingFile
         Using dtExport As DataTable = Database.ExecuteDataTableSMS(psServices, strSQL, {Database.Param("@DateStart", SqlDbType.DateTime, dTriggerTimestamp.Date.AddDays(-5)), Database.Param("@DateEnd", SqlDbType.DateTime, dTriggerTimestamp.Date.AddDays(1))})
             ' InvoiceExportPath is joined without a separator, so it must end with one. The
             ' count is orders, not lines. With no orders, the file still gets its header row.
-            Dim csvPath As String = psServices.Config.InvoiceExportPath + "SMS Export " + dTriggerTimestamp.ToString("yyyy-MM-dd hhmmss") + " " & dtExport.Rows.Count & " Orders.csv"
+            Dim csvPath As String = psServices.Config.InvoiceExportPath + "SMS Export " + dTriggerTimestamp.ToString("yyyy-MM-dd HHmmss") + " " & dtExport.Rows.Count & " Orders.csv"
 
             ' The prefixed OrderID becomes a string, so it is quoted in the CSV. It matches
             ' the OrderAccountID written later.
@@ -37,6 +37,18 @@ Public Class ExportAccountingFile
             ' counted and flagged but have no lines in the file.
             strSQL += "WHERE (OrderExported = 0) AND (Orders.OrderCheckoutDate >= @DateStart AND Orders.OrderCheckoutDate < @DateEnd)"
             Using dtOrders As DataTable = Database.ExecuteDataTableSMS(psServices, strSQL, {Database.Param("@InvoiceNoPrefix", SqlDbType.NVarChar, psServices.Config.InvoiceNoPrefix), Database.Param("@DateStart", SqlDbType.DateTime, dTriggerTimestamp.Date.AddDays(-5)), Database.Param("@DateEnd", SqlDbType.DateTime, dTriggerTimestamp.Date.AddDays(1))})
+                ' Keep only lines of the orders counted above, so every exported order is flagged
+                Dim exportIds As New HashSet(Of String)
+                For Each drId As DataRow In dtExport.Rows
+                    exportIds.Add(psServices.Config.InvoiceNoPrefix & CStr(CLng(drId("OrderID"))))
+                Next
+                Dim lateRows As New List(Of DataRow)
+                For Each drLine As DataRow In dtOrders.Rows
+                    If Not exportIds.Contains(Convert.ToString(drLine("OrderID"))) Then lateRows.Add(drLine)
+                Next
+                For Each drLate As DataRow In lateRows
+                    dtOrders.Rows.Remove(drLate)
+                Next
                 ' Correct ItemQuantity as the column has been reused for price
                 For Each drOrder As DataRow In dtOrders.Rows
                     ' A null in OrderItemWeightBased or in the chosen quantity column throws.
@@ -80,7 +92,7 @@ Public Class ExportAccountingFile
                     ' Only String values are quoted. Null values write as empty fields.
                     If TypeOf value Is String Then
                         sw.Write(""""c)
-                        sw.Write(value)
+                        sw.Write(CStr(value).Replace("""", """"""))
                         sw.Write(""""c)
                     Else
                         sw.Write(value)
