@@ -33,14 +33,17 @@ Public Class ExportSalesNexus
         Dim lstSales As List(Of SaleData) = SaleData.LoadUnexported(scPcsConnection)
 
         Using csvFile As New Csv(strFile)
-            For Each s As SaleData In lstSales
+            For i As Integer = 0 To lstSales.Count - 1
+                Dim s As SaleData = lstSales(i)
 
 
-                csvFile.AppendRow(strDebitorCode, s.SaleDate.ToString("dd/MM/yy"), s.SaleID.ToString, 1, "1", s.ProductCode, s.Quantity, s.PricePerUnitInc)
+                csvFile.AppendRow(strDebitorCode, s.SaleDate.ToString("dd/MM/yy", Globalization.CultureInfo.InvariantCulture), s.SaleID.ToString, 1, "1", s.ProductCode, s.Quantity, s.PricePerUnitInc)
                 ' The row is written before the sale is marked, so a failure before this call
                 ' leaves the sale unexported for the next run. A sale with several products is
-                ' marked once per product row.
-                s.MarkExported(scPcsConnection)
+                ' marked once, after its last product row.
+                If i = lstSales.Count - 1 OrElse lstSales(i + 1).SaleID <> s.SaleID Then
+                    s.MarkExported(scPcsConnection)
+                End If
             Next
         End Using
 
