@@ -43,6 +43,7 @@ Public Class SendErrorLog
 
                 'Send the mail
                 Await services.EmailService.Send(mailMessage)
+                mailMessage.Dispose()
 
                 'Delete the error log
                 IO.File.Delete(strErrorLogPath)
