@@ -95,6 +95,7 @@ Public Class SendToHqProductLevelAsOrderPicking
                                     For X = 0 To dsProducts.Tables(0).Columns.Count - 1
                                         drColumn(X) = dsProducts.Tables(0).Rows(Y)(X)
                                     Next
+                                    drColumn("QTY") = 0
 
                                     ' CheckDay is searched for as a digit inside the Days1
                                     ' text, so a Days1 of "26" matches Monday (2) and Friday
@@ -268,11 +269,12 @@ Public Class SendToHqProductLevelAsOrderPicking
                                             For X = 0 To dsProducts.Tables(0).Columns.Count - 1
                                                 drColumn(X) = dsProducts.Tables(0).Rows(Y)(X)
                                             Next
+                                            drColumn("QTY") = 0
 
                                             If InStr(1, dsProducts.Tables(0).Rows(Y)("Days1"), CheckDay.ToString) > 0 Then
                                                 If psServices.Config.DefaultAutoReplenishmentUseMin Then
 
-                                                    If dsProducts.Tables(0).Rows(Y)("Produce") >= dsProducts.Tables(0).Rows(Y)("QTY") Then
+                                                    If dsProducts.Tables(0).Rows(Y)("QTY") >= dsProducts.Tables(0).Rows(Y)("Produce") Then
                                                         If ConvertNullToZero(dsProducts.Tables(0).Rows(Y)("PackSize")) > 0 Then
                                                             drColumn("QTY") = (Fix(dsProducts.Tables(0).Rows(Y)("QTY") / dsProducts.Tables(0).Rows(Y)("PackSize")) + 1) * dsProducts.Tables(0).Rows(Y)("PackSize")
                                                         Else
@@ -293,7 +295,7 @@ Public Class SendToHqProductLevelAsOrderPicking
                                             If InStr(1, dsProducts.Tables(0).Rows(Y)("Days2"), CheckDay.ToString) > 0 Then
                                                 If psServices.Config.DefaultAutoReplenishmentUseMin Then
 
-                                                    If dsProducts.Tables(0).Rows(Y)("Produce2") >= dsProducts.Tables(0).Rows(Y)("QTY2") Then
+                                                    If dsProducts.Tables(0).Rows(Y)("QTY2") >= dsProducts.Tables(0).Rows(Y)("Produce2") Then
                                                         If ConvertNullToZero(dsProducts.Tables(0).Rows(Y)("PackSize")) > 0 Then
                                                             drColumn("QTY") = (Fix(dsProducts.Tables(0).Rows(Y)("QTY2") / dsProducts.Tables(0).Rows(Y)("PackSize")) + 1) * dsProducts.Tables(0).Rows(Y)("PackSize")
                                                         Else
