@@ -202,6 +202,8 @@ Imports System.Data
                 End With
                 'Export the Report
                 crDocument.Export()
+                crDocument.Close()
+                crDocument.Dispose()
                 lstFileNames.Add(strReportPath & ".pdf")
 
                 mail.Attachments.Add(New Attachment(strReportPath & ".pdf"))
@@ -212,6 +214,7 @@ Imports System.Data
         ' The PDFs are deleted only after sending because each attachment's content comes from its
         ' file on disk. If sending throws, the files stay.
         Await psServices.EmailService.Send(mail)
+        mail.Dispose()
 
         For Each strFilename As String In lstFileNames
             If IO.File.Exists(strFilename) Then IO.File.Delete(strFilename)
