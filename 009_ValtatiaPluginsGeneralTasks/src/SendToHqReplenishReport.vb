@@ -88,6 +88,8 @@ Imports System.Net.Mail
 
         'Export the Report
         crDocument.Export()
+        crDocument.Close()
+        crDocument.Dispose()
 
         Dim mail As New System.Net.Mail.MailMessage
 
@@ -99,6 +101,7 @@ Imports System.Net.Mail
         mail.Attachments.Add(New Net.Mail.Attachment(strReportPath & ".pdf"))
 
         Await psServices.EmailService.Send(mail)
+        mail.Dispose()
         ' The file is removed only after sending, since the attachment reads from it.
         If File.Exists(strReportPath & ".pdf") Then File.Delete(strReportPath & ".pdf")
     End Function
