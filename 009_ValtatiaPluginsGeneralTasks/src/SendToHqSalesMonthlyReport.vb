@@ -86,13 +86,13 @@ Public Class SendToHqSalesMonthlyReport
                 "FROM (([Sales] T1 " &
                 "LEFT JOIN [Operator] T2 ON T2.[fldOperatorCode] = T1.[fldOperatorCode]) " &
                 "INNER JOIN [Customer] T3 ON T3.[fldCustomerID] = T1.[fldCustomerID]) " &
-                "WHERE T1.[fldSaleDateTime] >= @dteStartDate and T1.[fldSaleDateTime] <= @dteEndDate"
+                "WHERE T1.[fldSaleDateTime] >= @dteStartDate and T1.[fldSaleDateTime] < @dteEndDate"
 
             Using cmd As New SqlClient.SqlCommand(strSqlStatement, sqlConnection)
-                ' Unlike the two summary queries, this one uses the exact start and end
-                ' values, with an inclusive end.
+                ' The exact start is bound, and the end is the next midnight, exclusive, as in
+                ' the two summary queries.
                 cmd.Parameters.Add(New SqlClient.SqlParameter("@dteStartDate", SqlDbType.DateTime)).Value = dteStartDate
-                cmd.Parameters.Add(New SqlClient.SqlParameter("@dteEndDate", SqlDbType.DateTime)).Value = dteEndDate
+                cmd.Parameters.Add(New SqlClient.SqlParameter("@dteEndDate", SqlDbType.DateTime)).Value = dteEndDate.Date.AddDays(1)
 
                 Using da As New SqlClient.SqlDataAdapter(cmd)
                     da.Fill(ds)
@@ -187,6 +187,8 @@ Public Class SendToHqSalesMonthlyReport
             ' Export runs only after the destination and format are set.
             crMainReportContainer.Export()
         End With
+        crMainReportContainer.Close()
+        crMainReportContainer.Dispose()
 
         ' Email confirmation screen to HQ
         Dim strSubject = strReportName & " " & psServices.Config.SiteName & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy")
@@ -202,6 +204,7 @@ Public Class SendToHqSalesMonthlyReport
 
         ' The send is awaited before the delete below, because the attachment reads this file.
         Await psServices.EmailService.Send(mmMessage)
+        mmMessage.Dispose()
 
         ' Delete the files
         If System.IO.File.Exists(strPDFFilename & ".pdf") Then
