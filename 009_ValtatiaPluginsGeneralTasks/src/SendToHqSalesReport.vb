@@ -47,8 +47,8 @@ Public Class SendToHqSalesReport
 
         ' Set the report start date AND end dates
         Dim dteStartDate As Date = New Date(dTriggerTimestamp.Year, dTriggerTimestamp.Month, dTriggerTimestamp.Day, 0, 0, 0)
-        ' The end is whole seconds. The main query below compares against this exact value,
-        ' while the summary queries run to the next midnight.
+        ' The end is whole seconds and is shown in the report. All queries below run to the
+        ' next midnight, exclusive.
         Dim dteEndDate As Date = New Date(dTriggerTimestamp.Year, dTriggerTimestamp.Month, dTriggerTimestamp.Day, 23, 59, 59)
         Log.LogDebug($"Using date/time: {dteStartDate.ToString("yyyy/MM/dd HH:mm:ss")} to {dteEndDate.ToString("yyyy/MM/dd HH:mm:ss")}")
 
@@ -86,13 +86,13 @@ Public Class SendToHqSalesReport
                 "FROM (([Sales] T1 " &
                 "LEFT JOIN [Operator] T2 ON T2.[fldOperatorCode] = T1.[fldOperatorCode]) " &
                 "INNER JOIN [Customer] T3 ON T3.[fldCustomerID] = T1.[fldCustomerID]) " &
-                "WHERE T1.[fldSaleDateTime] >= @dteStartDate and T1.[fldSaleDateTime] <= @dteEndDate"
+                "WHERE T1.[fldSaleDateTime] >= @dteStartDate and T1.[fldSaleDateTime] < @dteEndDate"
 
             Using cmd As New SqlClient.SqlCommand(strSqlStatement, sqlConnection)
-                ' The exact start and end values are bound with an inclusive end, unlike the
-                ' two summary queries.
+                ' The exact start is bound, and the end is the next midnight, exclusive, as in
+                ' the two summary queries.
                 cmd.Parameters.Add(New SqlClient.SqlParameter("@dteStartDate", SqlDbType.DateTime)).Value = dteStartDate
-                cmd.Parameters.Add(New SqlClient.SqlParameter("@dteEndDate", SqlDbType.DateTime)).Value = dteEndDate
+                cmd.Parameters.Add(New SqlClient.SqlParameter("@dteEndDate", SqlDbType.DateTime)).Value = dteEndDate.Date.AddDays(1)
 
                 Using da As New SqlClient.SqlDataAdapter(cmd)
                     da.Fill(ds)
@@ -186,6 +186,8 @@ Public Class SendToHqSalesReport
             ' Export runs only after the destination and format are set.
             crMainReportContainer.Export()
         End With
+        crMainReportContainer.Close()
+        crMainReportContainer.Dispose()
 
         ' Email confirmation screen to HQ
         Dim strSubject = strReportName & " " & psServices.Config.SiteName & " " & dteStartDate.ToString("dd-MM-yyyy") & " to " & dteEndDate.ToString("dd-MM-yyyy")
@@ -201,6 +203,7 @@ Public Class SendToHqSalesReport
 
         ' The send is awaited before the delete below, because the attachment reads this file.
         Await psServices.EmailService.Send(mmMessage)
+        mmMessage.Dispose()
 
         ' Delete the files
         If System.IO.File.Exists(strPDFFilename & ".pdf") Then
