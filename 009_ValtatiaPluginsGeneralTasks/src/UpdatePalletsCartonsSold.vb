@@ -57,7 +57,7 @@ Public Class UpdatePalletsCartonsSold
                             UpdatePalletSoldFromOrder(scConnectionPCS, scConnectionSMS, CLng(drOrder.Item("OrderID")))
 
                         Catch ex As Exception
-
+                            Log.LogError("Failed to update sold pallets/cartons for order " & CStr(drOrder.Item("OrderID")), ex)
                         End Try
                     Next
                 End Using
@@ -273,10 +273,10 @@ Public Class UpdatePalletsCartonsSold
             End If
 
             ' TASK 3: Collect the Product Code.
-            strProductCode = CStr(Database.ExecuteScalar(scConnection, "SELECT [fldPalletProductCode] FROM [Pallet] WHERE [fldPalletID] = @fldPalletID",
+            strProductCode = CStr(ConvertNullToEmptyString(Database.ExecuteScalar(scConnection, "SELECT [fldPalletProductCode] FROM [Pallet] WHERE [fldPalletID] = @fldPalletID",
                 {
             Database.Param("@fldPalletID", SqlDbType.Int, lngPalletID)
-            }))
+            })))
 
             ' TASK 4: Collect the Product Description.
             strProductDescription = CStr(Database.ExecuteScalar(scConnection, "SELECT [fldProductDescription] FROM [Product] WHERE [fldProductCode] = @fldProductCode",
@@ -288,7 +288,7 @@ Public Class UpdatePalletsCartonsSold
             ' TASK 4: Update the Pallet Product Description.
             Database.ExecuteNonQuery(scConnection, "UPDATE Pallet SET fldPalletProductDescription = @fldPalletProductDescription WHERE fldPalletID = @fldPalletID",
                 {
-            Database.Param("@fldPalletProductDescription", SqlDbType.NVarChar, strProductDescription),
+            Database.Param("@fldPalletProductDescription", SqlDbType.NVarChar, If(CObj(strProductDescription), DBNull.Value)),
             Database.Param("@fldPalletID", SqlDbType.Int, lngPalletID)
             })
 
