@@ -59,9 +59,9 @@ Namespace GARROLOR_API.Responses
         Public Property Reference As String
         ''' <summary>
         ''' In the sample this counts from 0 in request order: reference "1" sits at position 0. A
-        ''' missing key also reads as 0.
+        ''' missing key or a null value also reads as 0.
         ''' </summary>
-        <JsonProperty("position")>
+        <JsonProperty("position", NullValueHandling:=NullValueHandling.Ignore)>
         Public Property Position As Integer
         ''' <summary>
         ''' Empty when the service sends an empty array. It stays Nothing when the key is absent, as
