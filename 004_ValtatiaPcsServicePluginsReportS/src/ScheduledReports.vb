@@ -162,7 +162,7 @@ Public Class ScheduledReports
 
             logger.LogDebug("ScheduledReports Task: Creating email message")
 
-            Dim mmEmail = New MailMessage()
+            Using mmEmail = New MailMessage()
 
             For Each strRecipient In tpParms.SendTo.Split(";"c)
                 If Not String.IsNullOrWhiteSpace(strRecipient) Then
@@ -185,6 +185,7 @@ Public Class ScheduledReports
             logger.LogDebug("ScheduledReports Task: Email message created, sending")
 
             Await parsEmail.Send(mmEmail)
+            End Using
 
             logger.LogDebug("ScheduledReports Task: Email sent")
 
