@@ -84,6 +84,7 @@ Public Class SmtpTests
         Dim data = Convert.ToBase64String(_data)
         Assert.Contains(data.Substring(0, 256), lines)
         Assert.Contains(data.Substring(256), lines)
+        Assert.Matches("^--Boundary-.+--$", lines.Last())
     End Sub
 
     <Fact>
@@ -92,11 +93,14 @@ Public Class SmtpTests
         NewClient(New SmtpAuthProviderUserPass(User, "secret") With {.EnableAuthMethodLogin = False}).Send(NewMessage())
         Assert.Single(Directory.GetFiles(_folder))
 
+        NewClient(New SmtpAuthProviderUserPass(User, "secret") With {.EnableAuthMethodLogin = False, .EnableAuthMethodPlain = False, .EnableAuthMethodCramMd5 = True}).Send(NewMessage())
+        Assert.Equal(2, Directory.GetFiles(_folder).Length)
+
         Dim cramMd5 As New SmtpAuthProviderUserPass(User, "wrong") With {.EnableAuthMethodLogin = False, .EnableAuthMethodPlain = False, .EnableAuthMethodCramMd5 = True}
         Assert.StartsWith("Server rejected authentication: 535", Assert.Throws(Of MailException)(Sub() NewClient(cramMd5).Send(NewMessage())).Message)
         Dim badToken = Assert.Throws(Of AggregateException)(Sub() NewClient(New SmtpAuthProviderXOAuth2(User, "token-2")).SendAsync(NewMessage()).Wait())
         Assert.IsType(Of MailException)(badToken.InnerException)
         Assert.StartsWith("Server rejected MAIL: 530", Assert.Throws(Of MailException)(Sub() NewClient(Nothing).Send(NewMessage())).Message)
-        Assert.Single(Directory.GetFiles(_folder))
+        Assert.Equal(2, Directory.GetFiles(_folder).Length)
     End Sub
 End Class
