@@ -71,6 +71,19 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub DownloadOrdersAtFreshoPricesTakesALineOfNoQuantity()
+        Dim intEmployee = New Random().Next(100000, 999999)
+        Exec(SMS, "INSERT INTO Employee (EmployeeCode, EmployeeFirstName) VALUES (@p0, 'Sam')", intEmployee)
+        File.WriteAllText(Path.Combine(m_strFolder, "order.xml"), $"<customer_orders><customer_order><order_number>FQ{m_strKey}</order_number><invoice_date>2026-02-10T00:00:00</invoice_date>" &
+            $"<customer_id>{m_intCompanyID}</customer_id><customer_name>Cafe {m_strKey}</customer_name><delivery_address>12 Smith St, Parramatta NSW 2150</delivery_address>" &
+            $"<order_lines><order_line><product_code>P{m_strKey}</product_code><quantity>0</quantity><unit_price>11</unit_price><tax>0</tax></order_line></order_lines></customer_order></customer_orders>")
+
+        RunTask("Fresho download orders", "EmployeeCode=" & intEmployee, "SalesRepCode=" & intEmployee, "OrderSource=S" & m_strKey, "OrderLinePriceSource=FreshoPrice")
+
+        Assert.Equal(11D, CDec(Exec(SMS, "SELECT ItemUnitPrice FROM OrdersDetails d JOIN Orders o ON o.OrderID = d.OrderID WHERE o.ExternalOrderID = @p0", "FQ" & m_strKey)))
+    End Sub
+
+    <Fact>
     Public Sub UploadInvoicesWritesAnInvoiceForEachDownloadedOrderAndMarksItUploaded()
         ' An order without the Fresho order number is logged and left, and the next is still uploaded.
         Dim intNoNumberID = CInt(Exec(SMS, "INSERT INTO Orders (CompanyID, OrderSource, OrderCheckoutDate) VALUES (@p0, @p1, '2026-02-10'); SELECT CAST(SCOPE_IDENTITY() AS int)", m_intCompanyID, "S" & m_strKey))
