@@ -80,11 +80,10 @@ Partial Public Class MelriniaDailyRecImport
 							If blnDryRun Then
 								stTransaction.Rollback()
 							Else
-								' The file is moved before the commit. If the move throws, the
-								' transaction is disposed uncommitted, which rolls it back,
-								' and the file goes to the failed path.
-								MoveFileToComplete(strSourceFullPath, strCompletedPath)
+								' The commit runs before the file is moved, so a failed commit
+								' leaves the file in place for the failed path.
 								stTransaction.Commit()
+								MoveFileToComplete(strSourceFullPath, strCompletedPath)
 							End If
 						End Using
 
