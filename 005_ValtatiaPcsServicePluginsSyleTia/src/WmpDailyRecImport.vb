@@ -128,12 +128,10 @@ Public Class WmpDailyRecImport
 							If blnDryRun Then
 								stPcs.Rollback()
 							Else
-								' The file is moved while the transaction is still open. If the
-								' move throws, the uncommitted transaction is rolled back when the
-								' Using block disposes it, so no sold flags or log entry are saved
-								' for a file left in the pick-up folder.
-								MoveFileToComplete(strSourceFullPath, strCompletedPath)
+								' The commit runs before the file is moved, so a failed commit
+								' leaves the file in place for the failed path.
 								stPcs.Commit()
+								MoveFileToComplete(strSourceFullPath, strCompletedPath)
 							End If
 						End Using
 						' These lines run only after the transaction block succeeds, and they are
