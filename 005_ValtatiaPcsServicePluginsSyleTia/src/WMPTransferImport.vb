@@ -106,6 +106,8 @@ Public Class WmpTransferImport
                         If blnDryRun Then
                             stPcsTransaction.Rollback()
                         Else
+                            stPcsTransaction.Commit()
+
                             ' Unmatched barcodes file the source as failed, but the changes made
                             ' to the matched cartons are still committed.
                             If lstErrorLog.Count > 0 Then
@@ -113,13 +115,11 @@ Public Class WmpTransferImport
                             Else
                                 MoveFileToComplete(strSourceFile, strCompletedPath)
                             End If
-
-                            stPcsTransaction.Commit()
                         End If
                     End Using
                 Catch ex As Exception
-                    ' The transaction was never committed, so disposing it discards this file's
-                    ' changes; the loop carries on with the next file.
+                    ' A transaction not yet committed is discarded with this file's changes when
+                    ' it is disposed; the loop carries on with the next file.
                     If Not blnDryRun Then MoveFileToFailed(strSourceFile, $"{ex.GetType().Name}: {ex.Message}{vbCrLf}{ex.StackTrace}", strFailedPath)
                     m_plsLogger?.LogError("Failed to import WMP transfer data", ex)
                 End Try
