@@ -46,6 +46,16 @@ Public Class EdiParsingTests
     End Sub
 
     <Fact>
+    Public Sub MelriniaDailyRecCsvKeepsQuotedLineBreaksAndReadsEmptyCellsAsNoValue()
+        Dim lst = Csv.Load(Of DailyRecLine)(New StringReader("Fresh,2024-05-01,""P" & vbCrLf & "1"",21.0,20.5,0109312345678904" & vbCrLf & ",,,,,"), False)
+        Assert.Equal(2, lst.Count)
+        Assert.Equal("P" & vbCrLf & "1", lst(0).Code)
+        Assert.Equal("0109312345678904", lst(0).Barcode)
+        Assert.Equal(0D, lst(1).NetWeight)
+        Assert.Equal("", lst(1).Barcode)
+    End Sub
+
+    <Fact>
     Public Sub WmpOffalExcelMapsHeadersAndSerialDates()
         Dim strFile = Path.Combine(Path.GetTempPath(), "SyleTiaOffal" & Guid.NewGuid().ToString("N") & ".xlsx")
         Using xlBook As New ClosedXML.Excel.XLWorkbook()

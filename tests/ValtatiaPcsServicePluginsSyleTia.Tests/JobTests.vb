@@ -32,6 +32,19 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub MelriniaCartonsUpdateAnExistingCartonWithItsTimeOfDay()
+        Dim strKey As String = Nothing
+        Dim strFolder = NewFolder(strKey)
+        AddProduct("M" & strKey)
+        Dim lngID = AddCarton("M" & strKey, "B1" & strKey, 5D)
+        File.WriteAllText(Path.Combine(strFolder, "In", "Export1.xml"), $"<Cartons><Carton><TransactionType>Carton Add</TransactionType><ProductCode>M{strKey}</ProductCode>
+ <TransactionDateAndTime>2024-05-01T10:00:00</TransactionDateAndTime><NetWeight>6</NetWeight><GrossWeight>7</GrossWeight><Pieces>4</Pieces><Barcode>B1{strKey}</Barcode></Carton></Cartons>")
+        Run("Import Melrinia EDI XML Cartons", FolderParams(strFolder, "*.xml", "GradeCode=G", "OperatorCode=1", "CreateStateID=1", "DeleteStateID=2", "PalletLocationID=3",
+            "TransactionNote=N", "TransactionSupplier=S", "DefaultTransactionPC=PC" & strKey))
+        Assert.Equal({6D, New Date(2024, 5, 1, 10, 0, 0)}, Row(PCS, "SELECT fldTransactionNetWeight, fldTransactionDateTime FROM [Transaction] WHERE fldTransactionID = @p0", lngID))
+    End Sub
+
+    <Fact>
     Public Sub MelriniaDailyRecSellsCartonsMissingFromTheFileAndCreatesNewOnes()
         Dim strKey As String = Nothing
         Dim strFolder = NewFolder(strKey)
@@ -243,6 +256,7 @@ Public Class JobTests
         Assert.True(File.Exists(Path.Combine(strFolder, "Done", "Carton_1.xml")))
         Assert.Equal({"B" & strKey, 20D, 0.5D, 4, 4L, New Date(2024, 6, 30)}, Row(PCS, "SELECT fldProductCode, fldTransactionNetWeight, fldTransactionTareWeight, fldTransactionPieces, fldTransactionStateID, fldTransactionExpiryDate FROM [Transaction] WHERE fldExternalSerial = @p0", strGtin & "N" & strKey))
         Assert.Equal({19.5D, 1D, 4}, Row(PCS, "SELECT fldTransactionNetWeight, fldTransactionTareWeight, fldTransactionPieces FROM [Transaction] WHERE fldTransactionID = @p0", lngExisting))
+        Assert.Equal(New Date(2024, 5, 1, 8, 0, 0), CDate(Scalar("SELECT fldTransactionDateTime FROM [Transaction] WHERE fldTransactionID = @p0", lngExisting)))
         Assert.Equal({7L, 1L, New Date(2024, 4, 29)}, Row(PCS, "SELECT fldPalletLocationID, fldPreviousLocationID, TransactionKillDate FROM TransactionAdditional WHERE fldTransactionID = @p0", lngExisting))
         Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM [Transaction] WHERE fldProductCode = @p0", "B" & strKey)))
     End Sub
