@@ -25,11 +25,9 @@ Namespace PlantControlSystem
                 Dim lngTransactionID As Long
                 Dim intImportedBy As Integer = 1
                 Dim strMachineID As String = "STOCKHOST01"
-                ' This builds today's 20:00 by formatting Now and parsing it back. CDate reads the
-                ' text with the current culture, so the day/month order must match "dd/MM". At
-                ' 19:30 the span is -30 minutes and the import is skipped. At 21:00 it is +60 and
-                ' the import runs.
-                Dim timeComparison As TimeSpan = Now() - CDate(Format(Now(), "dd/MM/yyy 20:00:00"))
+                ' The span is measured from today's 20:00. At 19:30 it is -30 minutes and the
+                ' import is skipped. At 21:00 it is +60 and the import runs.
+                Dim timeComparison As TimeSpan = Now() - Today.AddHours(20)
                 If timeComparison.TotalMinutes < 0 Then
                     Return False
                 End If
@@ -453,9 +451,9 @@ Namespace PlantControlSystem
             Dim intUpdateCount As Integer
 
             Try
-                ' This uses the same format-and-parse gate as Import_Stock. At 21:59 the span is
+                ' This uses the same gate as Import_Stock, at 22:00. At 21:59 the span is
                 ' negative and 0 is returned.
-                Dim timeComparison As TimeSpan = Now() - CDate(Format(Now(), "dd/MM/yyy 22:00:00"))
+                Dim timeComparison As TimeSpan = Now() - Today.AddHours(22)
                 If timeComparison.TotalMinutes < 0 Then
                     Return intUpdateCount
                 End If
