@@ -192,6 +192,17 @@ Public Class PcsJobTests
     End Sub
 
     <Fact>
+    Public Sub ProductLevelReportFallsBackToDefaultSubjectAndFileName()
+        Dim ssServer = StartSmtp()
+        RunTask("PCS Product Level Report", New PcsServiceHost.HostSettings With {.SmtpServer = "127.0.0.1", .SmtpPort = ssServer.Port, .SmtpFrom = "pcs@localhost"},
+                {"StorageLocations=Loc" & m_strKey, "MailSendTo=ops@localhost", "ExportToMyDocument=False"})
+        ssServer.Stop()
+        Dim strMail = File.ReadAllText(Directory.GetFiles(ssServer.MailFolder, "*.eml").Single())
+        Assert.Contains("Subject: PCS Product Level Report", strMail)
+        Assert.Contains("filename=Fresh_", strMail)
+    End Sub
+
+    <Fact>
     Public Sub RemotePalletSyncCopiesNewRemotePallets()
         ' The remote site is another PCS database on the same server, its tables made by its own service.
         Const REMOTE As String = "Data Source=127.0.0.1,14330;Initial Catalog=RemotePCS;User ID=sa;Password=standin"
@@ -228,6 +239,24 @@ Public Class PcsJobTests
         Assert.Equal(7D, CDec(Exec(SYBIZ, "SELECT Quantity FROM ABS.StocktakeLine l INNER JOIN ABS.Stocktake s ON s.StocktakeId = l.StocktakeId WHERE s.LocationId = @p0 AND l.ProductId = @p1", intSybizLocation, intSybizProduct)))
         ' The summed line carries the latest count's ID, and that count is marked as exported.
         Assert.Equal("Committed", Exec(PCS, "SELECT StockTakeNote FROM StockTake WHERE fldStockTakeID = (SELECT MAX(fldStockTakeID) FROM StockTake WHERE fldStockTakeProductCode = @p0)", strCode))
+    End Sub
+
+    <Fact>
+    Public Sub SybizStocktakeExportSkipsUnknownGs1BarcodesAndFillsLaterLines()
+        Const SYBIZ As String = "Data Source=127.0.0.1,14330;Initial Catalog=Sybiz;User ID=sa;Password=standin"
+        SetConfig(PCS, "ConnectionStringSybiz", SYBIZ, "ConnectionStringSybizTransfer", SYBIZ)
+        Dim strCode = "G" & m_strKey
+        Dim strEAN = "9" & New Random().Next(100000000, 999999999) & "07"
+        Exec(PCS, "INSERT INTO Product (fldProductCode, fldProductDescription, fldProductGrade, fldProductPackage, fldProductValue, fldProductLevel, fldProductLevelWeight, fldProductWeightBase, fldProductEANBarcode) VALUES (@p0, 'Rump', 'G', 'K', 1, 0, 0, @p1, @p2)",
+             strCode, False, CLng(strEAN))
+        ' A GS1 code (GTIN, net weight, batch) of an unknown product comes first, then the known product's EAN.
+        Dim strUnknown = "0109" & New Random().Next(100000000, 999999999) & "001" & "3102001234" & "1012345678"
+        Dim strInsert = "INSERT INTO StockTake (fldStockTakeDate, fldStockTakeProductDescription, fldStockTakeProductCode, fldStockTakeProductBarCode, fldStockTakeProductQty) VALUES (@p0, '', '', @p1, 2); SELECT CAST(SCOPE_IDENTITY() AS bigint)"
+        Dim lngUnknown = CLng(Exec(PCS, strInsert, Date.Now, strUnknown))
+        Dim lngKnown = CLng(Exec(PCS, strInsert, Date.Now, strEAN))
+        RunTask("Sybiz Export Stocktake Test")
+        Assert.Equal(strCode, Exec(PCS, "SELECT fldStockTakeProductCode FROM StockTake WHERE fldStockTakeID = @p0", lngKnown))
+        Assert.Equal(strUnknown, Exec(PCS, "SELECT fldStockTakeProductBarCode FROM StockTake WHERE fldStockTakeID = @p0", lngUnknown))
     End Sub
 
 End Class
