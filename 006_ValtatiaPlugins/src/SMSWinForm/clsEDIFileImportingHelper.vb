@@ -1209,9 +1209,7 @@ Public Class clsEDIFileImportingHelper
                                     strOrderID = order.OrderID
 
                                     ' The reference is quoted into a DataTable filter expression.
-                                    ' A reference containing a single quote makes Select throw,
-                                    ' which fails that order only.
-                                    Dim dr2() As DataRow = dtOrderDetails.Select("REFERENCE_NBR='" & order.OrderID & "'")
+                                    Dim dr2() As DataRow = dtOrderDetails.Select("REFERENCE_NBR='" & order.OrderID.Replace("'", "''") & "'")
                                     Dim drCustomer As DataRow = (From x In dr2 Where x("STOCK_CODE").ToString.Trim.ToUpper = avl.ToUpper).FirstOrDefault
 
                                     If Not dicCustomers.Contains(strCustomerCode) Then
