@@ -217,9 +217,12 @@ Public Class SmsJobTests
             .orderCheckOutDate = Date.Today.AddDays(1).ToString("yyyy-MM-dd"), .orderLineItems = {New With {.productPLUCode = "P" & m_strKey, .orderItemType = "CTN", .itemQuantity = 6}}}))
         File.WriteAllText(Path.Combine(strFolder, "old.json"), Newtonsoft.Json.JsonConvert.SerializeObject(New With {.orderNumber = "OLD" & m_strKey, .companyID = "C" & m_strKey}))
         File.SetLastWriteTimeUtc(Path.Combine(strFolder, "old.json"), New Date(2000, 1, 1))
+        ' Every changed customer is imported, not only the first six.
+        Dim strCustomers = Directory.CreateDirectory(Path.Combine(Path.GetDirectoryName(strFolder), "customers")).FullName
+        File.WriteAllText(Path.Combine(strCustomers, "new.json"), Newtonsoft.Json.JsonConvert.SerializeObject(Enumerable.Range(1, 7).Select(Function(i) New With {.companyName = "C" & m_strKey & "-" & i, .accountSFID = "A" & m_strKey & i, .contactSFID = "K" & m_strKey & i})))
         Dim strCrm = Serve(Sub(p) Call New SalesForceStandIn.SalesForceService("u", "pw", Path.GetDirectoryName(strFolder)).Serve(p))
         SetConfig(SMS, "SalesForceEnableIntegration", "TRUE", "SalesForceAPIURL", strCrm & "api", "SalesForceTokenURL", strCrm & "token", "SalesForceUsername", "u",
-                  "SalesForcePassword", "pw", "SalesForcePasswordToken", "", "SalesForceLastSyncedOrders", Date.Now.AddDays(-1).ToString("s"), "SalesForceLastSyncedCustomers", Date.Now.ToString("s"))
+                  "SalesForcePassword", "pw", "SalesForcePasswordToken", "", "SalesForceLastSyncedOrders", Date.Now.AddDays(-1).ToString("s"), "SalesForceLastSyncedCustomers", Date.Now.AddDays(-1).ToString("s"))
         SetConfig(SMS, "DefaultCustomerCustomization", "STANDARD")
         Dim intCompany = NewCompany()
         Dim intProduct = NewProduct("P" & m_strKey)
@@ -227,6 +230,7 @@ Public Class SmsJobTests
         Dim intOrder = Exec(SMS, "SELECT OrderID FROM Orders WHERE CompanyID = @p0 AND OrderNo = @p1", intCompany, "SF" & m_strKey)
         Assert.Equal(6D, CDec(Exec(SMS, "SELECT ItemQuantity FROM OrdersDetails WHERE OrderID = @p0 AND ProductID = @p1", intOrder, intProduct)))
         Assert.Null(Exec(SMS, "SELECT OrderID FROM Orders WHERE OrderNo = @p0", "OLD" & m_strKey))
+        Assert.Equal(7, CInt(Exec(SMS, "SELECT COUNT(*) FROM Company WHERE CompanyName LIKE @p0", "C" & m_strKey & "-%")))
     End Sub
 
     ''' <summary>The SFTP transfers stop at the SFTP component's licence check, which stays in force; the orders already in the local folder are still imported.</summary>
@@ -241,14 +245,19 @@ Public Class SmsJobTests
         Dim lngEan = CLng(New Random().Next(100000, 999999)) * 1000000 + New Random().Next(100000, 999999)
         Dim intProduct = NewProduct("P" & m_strKey)
         Exec(SMS, "UPDATE Product SET ProductEANBarcode = @p1 WHERE ProductID = @p0", intProduct, lngEan)
-        File.WriteAllText(Path.Combine(strFolder, "po.edi"), $"UNB+UNOC:3+{strSender}:14+RECEIVER00001:14+261214:1000+{lngEan Mod 100000}'UNH+1+ORDERS:D:01B:UN:EAN010'BGM+220+PO{m_strKey}+9'" &
-            $"DTM+137:20261214:102'DTM+2:{Date.Today.AddDays(2):yyyyMMdd}:102'NAD+BY+B1::9'NAD+ST+D{m_strKey}::9'NAD+SU+V1::9'LIN+1+1+0{lngEan}5:SRV'QTY+21:4:CT'PRI+AAA:2.5'UNT+11+1'UNZ+1+{lngEan Mod 100000}'")
+        Dim strMessage = $"UNB+UNOC:3+{strSender}:14+RECEIVER00001:14+261214:1000+{lngEan Mod 100000}'UNH+1+ORDERS:D:01B:UN:EAN010'BGM+220+PO{m_strKey}+9'" &
+            $"DTM+137:20261214:102'DTM+2:{Date.Today.AddDays(2):yyyyMMdd}:102'NAD+BY+B1::9'NAD+ST+D{m_strKey}::9'NAD+SU+V1::9'LIN+1+1+0{lngEan}5:SRV'QTY+21:4:CT'PRI+AAA:2.5'UNT+11+1'UNZ+1+{lngEan Mod 100000}'"
+        File.WriteAllText(Path.Combine(strFolder, "po.edi"), strMessage)
         Dim strLog = RunTask("SMS EDI B2B")
 
         Dim intOrder = CInt(Exec(SMS, "SELECT OrderID FROM Orders WHERE CompanyID = @p0 AND OrderNo = @p1", intCompany, "PO" & m_strKey))
         Assert.Equal(4D, CDec(Exec(SMS, "SELECT ItemQuantity FROM OrdersDetails WHERE OrderID = @p0 AND ProductID = @p1", intOrder, intProduct)))
         Assert.True(File.Exists(Path.Combine(strFolder, "Processed", "po.edi")))
         Assert.Contains("Unable to connect to SFTP server", strLog)
+        ' A change of the order replaces its line's quantity rather than adding a second line.
+        File.WriteAllText(Path.Combine(strFolder, "poc.edi"), strMessage.Replace("BGM+220", "BGM+230").Replace("QTY+21:4", "QTY+21:6"))
+        RunTask("SMS EDI B2B")
+        Assert.Equal(6D, CDec(Exec(SMS, "SELECT SUM(ItemQuantity) FROM OrdersDetails WHERE OrderID = @p0", intOrder)))
     End Sub
 
     <Fact>
