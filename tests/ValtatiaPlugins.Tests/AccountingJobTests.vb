@@ -41,6 +41,7 @@ Public Class AccountingJobTests
         ' The name is cut to the 40 characters of the NAME column, read from the catalog.
         Assert.Equal(strName.Substring(0, 40), Exec(MYOBEXO, "SELECT NAME FROM DR_INVHDR WHERE SEQNO = @p0", intHeader))
         Assert.Equal(8.25, CDbl(Exec(MYOBEXO, "SELECT LINETOTAL_INCTAX FROM DR_INVLINES WHERE HDR_SEQNO = @p0 AND STOCKCODE = @p1 AND QUANTITY = 3", intHeader, "P" & m_strKey)))
+        Assert.Equal(0.75, CDbl(Exec(MYOBEXO, "SELECT LINETOTAL_TAX FROM DR_INVLINES WHERE HDR_SEQNO = @p0", intHeader)))
         Assert.True(CBool(Exec(SMS, "SELECT OrderExported FROM Orders WHERE OrderID = @p0", intOrder)))
     End Sub
 
