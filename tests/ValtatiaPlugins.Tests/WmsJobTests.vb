@@ -98,7 +98,7 @@ Public Class WmsJobTests
 
     <Fact>
     Public Sub EmailBagsNotScannedListsTodaysBagsStillInBwip()
-        NewBag("In Stock BWIP", Date.Today.AddHours(12))
+        NewBag("In Stock BWIP", Date.Now)
         RunTask("WMS Email Bags Not Scanned")
         Using wbReport = MailedWorkbook(Mails().Single())
             Assert.Contains(wbReport.Worksheets.First().CellsUsed(), Function(c) c.GetString() = "L" & m_strKey)
