@@ -64,6 +64,13 @@ Public Class WmsJobTests
     End Sub
 
     <Fact>
+    Public Sub ImportAllBagsAddsALotsStatusNotYetKnown()
+        NewLot("New " & m_strKey)
+        RunTask("WMS Import All Bags")
+        Assert.Equal("New " & m_strKey, CStr(Exec(WMS, "SELECT StatusDescription FROM Bag b INNER JOIN Status s ON s.StatusID = b.StatusID WHERE BagID = @p0", "L" & m_strKey)))
+    End Sub
+
+    <Fact>
     Public Sub ImportOrdersMakesOrdersWithTheirLines()
         For intLine = 1 To 2
             Exec(BIM, "INSERT INTO vw_Sales_Orders ([Sales Order], [Line Number], Product, [Order Date], [Ordered Qty], [Despatched Qty], Status) VALUES (@p0, @p1, @p2, @p3, @p1 * 10, 0, @p4)",
@@ -72,6 +79,8 @@ Public Class WmsJobTests
         RunTask("WMS Import Orders")
         Dim gOrder = CType(Exec(WMS, "SELECT OrderGuid FROM [Order] o INNER JOIN Customer c ON c.CustomerID = o.CustomerID INNER JOIN Status s ON s.StatusID = o.StatusID WHERE OrderID = @p0 AND CustomerName = 'TALDERIA' AND StatusDescription = @p1", "O" & m_strKey, "Open " & m_strKey), Guid)
         Assert.Equal(20D, CDec(Exec(WMS, "SELECT OrderedQty FROM OrderDetail WHERE OrderID = @p0 AND OrderLineNumber = 2 AND ProductCode = @p1", gOrder, "P2" & m_strKey)))
+        ' The order's totals are worked out from its saved lines and their bags: none here.
+        Assert.Equal(0D, CDec(Exec(WMS, "SELECT DispatchedWeight FROM [Order] WHERE OrderGuid = @p0", gOrder)))
     End Sub
 
     <Fact>
