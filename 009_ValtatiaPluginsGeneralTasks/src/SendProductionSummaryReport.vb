@@ -60,14 +60,14 @@ Public Class SendProductionSummaryReport
             Await cnnDB.OpenAsync()
 
             'SQL string
-            strSQL = "SELECT T1.[fldTransactionID], T6.[fldSpecieDescription], T1.[fldProductCode], T4.[fldProductDescription], T1.[fldGradeCode], T1.[fldTransactionFresh], T1.[fldPackageCode], T1.[fldTransactionDateTime], T1.[fldTransactionExpiryOffset], T1.[fldTransactionExpiryDate], T1.[fldTransactionPieces], T1.[fldTransactionNetWeight], T4.[fldProductValue], T4.[fldProductPrice], T5.[fldProductTypeDescription], T4.[fldProductWeightBase], T1.[fldTransactionExport], T1.[fldTransactionCarton], T1.[fldBatchID], T3.[fldBatchNo], T1.[fldTransactionPC], T1.[fldTransactionSupplier], T1.[fldTransactionCustomer], T1.[fldTransactionPrice], T2.[fldOperatorName], T4.[fldProductTypeID], T4.[fldSpecieCode], T1.[fldOperatorCode] FROM ((((([Transaction] T1 INNER JOIN [Operator] T2 ON T2.[fldOperatorCode] = T1.[fldOperatorCode]) LEFT JOIN [Batch] T3 ON T3.[fldBatchID] = T1.[fldBatchID]) INNER JOIN [Product] T4 ON T4.[fldProductCode] = T1.[fldProductCode]) LEFT JOIN [ProductType] T5 ON T5.[fldProductTypeID] = T4.[fldProductTypeID]) LEFT JOIN [Specie] T6 ON T6.[fldSpecieCode] = T4.[fldSpecieCode]) WHERE (T1.[fldTransactionDateTime] >= @dteStartDate and T1.[fldTransactionDateTime] <= @dteEndDate)"
+            strSQL = "SELECT T1.[fldTransactionID], T6.[fldSpecieDescription], T1.[fldProductCode], T4.[fldProductDescription], T1.[fldGradeCode], T1.[fldTransactionFresh], T1.[fldPackageCode], T1.[fldTransactionDateTime], T1.[fldTransactionExpiryOffset], T1.[fldTransactionExpiryDate], T1.[fldTransactionPieces], T1.[fldTransactionNetWeight], T4.[fldProductValue], T4.[fldProductPrice], T5.[fldProductTypeDescription], T4.[fldProductWeightBase], T1.[fldTransactionExport], T1.[fldTransactionCarton], T1.[fldBatchID], T3.[fldBatchNo], T1.[fldTransactionPC], T1.[fldTransactionSupplier], T1.[fldTransactionCustomer], T1.[fldTransactionPrice], T2.[fldOperatorName], T4.[fldProductTypeID], T4.[fldSpecieCode], T1.[fldOperatorCode] FROM ((((([Transaction] T1 INNER JOIN [Operator] T2 ON T2.[fldOperatorCode] = T1.[fldOperatorCode]) LEFT JOIN [Batch] T3 ON T3.[fldBatchID] = T1.[fldBatchID]) INNER JOIN [Product] T4 ON T4.[fldProductCode] = T1.[fldProductCode]) LEFT JOIN [ProductType] T5 ON T5.[fldProductTypeID] = T4.[fldProductTypeID]) LEFT JOIN [Specie] T6 ON T6.[fldSpecieCode] = T4.[fldSpecieCode]) WHERE (T1.[fldTransactionDateTime] >= @dteStartDate and T1.[fldTransactionDateTime] < @dteEndDate)"
 
             'Get dataset
             Using cmdData As New SqlCommand(strSQL, cnnDB)
                 'Add parameters
                 cmdData.Parameters.Add(New SqlParameter("@dteStartDate", SqlDbType.DateTime)).Value = dteStart
-                ' Both bounds are inclusive in the WHERE clause.
-                cmdData.Parameters.Add(New SqlParameter("@dteEndDate", SqlDbType.DateTime)).Value = dteEnd
+                ' The end is the next midnight, exclusive, so the day's last second is counted.
+                cmdData.Parameters.Add(New SqlParameter("@dteEndDate", SqlDbType.DateTime)).Value = dteEnd.Date.AddDays(1)
 
                 'Create data adapter
                 Using daAdapter As New SqlDataAdapter(cmdData)
@@ -118,6 +118,8 @@ Public Class SendProductionSummaryReport
 
         'Export to disk
         rptData.Export()
+        rptData.Close()
+        rptData.Dispose()
 
         'Send Mail
         Dim mailMessage As New System.Net.Mail.MailMessage()
@@ -132,6 +134,7 @@ Public Class SendProductionSummaryReport
 
         'Send the mail
         Await services.EmailService.Send(mailMessage)
+        mailMessage.Dispose()
 
         'Delete report file
         If File.Exists(strReportFileName & ".pdf") = True Then
