@@ -105,6 +105,18 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub CopyProductLevelsFromPalletsClosesAnEmptyPalletWithNoProduct()
+        ' Levels come from every pallet: a database of its own holds only this one.
+        Dim strPcs = SiteDatabase("GT_LEVELS", "PCS")
+        SetConfig("DefaultStockUsePalletData", "True", strPcs)
+        Dim lngPallet = Exec(strPcs, "INSERT INTO Pallet (fldPalletDateTime, fldPalletState) VALUES (@p0, 0); SELECT CAST(SCOPE_IDENTITY() AS bigint)", Date.Today)
+
+        Run("Copy Product Levels", strPcs:=strPcs)
+
+        Assert.True(CBool(Exec(strPcs, "SELECT fldPalletState FROM Pallet WHERE fldPalletID = @p0", lngPallet)))
+    End Sub
+
+    <Fact>
     Public Sub CopyPalletStockDataCopiesUnsoldPalletsAndTheirCartons()
         Dim strKey = NewKey()
         Dim lngTransaction As Long = New Random().Next(100000000, 999999999)
@@ -136,6 +148,16 @@ Public Class JobTests
 
         Assert.Equal($"Order No: {intOrder} / Customer: C{strKey}", Exec(strPcs, "SELECT fldTrasnactionNote FROM [Transaction] WHERE fldTransactionID = @p0 AND fldTransactionSold = 1", lngSold))
         Assert.Equal(2.25D, CDec(Exec(strPcs, "SELECT fldPalletWeight FROM Pallet WHERE fldPalletID = @p0 AND fldPalletQuantity = 1 AND fldPalletProductCode = @p1", lngPallet, "T" & strKey)))
+    End Sub
+
+    <Fact>
+    Public Sub UpdatePalletsCartonsSoldClosesAnEmptyPalletWithNoProduct()
+        Dim strPcs = SiteDatabase("GT_PALLETS", "PCS"), strSms = SiteDatabase("GT_PALLETS_SMS", "SMS")
+        Dim lngPallet = Exec(strPcs, "INSERT INTO Pallet (fldPalletDateTime, fldPalletState) VALUES (@p0, 0); SELECT CAST(SCOPE_IDENTITY() AS bigint)", Date.Today)
+
+        Run("Update Pallets Cartons Sold", Nothing, strSms, strPcs)
+
+        Assert.True(CBool(Exec(strPcs, "SELECT fldPalletState FROM Pallet WHERE fldPalletID = @p0", lngPallet)))
     End Sub
 
     <Fact>
@@ -190,6 +212,24 @@ Public Class JobTests
 
         ' 10 max less 2 in stock is 8, rounded up to whole packs of 4 past it: 12.
         Assert.Equal(12D, HqOrderQuantities(lngEan).Single())
+    End Sub
+
+    <Fact>
+    Public Sub SentToHqProductLevelAsOrderPickingWithMinOrdersOnlyProductsDueTodayAtOrBelowTheirMin()
+        Dim strLow = NewKey(), strHigh = NewKey(), strNotDue = NewKey()
+        ' The minimum applies to every product: a database of its own holds only these.
+        Dim strPcs = SiteDatabase("GT_REPLENISH", "PCS")
+        SetConfig("DefaultAutoReplenishmentUseMin", "True", strPcs)
+        Dim lngLow = SeedSpecieProduct(strLow, strPcs), lngHigh = SeedSpecieProduct(strHigh, strPcs), lngNotDue = SeedSpecieProduct(strNotDue, strPcs)
+        Exec(strPcs, "UPDATE Product SET fldProductLevel = 5 WHERE fldProductCode = @p0", "H" & strHigh)
+        Exec(strPcs, "UPDATE Product SET fldProductLevelDays = @p0 WHERE fldProductCode = @p1", "1234567".Replace(CStr(Weekday(Date.Today)), ""), "H" & strNotDue)
+
+        Run("Sent To HQ Product Level as Order Picking", strPcs:=strPcs)
+
+        ' The minimum is 3: 2 in stock is ordered, 5 is not, nor a product due on other days.
+        Assert.Equal(12D, HqOrderQuantities(lngLow).Single())
+        Assert.Empty(HqOrderQuantities(lngHigh))
+        Assert.Empty(HqOrderQuantities(lngNotDue))
     End Sub
 
     <Fact>

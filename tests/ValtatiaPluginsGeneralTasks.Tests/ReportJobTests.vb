@@ -149,4 +149,23 @@ Public Class ReportJobTests
         Assert.Matches($"H  1\w*{intOrder} +CT5 +E{strKey} +[0-9/]+ +2\.00 +20\.00 +22\.00", strMail)
     End Sub
 
+    <Fact>
+    Public Sub EdiExportPassesOverAnOrderWithNoLinesAndAddsNoTaxToAnUntaxedLine()
+        Dim strKey = NewKey()
+        Dim intGroup = Exec(SMS, "INSERT INTO [Group] (GroupName) VALUES (@p0); SELECT CAST(SCOPE_IDENTITY() AS int)", "G" & strKey)
+        Dim csSms As New PcsServiceHost.ConfigService(New PcsServiceHost.HostSettings With {.SmsConnectionString = SMS})
+        csSms.SmsConfigValue("DefaultEDIExportSMSGroupID") = CStr(intGroup)
+        csSms.SmsConfigValue("InvoiceExportPath") = Directory.CreateDirectory(Path.Combine(Folder, "edi" & strKey)).FullName & Path.DirectorySeparatorChar
+        Dim intCompany = Exec(SMS, "INSERT INTO Company (CompanyName, CompanyCustomText5, GroupID) VALUES (@p0, 'CT5', @p1); SELECT CAST(SCOPE_IDENTITY() AS int)", "E" & strKey, intGroup)
+        Dim intProduct = Exec(SMS, "INSERT INTO Product (ProductPLUCode, ProductDescription, ProductTax) VALUES (@p0, @p0, 0); SELECT CAST(SCOPE_IDENTITY() AS int)", "U" & strKey)
+        Dim strOrder = "INSERT INTO Orders (CompanyID, OrderCheckoutDate) VALUES (@p0, @p1); SELECT CAST(SCOPE_IDENTITY() AS int)"
+        Exec(SMS, strOrder, intCompany, Date.Today.AddHours(-12))
+        Exec(SMS, "INSERT INTO OrdersDetails (OrderID, ProductID, OrderItemWeightBased, OrderItemQuantity, ItemUnitPrice) VALUES (@p0, @p1, 0, 2, 10)", Exec(SMS, strOrder, intCompany, Date.Today.AddHours(-12)), intProduct)
+
+        Run("Email Export Group Sales EDI SMS")
+
+        ' 2 at 10.00 with no tax: 0.00 tax, 20.00 in all.
+        Assert.Matches($"D\w{{8}} +2\.00 +10\.00 +0\.00 +20\.00U{strKey}", Mail("Licensed Co SMS E-Invoice Export for G" & strKey, "E" & strKey))
+    End Sub
+
 End Class
