@@ -65,7 +65,7 @@ Public Class clsPCSDBHelpers
                         strABN = CStr(dr.Item("SupplierABN") & "")
 
 
-                        If (dtSuppliers.Select("fldSupplierCode='" & strSupplierCode & "'").Length = 0) Then
+                        If (dtSuppliers.Select("fldSupplierCode='" & strSupplierCode.Replace("'", "''") & "'").Length = 0) Then
                             clsPcsSupplier.Insert(conn, strSupplierCode, strName, strAddress, strCity, strPostCode, _
                                         strTel, strFax, strEmail, strWeb, strABN, strContact1, strContact2, blnActive, strState, _
                                         strRegionalCode, blnRegionEU)
@@ -334,7 +334,7 @@ Public Class clsPCSDBHelpers
                             ' In DataTable.Select, LIKE treats only % and * as wildcards, so the
                             ' underscore is literal. Code "FIS" matches any category described
                             ' "FIS_..." whatever text follows.
-                            foundRowsCategory = dtProductsCategory.Select(CStr("fldProductCategoryDescription LIKE '" & dr.Item("ProductCategoryCode") & "_%'"))
+                            foundRowsCategory = dtProductsCategory.Select(CStr("fldProductCategoryDescription LIKE '" & dr.Item("ProductCategoryCode").ToString.Replace("'", "''") & "_%'"))
 
                             If foundRowsCategory.Length > 0 Then
                                 lngProductCategoryID = CType(foundRowsCategory(0).Item("fldProductCategoryID"), Long)
@@ -422,7 +422,7 @@ Public Class clsPCSDBHelpers
                         'Get default OrderType 
                         If strProductUOM.Length > 0 Then
                             If dtAbbreviatedType.Rows.Count > 0 Then
-                                foundRowsAbbreviatedType = dtAbbreviatedType.Select("AbbreviatedString = '" & strProductUOM & "'")
+                                foundRowsAbbreviatedType = dtAbbreviatedType.Select("AbbreviatedString = '" & strProductUOM.Replace("'", "''") & "'")
 
                                 If foundRowsAbbreviatedType.Length > 0 Then
                                     strProductUOMDesc = foundRowsAbbreviatedType(0).Item("FullString").ToString
@@ -432,7 +432,7 @@ Public Class clsPCSDBHelpers
 
 
 
-                        If dtProducts.Select("fldProductCode = '" & strProductCode & "'").Length = 0 Then
+                        If dtProducts.Select("fldProductCode = '" & strProductCode.Replace("'", "''") & "'").Length = 0 Then
 
                             ' Fields not mapped above are passed as the declared initial values of
                             ' their variables.
@@ -488,7 +488,7 @@ Public Class clsPCSDBHelpers
                         ' There is one ProductAdditional row per product. A new one gets the
                         ' mapped location, traceability and order type. For an existing one, only
                         ' purchase weight base and order type are brought in line.
-                        foundRows = additionalDataSet.Tables(0).Select("ProductCode ='" & strProductCode & "'")
+                        foundRows = additionalDataSet.Tables(0).Select("ProductCode ='" & strProductCode.Replace("'", "''") & "'")
 
                         If (foundRows.Length = 0) Then
 
