@@ -88,7 +88,7 @@ AND [DBSynchIsPallet] = 1"
                 Using reader = Await localCommand.ExecuteReaderAsync()
                     Try
                         Do While Await reader.ReadAsync()
-                            lstSources.Add(New SyncSource(CType(reader, SqlDataReader)))
+                            lstSources.Add(New SyncSource(reader))
                         Loop
                     Finally
                         reader.Close()
@@ -350,7 +350,7 @@ SELECT * FROM @Output"
 
                 Using reader = Await command.ExecuteReaderAsync()
                     Try
-                        dtSource.Load(CType(reader, IDataReader))
+                        dtSource.Load(reader)
                     Finally
                         reader.Close()
                     End Try

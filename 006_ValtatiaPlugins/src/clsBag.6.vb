@@ -365,7 +365,7 @@ Partial Public Class clsBag
 
                 ' AddWithValue infers the uniqueidentifier type from the Guid value, so the
                 ' parameter needs no explicit type.
-                scCommand.Parameters.AddWithValue("@BagGuid", CType(guidBagGuid, Guid))
+                scCommand.Parameters.AddWithValue("@BagGuid", guidBagGuid)
                 Using sdaDataAdapter As SqlDataAdapter = New SqlDataAdapter(scCommand)
                     sdaDataAdapter.Fill(dsDataSet, "Bag")
                 End Using
@@ -416,7 +416,7 @@ Partial Public Class clsBag
              "ORDER BY " & strOrderBy, scConnection, Nothing)
 
                 ' AddWithValue infers uniqueidentifier from the Guid value.
-                scCommand.Parameters.AddWithValue("@BagGuid", CType(guidBagGuid, Guid))
+                scCommand.Parameters.AddWithValue("@BagGuid", guidBagGuid)
                 Using sdaDataAdapter As SqlDataAdapter = New SqlDataAdapter(scCommand)
                     sdaDataAdapter.Fill(dsDataSet, "Bag")
                 End Using
@@ -818,7 +818,7 @@ Partial Public Class clsBag
 
                 ' The key is sent as a typed uniqueidentifier parameter inside the caller's
                 ' transaction.
-                scCommand.Parameters.AddWithValue("@BagGuid", CType(guidBagGuid, Guid))
+                scCommand.Parameters.AddWithValue("@BagGuid", guidBagGuid)
                 Using sdaDataAdapter As SqlDataAdapter = New SqlDataAdapter(scCommand)
                     sdaDataAdapter.Fill(dsDataSet, "Bag")
                 End Using
@@ -850,7 +850,7 @@ Partial Public Class clsBag
              "WHERE [BagGuid] = @BagGuid", scConnection, Nothing)
 
                 ' AddWithValue infers uniqueidentifier from the Guid value.
-                scCommand.Parameters.AddWithValue("@BagGuid", CType(guidBagGuid, Guid))
+                scCommand.Parameters.AddWithValue("@BagGuid", guidBagGuid)
                 ' The affected-row count is discarded, so a key that matches no row is not an
                 ' error. ExecuteNonQuery does not open a closed connection by itself, unlike the
                 ' Fill paths.
@@ -930,7 +930,7 @@ Partial Public Class clsBag
              "WHERE [BagGuid] = @BagGuid", scConnection, stTransaction)
 
                 ' AddWithValue infers uniqueidentifier from the Guid value.
-                scCommand.Parameters.AddWithValue("@BagGuid", CType(guidBagGuid, Guid))
+                scCommand.Parameters.AddWithValue("@BagGuid", guidBagGuid)
                 ' Runs inside the caller's transaction. The row is gone only once that transaction
                 ' commits, and a rollback restores it.
                 scCommand.ExecuteNonQuery()

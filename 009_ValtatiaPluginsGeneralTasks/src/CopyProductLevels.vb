@@ -35,7 +35,7 @@ Public Class CopyProductLevels
                     For Each drProduct As DataRow In dtProduct.Rows
                         ' Only the date part is stored, so rows from repeated runs on the same day
                         ' share one date.
-                        sqlCmd.Parameters("@fldProductLevelsDate").Value = CDate(dTriggerTimestamp).Date
+                        sqlCmd.Parameters("@fldProductLevelsDate").Value = dTriggerTimestamp.Date
                         sqlCmd.Parameters("@fldProductCode").Value = drProduct("fldProductCode")
                         sqlCmd.Parameters("@fldProductLevelsQty").Value = drProduct("fldProductLevel")
                         sqlCmd.Parameters("@fldProductLevelsWeight").Value = drProduct("fldProductLevelWeight")

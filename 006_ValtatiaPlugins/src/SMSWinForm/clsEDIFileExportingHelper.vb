@@ -328,8 +328,8 @@ Namespace SMSWinForm
                                                 dblTAXTOTAL += (decQuantity * drwOrderDetails.Item("ItemUnitPrice") * dblDefaultSaleTax)
                                             End If
                                         Next
-                                        dblSUBTOTAL = Math.Round(CDbl(dblSUBTOTAL), 2)
-                                        dblTAXTOTAL = Math.Round(CDbl(dblTAXTOTAL), 2)
+                                        dblSUBTOTAL = Math.Round(dblSUBTOTAL, 2)
+                                        dblTAXTOTAL = Math.Round(dblTAXTOTAL, 2)
                                         Dim strTAXINC As String = 0 'no
                                         Dim dtmDUEDATE As Date
                                         ' Credit days text such as "30 Days" is reduced to "30",
