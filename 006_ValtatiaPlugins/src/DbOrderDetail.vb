@@ -161,14 +161,14 @@ Public Class DbOrderDetail
     ' SELECT list, the same order Ordinals lists. Only column 7 is checked for DBNull; a NULL in
     ' any other column makes its conversion throw. Fields are set directly, so no PropertyChanged
     ' is raised, and the record starts neither new nor dirty.
-    m_gOrderDetailID = drReader.Item(0)
-    m_gOrderID = drReader.Item(1)
-    m_strProductCode = drReader.Item(2)
-    m_intOrderLineNumber = drReader.Item(3)
-    m_decOrderedQty = drReader.Item(4)
-    m_decPickedQty = drReader.Item(5)
-    m_gStatusID = drReader.Item(6)
-    m_decOrderDetailGrade = If(drReader.IsDBNull(7), New Decimal?, CDec(drReader.Item(7)))
+    m_gOrderDetailID = drReader.Item(Ordinals.OrderDetailID)
+    m_gOrderID = drReader.Item(Ordinals.OrderID)
+    m_strProductCode = drReader.Item(Ordinals.ProductCode)
+    m_intOrderLineNumber = drReader.Item(Ordinals.OrderLineNumber)
+    m_decOrderedQty = drReader.Item(Ordinals.OrderedQty)
+    m_decPickedQty = drReader.Item(Ordinals.PickedQty)
+    m_gStatusID = drReader.Item(Ordinals.StatusID)
+    m_decOrderDetailGrade = If(drReader.IsDBNull(Ordinals.OrderDetailGrade), New Decimal?, CDec(drReader.Item(Ordinals.OrderDetailGrade)))
   End Sub
 
   ''' <summary>

@@ -139,12 +139,12 @@ Public Class DbSample
   ''' setter changes a value.
   ''' </summary>
   Protected Sub New(ByVal drReader As SqlDataReader)
-    m_gSampleGuid = drReader(0)
-    m_strSampleCode = drReader(1)
-    m_dSampleDate = drReader(2)
-    m_strSampleDescription = drReader(3)
-    m_gSampleStateID = drReader(4)
-    m_dSampleCreated = drReader(5)
+    m_gSampleGuid = drReader(Ordinals.SampleGuid)
+    m_strSampleCode = drReader(Ordinals.SampleCode)
+    m_dSampleDate = drReader(Ordinals.SampleDate)
+    m_strSampleDescription = drReader(Ordinals.SampleDescription)
+    m_gSampleStateID = drReader(Ordinals.SampleStateID)
+    m_dSampleCreated = drReader(Ordinals.SampleCreated)
   End Sub
 
 #End Region

@@ -79,8 +79,8 @@ Public Class DbSampleState
     ''' than inserts them.
     ''' </summary>
     Protected Sub New(drReader As SqlClient.SqlDataReader)
-        m_gSampleStateID = drReader(0)
-        m_strSampleStateDescription = If(drReader.IsDBNull(1), Nothing, drReader.GetString(1))
+        m_gSampleStateID = drReader(Ordinals.SampleStateID)
+        m_strSampleStateDescription = If(drReader.IsDBNull(Ordinals.SampleStateDescription), Nothing, drReader.GetString(Ordinals.SampleStateDescription))
     End Sub
 
 #End Region

@@ -69,8 +69,8 @@ Public Class DbStatus
         ' These ordinals depend on the column order in CreateSelect (StatusID, then
         ' StatusDescription). Loaded records are neither new nor dirty. A NULL description
         ' loads as Nothing.
-        m_gStatusID = CType(drReader(0), System.Guid)
-        m_strStatusDescription = CStr(If(drReader.IsDBNull(1), Nothing, drReader(1)))
+        m_gStatusID = CType(drReader(Ordinals.StatusID), System.Guid)
+        m_strStatusDescription = CStr(If(drReader.IsDBNull(Ordinals.StatusDescription), Nothing, drReader(Ordinals.StatusDescription)))
     End Sub
 
     Protected Sub RaisePropertyChanged(strPropertyName As String)

@@ -253,22 +253,22 @@ Public Class DbVwLotAssayData
     ''' directly, so no PropertyChanged is raised and the record starts neither new nor dirty.
     ''' </summary>
     Protected Sub New(ByVal drReader As SqlDataReader)
-        m_strSample_Ref = CStr(If(drReader.IsDBNull(0), Nothing, drReader(0)))
-        m_strStockLotNumber = CStr(If(drReader.IsDBNull(1), Nothing, drReader(1)))
-        m_decTonnes = If(drReader.IsDBNull(2), New Nullable(Of Decimal)(), CDec(drReader(2)))
-        m_strBWIP_StockCode = CStr(If(drReader.IsDBNull(3), Nothing, drReader(3)))
-        m_strLIMSDeterminedFGStockCode = CStr(If(drReader.IsDBNull(4), Nothing, drReader(4)))
-        m_dTransaction_Date = If(drReader.IsDBNull(5), New Nullable(Of Date)(), CDate(drReader(5)))
-        m_strLotNumberStatus = CStr(If(drReader.IsDBNull(6), Nothing, drReader(6)))
-        m_dDate_Sample_Received_From_LIMS = If(drReader.IsDBNull(7), New Nullable(Of Date)(), CDate(drReader(7)))
-        m_dProductionDate = If(drReader.IsDBNull(8), New Nullable(Of Date)(), CDate(drReader(8)))
+        m_strSample_Ref = CStr(If(drReader.IsDBNull(Ordinals.Sample_Ref), Nothing, drReader(Ordinals.Sample_Ref)))
+        m_strStockLotNumber = CStr(If(drReader.IsDBNull(Ordinals.StockLotNumber), Nothing, drReader(Ordinals.StockLotNumber)))
+        m_decTonnes = If(drReader.IsDBNull(Ordinals.Tonnes), New Nullable(Of Decimal)(), CDec(drReader(Ordinals.Tonnes)))
+        m_strBWIP_StockCode = CStr(If(drReader.IsDBNull(Ordinals.BWIP_StockCode), Nothing, drReader(Ordinals.BWIP_StockCode)))
+        m_strLIMSDeterminedFGStockCode = CStr(If(drReader.IsDBNull(Ordinals.LIMSDeterminedFGStockCode), Nothing, drReader(Ordinals.LIMSDeterminedFGStockCode)))
+        m_dTransaction_Date = If(drReader.IsDBNull(Ordinals.Transaction_Date), New Nullable(Of Date)(), CDate(drReader(Ordinals.Transaction_Date)))
+        m_strLotNumberStatus = CStr(If(drReader.IsDBNull(Ordinals.LotNumberStatus), Nothing, drReader(Ordinals.LotNumberStatus)))
+        m_dDate_Sample_Received_From_LIMS = If(drReader.IsDBNull(Ordinals.Date_Sample_Received_From_LIMS), New Nullable(Of Date)(), CDate(drReader(Ordinals.Date_Sample_Received_From_LIMS)))
+        m_dProductionDate = If(drReader.IsDBNull(Ordinals.ProductionDate), New Nullable(Of Date)(), CDate(drReader(Ordinals.ProductionDate)))
         ' SQL Server TIME values arrive from the reader as TimeSpan.
-        m_tsProductionTime = If(drReader.IsDBNull(9), New Nullable(Of TimeSpan)(), CType(drReader(9), TimeSpan))
-        m_decFC = If(drReader.IsDBNull(10), New Nullable(Of Decimal)(), CDec(drReader(10)))
-        m_strSales_Order = CStr(If(drReader.IsDBNull(11), Nothing, drReader(11)))
-        m_dPline_8_Date_Entered = If(drReader.IsDBNull(12), New Nullable(Of Date)(), CDate(drReader(12)))
-        m_strBFGStockCode = CStr(If(drReader.IsDBNull(13), Nothing, drReader(13)))
-        m_strBaggingLine = CStr(If(drReader.IsDBNull(14), Nothing, drReader(14)))
+        m_tsProductionTime = If(drReader.IsDBNull(Ordinals.ProductionTime), New Nullable(Of TimeSpan)(), CType(drReader(Ordinals.ProductionTime), TimeSpan))
+        m_decFC = If(drReader.IsDBNull(Ordinals.FC), New Nullable(Of Decimal)(), CDec(drReader(Ordinals.FC)))
+        m_strSales_Order = CStr(If(drReader.IsDBNull(Ordinals.Sales_Order), Nothing, drReader(Ordinals.Sales_Order)))
+        m_dPline_8_Date_Entered = If(drReader.IsDBNull(Ordinals.Pline_8_Date_Entered), New Nullable(Of Date)(), CDate(drReader(Ordinals.Pline_8_Date_Entered)))
+        m_strBFGStockCode = CStr(If(drReader.IsDBNull(Ordinals.BFGStockCode), Nothing, drReader(Ordinals.BFGStockCode)))
+        m_strBaggingLine = CStr(If(drReader.IsDBNull(Ordinals.BaggingLine), Nothing, drReader(Ordinals.BaggingLine)))
     End Sub
 
     ''' <summary>

@@ -304,17 +304,17 @@ Public Class DbVwSalesOrders : Implements INotifyPropertyChanged
     Protected Sub New(drReader As SqlDataReader)
 
         ' Populate the values from the data reader.
-        m_strSales_Order = If(drReader.IsDBNull(0), Nothing, CType(drReader(0), System.String))
-        m_decLine_Number = If(drReader.IsDBNull(1), CType(Nothing, System.Decimal?), CType(drReader(1), System.Decimal))
-        m_strProduct = If(drReader.IsDBNull(2), Nothing, CType(drReader(2), System.String))
-        m_dOrder_Date = If(drReader.IsDBNull(3), CType(Nothing, Date?), CType(drReader(3), Date))
-        m_dActual_Delivery_Date = If(drReader.IsDBNull(4), CType(Nothing, Date?), CType(drReader(4), Date))
-        m_dDeliver_Date = If(drReader.IsDBNull(5), CType(Nothing, Date?), CType(drReader(5), Date))
-        m_decOrdered_Qty = If(drReader.IsDBNull(6), CType(Nothing, System.Decimal?), CType(drReader(6), System.Decimal))
-        m_decDespatched_Qty = If(drReader.IsDBNull(7), CType(Nothing, System.Decimal?), CType(drReader(7), System.Decimal))
-        m_strStatus = If(drReader.IsDBNull(8), Nothing, CType(drReader(8), System.String))
-        m_strHold_Reason = If(drReader.IsDBNull(9), Nothing, CType(drReader(9), System.String))
-        m_strComments = If(drReader.IsDBNull(10), Nothing, CType(drReader(10), System.String))
+        m_strSales_Order = If(drReader.IsDBNull(Ordinals.Sales_Order), Nothing, CType(drReader(Ordinals.Sales_Order), System.String))
+        m_decLine_Number = If(drReader.IsDBNull(Ordinals.Line_Number), CType(Nothing, System.Decimal?), CType(drReader(Ordinals.Line_Number), System.Decimal))
+        m_strProduct = If(drReader.IsDBNull(Ordinals.Product), Nothing, CType(drReader(Ordinals.Product), System.String))
+        m_dOrder_Date = If(drReader.IsDBNull(Ordinals.Order_Date), CType(Nothing, Date?), CType(drReader(Ordinals.Order_Date), Date))
+        m_dActual_Delivery_Date = If(drReader.IsDBNull(Ordinals.Actual_Delivery_Date), CType(Nothing, Date?), CType(drReader(Ordinals.Actual_Delivery_Date), Date))
+        m_dDeliver_Date = If(drReader.IsDBNull(Ordinals.Deliver_Date), CType(Nothing, Date?), CType(drReader(Ordinals.Deliver_Date), Date))
+        m_decOrdered_Qty = If(drReader.IsDBNull(Ordinals.Ordered_Qty), CType(Nothing, System.Decimal?), CType(drReader(Ordinals.Ordered_Qty), System.Decimal))
+        m_decDespatched_Qty = If(drReader.IsDBNull(Ordinals.Despatched_Qty), CType(Nothing, System.Decimal?), CType(drReader(Ordinals.Despatched_Qty), System.Decimal))
+        m_strStatus = If(drReader.IsDBNull(Ordinals.Status), Nothing, CType(drReader(Ordinals.Status), System.String))
+        m_strHold_Reason = If(drReader.IsDBNull(Ordinals.Hold_Reason), Nothing, CType(drReader(Ordinals.Hold_Reason), System.String))
+        m_strComments = If(drReader.IsDBNull(Ordinals.Comments), Nothing, CType(drReader(Ordinals.Comments), System.String))
 
     End Sub
 
