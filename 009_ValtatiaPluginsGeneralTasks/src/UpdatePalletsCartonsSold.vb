@@ -19,7 +19,7 @@ Public Class UpdatePalletsCartonsSold
         ' Order matters here. Pallets set to state 1 in this step are picked up by
         ' CheckPalletData, which then marks all their cartons sold before the quantities are
         ' recounted.
-        RetarpPalletsCartonsSoldFromOrder(psServices, dTriggerTimestamp)
+        UpdatePalletsCartonsSoldFromOrders(psServices, dTriggerTimestamp)
 
         UpdatePalletInformation(psServices, dTriggerTimestamp)
 
@@ -27,7 +27,7 @@ Public Class UpdatePalletsCartonsSold
         Return Task.CompletedTask
     End Function
 
-    Sub RetarpPalletsCartonsSoldFromOrder(ByVal psServices As PluginServices, ByVal dtDate As Date)
+    Sub UpdatePalletsCartonsSoldFromOrders(ByVal psServices As PluginServices, ByVal dtDate As Date)
         Using scConnectionPCS As New SqlConnection(psServices.DatabaseService.PcsConnectionString)
             Using scConnectionSMS As New SqlConnection(psServices.DatabaseService.SmsConnectionString)
 
