@@ -53,7 +53,7 @@ Public Class TeltaBexCartonImport
     ''' Holds only the date written by SetLastCartonDate, which is the start of the next
     ''' download window.
     ''' </summary>
-    Private Const TELTABEX_LAST_CARTON_DATE_CONFIK_KEY As String = "PcsServiceTeltaBexLastCartonDate"
+    Private Const TELTABEX_LAST_CARTON_DATE_CONFIG_KEY As String = "PcsServiceTeltaBexLastCartonDate"
 
     ' =======================================================================
     '   Plugin services
@@ -72,7 +72,7 @@ Public Class TeltaBexCartonImport
         ' A missing or unreadable value yields Nothing, and the caller then falls back to a
         ' 30-day window.
         Dim dateInGwh As Date
-        If Date.TryParse(pcsConfig.PcsConfigValue(TELTABEX_LAST_CARTON_DATE_CONFIK_KEY), dateInGwh) Then
+        If Date.TryParse(pcsConfig.PcsConfigValue(TELTABEX_LAST_CARTON_DATE_CONFIG_KEY), dateInGwh) Then
             Return dateInGwh
         Else
             Return Nothing
@@ -81,7 +81,7 @@ Public Class TeltaBexCartonImport
 
     Private Sub SetLastCartonDate(pcsConfig As IPluginConfigService, dDate As Date)
         ' Only the date part is kept; the time is dropped.
-        pcsConfig.PcsConfigValue(TELTABEX_LAST_CARTON_DATE_CONFIK_KEY) = dDate.Date.ToString("yyyy/MM/dd")
+        pcsConfig.PcsConfigValue(TELTABEX_LAST_CARTON_DATE_CONFIG_KEY) = dDate.Date.ToString("yyyy/MM/dd")
     End Sub
 
     ' =======================================================================

@@ -31,7 +31,7 @@ Public Class TeltaBexKillImport
   ''' <summary>
   ''' Renaming this key loses the stored cutoff, and the next run falls back to the last 30 days.
   ''' </summary>
-  Private Const TELTABEX_LAST_LOT_DATE_CONFIK_KEY As String = "PcsServiceTeltaBexLastLotDate"
+  Private Const TELTABEX_LAST_LOT_DATE_CONFIG_KEY As String = "PcsServiceTeltaBexLastLotDate"
 
   Private m_plsLogger As IPluginLoggerService
 
@@ -61,7 +61,7 @@ Public Class TeltaBexKillImport
     Dim dDate As Date
     ' A missing or unparsable setting returns Nothing, and the caller then falls back to 30 days
     ' ago.
-    If Date.TryParse(pcsConfig.SmsConfigValue(TELTABEX_LAST_LOT_DATE_CONFIK_KEY), dDate) Then
+    If Date.TryParse(pcsConfig.SmsConfigValue(TELTABEX_LAST_LOT_DATE_CONFIG_KEY), dDate) Then
       Return dDate
     Else
       Return Nothing
@@ -72,7 +72,7 @@ Public Class TeltaBexKillImport
     ' The time part is dropped, so the next run's query starts at midnight of the latest
     ' imported kill date. Lots from that day can come back, and FindLotAsync and FindKillAsync
     ' turn them into updates rather than duplicates.
-    pcsConfig.SmsConfigValue(TELTABEX_LAST_LOT_DATE_CONFIK_KEY) = dDate.Date.ToString("yyyy/MM/dd")
+    pcsConfig.SmsConfigValue(TELTABEX_LAST_LOT_DATE_CONFIG_KEY) = dDate.Date.ToString("yyyy/MM/dd")
   End Sub
 
   Private Class QueryParams

@@ -42,7 +42,7 @@ Public Class TeltaBexOtherSaleImport
     Implements IScheduledTask2
 
     Private Const ORDER_CREATED_SOURCE As String = "TeltaBexImport"
-    Private Const TELTABEX_LAST_SALE_DATE_CONFIK_KEY As String = "PcsServiceTeltaBexLastSaleDate"
+    Private Const TELTABEX_LAST_SALE_DATE_CONFIG_KEY As String = "PcsServiceTeltaBexLastSaleDate"
 
     Private _logger As IPluginLoggerService
     Private _config As IPluginConfigService

@@ -36,7 +36,7 @@ Public Class TeltaBexSaleImport
     Implements IScheduledTask2
 
     Private Const ORDER_CREATED_SOURCE As String = "TeltaBexImport"
-    Private Const TELTABEX_LAST_SALE_DATE_CONFIK_KEY As String = "PcsServiceTeltaBexLastSaleDate"
+    Private Const TELTABEX_LAST_SALE_DATE_CONFIG_KEY As String = "PcsServiceTeltaBexLastSaleDate"
 
     Private _logger As IPluginLoggerService
     Private _config As IPluginConfigService
@@ -450,7 +450,7 @@ Public Class TeltaBexSaleImport
 
         Dim dDate As Date
 
-        If Date.TryParse(pcsConfig.SmsConfigValue(TELTABEX_LAST_SALE_DATE_CONFIK_KEY), dDate) Then
+        If Date.TryParse(pcsConfig.SmsConfigValue(TELTABEX_LAST_SALE_DATE_CONFIG_KEY), dDate) Then
 
             Return dDate
 
@@ -466,7 +466,7 @@ Public Class TeltaBexSaleImport
 
         ' Stores the date only, as yyyy/MM/dd, and GetLastCartonDate reads it back with
         ' Date.TryParse.
-        pcsConfig.SmsConfigValue(TELTABEX_LAST_SALE_DATE_CONFIK_KEY) = dDate.Date.ToString("yyyy/MM/dd")
+        pcsConfig.SmsConfigValue(TELTABEX_LAST_SALE_DATE_CONFIG_KEY) = dDate.Date.ToString("yyyy/MM/dd")
 
     End Sub
 
