@@ -147,17 +147,17 @@ Partial Public Class EmailReportAsExcel
 
         ' Build email.
         Using msgMessage As New MailMessage()
-        ' MailAddressCollection.Add accepts a comma-separated list, so the semicolon-separated
-        ' SendTo is converted first.
-        msgMessage.To.Add(tdTaskData.SendTo.Replace(";", ","))
-        ' The fallback is used only when MailSubject is Nothing; an empty subject is kept as is.
-        msgMessage.Subject = If(tdTaskData.MailSubject, ("PCS Automated report: " & tdTaskData.Report))
-        msgMessage.Body = "Please find attached automated report """ & tdTaskData.Report & """ generated from PCS"
-        msgMessage.IsBodyHtml = False
-        msgMessage.Attachments.Add(New Attachment(New MemoryStream(abytExcelData), tdTaskData.Report & ".xlsx", "application/vnd.ms-excel"))
+            ' MailAddressCollection.Add accepts a comma-separated list, so the semicolon-separated
+            ' SendTo is converted first.
+            msgMessage.To.Add(tdTaskData.SendTo.Replace(";", ","))
+            ' The fallback is used only when MailSubject is Nothing; an empty subject is kept as is.
+            msgMessage.Subject = If(tdTaskData.MailSubject, ("PCS Automated report: " & tdTaskData.Report))
+            msgMessage.Body = "Please find attached automated report """ & tdTaskData.Report & """ generated from PCS"
+            msgMessage.IsBodyHtml = False
+            msgMessage.Attachments.Add(New Attachment(New MemoryStream(abytExcelData), tdTaskData.Report & ".xlsx", "application/vnd.ms-excel"))
 
-        ' Send e-mail
-        Await pesEmailer.Send(msgMessage)
+            ' Send e-mail
+            Await pesEmailer.Send(msgMessage)
         End Using
     End Function
 

@@ -164,27 +164,27 @@ Public Class ScheduledReports
 
             Using mmEmail = New MailMessage()
 
-            For Each strRecipient In tpParms.SendTo.Split(";"c)
-                If Not String.IsNullOrWhiteSpace(strRecipient) Then
-                    mmEmail.To.Add(strRecipient.Trim())
-                End If
-            Next
+                For Each strRecipient In tpParms.SendTo.Split(";"c)
+                    If Not String.IsNullOrWhiteSpace(strRecipient) Then
+                        mmEmail.To.Add(strRecipient.Trim())
+                    End If
+                Next
 
-            ' The default subject replaces only Nothing. An empty MailSubject value stays empty.
-            mmEmail.Subject = If(tpParms.MailSubject,
-                $"PCS Automated report: {tpParms.ReportName}")
+                ' The default subject replaces only Nothing. An empty MailSubject value stays empty.
+                mmEmail.Subject = If(tpParms.MailSubject,
+                    $"PCS Automated report: {tpParms.ReportName}")
 
-            mmEmail.Body = $"Please find attached automated report ""{tpParms.ReportName}"" generated from PCS"
-            mmEmail.IsBodyHtml = False
+                mmEmail.Body = $"Please find attached automated report ""{tpParms.ReportName}"" generated from PCS"
+                mmEmail.IsBodyHtml = False
 
-            ' The attachment file name is the report name with ".pdf" added.
-            mmEmail.Attachments.Add(
-                New Attachment(New IO.MemoryStream(bytResults), $"{tpParms.ReportName}.pdf", "application/pdf")
-            )
+                ' The attachment file name is the report name with ".pdf" added.
+                mmEmail.Attachments.Add(
+                    New Attachment(New IO.MemoryStream(bytResults), $"{tpParms.ReportName}.pdf", "application/pdf")
+                )
 
-            logger.LogDebug("ScheduledReports Task: Email message created, sending")
+                logger.LogDebug("ScheduledReports Task: Email message created, sending")
 
-            Await parsEmail.Send(mmEmail)
+                Await parsEmail.Send(mmEmail)
             End Using
 
             logger.LogDebug("ScheduledReports Task: Email sent")

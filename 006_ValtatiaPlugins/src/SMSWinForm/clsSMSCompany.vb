@@ -444,16 +444,16 @@ Public Class clsSMSCompany
                 End With
 
                 Using objSQLDR As SqlClient.SqlDataReader = sqlc.ExecuteReader
-                ' Several active rows for the same company and product are not combined. Each row
-                ' overwrites the fields, so the last row read decides, and a NULL column in that
-                ' row keeps the value from an earlier row.
-                Do While objSQLDR.Read
-                    If objSQLDR.Item("ExceptionDateRequired") IsNot DBNull.Value Then blnDateRequired = objSQLDR.Item("ExceptionDateRequired")
-                    If objSQLDR.Item("ExceptionStartDate") IsNot DBNull.Value Then dtStartDate = objSQLDR.Item("ExceptionStartDate")
-                    If objSQLDR.Item("ExceptionEndDate") IsNot DBNull.Value Then dtEndDate = objSQLDR.Item("ExceptionEndDate")
-                    If objSQLDR.Item("ExceptionPrice") IsNot DBNull.Value Then decExceptionPrice = objSQLDR.Item("ExceptionPrice")
-                Loop
-                objSQLDR.Close()
+                    ' Several active rows for the same company and product are not combined. Each row
+                    ' overwrites the fields, so the last row read decides, and a NULL column in that
+                    ' row keeps the value from an earlier row.
+                    Do While objSQLDR.Read
+                        If objSQLDR.Item("ExceptionDateRequired") IsNot DBNull.Value Then blnDateRequired = objSQLDR.Item("ExceptionDateRequired")
+                        If objSQLDR.Item("ExceptionStartDate") IsNot DBNull.Value Then dtStartDate = objSQLDR.Item("ExceptionStartDate")
+                        If objSQLDR.Item("ExceptionEndDate") IsNot DBNull.Value Then dtEndDate = objSQLDR.Item("ExceptionEndDate")
+                        If objSQLDR.Item("ExceptionPrice") IsNot DBNull.Value Then decExceptionPrice = objSQLDR.Item("ExceptionPrice")
+                    Loop
+                    objSQLDR.Close()
                 End Using
             End Using
             If blnDateRequired Then

@@ -19,13 +19,13 @@ Namespace SMSWinForm
                                                 " WHERE (CountryName = @CountryName) ", sqlConn, Nothing)
                 sqlCmd.Parameters.AddWithValue("@CountryName", strCountryName).Value = strCountryName
                 Using dr As SqlDataReader = sqlCmd.ExecuteReader
-                ' If several rows share the name, the last row read wins.
-                While dr.Read
-                    GetID = dr.Item(0)
-                End While
-                ' The reader must be closed before Insert runs another command on this connection.
-                ' Without MARS, a second command fails while a reader is still open.
-                dr.Close()
+                    ' If several rows share the name, the last row read wins.
+                    While dr.Read
+                        GetID = dr.Item(0)
+                    End While
+                    ' The reader must be closed before Insert runs another command on this connection.
+                    ' Without MARS, a second command fails while a reader is still open.
+                    dr.Close()
                 End Using
                 ' force insert
                 If GetID = System.Guid.Empty And blnForceInsert Then

@@ -44,15 +44,15 @@ Namespace SalesForce.OAuth2
                 ' Per-user store, further isolated by app domain and assembly identity.
                 Using store As IsolatedStorageFile = IsolatedStorageFile.GetStore(IsolatedStorageScope.User Or IsolatedStorageScope.Domain Or IsolatedStorageScope.Assembly, Nothing, Nothing)
 
-                Using sourceFile As IsolatedStorageFileStream = New IsolatedStorageFileStream(m_strTokensFile, FileMode.Open, FileAccess.Read, FileShare.Read)
-                    Using reader As StreamReader = New StreamReader(sourceFile)
-                        m_tokens = JsonConvert.DeserializeObject(Of SalesForceOAuthTokens)(reader.ReadToEnd())
+                    Using sourceFile As IsolatedStorageFileStream = New IsolatedStorageFileStream(m_strTokensFile, FileMode.Open, FileAccess.Read, FileShare.Read)
+                        Using reader As StreamReader = New StreamReader(sourceFile)
+                            m_tokens = JsonConvert.DeserializeObject(Of SalesForceOAuthTokens)(reader.ReadToEnd())
 
-                        reader.Close()
-                    End Using
+                            reader.Close()
+                        End Using
 
-                    store.Dispose()
-                    store.Close()
+                        store.Dispose()
+                        store.Close()
                 End Using
                 End Using
             Catch ex As FileNotFoundException
