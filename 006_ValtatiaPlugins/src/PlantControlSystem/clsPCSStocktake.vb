@@ -151,22 +151,22 @@ Public Class clsPCSStocktake
                                 blnResult = False
                                 dstProduct = clsPCSProduct.GetDataSetLike(xscPCSConnection, New SqlParameter("@fldProductEANBarcode", lngBarcode))
                                 If dstProduct.Tables(0).Rows.Count > 0 Then
-                                blnResult = True
-                                strGrade = dstProduct.Tables(0).Rows(0).Item("fldProductGrade")
-                                strProdCode = dstProduct.Tables(0).Rows(0).Item("fldProductCode")
-                                strDescription = dstProduct.Tables(0).Rows(0).Item("fldProductDescription")
-                                strPackage = dstProduct.Tables(0).Rows(0).Item("fldProductPackage")
-                                dcmValue = dstProduct.Tables(0).Rows(0).Item("fldProductValue")
-                                strSpecie = ""
-                                dcmLevel = dstProduct.Tables(0).Rows(0).Item("fldProductLevel")
-                                dcmLevelWeight = dstProduct.Tables(0).Rows(0).Item("fldProductLevelWeight")
-                                strBarcodeType = ""
-                                If Not IsDBNull(dtsTables.Tables(0).Rows(intIndex).Item("fldStockTakeProductBarCode")) Or dtsTables.Tables(0).Rows(intIndex).Item("fldStockTakeProductBarCode") = "" Then
-                                    ' Net weight comes from the application identifiers in the
-                                    ' stored barcode. Nothing here catches a parse failure, so it
-                                    ' reaches the outer handler.
-                                    dcmWeight = clsPCSStocktake.GetProductWeightByEAN128(dtsTables.Tables(0).Rows(intIndex).Item("fldStockTakeProductBarCode"))
-                                End If
+                                    blnResult = True
+                                    strGrade = dstProduct.Tables(0).Rows(0).Item("fldProductGrade")
+                                    strProdCode = dstProduct.Tables(0).Rows(0).Item("fldProductCode")
+                                    strDescription = dstProduct.Tables(0).Rows(0).Item("fldProductDescription")
+                                    strPackage = dstProduct.Tables(0).Rows(0).Item("fldProductPackage")
+                                    dcmValue = dstProduct.Tables(0).Rows(0).Item("fldProductValue")
+                                    strSpecie = ""
+                                    dcmLevel = dstProduct.Tables(0).Rows(0).Item("fldProductLevel")
+                                    dcmLevelWeight = dstProduct.Tables(0).Rows(0).Item("fldProductLevelWeight")
+                                    strBarcodeType = ""
+                                    If Not IsDBNull(dtsTables.Tables(0).Rows(intIndex).Item("fldStockTakeProductBarCode")) Or dtsTables.Tables(0).Rows(intIndex).Item("fldStockTakeProductBarCode") = "" Then
+                                        ' Net weight comes from the application identifiers in the
+                                        ' stored barcode. Nothing here catches a parse failure, so it
+                                        ' reaches the outer handler.
+                                        dcmWeight = clsPCSStocktake.GetProductWeightByEAN128(dtsTables.Tables(0).Rows(intIndex).Item("fldStockTakeProductBarCode"))
+                                    End If
                                 End If
                                 dstProduct.Clear()
                             End If

@@ -545,21 +545,21 @@ Public Class clsEDIB2B
                                 End If
                             End If
                             If Not blnLineExisting Then
-                            'Insert into SMS order detail table
-                            clsSMSOrdersDetails.InsertOrderDetail(sqlConnSMS, intOrderID, intProductID,
-                                    strUOM, decOrderItemPrice, decQuantityOrder, 0, False, "",
-                                    blnOrderItemWeightBased, False, "",
-                                    0, countImportedItems,
-                                    "", "",
-                                    False, decOrderItemPriceOriginal,
-                                    blnMarkProduction, objOrderDetail.Quantity,
-                                    objOrderDetail.GTIN14,
-                                    objOrderDetail.ItemRefNo,
-                                    objOrderDetail.VendorItemRefNo,
-                                    objOrderDetail.UOM,
-                                    objOrderDetail.UnitPerLayer,
-                                    objOrderDetail.LayerPerPallet,
-                                    objOrderDetail.ConsumerUnit)
+                                'Insert into SMS order detail table
+                                clsSMSOrdersDetails.InsertOrderDetail(sqlConnSMS, intOrderID, intProductID,
+                                        strUOM, decOrderItemPrice, decQuantityOrder, 0, False, "",
+                                        blnOrderItemWeightBased, False, "",
+                                        0, countImportedItems,
+                                        "", "",
+                                        False, decOrderItemPriceOriginal,
+                                        blnMarkProduction, objOrderDetail.Quantity,
+                                        objOrderDetail.GTIN14,
+                                        objOrderDetail.ItemRefNo,
+                                        objOrderDetail.VendorItemRefNo,
+                                        objOrderDetail.UOM,
+                                        objOrderDetail.UnitPerLayer,
+                                        objOrderDetail.LayerPerPallet,
+                                        objOrderDetail.ConsumerUnit)
                             End If
                         End If
                     End If
