@@ -47,7 +47,7 @@ Public Module TaskHost
         Dim strConnection = PCS.Replace("Catalog=PCS", "Catalog=" & strName)
         Dim strRoot = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..")
         HqWebService.CreateSiteTables(strConnection, Path.Combine(strRoot, "stubs", "SqlServerStandIn", "schema", strSite & ".sql"),
-                                      New PcsServiceHost.PluginCatalog(Directory.GetDirectories(strRoot, "0*").Select(Function(d) Path.Combine(d, "src", "bin", "Debug"))), strSite = "PCS")
+                                      New PcsServiceHost.PluginCatalog(Directory.GetDirectories(strRoot, "Valtatia.*").Select(Function(d) Path.Combine(d, "src", "bin", "Debug"))), strSite = "PCS")
         Return strConnection
     End Function
 
