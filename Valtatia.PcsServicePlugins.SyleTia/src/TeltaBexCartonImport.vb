@@ -561,19 +561,16 @@ Public Class TeltaBexCartonImport
             ' ===========================================================
 
             Me._logger?.LogInfo($"Attempting to import {ccCartons.Count} cartons")
-            Dim blnReloadTransactionPCs As Boolean = False
+            Dim blnReloadTaskData As Boolean = False
             For Each cartonFile In ccCartons
                 ' An exception for one carton is logged and counted as failed, and the loop
                 ' moves on to the next carton.
                 Try
                     ' A carton that threw was rolled back, so TransactionPC rows it added or
-                    ' activated may not exist; reload them from the database.
-                    If blnReloadTransactionPCs Then
-                        blnReloadTransactionPCs = False
-                        tdTaskData.TransactionPCs.Clear()
-                        For Each tpPC As DbPcsTransactionPC In Await DbPcsTransactionPC.LoadAllAsync(scPcsConnection, Nothing)
-                            tdTaskData.TransactionPCs(tpPC.fldTransactionPC) = tpPC
-                        Next
+                    ' activated may not exist; the task data is loaded again, as at the start.
+                    If blnReloadTaskData Then
+                        blnReloadTaskData = False
+                        tdTaskData = Await TaskData.LoadAsync(dicParameters, productSyncExternalSource, scPcsConnection)
                     End If
                     Me._logger?.LogDebug($"Importing TeltaBex carton ID  {cartonFile.CartonID}")
 
@@ -631,7 +628,7 @@ Public Class TeltaBexCartonImport
 
                 Catch ex As Exception
                     intFailedCartonCount += 1
-                    blnReloadTransactionPCs = True
+                    blnReloadTaskData = True
                     Me._logger?.LogError($"An error ocurred importing TeltaBex carton ID {cartonFile.CartonID}.", ex)
                 End Try
             Next
