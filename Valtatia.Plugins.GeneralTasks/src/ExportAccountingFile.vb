@@ -42,12 +42,8 @@ Public Class ExportAccountingFile
                 For Each drId As DataRow In dtExport.Rows
                     exportIds.Add(psServices.Config.InvoiceNoPrefix & CStr(CLng(drId("OrderID"))))
                 Next
-                Dim lateRows As New List(Of DataRow)
-                For Each drLine As DataRow In dtOrders.Rows
-                    If Not exportIds.Contains(Convert.ToString(drLine("OrderID"))) Then lateRows.Add(drLine)
-                Next
-                For Each drLate As DataRow In lateRows
-                    dtOrders.Rows.Remove(drLate)
+                For intRow As Integer = dtOrders.Rows.Count - 1 To 0 Step -1
+                    If Not exportIds.Contains(Convert.ToString(dtOrders.Rows(intRow)("OrderID"))) Then dtOrders.Rows.RemoveAt(intRow)
                 Next
                 ' Correct ItemQuantity as the column has been reused for price
                 For Each drOrder As DataRow In dtOrders.Rows
