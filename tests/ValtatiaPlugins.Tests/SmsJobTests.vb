@@ -295,4 +295,16 @@ Public Class SmsJobTests
         Assert.Equal(0, CInt(Exec(PCS, "SELECT COUNT(*) FROM Supplier WHERE fldSupplierCode IN (@p0, @p1)", "D" & m_strKey, "O" & m_strKey)))
     End Sub
 
+    <Fact>
+    Public Sub ArrowTenciaImportStoresTheDefaultCountryItAddsWithANewCustomer()
+        Const ARROWTENCIA As String = "Data Source=127.0.0.1,14330;Initial Catalog=ArrowTencia;User ID=sa;Password=standin"
+        SetConfig(SMS, "SQLConnectionArrowTencia", ARROWTENCIA)
+        ' The import's default country is not stored yet, so the import adds it.
+        Exec(SMS, "DELETE FROM Country WHERE CountryName = 'Australia'")
+        Exec(ARROWTENCIA, "INSERT INTO DRS_MASTER (CUSTOMER_CODE, COMPANY_CODE, CUSTOMER_NAME, INACTIVE_FLAG, AREA_CODE) VALUES (@p0, 'RENRABEX', @p0, 'N', '7')", "C" & m_strKey)
+        RunTask("SMS ArrowTencia Import Data", arrParams:={"synctype=Customer"})
+
+        Assert.Equal(Exec(SMS, "SELECT CountryID FROM Country WHERE CountryName = 'Australia'"), Exec(SMS, "SELECT CountryID FROM Company WHERE CompanyCode = @p0", "C" & m_strKey))
+    End Sub
+
 End Class

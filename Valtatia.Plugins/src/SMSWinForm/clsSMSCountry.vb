@@ -43,9 +43,9 @@ Namespace SMSWinForm
         ''' <returns>Guid</returns>
         Friend Shared Function Insert(ByVal scConnection As SqlConnection, ByVal strCountry As String, ByVal blnCountryIsActive As Boolean) As System.Guid
             Insert = System.Guid.Empty
-            ' The insert is two commands: the INSERT, then SELECT @@Identity on the same
-            ' connection. @@Identity returns the last identity value generated in that session, so
-            ' nothing else may insert on this connection between the two commands.
+            ' The insert is two commands: the INSERT, then a SELECT of the new row's CountryID by
+            ' its name. The key is a uniqueidentifier that the table's default makes, not an
+            ' identity, so @@Identity would not give it.
             Try
                 ' ---------------------
                 ' INSERT record SQL
@@ -67,7 +67,8 @@ Namespace SMSWinForm
                 ' Get the ID created for the new record
                 ' ----------------------------------------
                 Using sqlCmd As SqlCommand = SqlCommandFactory.Create(
-                        "SELECT @@Identity", scConnection, Nothing)
+                        "SELECT CountryID FROM [Country] WHERE (CountryName = @CountryName)", scConnection, Nothing)
+                    sqlCmd.Parameters.Add("@CountryName", SqlDbType.NVarChar).Value = strCountry
 
                     ' Execute the query and get the new ID
                     Insert = sqlCmd.ExecuteScalar
