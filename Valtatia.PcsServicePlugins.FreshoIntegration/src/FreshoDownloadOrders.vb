@@ -299,6 +299,10 @@ Public Class FreshoDownloadOrders
         Using smsConn As New SqlConnection(_database.SmsConnectionString)
             Await smsConn.OpenAsync
 
+            ' A file that another of its orders failed in stays to be tried again; the orders of it already imported are not imported twice.
+            Dim existingOrder As DbSmsOrder = Await DbSmsOrder.LoadByExternalOrderIDAsync(String.Join(" - ", {order.OrderNumber, order.Ref}.Where(Function(s) Not String.IsNullOrEmpty(s))), "Fresho", smsConn, Nothing)
+            If existingOrder IsNot Nothing Then Return existingOrder.OrderID
+
             Using pcsConn As New SqlConnection(_database.PcsConnectionString)
                 Await pcsConn.OpenAsync
 

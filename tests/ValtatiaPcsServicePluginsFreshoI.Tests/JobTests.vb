@@ -71,6 +71,22 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub DownloadOrdersRetriesAFileWithAFailedOrderWithoutImportingItsOtherOrdersAgain()
+        Dim intEmployee = New Random().Next(100000, 999999)
+        Exec(SMS, "INSERT INTO Employee (EmployeeCode, EmployeeFirstName) VALUES (@p0, 'Sam')", intEmployee)
+        File.WriteAllText(Path.Combine(m_strFolder, "orders.xml"), "<customer_orders>" & String.Concat({"P", "X"}.Select(Function(s) $"<customer_order><order_number>F{s}{m_strKey}</order_number>" &
+            $"<invoice_date>2026-02-10T00:00:00</invoice_date><customer_id>{m_intCompanyID}</customer_id><customer_name>Cafe {m_strKey}</customer_name><delivery_address>12 Smith St, Parramatta NSW 2150</delivery_address>" &
+            $"<order_lines><order_line><product_code>{s}{m_strKey}</product_code><quantity>1</quantity></order_line></order_lines></customer_order>")) & "</customer_orders>")
+
+        For i = 1 To 2
+            RunTask("Fresho download orders", "EmployeeCode=" & intEmployee, "SalesRepCode=" & intEmployee, "OrderSource=S" & m_strKey)
+        Next
+
+        Assert.Equal(1, CInt(Exec(SMS, "SELECT COUNT(*) FROM Orders WHERE ExternalOrderID = @p0", "FP" & m_strKey)))
+        Assert.True(File.Exists(Path.Combine(m_strFolder, "orders.xml")))
+    End Sub
+
+    <Fact>
     Public Sub DownloadOrdersAtFreshoPricesTakesALineOfNoQuantity()
         Dim intEmployee = New Random().Next(100000, 999999)
         Exec(SMS, "INSERT INTO Employee (EmployeeCode, EmployeeFirstName) VALUES (@p0, 'Sam')", intEmployee)
