@@ -303,7 +303,7 @@ Namespace Tasks
                             .CustomerBusinessName = scSmsCompany.CompanyName,
                             .AddressLocality = tdTaskData.SuburbsByID(scSmsCompany.SuburbID).SuburbName,
                             .AddressState = tdTaskData.StatesByID(scSmsCompany.StateID).StateName,
-                            .AddressPostcode = CInt(tdTaskData.SuburbsByID(scSmsCompany.SuburbID).SuburbPostcode),
+                            .AddressPostcode = tdTaskData.SuburbsByID(scSmsCompany.SuburbID).SuburbPostcode,
                             .AddressLine1 = strAddressLine1,
                             .AddressLine2 = strAddressLine2,
                             .AddressCountryAbbr = "Australia",

@@ -67,10 +67,10 @@ Namespace GARROLOR_API.Requests
         <JsonProperty("addressState")>
         Public Property AddressState As String
         ''' <summary>
-        ''' Written as a JSON number, so an unset postcode is sent as 0.
+        ''' Written as a JSON string, so a postcode's leading zero is kept.
         ''' </summary>
         <JsonProperty("addressPostcode")>
-        Public Property AddressPostcode As Integer
+        Public Property AddressPostcode As String
         <JsonProperty("addressCountryAbbr")>
         Public Property AddressCountryAbbr As String
         <JsonProperty("deliveryWindow")>
