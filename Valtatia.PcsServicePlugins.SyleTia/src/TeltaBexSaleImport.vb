@@ -502,11 +502,11 @@ Public Class TeltaBexSaleImport
             dLastCartonDate = Date.Now.Date.AddDays(-30)
         End If
         ' The query window runs from the last saved date up to tomorrow, so orders created today
-        ' are included.
-        Dim dLatestCartonDate = Date.Now.Date.AddDays(1)
+        ' are included. The date to store starts at the last saved one.
+        Dim dLatestCartonDate = dLastCartonDate.Value
 
         _logger?.LogDebug("Downloading orders data...")
-        Dim lTeltaBexOrders = Await jdApi.QueryOrdersAsync(dLastCartonDate.Value, dLatestCartonDate)
+        Dim lTeltaBexOrders = Await jdApi.QueryOrdersAsync(dLastCartonDate.Value, Date.Now.Date.AddDays(1))
         ' Keeps only orders whose status is Dispatched, ignoring case.
         Remove(lTeltaBexOrders, Function(x) Not x.OrderStatusText.Equals("Dispatched", StringComparison.OrdinalIgnoreCase))
         ' Orders with a creation date come first, oldest first. Orders without one keep compare
@@ -639,11 +639,10 @@ Public Class TeltaBexSaleImport
                                         pcsTransaction.Commit()
                                         smsTransaction.Commit()
                                     End If
-                                    ' Only orders that imported successfully can push the date
-                                    ' forward, and only when they were created later than
-                                    ' tomorrow. Normally the stored date is therefore today, since
-                                    ' tomorrow minus one day is today.
-                                    If jo.OrderCreatedDateTime.HasValue AndAlso jo.OrderCreatedDateTime.Value > dLatestCartonDate Then
+                                    ' Only orders that imported successfully before any order of
+                                    ' this run failed push the date forward, so the stored date
+                                    ' never passes a failed order and the next run tries it again.
+                                    If intFailedCount = 0 AndAlso jo.OrderCreatedDateTime.HasValue AndAlso jo.OrderCreatedDateTime.Value > dLatestCartonDate Then
                                         dLatestCartonDate = jo.OrderCreatedDateTime.Value
                                     End If
                                 Else
@@ -670,7 +669,7 @@ Public Class TeltaBexSaleImport
                             ' where some orders failed. The next run re-reads from this date.
                             ' Orders already imported are skipped by the ExternalOrderID check, so
                             ' overlap is harmless.
-                            SetLastCartonDate(_config, dLatestCartonDate.AddDays(-1))
+                            SetLastCartonDate(_config, dLatestCartonDate)
                         Else
                             _logger?.LogInfo($"All imports discarded due to dry run settings")
                         End If

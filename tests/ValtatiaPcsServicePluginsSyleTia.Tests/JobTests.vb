@@ -183,6 +183,9 @@ Public Class JobTests
             joOrder.Lines.Add(New JDOrderLine With {.OrderLineNo = intLine, .ProductID = "JE" & strKey, .MaxAmount = 2, .ShippedAmount = 1, .CurrentNominal = 11D, .MinProdDate = Date.Today.AddDays(-3), .MaxProdDate = Date.Today})
             tbsApi.Orders.Add(joOrder)
             tbsApi.Orders.Add(New JDOrder With {.OrderNo = intOrderNo + 1, .BuyerReference = "Open" & strKey, .OrderStatusText = "Open", .OrderCreatedDateTime = Date.Now})
+            Dim joFailing As New JDOrder With {.OrderNo = NewNumber(), .OrderStatusText = "Dispatched", .OrderCreatedDateTime = Date.Today.AddDays(-2)}
+            joFailing.Lines.Add(New JDOrderLine With {.OrderLineNo = 1, .ProductID = "Gone" & strKey})
+            tbsApi.Orders.Add(joFailing)
             tbsApi.Cartons.Add(New JDCarton With {.CartonID = 1, .Barcode = "EA" & strKey, .ProductID = "JE" & strKey, .ProducedDate = Date.Today.AddDays(-1), .SalesOrderNo = intOrderNo, .SalesOrderLine = intLine})
             Run("Import TeltaBex API Sales", tbsApi.Params("EmployeeCode=" & intEmployee, "SalesRepCode=" & intEmployee, "CompanyCode=C" & strKey, "OrderLocation=Cool" & strKey))
         End Using
@@ -191,6 +194,8 @@ Public Class JobTests
         Assert.Equal({2D, 1, 11D}, Row(SMS, "SELECT OrderItemQuantity, OrdersDetailCartonCount, OrderItemWeight FROM OrdersDetails WHERE OrderID = @p0", arrOrder(0)))
         Assert.Equal({True, arrOrder(0)}, Row(PCS, "SELECT fldTransactionSold, fldTransactionOrderID FROM [Transaction] WHERE fldTransactionID = @p0", lngCarton))
         Assert.Null(Row(SMS, "SELECT 1 FROM Orders WHERE OrderNo = @p0", "Open" & strKey))
+        ' The order that failed keeps the stored date at or before its day, so the next run asks for it again.
+        Assert.True(CDate(Exec(SMS, "SELECT fldConfigValue FROM Config WHERE fldConfigKey = 'PcsServiceTeltaBexLastSaleDate'")) <= Date.Today.AddDays(-2))
     End Sub
 
     <Fact>
