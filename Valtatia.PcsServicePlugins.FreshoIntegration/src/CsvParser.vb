@@ -261,8 +261,8 @@ Public NotInheritable Class CsvParser
         ElseIf tType Is GetType(Date?) Then
             Return If(Not String.IsNullOrEmpty(strValue), New Date?(Date.Parse(strValue)), New Date?())
         ElseIf tType Is GetType(Boolean?) Then
-            ' Empty gives Nothing; otherwise only t, true, yes or 1 in any case is True.
-            Return If(Not String.IsNullOrEmpty(strValue), New Boolean?({"t", "true", "yes", "1"}.Contains(strValue.ToLower())), New Boolean?())
+            ' Empty gives Nothing; otherwise t, true, yes, y or 1 in any case is True.
+            Return If(Not String.IsNullOrEmpty(strValue), New Boolean?({"t", "true", "yes", "y", "1"}.Contains(strValue.ToLower())), New Boolean?())
         Else
             ' Enums, Char, Byte, Short, Guid and every other type not listed above end up here.
             Throw New Exception(String.Format("Unsupported data type ""{0}"" encountered when parsing CSV into a data model", tType.Name))

@@ -17,6 +17,14 @@ Public Class FreshoRulesTests
     End Sub
 
     <Fact>
+    Public Sub CsvReadsTheOneLetterYesAsTrueForBothBooleanKinds()
+        Dim lstRead = CsvParser.ParseModelString(Of FreshoCustomerV1)("active,show_only_negotiated_prices" & vbLf & "y,y")
+
+        Assert.True(lstRead(0).Active)
+        Assert.Equal(True, lstRead(0).ShowOnlyNegotiatedPrices)
+    End Sub
+
+    <Fact>
     Public Sub ProductCsvDropsUnusedLevelsAndRenamesOverriddenOnes()
         Dim lstProducts As New List(Of FreshoProductV1) From {New FreshoProductV1 With {.ProductCode = "P1", .PriceLvl1 = 10D, .PriceLvl3 = 9D, .TaxApplicable = True}}
         Dim strCsv = New CsvGenerator(Of FreshoProductV1) With {.TrueValue = "TRUE", .FalseValue = "FALSE", .DataSource = lstProducts,
