@@ -307,4 +307,21 @@ Public Class SmsJobTests
         Assert.Equal(Exec(SMS, "SELECT CountryID FROM Country WHERE CountryName = 'Australia'"), Exec(SMS, "SELECT CountryID FROM Company WHERE CompanyCode = @p0", "C" & m_strKey))
     End Sub
 
+    <Fact>
+    Public Sub LorverelOrderThatFailsOnALaterLineLeavesItsSerialsPcsStockUnsold()
+        ApplySchemas()
+        NewCompany()
+        NewProduct("P" & m_strKey)
+        Dim strSerial = New Random().Next(100000000, 999999999).ToString()
+        Dim lngTransaction = CLng(Exec(PCS, "INSERT INTO [Transaction] (fldProductCode, fldTransactionDateTime, fldTransactionNetWeight, fldExternalSerial, fldTransactionSold) VALUES (@p0, @p1, 7.5, @p2, @p3); SELECT CAST(SCOPE_IDENTITY() AS bigint)",
+                                   "P" & m_strKey, Date.Now, strSerial, False))
+        Dim oOrder As New Valtatia.Plugins.SMSWinForm.Models.Order With {.CompanyCode = "C" & m_strKey, .OrderNumber = "PO" & m_strKey, .OrderLines = New List(Of Valtatia.Plugins.SMSWinForm.Models.OrderLine) From {
+            New Valtatia.Plugins.SMSWinForm.Models.OrderLine With {.ItemCode = "P" & m_strKey, .Quantity = 1, .PriceExGST = 2, .Notes = "SERIAL NO: S" & strSerial},
+            New Valtatia.Plugins.SMSWinForm.Models.OrderLine With {.ItemCode = "X" & m_strKey, .Quantity = 1, .PriceExGST = 2}}}
+        Assert.Throws(Of Exception)(Sub() Call New Valtatia.Plugins.SMSWinForm.clsSMSOrderImporting(PCS, SMS).ImportOrderEDI_Lorverel(oOrder))
+
+        Assert.Equal(0, CInt(Exec(SMS, "SELECT COUNT(*) FROM Orders WHERE OrderNo = @p0", "PO" & m_strKey)))
+        Assert.False(CBool(Exec(PCS, "SELECT fldTransactionSold FROM [Transaction] WHERE fldTransactionID = @p0", lngTransaction)))
+    End Sub
+
 End Class

@@ -1003,6 +1003,7 @@ Public Class clsSMSOrderImporting
 		Dim strImportSource As String
 		Dim objFreightCompanyID As Object = Nothing
 		Dim intFreightCompanyID As Integer
+		Dim lstSoldTransactionIDs As New List(Of Long)
 
 		Try
 			objSQLConnection_SMS.Open()
@@ -1268,13 +1269,7 @@ Public Class clsSMSOrderImporting
 								Dim decFld_TransactionNetWeight As Decimal = clsGeneralMethods.ParseDecimal(drow("fldTransactionNetWeight"), -1, 0)
 								decTotalItemWeight += decFld_TransactionNetWeight
 								intTotalItemQty += 1
-								Dim strNewNote As String = "Imported Order No: " & lngOrderID & " / Customer: " & objOrder.CompanyName
-								clsPCSTransaction.Update(objSQLConnection_PCS, lngFlD_TransactionID _
-									, New SqlParameter("@fldTransactionSold", True) _
-									, New SqlParameter("@fldTransactionCustomer", objOrder.CompanyName) _
-									, New SqlParameter("@fldTrasnactionNote", strNewNote) _
-									, New SqlParameter("@fldTransactionOrderID", lngOrderID)
-								)
+								lstSoldTransactionIDs.Add(lngFlD_TransactionID)
 							End If
 						End If
 					Next
@@ -1325,6 +1320,18 @@ Public Class clsSMSOrderImporting
 			If strCacheErrorMsg.Trim.Length > 0 Then
 				Throw New Exception(strCacheErrorMsg)
 			End If
+
+			' The PCS stock is marked sold only once every line is in, so an order that fails
+			' leaves it unsold.
+			For Each lngFlD_TransactionID As Long In lstSoldTransactionIDs
+				Dim strNewNote As String = "Imported Order No: " & lngOrderID & " / Customer: " & objOrder.CompanyName
+				clsPCSTransaction.Update(objSQLConnection_PCS, lngFlD_TransactionID _
+					, New SqlParameter("@fldTransactionSold", True) _
+					, New SqlParameter("@fldTransactionCustomer", objOrder.CompanyName) _
+					, New SqlParameter("@fldTrasnactionNote", strNewNote) _
+					, New SqlParameter("@fldTransactionOrderID", lngOrderID)
+				)
+			Next
 
 			Try
 				objSQLTransaction_SMS.Commit()
