@@ -457,10 +457,10 @@ Public Class TeltaBexCartonImport
             ' before today.
             dtLastCartonDate = Date.Now.Date.AddDays(-30)
         End If
-        Dim dtCurrentDate As Date = Date.Now.Date
+        Dim dtCurrentDate As Date = dtLastCartonDate.Value
 
         Me._logger?.LogDebug("Downloading production data...")
-        Dim ccCartons As List(Of JDCarton) = Await jsWebSvc.QueryCartonsAsync(dtLastCartonDate.Value, dtCurrentDate, blnUseActions, Nothing, Nothing)
+        Dim ccCartons As List(Of JDCarton) = Await jsWebSvc.QueryCartonsAsync(dtLastCartonDate.Value, Date.Now.Date, blnUseActions, Nothing, Nothing)
 
         ' Sort JD cartons by ProducedDate
         ccCartons.Sort(
@@ -602,12 +602,10 @@ Public Class TeltaBexCartonImport
                             End If
                             ' Record new last carton date
                             If cartonFile.ProducedDate IsNot Nothing Then
-                                ' dtCurrentDate starts as today and only moves forward. The
-                                ' stored date therefore becomes the later of today and the
-                                ' newest ProducedDate among successful cartons, and failed
-                                ' cartons never move it. It was already passed as the query
-                                ' end, so changing it here only affects what is stored.
-                                If cartonFile.ProducedDate.Value > dtCurrentDate Then
+                                ' dtCurrentDate starts at the last saved date and only moves
+                                ' forward, with cartons imported before any carton of this run
+                                ' failed, so the stored date never passes a failed carton.
+                                If intFailedCartonCount = 0 AndAlso cartonFile.ProducedDate.Value > dtCurrentDate Then
                                     dtCurrentDate = cartonFile.ProducedDate.Value
                                 End If
                             End If
@@ -643,7 +641,7 @@ Public Class TeltaBexCartonImport
             ' Only the day is stored, and the next run queries from that day, so cartons
             ' produced on it are downloaded again. FindTransaction finds them by product code
             ' and barcode, and they go through UpdateTransaction instead of CreateTransaction.
-            ' Failed cartons from earlier days fall outside the next window.
+            ' A failed carton is downloaded again by the next run.
             If Not blnDryRun Then
                 ' ' Update the last modified records dates
                 Me.SetLastCartonDate(Me._config, dtCurrentDate)

@@ -159,12 +159,15 @@ Public Class JobTests
             tbsApi.Cartons.Add(New JDCarton With {.CartonID = 1, .Barcode = "CA" & strKey, .ProductID = "JC" & strKey, .AusmeatPieces = 3, .NominalWeight = 12.5D, .GrossWeight = 13D,
                 .ProducedDate = Date.Today, .SlaughterDate = Date.Today.AddDays(-2), .IsAvailable = True})
             tbsApi.Cartons.Add(New JDCarton With {.CartonID = 2, .Barcode = "CB" & strKey, .ProductID = "JC" & strKey, .NominalWeight = 5D, .ProducedDate = Date.Today, .IsAvailable = False})
+            tbsApi.Cartons.Add(New JDCarton With {.CartonID = 3, .Barcode = "CG" & strKey, .ProductID = "Gone" & strKey, .ProducedDate = Date.Today.AddDays(-2)})
             Run("Import TeltaBex API Cartons", tbsApi.Params("GradeCode=G", "OperatorCode=1", "CreateStateID=1", "DeleteStateID=2", "PalletLocationID=" & (lngFrom + 1),
                 "TransactionNote=N", "TransactionSupplier=S", "TransactionPC=PC" & strKey, "EnableCartonAvailableSold=True"))
         End Using
         Assert.Equal({3, 12.5D, 0.5D, False, 1L}, Row(PCS, "SELECT fldTransactionPieces, fldTransactionNetWeight, fldTransactionTareWeight, fldTransactionSold, fldTransactionStateID FROM [Transaction] WHERE fldExternalSerial = @p0", "CA" & strKey))
         Assert.Equal({True, 2L, 1}, Row(PCS, "SELECT fldTransactionSold, fldTransactionStateID, (SELECT COUNT(*) FROM [Transaction] WHERE fldExternalSerial = @p1) FROM [Transaction] WHERE fldTransactionID = @p0", lngExisting, "CB" & strKey))
         Assert.Equal({lngFrom + 1, lngFrom}, Row(PCS, "SELECT fldPalletLocationID, fldPreviousLocationID FROM TransactionAdditional WHERE fldTransactionID = @p0", lngExisting))
+        ' The carton that failed keeps the stored date at or before its day, so the next run asks for it again.
+        Assert.True(CDate(Exec(PCS, "SELECT fldConfigValue FROM Config WHERE fldConfigKey = 'PcsServiceTeltaBexLastCartonDate'")) <= Date.Today.AddDays(-2))
     End Sub
 
     <Fact>
