@@ -96,11 +96,11 @@ Namespace PlantControlSystem
         If lstrWhereClause.Count > 0 Then
           strSQL = strSQL & " WHERE " & Join(lstrWhereClause.ToArray, " AND ")
         End If
-        ' Only word characters, brackets, dots, whitespace and commas are allowed, so
-        ' "[fldPalletLocationDescription] DESC, fldPalletLocationID" passes and anything
-        ' containing quotes, semicolons, dashes or parentheses is rejected. The sort text goes
-        ' into the SQL as it is.
-        If strOrderBy IsNot Nothing AndAlso Not Regex.IsMatch(strOrderBy, "^[\w\[\]\.\s,]*$") Then
+        ' Only a comma list of column names, each optionally followed by ASC or DESC, is allowed,
+        ' so "[fldPalletLocationDescription] DESC, fldPalletLocationID" passes and anything
+        ' containing quotes, semicolons, dashes, parentheses or other words is rejected. The sort
+        ' text goes into the SQL as it is.
+        If strOrderBy IsNot Nothing AndAlso Not Regex.IsMatch(strOrderBy, "^(\s*\[?\w+\]?(\.\[?\w+\]?)?(\s+(ASC|DESC))?(\s*,\s*\[?\w+\]?(\.\[?\w+\]?)?(\s+(ASC|DESC))?)*)?\s*$", RegexOptions.IgnoreCase) Then
           Throw New ApplicationException("Invalid sort order: " & strOrderBy)
         End If
         strSQL = strSQL & " ORDER BY " & strOrderBy

@@ -531,12 +531,12 @@ Namespace PlantControlSystem
         ''' <returns>The unchanged ORDER BY clause</returns>
         Private Shared Function mValidatedOrderBy(ByVal strOrderBy As String) As String
             ' Nothing fails before the match is tried, and an empty string fails because the
-            ' pattern needs at least one character. A semicolon, quote, parenthesis or minus sign
-            ' fails the pattern, so only names, brackets, dots, commas, spaces and words such as
-            ' ASC or DESC get through; "[fldPalletLocationLabel] DESC, fldPalletLocationID"
+            ' pattern needs at least one name. A semicolon, quote, parenthesis or minus sign
+            ' fails the pattern, so only a comma list of names, each optionally followed by ASC or
+            ' DESC, gets through; "[fldPalletLocationLabel] DESC, fldPalletLocationID"
             ' passes. The text goes into the SQL as it is, because a column name in ORDER BY
             ' cannot be sent as a parameter.
-            If strOrderBy Is Nothing OrElse Not Text.RegularExpressions.Regex.IsMatch(strOrderBy, "^[\w\[\]\.\s,]+$") Then Throw New ApplicationException("Invalid ORDER BY clause: " & strOrderBy)
+            If strOrderBy Is Nothing OrElse Not Text.RegularExpressions.Regex.IsMatch(strOrderBy, "^\s*\[?\w+\]?(\.\[?\w+\]?)?(\s+(ASC|DESC))?(\s*,\s*\[?\w+\]?(\.\[?\w+\]?)?(\s+(ASC|DESC))?)*\s*$", Text.RegularExpressions.RegexOptions.IgnoreCase) Then Throw New ApplicationException("Invalid ORDER BY clause: " & strOrderBy)
             Return strOrderBy
         End Function
 

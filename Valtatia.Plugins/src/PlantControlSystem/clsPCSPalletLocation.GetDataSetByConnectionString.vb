@@ -743,12 +743,13 @@ Partial Friend NotInheritable Class clsPCSPalletLocation
     ''' Allow only column names, brackets, dots, commas and spaces (with ASC/DESC) in an ORDER BY clause
     ''' </summary>
     Private Shared Function CheckOrderByClause(ByVal strOrderBy As String) As String
-        ' A Nothing clause skips the test and is returned as is. Otherwise only letters, digits,
-        ' underscores, brackets, dots, whitespace and commas may appear. So
-        ' "[fldPalletLocationLabel] DESC, fldPalletLocationID" passes, while anything with a
-        ' quote, semicolon, hyphen or parenthesis, such as "LEN(fldPalletLocationLabel)", throws.
-        ' The empty string matches because the pattern allows zero characters.
-        If strOrderBy IsNot Nothing AndAlso Not System.Text.RegularExpressions.Regex.IsMatch(strOrderBy, "^[\w\[\]\.\s,]*$") Then
+        ' A Nothing clause skips the test and is returned as is. Otherwise only a comma list of
+        ' names, each optionally bracketed, qualified once with a dot and followed by ASC or DESC,
+        ' may appear. So "[fldPalletLocationLabel] DESC, fldPalletLocationID" passes, while
+        ' anything with a quote, semicolon, hyphen, parenthesis or other word, such as
+        ' "LEN(fldPalletLocationLabel)", throws. The empty string matches because the pattern
+        ' allows an empty list.
+        If strOrderBy IsNot Nothing AndAlso Not System.Text.RegularExpressions.Regex.IsMatch(strOrderBy, "^(\s*\[?\w+\]?(\.\[?\w+\]?)?(\s+(ASC|DESC))?(\s*,\s*\[?\w+\]?(\.\[?\w+\]?)?(\s+(ASC|DESC))?)*)?\s*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
             Throw New ApplicationException("Invalid ORDER BY clause: " & strOrderBy)
         End If
         ' The clause is returned unchanged: not trimmed, bracketed or checked against real column

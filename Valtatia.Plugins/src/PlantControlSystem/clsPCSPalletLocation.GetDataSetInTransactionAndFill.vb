@@ -57,9 +57,9 @@ Namespace PlantControlSystem
                     strSelect &= " WHERE " & Join(strWhereParams.ToArray(), " AND ")
                 End If
                 ' ORDER BY has to follow the WHERE clause, so it is appended last. strOrderBy is
-                ' inserted as raw SQL text, e.g. "[fldPalletLocationLabel] DESC". An empty value
-                ' leaves a bare "ORDER BY ", which SQL Server rejects.
-                strSelect &= " ORDER BY " & strOrderBy
+                ' checked and inserted as SQL text, e.g. "[fldPalletLocationLabel] DESC". An empty
+                ' value leaves a bare "ORDER BY ", which SQL Server rejects.
+                strSelect &= " ORDER BY " & CheckOrderByClause(strOrderBy)
 
                 Using Selectcmd As SqlCommand = SqlCommandFactory.Create(strSelect, scConnection, stTransaction)
                     ' The caller's SqlParameter objects are added as they are, so their names
@@ -125,8 +125,8 @@ Namespace PlantControlSystem
                      , ByVal lngfldPalletLocationID As Long) As clsDtPalletLocation
             Try
                 ' The ID filter sits before the appended ORDER BY, as SQL requires. strOrderBy is
-                ' raw SQL text, and an empty value leaves a bare ORDER BY that fails.
-                Using Selectcmd As SqlCommand = SqlCommandFactory.Create("SELECT [fldPalletLocationID], [fldPalletLocationDescription], [fldPalletLocationActive], [fldPalletLocationLabel] FROM [PalletLocation] WHERE [fldPalletLocationID] = @fldPalletLocationID ORDER BY " & strOrderBy, scConnection, stTransaction)
+                ' checked SQL text, and an empty value leaves a bare ORDER BY that fails.
+                Using Selectcmd As SqlCommand = SqlCommandFactory.Create("SELECT [fldPalletLocationID], [fldPalletLocationDescription], [fldPalletLocationActive], [fldPalletLocationLabel] FROM [PalletLocation] WHERE [fldPalletLocationID] = @fldPalletLocationID ORDER BY " & CheckOrderByClause(strOrderBy), scConnection, stTransaction)
                     Selectcmd.Parameters.AddWithValue("@fldPalletLocationID", lngfldPalletLocationID)
                     Using da As New SqlDataAdapter(Selectcmd)
                         GetDataTableSort = New clsDtPalletLocation()
@@ -176,7 +176,7 @@ Namespace PlantControlSystem
             Try
                 ' An empty strOrderBy leaves a bare ORDER BY. The resulting SQL error reaches the
                 ' caller wrapped in an ApplicationException.
-                Using Selectcmd As SqlCommand = SqlCommandFactory.Create("SELECT [fldPalletLocationID], [fldPalletLocationDescription], [fldPalletLocationActive], [fldPalletLocationLabel] FROM [PalletLocation] ORDER BY " & strOrderBy, scConnection, stTransaction)
+                Using Selectcmd As SqlCommand = SqlCommandFactory.Create("SELECT [fldPalletLocationID], [fldPalletLocationDescription], [fldPalletLocationActive], [fldPalletLocationLabel] FROM [PalletLocation] ORDER BY " & CheckOrderByClause(strOrderBy), scConnection, stTransaction)
                     Using da As New SqlDataAdapter(Selectcmd)
                         GetDataSetSort = New clsDsPalletLocation
                         da.Fill(GetDataSetSort, "PalletLocation")
@@ -270,7 +270,7 @@ Namespace PlantControlSystem
                 End If
                 ' ORDER BY is appended after the optional WHERE, so it stays last whether or not
                 ' any parameters were given.
-                strSelect &= " ORDER BY " & strOrderBy
+                strSelect &= " ORDER BY " & CheckOrderByClause(strOrderBy)
 
                 Using Selectcmd As SqlCommand = SqlCommandFactory.Create(strSelect, scConnection, stTransaction)
                     Selectcmd.Parameters.AddRange(aspParams)
@@ -377,8 +377,8 @@ Namespace PlantControlSystem
                 If strWhereParams.Count > 0 Then
                     strSelect &= " WHERE " & Join(strWhereParams.ToArray(), " AND ")
                 End If
-                ' ORDER BY is appended after the WHERE clause; strOrderBy is raw SQL text.
-                strSelect &= " ORDER BY " & strOrderBy
+                ' ORDER BY is appended after the WHERE clause; strOrderBy is checked SQL text.
+                strSelect &= " ORDER BY " & CheckOrderByClause(strOrderBy)
 
                 Using Selectcmd As SqlCommand = SqlCommandFactory.Create(strSelect, scConnection, stTransaction)
                     Selectcmd.Parameters.AddRange(aspParams)
@@ -596,9 +596,9 @@ Namespace PlantControlSystem
             Try
                 Dim strCommandText As String
 
-                ' strOrderBy is raw SQL text placed after the FROM clause, since this query has no
-                ' WHERE.
-                strCommandText = "SELECT [fldPalletLocationID], [fldPalletLocationDescription], [fldPalletLocationActive], [fldPalletLocationLabel] FROM [PalletLocation] ORDER BY " & strOrderBy
+                ' strOrderBy is checked SQL text placed after the FROM clause, since this query has
+                ' no WHERE.
+                strCommandText = "SELECT [fldPalletLocationID], [fldPalletLocationDescription], [fldPalletLocationActive], [fldPalletLocationLabel] FROM [PalletLocation] ORDER BY " & CheckOrderByClause(strOrderBy)
                 Using objConnection As New SqlConnection(g_strPCSConnectionString)
                     objConnection.Open()
                     Using Selectcmd As SqlCommand = SqlCommandFactory.Create(strCommandText, objConnection, Nothing)

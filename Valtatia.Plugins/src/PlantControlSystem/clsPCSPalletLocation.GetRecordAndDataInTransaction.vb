@@ -115,7 +115,7 @@ Namespace PlantControlSystem
                 ' columns of PalletLocation, for example "[fldPalletLocationLabel] DESC". It goes
                 ' after the WHERE clause because SQL requires that order. An empty string leaves a
                 ' bare ORDER BY, which the server rejects.
-                strSql += " ORDER BY " & strOrderBy
+                strSql += " ORDER BY " & CheckOrderByClause(strOrderBy)
 
                 Using scCommand As SqlClient.SqlCommand = SqlCommandFactory.Create(strSql, scConnection, Nothing)
                     scCommand.Parameters.AddRange(aspParams)
@@ -174,7 +174,7 @@ Namespace PlantControlSystem
                 & "[fldPalletLocationLabel]" _
                 & " FROM [PalletLocation]" _
                 & " WHERE [fldPalletLocationID] = @fldPalletLocationID" _
-                & " ORDER BY " & strOrderBy, scConnection, Nothing)
+                & " ORDER BY " & CheckOrderByClause(strOrderBy), scConnection, Nothing)
 
                     scCommand.Parameters.AddWithValue("@fldPalletLocationID", lngfldPalletLocationID)
 
@@ -517,7 +517,7 @@ Namespace PlantControlSystem
                 & "[fldPalletLocationActive], " _
                 & "[fldPalletLocationLabel]" _
                 & " FROM [PalletLocation]" _
-                & " ORDER BY " & strOrderBy, scConnection, stTransaction)
+                & " ORDER BY " & CheckOrderByClause(strOrderBy), scConnection, stTransaction)
                     Using sdaAdapter As SqlClient.SqlDataAdapter = New SqlClient.SqlDataAdapter(scCommand)
                         GetDataTableSort = New clsDtPalletLocation()
                         sdaAdapter.Fill(GetDataTableSort)
@@ -604,7 +604,7 @@ Namespace PlantControlSystem
 
                 ' The ORDER BY is appended only after the optional WHERE clause is in place,
                 ' because the reverse order would not be valid SQL.
-                strSql += " ORDER BY " & strOrderBy
+                strSql += " ORDER BY " & CheckOrderByClause(strOrderBy)
 
                 Using scCommand As SqlClient.SqlCommand = SqlCommandFactory.Create(strSql, scConnection, stTransaction)
                     scCommand.Parameters.AddRange(aspParams)
