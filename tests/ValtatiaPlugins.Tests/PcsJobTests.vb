@@ -259,4 +259,16 @@ Public Class PcsJobTests
         Assert.Equal(strUnknown, Exec(PCS, "SELECT fldStockTakeProductBarCode FROM StockTake WHERE fldStockTakeID = @p0", lngUnknown))
     End Sub
 
+    <Fact>
+    Public Sub ArrowTenciaImportGivesAProductWithoutCategoryTheDefaultCategory()
+        Const ARROWTENCIA As String = "Data Source=127.0.0.1,14330;Initial Catalog=ArrowTencia;User ID=sa;Password=standin"
+        SetConfig(SMS, "SQLConnectionArrowTencia", ARROWTENCIA)
+        ' A product with a category comes before one whose category is empty.
+        Exec(ARROWTENCIA, "INSERT INTO STK_SUBCAT_NAMES (SUB_CATEGORY, COMPANY_CODE, DESCRIPTION) VALUES (@p0, 'RENRABEX', 'Fish'), ('', 'RENRABEX', NULL)", "K" & m_strKey)
+        Exec(ARROWTENCIA, "INSERT INTO STK_MASTER (STOCK_CODE, COMPANY_CODE, STOCK_DESCRIPTION_1, SELL_PRICE_1, LAST_COST, UNIT_OF_MEASURE, SUB_CATEGORY, SALES_TAX_TYPE) VALUES (@p0, 'RENRABEX', 'Snapper', 12.5, 7, 'KG', @p1, 'N'), (@p2, 'RENRABEX', 'Bream', 10, 5, 'KG', '', 'N')",
+             "A" & m_strKey, "K" & m_strKey, "B" & m_strKey)
+        RunTask("SMS ArrowTencia Import Data", arrParams:={"synctype=Product"})
+        Assert.Equal("N/A", Exec(PCS, "SELECT c.fldProductCategoryDescription FROM Product p INNER JOIN ProductCategory c ON c.fldProductCategoryID = p.fldProductCategoryID WHERE p.fldProductCode = @p0", "B" & m_strKey))
+    End Sub
+
 End Class

@@ -192,6 +192,7 @@ Public Class clsPCSDBHelpers
         Dim decProductAdditionalPriceRetailPrice9 As Decimal = 0
         Dim decProductAdditionalPriceRetailPrice10 As Decimal = 0
         Dim lngProductCategoryID As Long = 0
+        Dim lngDefaultProductCategoryID As Long = 0
         Dim decProductTotalChilTime As Decimal = 0
         Dim lngProductStockFormula As Long = 0
         Dim lngProductStockDeduction As Long = 0
@@ -254,7 +255,7 @@ Public Class clsPCSDBHelpers
                 intProductTypeID = clsPCSPRODUCTTYPE.GetID(conn, strDefaultProductType, True)
 
                 'Get default ProductCategoryID
-                lngProductCategoryID = clsPCSProductCategory.GetID(conn, strDefaultProductCategory, True)
+                lngDefaultProductCategoryID = clsPCSProductCategory.GetID(conn, strDefaultProductCategory, True)
 
 
                 'Get default SpecieCode
@@ -296,9 +297,10 @@ Public Class clsPCSDBHelpers
 
                 For Each dr As DataRow In dtImporting.Rows
                     Try
-                        ' Each row starts from the Stock pallet location, which the storage
-                        ' mapping below then replaces.
+                        ' Each row starts from the Stock pallet location and the default category,
+                        ' which the storage and category mappings below then replace.
                         lngDefaultPalletLocationID = lngStockPalletLocationID
+                        lngProductCategoryID = lngDefaultProductCategoryID
 
                         strProductCode = dr.Item("ProductCode").ToString.Trim
                         strProductRefCode = strProductCode
