@@ -150,8 +150,17 @@ Public Class SyncHQPCSData
                             Next
                             If blnIdentity Then
                                 Using cmSetOn As New SqlClient.SqlCommand("SET IDENTITY_INSERT [" & table.TableName & "] ON", cnGeneral)
-                                    cmUpdate.ExecuteNonQuery()
+                                    cmSetOn.ExecuteNonQuery()
                                 End Using
+                                ' The command builder leaves the identity column out of its INSERT, so a new
+                                ' row would take a key of its own and be added again by the next sync: the
+                                ' key in column 0 is added to the INSERT.
+                                Dim cmInsert As SqlClient.SqlCommand = cbGeneral.GetInsertCommand().Clone()
+                                If Not cmInsert.CommandText.Contains("[" & dtGeneral.Columns(0).ColumnName & "]") Then
+                                    cmInsert.CommandText = cmInsert.CommandText.Replace("] (", "] ([" & dtGeneral.Columns(0).ColumnName & "], ").Replace("VALUES (", "VALUES (@pKey, ")
+                                    cmInsert.Parameters.Add(New SqlClient.SqlParameter With {.ParameterName = "@pKey", .SourceColumn = dtGeneral.Columns(0).ColumnName})
+                                    daGeneral.InsertCommand = cmInsert
+                                End If
                             End If
                             ' Only inserted and changed rows are sent. The count of affected
                             ' rows is returned, so an empty HQ table returns 0 and leaves the
@@ -159,7 +168,7 @@ Public Class SyncHQPCSData
                             RecordExistUpdateTable = daGeneral.Update(dtGeneral)
                             If blnIdentity Then
                                 Using cmSetOff As New SqlClient.SqlCommand("SET IDENTITY_INSERT [" & table.TableName & "] OFF", cnGeneral)
-                                    cmUpdate.ExecuteNonQuery()
+                                    cmSetOff.ExecuteNonQuery()
                                 End Using
                             End If
 
@@ -273,13 +282,19 @@ Public Class SyncHQSMSData
                             Next
                             If blnIdentity Then
                                 Using cmSetOn As New SqlClient.SqlCommand("SET IDENTITY_INSERT [" & table.TableName & "] ON", cnGeneral)
-                                    cmUpdate.ExecuteNonQuery()
+                                    cmSetOn.ExecuteNonQuery()
                                 End Using
+                                Dim cmInsert As SqlClient.SqlCommand = cbGeneral.GetInsertCommand().Clone()
+                                If Not cmInsert.CommandText.Contains("[" & dtGeneral.Columns(0).ColumnName & "]") Then
+                                    cmInsert.CommandText = cmInsert.CommandText.Replace("] (", "] ([" & dtGeneral.Columns(0).ColumnName & "], ").Replace("VALUES (", "VALUES (@pKey, ")
+                                    cmInsert.Parameters.Add(New SqlClient.SqlParameter With {.ParameterName = "@pKey", .SourceColumn = dtGeneral.Columns(0).ColumnName})
+                                    daGeneral.InsertCommand = cmInsert
+                                End If
                             End If
                             RecordExistUpdateTable = daGeneral.Update(dtGeneral)
                             If blnIdentity Then
                                 Using cmSetOff As New SqlClient.SqlCommand("SET IDENTITY_INSERT [" & table.TableName & "] OFF", cnGeneral)
-                                    cmUpdate.ExecuteNonQuery()
+                                    cmSetOff.ExecuteNonQuery()
                                 End Using
                             End If
 

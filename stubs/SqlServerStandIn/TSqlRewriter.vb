@@ -337,6 +337,13 @@ Public Class TSqlRewriter
     Private Shared Sub RewriteStatement(t As List(Of Tok), lstResult As List(Of Statement))
         Select Case t(0).Up
             Case "SET"
+                ' SQL Server's identity goes on from the highest value that IDENTITY_INSERT let in: OFF moves it there.
+                If t.Count = 4 AndAlso t(1).Up = "IDENTITY_INSERT" AndAlso t(3).Up = "OFF" Then
+                    Dim strTable As String = t(2).Text.Replace("'", "''")
+                    lstResult.Add(New Statement With {.Sql = "DO $$DECLARE c name; BEGIN SELECT attname INTO c FROM pg_attribute WHERE attrelid = '" & strTable & "'::regclass AND attidentity <> ''; " &
+                        "IF c IS NOT NULL THEN EXECUTE format('SELECT setval(pg_get_serial_sequence(%L, %L), max(%I)) FROM %s HAVING max(%I) IS NOT NULL', '" & strTable & "', c, c, '" & strTable & "', c); END IF; END$$"})
+                    Return
+                End If
                 If t.Count > 1 AndAlso t(1).Kind = "w"c Then Return
             Case "DECLARE"
                 If t.Count > 3 AndAlso t(2).Up = "TABLE" Then

@@ -287,6 +287,22 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub SyncHQPCSDataAddsANewRowOfAnIdentityTableWithHqsKey()
+        Dim strKey = NewKey()
+        Dim strLocal = SiteDatabase("GT_PCS", "PCS")
+        Dim intSpecie = NextCode(strLocal, "Specie", "fldSpecieCode") + 5
+        SetConfig("DefaultHQWebService", HQ.Value.Url, strLocal)
+        SetConfig("AppAutoUpdateURLPCSExcludeTable", "PRODUCTEXPIRY", strLocal)
+        Exec(HQ.Value.HqPcs, "INSERT INTO Specie (fldSpecieCode, fldSpecieDescription) VALUES (@p0, @p1)", intSpecie, "new" & strKey)
+
+        Run("SyncHQPCSData", strPcs:=strLocal)
+
+        Assert.Equal(intSpecie, CInt(Exec(strLocal, "SELECT fldSpecieCode FROM Specie WHERE fldSpecieDescription = @p0", "new" & strKey)))
+        ' The site's own next species comes after HQ's key, once IDENTITY_INSERT is turned off.
+        Assert.True(CInt(Exec(strLocal, "INSERT INTO Specie (fldSpecieDescription) VALUES (@p0); SELECT CAST(SCOPE_IDENTITY() AS int)", "L" & strKey)) > intSpecie)
+    End Sub
+
+    <Fact>
     Public Sub SyncHQSMSDataAddsHqCompaniesLocally()
         Dim strKey = NewKey()
         ' HQ's rows are merged into every listed table: a database of its own takes them.
