@@ -271,4 +271,16 @@ Public Class PcsJobTests
         Assert.Equal("N/A", Exec(PCS, "SELECT c.fldProductCategoryDescription FROM Product p INNER JOIN ProductCategory c ON c.fldProductCategoryID = p.fldProductCategoryID WHERE p.fldProductCode = @p0", "B" & m_strKey))
     End Sub
 
+    <Fact>
+    Public Sub SaveDefaultMarksAFrozenProductsStockAsNotFresh()
+        Dim strCode = "Z" & m_strKey
+        Exec(PCS, "INSERT INTO Product (fldProductCode, fldProductGrade, fldProductFrozen, fldProductPackage, fldProductPieces, fldProductFixWeight, fldProductEANBarcode, fldProductPrice) VALUES (@p0, '', @p1, '', 0, 0, 0, 0)", strCode, True)
+        Dim lngID As Long
+        Using scConnection As New SqlConnection(PCS)
+            scConnection.Open()
+            lngID = Valtatia.Plugins.PlantControlSystem.clsPCSTransaction.SaveDefault(scConnection, strCode, "S" & m_strKey)
+        End Using
+        Assert.False(CBool(Exec(PCS, "SELECT fldTransactionFresh FROM [Transaction] WHERE fldTransactionID = @p0", lngID)))
+    End Sub
+
 End Class

@@ -364,7 +364,7 @@ Public Class clsPCSTransaction
                 End If
                 decProductWeight = decWgt
 
-                blnFresh = False
+                blnFresh = Not blnFrozen
                 shtOperatorCode = 0
                 blnCarton = True
                 lngEAN = drItem("fldProductEANBarcode")
@@ -380,7 +380,7 @@ Public Class clsPCSTransaction
 
                 ' The Nothing arguments become DBNull for fldTrasnactionMark and
                 ' fldTrasnactionNote.
-                lngID = Insert(SqlConnection, strProductCode, strGrade, blnFrozen, strPackage, dtePackDate, intOffSet, dteDateAhead, intProductPieces, decProductWeight, blnFresh, shtOperatorCode, blnCarton, lngEAN, lngStatusID, blnSold, strPC, lngBatchID, Nothing, Nothing, strSupplier, decTare, decPrice, strCustomer, strExternalSerial)
+                lngID = Insert(SqlConnection, strProductCode, strGrade, blnFresh, strPackage, dtePackDate, intOffSet, dteDateAhead, intProductPieces, decProductWeight, False, shtOperatorCode, blnCarton, lngEAN, lngStatusID, blnSold, strPC, lngBatchID, Nothing, Nothing, strSupplier, decTare, decPrice, strCustomer, strExternalSerial)
 
             Next
 
