@@ -152,15 +152,7 @@ Public Class SyncHQPCSData
                                 Using cmSetOn As New SqlClient.SqlCommand("SET IDENTITY_INSERT [" & table.TableName & "] ON", cnGeneral)
                                     cmSetOn.ExecuteNonQuery()
                                 End Using
-                                ' The command builder leaves the identity column out of its INSERT, so a new
-                                ' row would take a key of its own and be added again by the next sync: the
-                                ' key in column 0 is added to the INSERT.
-                                Dim cmInsert As SqlClient.SqlCommand = cbGeneral.GetInsertCommand().Clone()
-                                If Not cmInsert.CommandText.Contains("[" & dtGeneral.Columns(0).ColumnName & "]") Then
-                                    cmInsert.CommandText = cmInsert.CommandText.Replace("] (", "] ([" & dtGeneral.Columns(0).ColumnName & "], ").Replace("VALUES (", "VALUES (@pKey, ")
-                                    cmInsert.Parameters.Add(New SqlClient.SqlParameter With {.ParameterName = "@pKey", .SourceColumn = dtGeneral.Columns(0).ColumnName})
-                                    daGeneral.InsertCommand = cmInsert
-                                End If
+                                InsertWithKey(daGeneral, cbGeneral, dtGeneral)
                             End If
                             ' Only inserted and changed rows are sent. The count of affected
                             ' rows is returned, so an empty HQ table returns 0 and leaves the
@@ -182,6 +174,20 @@ Public Class SyncHQPCSData
         End Using
     End Function
 
+    ''' <summary>
+    ''' The command builder leaves the identity column out of its INSERT, so a new row would take
+    ''' a key of its own and be added again by the next sync: the key in column 0 is added to the
+    ''' adapter's INSERT.
+    ''' </summary>
+    Friend Shared Sub InsertWithKey(daGeneral As SqlClient.SqlDataAdapter, cbGeneral As SqlClient.SqlCommandBuilder, dtGeneral As DataTable)
+        Dim strKey As String = dtGeneral.Columns(0).ColumnName
+        Dim cmInsert As SqlClient.SqlCommand = cbGeneral.GetInsertCommand().Clone()
+        If Not cmInsert.CommandText.Contains("[" & strKey & "]") Then
+            cmInsert.CommandText = cmInsert.CommandText.Replace("] (", "] ([" & strKey & "], ").Replace("VALUES (", "VALUES (@pKey, ")
+            cmInsert.Parameters.Add(New SqlClient.SqlParameter With {.ParameterName = "@pKey", .SourceColumn = strKey})
+            daGeneral.InsertCommand = cmInsert
+        End If
+    End Sub
 End Class
 
 
@@ -284,12 +290,7 @@ Public Class SyncHQSMSData
                                 Using cmSetOn As New SqlClient.SqlCommand("SET IDENTITY_INSERT [" & table.TableName & "] ON", cnGeneral)
                                     cmSetOn.ExecuteNonQuery()
                                 End Using
-                                Dim cmInsert As SqlClient.SqlCommand = cbGeneral.GetInsertCommand().Clone()
-                                If Not cmInsert.CommandText.Contains("[" & dtGeneral.Columns(0).ColumnName & "]") Then
-                                    cmInsert.CommandText = cmInsert.CommandText.Replace("] (", "] ([" & dtGeneral.Columns(0).ColumnName & "], ").Replace("VALUES (", "VALUES (@pKey, ")
-                                    cmInsert.Parameters.Add(New SqlClient.SqlParameter With {.ParameterName = "@pKey", .SourceColumn = dtGeneral.Columns(0).ColumnName})
-                                    daGeneral.InsertCommand = cmInsert
-                                End If
+                                SyncHQPCSData.InsertWithKey(daGeneral, cbGeneral, dtGeneral)
                             End If
                             RecordExistUpdateTable = daGeneral.Update(dtGeneral)
                             If blnIdentity Then
