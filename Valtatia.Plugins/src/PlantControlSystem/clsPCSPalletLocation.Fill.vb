@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports System.Text.RegularExpressions
 
 Namespace PlantControlSystem
 Partial Friend NotInheritable Class clsPCSPalletLocation
@@ -11,15 +10,11 @@ Partial Friend NotInheritable Class clsPCSPalletLocation
 	''' </summary>
 	''' <param name="strOrderBy">The fields to use to create the ORDER BY statement</param>
 	Private Shared Sub CheckOrderBy(ByVal strOrderBy As String)
-		' The pattern admits only a comma list of column names, each optionally bracketed and
-		' qualified once with a dot, and optionally followed by ASC or DESC. So
-		' "[fldPalletLocationLabel] DESC, fldPalletLocationID" passes, while text holding a
-		' semicolon, quote, dash, parenthesis or any other word throws. The text is pasted into the
-		' SQL unchanged, so this pattern is the only limit on what it may contain. A Nothing value
-		' skips the check entirely.
-		If strOrderBy IsNot Nothing AndAlso Not Regex.IsMatch(strOrderBy, "^(\s*\[?\w+\]?(\.\[?\w+\]?)?(\s+(ASC|DESC))?(\s*,\s*\[?\w+\]?(\.\[?\w+\]?)?(\s+(ASC|DESC))?)*)?\s*$", RegexOptions.IgnoreCase) Then
-			Throw New ApplicationException("Invalid ORDER BY clause: " + strOrderBy)
-		End If
+		' The class's CheckOrderByClause admits only a comma list of column names, each with an
+		' optional ASC or DESC, and throws on anything else. The text is pasted into the SQL
+		' unchanged, so this is the only limit on what it may contain. A Nothing value skips the
+		' check entirely.
+		CheckOrderByClause(strOrderBy)
 	End Sub
 
 	''' -----------------------------------------------------------------------------
