@@ -24,7 +24,7 @@ Friend NotInheritable Class RestAPI
         Dim response As HttpWebResponse
         Try
             response = CType(request.GetResponse(), HttpWebResponse)
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
 
@@ -41,7 +41,7 @@ Friend NotInheritable Class RestAPI
         Dim response As HttpWebResponse
         Try
             response = CType(request.GetResponse(), HttpWebResponse)
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
 
@@ -58,7 +58,7 @@ Friend NotInheritable Class RestAPI
         Dim response As HttpWebResponse
         Try
             response = CType(request.GetResponse(), HttpWebResponse)
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
 
@@ -74,7 +74,7 @@ Friend NotInheritable Class RestAPI
         Dim response As HttpWebResponse
         Try
             response = CType(request.GetResponse(), HttpWebResponse)
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
 
@@ -87,7 +87,7 @@ Friend NotInheritable Class RestAPI
         Dim response As HttpWebResponse
         Try
             response = CType(request.GetResponse(), HttpWebResponse)
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
 
@@ -103,7 +103,7 @@ Friend NotInheritable Class RestAPI
         Dim response As HttpWebResponse
         Try
             response = CType(request.GetResponse(), HttpWebResponse)
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
 
@@ -116,7 +116,7 @@ Friend NotInheritable Class RestAPI
         Dim response As HttpWebResponse
         Try
             response = CType(request.GetResponse(), HttpWebResponse)
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
 
@@ -132,7 +132,7 @@ Friend NotInheritable Class RestAPI
         Dim response As HttpWebResponse
         Try
             response = CType(request.GetResponse(), HttpWebResponse)
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
 
@@ -148,7 +148,7 @@ Friend NotInheritable Class RestAPI
         Dim response As HttpWebResponse
         Try
             response = CType(request.GetResponse(), HttpWebResponse)
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
 
@@ -279,7 +279,7 @@ Friend NotInheritable Class RestAPI
             ' Error statuses arrive as a WebException here too, and its Response carries the
             ' server's reply for the shared status check.
             response = CType(Await request.GetResponseAsync(), HttpWebResponse)
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
 
@@ -292,7 +292,7 @@ Friend NotInheritable Class RestAPI
         Dim response As HttpWebResponse
         Try
             response = CType(Await request.GetResponseAsync(), HttpWebResponse)
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
 
@@ -305,7 +305,7 @@ Friend NotInheritable Class RestAPI
         Dim response As HttpWebResponse
         Try
             response = CType(Await request.GetResponseAsync(), HttpWebResponse)
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
 
@@ -318,7 +318,7 @@ Friend NotInheritable Class RestAPI
         Dim response As HttpWebResponse
         Try
             response = CType(Await request.GetResponseAsync(), HttpWebResponse)
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
 
@@ -331,7 +331,7 @@ Friend NotInheritable Class RestAPI
         Dim response As HttpWebResponse
         Try
             response = CType(Await request.GetResponseAsync(), HttpWebResponse)
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
 
@@ -452,7 +452,7 @@ Friend NotInheritable Class RestAPI
         Dim response As HttpWebResponse
         Try
             response = CType(Await request.GetResponseAsync(), HttpWebResponse)
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
 
@@ -465,7 +465,7 @@ Friend NotInheritable Class RestAPI
         Dim response As HttpWebResponse
         Try
             response = CType(Await request.GetResponseAsync(), HttpWebResponse)
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
 
@@ -478,7 +478,7 @@ Friend NotInheritable Class RestAPI
         Dim response As HttpWebResponse
         Try
             response = CType(Await request.GetResponseAsync(), HttpWebResponse)
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
 
@@ -491,7 +491,7 @@ Friend NotInheritable Class RestAPI
         Dim response As HttpWebResponse
         Try
             response = CType(Await request.GetResponseAsync(), HttpWebResponse)
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             response = CType(ex.Response, HttpWebResponse)
         End Try
 

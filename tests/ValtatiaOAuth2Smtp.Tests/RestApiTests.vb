@@ -36,5 +36,14 @@ Public Class RestApiTests
             Dim missingAsync = Assert.Throws(Of AggregateException)(Sub() RestAPI.PerformPutAsync(New Uri(server.BaseUri, "nothing"), New With {.a = 1}).Wait())
             Assert.IsType(Of RestException)(missingAsync.InnerException)
         End Using
+
+        ' A refused connection has no response: the WebException itself reaches the caller.
+        Dim closed As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        closed.Start()
+        Dim closedUri As New Uri($"http://127.0.0.1:{CType(closed.LocalEndpoint, IPEndPoint).Port}/sum")
+        closed.Stop()
+        Assert.Throws(Of WebException)(Sub() RestAPI.PerformGet(Of JObject)(closedUri))
+        Dim refusedAsync = Assert.Throws(Of AggregateException)(Sub() RestAPI.PerformPutAsync(closedUri, New With {.a = 1}).Wait())
+        Assert.IsType(Of WebException)(refusedAsync.InnerException)
     End Sub
 End Class
