@@ -324,4 +324,17 @@ Public Class SmsJobTests
         Assert.False(CBool(Exec(PCS, "SELECT fldTransactionSold FROM [Transaction] WHERE fldTransactionID = @p0", lngTransaction)))
     End Sub
 
+    <Fact>
+    Public Sub LorverelOrderLineWithNoPriceImportsAtNoPriceWhenThePcsProductHasNone()
+        ApplySchemas()
+        NewCompany()
+        Dim intProduct = NewProduct("P" & m_strKey)
+        Exec(PCS, "INSERT INTO Product (fldProductCode) VALUES (@p0)", "P" & m_strKey)
+        Dim oOrder As New Valtatia.Plugins.SMSWinForm.Models.Order With {.CompanyCode = "C" & m_strKey, .OrderNumber = "PO" & m_strKey, .OrderLines = New List(Of Valtatia.Plugins.SMSWinForm.Models.OrderLine) From {
+            New Valtatia.Plugins.SMSWinForm.Models.OrderLine With {.ItemCode = "P" & m_strKey, .Quantity = 1}}}
+        Call New Valtatia.Plugins.SMSWinForm.clsSMSOrderImporting(PCS, SMS).ImportOrderEDI_Lorverel(oOrder)
+
+        Assert.Equal(1, CInt(Exec(SMS, "SELECT COUNT(*) FROM OrdersDetails WHERE ProductID = @p0", intProduct)))
+    End Sub
+
 End Class

@@ -1068,8 +1068,7 @@ Public Class clsPCSProduct
     End Function
 
     ''' <summary>
-    ''' Returns fldProductPrice, or 0 for an unknown code. A NULL price makes CDec throw, and
-    ''' nothing here catches it.
+    ''' Returns fldProductPrice, or 0 for an unknown code or a NULL price.
     ''' </summary>
     Friend Shared Function GetPrice(ByVal sqlConn As SqlConnection, _
                                     ByVal strProductCode As String) As Decimal
@@ -1080,7 +1079,9 @@ Public Class clsPCSProduct
             sqlCmd.Parameters.AddWithValue("@fldProductCode", strProductCode)
             Using sqlReader As SqlDataReader = sqlCmd.ExecuteReader
                 While sqlReader.Read
-                    GetPrice = CDec(sqlReader("fldProductPrice"))
+                    If sqlReader("fldProductPrice") IsNot DBNull.Value Then
+                        GetPrice = CDec(sqlReader("fldProductPrice"))
+                    End If
                 End While
                 sqlReader.Close()
             End Using
@@ -1108,9 +1109,10 @@ Public Class clsPCSProduct
             sqlCmd.Parameters.AddWithValue("@fldProductCode", strProductCode)
             Using sqlReader As SqlDataReader = sqlCmd.ExecuteReader
                 While sqlReader.Read
-                    ' An unknown code leaves the result at 0. A NULL price makes CDec throw, and
-                    ' the exception reaches the caller unwrapped.
-                    GetRetailPrice = CDec(sqlReader(0))
+                    ' An unknown code or a NULL price leaves the result at 0.
+                    If sqlReader(0) IsNot DBNull.Value Then
+                        GetRetailPrice = CDec(sqlReader(0))
+                    End If
                 End While
                 sqlReader.Close()
             End Using
