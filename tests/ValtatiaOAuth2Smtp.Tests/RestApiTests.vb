@@ -43,7 +43,7 @@ Public Class RestApiTests
         Dim closedUri As New Uri($"http://127.0.0.1:{CType(closed.LocalEndpoint, IPEndPoint).Port}/sum")
         closed.Stop()
         Assert.Throws(Of WebException)(Sub() RestAPI.PerformGet(Of JObject)(closedUri))
-        Dim refusedAsync = Assert.Throws(Of AggregateException)(Sub() RestAPI.PerformPutAsync(closedUri, New With {.a = 1}).Wait())
+        Dim refusedAsync = Assert.Throws(Of AggregateException)(Sub() RestAPI.PerformPutAsync(closedUri, Nothing).Wait())
         Assert.IsType(Of WebException)(refusedAsync.InnerException)
     End Sub
 End Class
