@@ -100,7 +100,7 @@ Namespace PlantControlSystem
         ' so "[fldPalletLocationDescription] DESC, fldPalletLocationID" passes and anything
         ' containing quotes, semicolons, dashes, parentheses or other words is rejected. The sort
         ' text goes into the SQL as it is.
-        If strOrderBy IsNot Nothing AndAlso Not Regex.IsMatch(strOrderBy, "^(\s*\[?\w+\]?(\.\[?\w+\]?)?(\s+(ASC|DESC))?(\s*,\s*\[?\w+\]?(\.\[?\w+\]?)?(\s+(ASC|DESC))?)*)?\s*$", RegexOptions.IgnoreCase) Then
+        If strOrderBy IsNot Nothing AndAlso Not Regex.IsMatch(strOrderBy, "^(" & strOrderByList & ")?\s*$", RegexOptions.IgnoreCase) Then
           Throw New ApplicationException("Invalid sort order: " & strOrderBy)
         End If
         strSQL = strSQL & " ORDER BY " & strOrderBy

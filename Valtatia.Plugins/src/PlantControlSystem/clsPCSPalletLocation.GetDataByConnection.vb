@@ -536,7 +536,7 @@ Namespace PlantControlSystem
             ' DESC, gets through; "[fldPalletLocationLabel] DESC, fldPalletLocationID"
             ' passes. The text goes into the SQL as it is, because a column name in ORDER BY
             ' cannot be sent as a parameter.
-            If strOrderBy Is Nothing OrElse Not Text.RegularExpressions.Regex.IsMatch(strOrderBy, "^\s*\[?\w+\]?(\.\[?\w+\]?)?(\s+(ASC|DESC))?(\s*,\s*\[?\w+\]?(\.\[?\w+\]?)?(\s+(ASC|DESC))?)*\s*$", Text.RegularExpressions.RegexOptions.IgnoreCase) Then Throw New ApplicationException("Invalid ORDER BY clause: " & strOrderBy)
+            If strOrderBy Is Nothing OrElse Not Text.RegularExpressions.Regex.IsMatch(strOrderBy, "^" & strOrderByList & "\s*$", Text.RegularExpressions.RegexOptions.IgnoreCase) Then Throw New ApplicationException("Invalid ORDER BY clause: " & strOrderBy)
             Return strOrderBy
         End Function
 

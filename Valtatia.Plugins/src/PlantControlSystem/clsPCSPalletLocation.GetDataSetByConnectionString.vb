@@ -740,6 +740,12 @@ Partial Friend NotInheritable Class clsPCSPalletLocation
     End Function
 
     ''' <summary>
+    ''' The pattern of a sort: a comma list of column names, each optionally bracketed, qualified
+    ''' once with a dot and followed by ASC or DESC.
+    ''' </summary>
+    Private Const strOrderByList As String = "\s*\[?\w+\]?(\.\[?\w+\]?)?(\s+(ASC|DESC))?(\s*,\s*\[?\w+\]?(\.\[?\w+\]?)?(\s+(ASC|DESC))?)*"
+
+    ''' <summary>
     ''' Allow only column names, brackets, dots, commas and spaces (with ASC/DESC) in an ORDER BY clause
     ''' </summary>
     Private Shared Function CheckOrderByClause(ByVal strOrderBy As String) As String
@@ -749,7 +755,7 @@ Partial Friend NotInheritable Class clsPCSPalletLocation
         ' anything with a quote, semicolon, hyphen, parenthesis or other word, such as
         ' "LEN(fldPalletLocationLabel)", throws. The empty string matches because the pattern
         ' allows an empty list.
-        If strOrderBy IsNot Nothing AndAlso Not System.Text.RegularExpressions.Regex.IsMatch(strOrderBy, "^(\s*\[?\w+\]?(\.\[?\w+\]?)?(\s+(ASC|DESC))?(\s*,\s*\[?\w+\]?(\.\[?\w+\]?)?(\s+(ASC|DESC))?)*)?\s*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
+        If strOrderBy IsNot Nothing AndAlso Not System.Text.RegularExpressions.Regex.IsMatch(strOrderBy, "^(" & strOrderByList & ")?\s*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
             Throw New ApplicationException("Invalid ORDER BY clause: " & strOrderBy)
         End If
         ' The clause is returned unchanged: not trimmed, bracketed or checked against real column
